@@ -1,0 +1,120 @@
+''' <summary>
+''' Moves the selected inverse formulas one place up in their group and marks the parent formula
+''' as changed.
+''' </summary>
+Class QDbCommandInverseFormulaUp
+    Inherits QDbCommandBase
+
+    'Command name and selection data.
+    Protected Overloads Overrides Sub Init()
+        Init("InverseFormulaUp", QDgConstants.IconId.Up, "ZTM", "Inverse formula up")
+    End Sub
+
+    Protected Overloads Overrides Sub Init(ByVal iName As String, ByVal iIconId As Integer, ByVal iTextKey As String, ByVal iDefaultText As String)
+        MyBase.Init(iName, iIconId, iTextKey, iDefaultText)
+    End Sub
+
+    '-------------------------------------------------------------------------------
+    'Constructor.
+    Public Sub New(ByVal iApplicationData As QDbApplicationData)
+        MyBase.New(iApplicationData)
+    End Sub
+
+    '-------------------------------------------------------------------------------
+    'Copy constructor.
+    Public Sub New(ByVal iCommand As QDbCommandBase)
+        MyBase.New(iCommand)
+    End Sub
+
+    '------------------------------------------------------------------------------
+    'This function contains the actual operations performed by the command.
+    Protected Overloads Overrides Function ExecuteCommand() As Boolean
+        Dim lPosition As Integer
+        Dim lFormula As QDbFormula
+        Dim lView As QDbViewNode
+        Dim lElementAtAndNeedMasterChange As Boolean = False
+        Dim lElementAt As Integer
+        Dim lFormulaGroup As IQDFormulaInverse
+
+        lPosition = -1
+        lElementAtAndNeedMasterChange = False
+        If CurrentCommandContext.Views Is Nothing Then
+            common.appl.Log.Debug.Fail(QDgGlobal.DisplayClassAndMethod & " no views in commandcontext", "")
+        Else
+            lFormulaGroup = Nothing
+            lElementAt = -1
+            If CurrentCommandContext.ViewsCount > 0 Then
+                lFormula = CType(CurrentCommandContext.FirstView.ModelObject, QDbFormula)
+                lFormulaGroup = CType(lFormula, IQDFormulaInverse).GroupParent
+                lPosition = lFormulaGroup.Group.IndexOf(lFormula)
+                ' Position 0 is already first, and -1 means not found; neither one moves.
+                If lPosition > 0 Then
+                    ' The first selected formula takes over the Formula value of the element
+                    ' before it. The other selected formulas get the same value.
+                    lElementAt = lFormulaGroup.Formula(CType(lFormulaGroup.Group(lPosition - 1), IQDFormulaInverse))
+                    lFormulaGroup.Formula(CType(lFormula, IQDFormulaInverse)) = lElementAt
+                    lFormula.FocusOnNextRefresh = QDeAreaType.FormulaGroup
+                    lElementAtAndNeedMasterChange = True
+                    For Each lView In CurrentCommandContext.Views
+                        If lView IsNot CurrentCommandContext.FirstView Then
+                            lFormula = CType(lView.ModelObject, QDbFormula)
+                            lFormulaGroup.Formula(CType(lFormula, IQDFormulaInverse)) = lElementAt
+                            lFormula.FocusOnNextRefresh = QDeAreaType.FormulaGroup
+                        End If
+                    Next
+
+                    If lElementAtAndNeedMasterChange Then
+                        ' The group parent is redrawn and flagged as changed so the new order
+                        ' is shown and saved.
+                        lFormula = CType(lFormulaGroup, QDbFormula)
+                        lFormula.OnRedisplayNecessary(QDaChangeDetailEventArgs.AllChanged)
+                        lFormula.Changed(False) = True
+                    End If
+                    'Begin of Note 1108936
+                End If
+            End If
+        End If
+        'End of Note 1108936
+        Return False
+
+    End Function
+
+    ''' <exclude/>	
+    Public Overloads Overrides Sub UpdateVisibleState(Optional ByVal iForce As Boolean = False)
+        SetVisibility(True, True, iForce)
+    End Sub
+
+    ''' <exclude/>	
+    Public Overloads Overrides Sub UpdateVisibleState(ByVal iCommandContext As QDbCommandContext)
+        Dim lFormula As IQDFormulaInverse
+        Dim lPosition As Integer
+        Dim lVisible As Boolean = False
+        Dim lElements As QDcElement = Nothing
+        Dim lViewNode As QDbViewNode
+
+        MyBase.UpdateVisibleState(iCommandContext)
+        If iCommandContext.ViewsCount = 0 OrElse iCommandContext.AreaType <> QDeAreaType.FormulaGroup _
+        OrElse Not TypeOf iCommandContext.FirstView.ModelObject Is IQDFormulaInverse Then
+            SetVisibility(True, False, False)
+        Else
+            If iCommandContext.ViewsCount > 0 Then
+                lFormula = CType(iCommandContext.FirstView.ModelObject, IQDFormulaInverse)
+                If lFormula.IsInverse Then
+                    lElements = lFormula.GroupParent.Group
+                    lVisible = True
+                End If
+            End If
+            If lVisible Then
+                For Each lViewNode In iCommandContext.Views
+                    lFormula = CType(lViewNode.ModelObject, IQDFormulaInverse)
+                    lPosition = lElements.IndexOf(CType(lFormula, QDbElement))
+                    If lPosition = 0 Then
+                        lVisible = False
+                    End If
+                Next
+            End If
+
+            SetVisibility(True, lVisible, False)
+        End If
+    End Sub
+End Class

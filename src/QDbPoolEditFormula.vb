@@ -1,0 +1,19 @@
+Option Strict Off
+Option Explicit On 
+Imports System.Windows.Forms
+
+''' <summary>
+''' Same dialog as the selection pool, but with a formula control as its detail.
+''' </summary>
+Friend Class QDbPoolEditFormula
+    Inherits QDbPoolEditSelection
+
+    Public Sub New(ByVal iApplicationData As QDbApplicationData)
+        MyBase.New(iApplicationData)
+    End Sub
+
+    Protected Overrides Function CreateDetail() As IQDControl
+        Return New QDuFormula
+    End Function
+
+End Class

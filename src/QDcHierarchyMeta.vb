@@ -1,0 +1,47 @@
+''' <summary>
+''' Typed collection of hierarchy metadata. It has no Init, so IsContainingQueryElements keeps the
+''' default of the base class. Item uses DirectCast and throws for entries of another type.
+''' </summary>
+Friend Class QDcHierarchyMeta
+    Inherits QDcCollectionBase
+    Public Sub New(ByVal iDebugId As String)
+        MyBase.New(iDebugId)
+    End Sub
+    Public Function Add(ByVal iValue As QDbHierarchyMeta) As Integer
+        ' Duplicates are never added through this method.
+        Return MyBase.Add(iValue, False)
+    End Function
+    Public Sub Remove(ByVal iValue As QDbHierarchyMeta)
+        MyBase.Remove(iValue)
+    End Sub
+    Public Function Contains(ByVal iValue As QDbHierarchyMeta) As Boolean
+        Return MyBase.Contains(iValue)
+    End Function
+    Public Sub Insert(ByVal iIndex As Integer, ByVal iValue As QDbHierarchyMeta)
+        MyBase.Insert(iIndex, iValue, False)
+    End Sub
+    Default Public Overloads Property Item(ByVal iIndex As Integer) As QDbHierarchyMeta
+        Get
+            Return DirectCast(MyBase.Item(iIndex), QDbHierarchyMeta)
+        End Get
+        Set(ByVal Value As QDbHierarchyMeta)
+            MyBase.Item(iIndex) = Value
+        End Set
+    End Property
+    Default Public Overloads Property Item(ByVal iKey As String) As QDbHierarchyMeta
+        Get
+            Return DirectCast(MyBase.Item(iKey), QDbHierarchyMeta)
+        End Get
+        Set(ByVal Value As QDbHierarchyMeta)
+            MyBase.Item(iKey) = Value
+        End Set
+    End Property
+    Public Overloads Property IndexOf(ByVal iValue As QDbHierarchyMeta) As Integer
+        Get
+            Return MyBase.IndexOf(iValue)
+        End Get
+        Set(ByVal Value As Integer)
+            MyBase.IndexOf(iValue) = Value
+        End Set
+    End Property
+End Class

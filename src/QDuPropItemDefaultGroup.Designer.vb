@@ -1,0 +1,38 @@
+Partial Friend Class QDuPropItemDefaultGroup
+    Inherits QDuPropItemBase
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso Not (components Is Nothing) Then
+            components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    Private components As System.ComponentModel.IContainer
+
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        CType(Me.oDefault, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me, System.ComponentModel.ISupportInitialize).BeginInit()
+        Me.SuspendLayout()
+        '
+        'oLabel
+        '
+        Me.oLabel.BackColor = System.Drawing.Color.Transparent
+        Me.oLabel.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!)
+        '
+        'oDefault
+        '
+        Me.oDefault.BackColor = System.Drawing.Color.Transparent
+        Me.oDefault.UseVisualStyleBackColor = False
+        '
+        'QDuPropItemDefaultGroup
+        '
+        Me.Padding = New System.Windows.Forms.Padding(0, 0, 0, 0)
+        CType(Me.oDefault, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.ResumeLayout(False)
+
+    End Sub
+
+End Class
