@@ -596,7 +596,7 @@ Friend Class QDbArea
                                 lCommandResult = True
                                 lEntryData = lEntry
                             Else
-                                lEntryData = lEntry.Copy(Communication.QDeMode.FromOtherCopy, Nothing)
+                                lEntryData = lEntry.Copy(QDeMode.FromOtherCopy, Nothing)
                             End If
                             UsingAdd(lEntryData)
                             UsingIndexOf(lEntryData) = iPosition
@@ -638,7 +638,7 @@ Friend Class QDbArea
                             ' lType is the filter type of the source area and lSelection that
                             ' of the target area, so the ranges move from the source's
                             ' selection line to the target's.
-                            Dim lType As Communication.QDeFilterType = lNewDrilldown.ToType(iPasteInfo.SourceAreaType)
+                            Dim lType As QDeFilterType = lNewDrilldown.ToType(iPasteInfo.SourceAreaType)
                             Dim lSelection As QDeFilterType = lNewDrilldown.ToType(iPasteInfo.TargetAreaType)
 
                             Dim lNewRanges As QDcRange

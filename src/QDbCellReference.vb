@@ -382,7 +382,7 @@ Class QDbCellReference
 
 
 #Region "Command related"
-    Public Overrides Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As Communication.QDeCommandAllowed)
+    Public Overrides Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As QDeCommandAllowed)
         ' The base CommandAllowed runs after every case, so it can still change cResult.
         Select Case iCommand.Name
             Case "EditElement"

@@ -417,7 +417,7 @@ Class QDbCellSelection
 
 
 #Region "Command related"
-    Public Overrides Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As Communication.QDeCommandAllowed)
+    Public Overrides Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As QDeCommandAllowed)
         ' The base CommandAllowed runs after every case, so it has the last say on cResult.
         Select Case iCommand.Name
             ' EditElement and Paste skip the cell part's rules and are decided only by the base.

@@ -67,7 +67,7 @@ Friend Class QDbQuery
     End Sub
 
 
-    Public Overrides Function EmptyInstance() As Communication.QDbElement
+    Public Overrides Function EmptyInstance() As QDbElement
         Return Empty
     End Function
 
@@ -224,7 +224,7 @@ Friend Class QDbQuery
     ''' and the sheet. Flat entries are left to the sheet.
     ''' </summary>
     Friend Overrides Sub FromTable(ByVal isEltXRef As Communication.RZX0.RSZ_X_ELTXREF, _
-      ByVal iElements As Communication.QDcElement)
+      ByVal iElements As QDcElement)
         Dim el As QDbElement = iElements(isEltXRef.TELTUID)
         Select Case QDgEnum.ToAreaType(isEltXRef.LAYTP)
             Case QDeAreaType.Row, QDeAreaType.Column, QDeAreaType.Aggregated
@@ -255,7 +255,7 @@ Friend Class QDbQuery
 
 
     Protected Overrides Sub FromTable(ByVal isCompIc As Communication.RZX0.RSZ_X_COMPIC, _
-        ByVal iElements As Communication.QDcElement)
+        ByVal iElements As QDcElement)
         MyBase.FromTable(isCompIc, iElements)
 
         InfoProvider = QDbInfoProvider.Create(isCompIc.INFOCUBE, True)
@@ -265,7 +265,7 @@ Friend Class QDbQuery
 
 
     Protected Overrides Sub FromTable(ByVal isEltProp As Communication.RZX0.RSZ_X_ELTPROP, _
-         ByVal iElements As Communication.QDcElement)
+         ByVal iElements As QDcElement)
         MyBase.FromTable(isEltProp, iElements)
 
         KeyDate.Value = QDgGlobal.CreateValue(isEltProp.KEYDATEFLAG, isEltProp.KEYDATE, _
@@ -355,7 +355,7 @@ Friend Class QDbQuery
     ''' contained in mPriorities is not added again.
     ''' </summary>
     Friend Overrides Sub FromTable(ByVal isEltPrio As Communication.RZX0.RSZ_X_ELTPRIO, _
-        ByVal iElements As Communication.QDcElement)
+        ByVal iElements As QDcElement)
         Dim element As QDbElement = Nothing
         ElementLookup(isEltPrio.ELTUID, element, iElements)
         If element IsNot Nothing Then
@@ -374,7 +374,7 @@ Friend Class QDbQuery
     ''' Only updates priorities already built from RSZ_X_ELTPRIO for the same element instance,
     ''' so that table must be read first. Entries for any other element are ignored.
     ''' </summary>
-    Friend Overrides Sub FromTable(ByVal isEltPrio_2 As Communication.RZX0.RSZ_X_ELTPRIO_2, ByVal iElements As Communication.QDcElement)
+    Friend Overrides Sub FromTable(ByVal isEltPrio_2 As Communication.RZX0.RSZ_X_ELTPRIO_2, ByVal iElements As QDcElement)
         Dim element As QDbElement = Nothing
         ElementLookup(isEltPrio_2.ELTUID, element, iElements)
         If element IsNot Nothing Then
@@ -388,7 +388,7 @@ Friend Class QDbQuery
 
 
     Friend Overrides Sub FromTableFlatPosn(ByVal isEltXRef As Communication.RZX0.RSZ_X_ELTXREF, _
-        ByVal iElements As Communication.QDcElement)
+        ByVal iElements As QDcElement)
         'ON query level there is no exact order at the FLATMODE
         Dim element As QDbElement = Nothing
         ' FLAT_POSN counts from 1, and 0 or less means no flat position. Example: a stored 3
@@ -420,7 +420,7 @@ Friend Class QDbQuery
 
 
     Protected Overrides Function ToTable(ByVal itEltXRef As Communication.RZX0.RSZ_X_ELTXREFTable, _
-        ByVal iToTableInfo As Communication.QDbCopyInfo) As Boolean
+        ByVal iToTableInfo As QDbCopyInfo) As Boolean
         If MyBase.ToTable(itEltXRef, iToTableInfo) Then
             ' Variable-order rows are added only when the base rows succeeded. They are
             ' written at position 0.
@@ -432,7 +432,7 @@ Friend Class QDbQuery
 
 
     Protected Overrides Function ToTable(ByVal isCompDir As Communication.RZX0.RSZ_X_COMPDIR, _
-        ByVal iToTableInfo As Communication.QDbCopyInfo) As Boolean
+        ByVal iToTableInfo As QDbCopyInfo) As Boolean
         Dim result As Boolean = MyBase.ToTable(isCompDir, iToTableInfo)
         ' COMPDIM carries the number of structures in the sheet.
         isCompDir.COMPDIM = QDgEnum.ToAbap(Sheet.StructureCount)
@@ -441,7 +441,7 @@ Friend Class QDbQuery
 
 
     Protected Overrides Function ToTable(ByVal isCompIc As Communication.RZX0.RSZ_X_COMPIC, _
-        ByVal iToTableInfo As Communication.QDbCopyInfo) As Boolean
+        ByVal iToTableInfo As QDbCopyInfo) As Boolean
         MyBase.ToTable(isCompIc, iToTableInfo)
         ' A copy gets a blank GENUNIID so it is saved as a new component.
         If iToTableInfo.IsCopyMode Then
@@ -456,7 +456,7 @@ Friend Class QDbQuery
 
 
     Protected Overrides Function ToTable(ByVal isEltProp As Communication.RZX0.RSZ_X_ELTPROP, _
-        ByVal iToTableInfo As Communication.QDbCopyInfo) As Boolean
+        ByVal iToTableInfo As QDbCopyInfo) As Boolean
         MyBase.ToTable(isEltProp, iToTableInfo)
         isEltProp.KEYDATE = QDgGlobal.GetValue(mKeyDate.Value, iToTableInfo)
         isEltProp.KEYDATEFLAG = QDgEnum.ToAbap(QDgGlobal.GetValueFlag(mKeyDate.Value))
@@ -529,7 +529,7 @@ Friend Class QDbQuery
 
 
     Protected Overrides Function ToTable(ByVal itEltPrio As Communication.RZX0.RSZ_X_ELTPRIOTable, _
-        ByVal iToTableInfo As Communication.QDbCopyInfo) As Boolean
+        ByVal iToTableInfo As QDbCopyInfo) As Boolean
         MyBase.ToTable(itEltPrio, iToTableInfo)
         Dim res As Boolean
         For Each lPriority As QDbPriority In mPriorities
@@ -546,7 +546,7 @@ Friend Class QDbQuery
 
 
     Protected Overrides Function ToTable(ByVal itEltPrio_2 As Communication.RZX0.RSZ_X_ELTPRIO_2Table, _
-        ByVal iToTableInfo As Communication.QDbCopyInfo) As Boolean
+        ByVal iToTableInfo As QDbCopyInfo) As Boolean
         MyBase.ToTable(itEltPrio_2, iToTableInfo)
         Dim res As Boolean
         For Each lPriority As QDbPriority In mPriorities
@@ -563,8 +563,8 @@ Friend Class QDbQuery
     ''' <summary>
     ''' Variables used by the key date, actual data or AddNLS count as used by the query.
     ''' </summary>
-    Protected Overrides Sub UsingRefreshGet(ByVal eElementsOld As Communication.QDcElement, _
-        ByVal eElementsNew As Communication.QDcElement)
+    Protected Overrides Sub UsingRefreshGet(ByVal eElementsOld As QDcElement, _
+        ByVal eElementsNew As QDcElement)
         MyBase.UsingRefreshGet(eElementsOld, eElementsNew)
 
         If TypeOf KeyDate.Value Is QDbVariable Then _
@@ -598,7 +598,7 @@ Friend Class QDbQuery
     ''' sheet, filter or named area replaces the current one through the property setters.
     ''' Variables always join the query, and the variable order too when they are input-ready.
     ''' </summary>
-    Public Overrides Sub UsingAdd(ByVal iElement As Communication.QDbElement)
+    Public Overrides Sub UsingAdd(ByVal iElement As QDbElement)
         If TypeOf iElement Is QDbVariable Then
             If DirectCast(iElement, QDbVariable).VarInput.Value Then _
             mVariableOrder.UsingAdd(iElement)
@@ -628,7 +628,7 @@ Friend Class QDbQuery
     ''' <summary>
     ''' Variables are removed from the variable order whether or not they are input-ready.
     ''' </summary>
-    Public Overrides Sub UsingRemove(ByVal iElement As Communication.QDbElement)
+    Public Overrides Sub UsingRemove(ByVal iElement As QDbElement)
         If TypeOf iElement Is QDbVariable Then
             mVariableOrder.UsingRemove(iElement)
             MyBase.UsingRemove(iElement)
@@ -652,7 +652,7 @@ Friend Class QDbQuery
     ''' For a variable it is the position in the variable order.
     ''' </summary>
     Default Public Overrides Property UsingIndexOf(ByVal iElement _
-      As Communication.QDbElement) As Integer
+      As QDbElement) As Integer
         Get
             If TypeOf iElement Is QDbVariable Then
                 Return mVariableOrder.UsingIndexOf(iElement)
@@ -699,7 +699,7 @@ Friend Class QDbQuery
 #Region "Other"
 
 
-    Protected Overrides Sub OnElementChanged(ByVal iEventArgs As Communication.QDaChangeDetailEventArgs)
+    Protected Overrides Sub OnElementChanged(ByVal iEventArgs As QDaChangeDetailEventArgs)
         MyBase.OnElementChanged(iEventArgs)
         ' Keeps the variable order in step when input-ready variables are added or removed
         ' anywhere in the query.
@@ -707,13 +707,13 @@ Friend Class QDbQuery
     End Sub
 
 
-    Public Overloads Function Copy(ByVal iCopyMode As Communication.QDeMode) As QDbQuery
+    Public Overloads Function Copy(ByVal iCopyMode As QDeMode) As QDbQuery
         Return CType(Copy(iCopyMode, Nothing), QDbQuery)
     End Function
 
 
-    Protected Overrides Sub DeleteListGetCore(ByVal iDeleteInfo As Communication.QDbDeleteInfo, _
-       ByVal cDeleteList As Communication.QDcElement)
+    Protected Overrides Sub DeleteListGetCore(ByVal iDeleteInfo As QDbDeleteInfo, _
+       ByVal cDeleteList As QDcElement)
         ' Flat deletes collect the same element list as a flat copy.
         If iDeleteInfo.DeleteType = QDeMode.Flat OrElse _
           iDeleteInfo.DeleteType = QDeMode.FlatWithRoot Then
@@ -1362,8 +1362,8 @@ Friend Class QDbQuery
     End Property
 
 
-    Public Overrides Function ToDisplayDetail(ByVal cView As Communication.IQDView, _
-        ByVal iDisplayContext As Communication.QDbDisplayContext) As Communication.QDeToDisplayResult
+    Public Overrides Function ToDisplayDetail(ByVal cView As IQDView, _
+        ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
         Dim result As QDeToDisplayResult
 
         ' In the variable context the input-ready variables are shown in variable-order
@@ -1396,7 +1396,7 @@ Friend Class QDbQuery
 
 
     Public Overrides ReadOnly Property Description(ByVal iDescriptionType _
-      As Communication.QDeDescriptionType) As String
+      As QDeDescriptionType) As String
         Get
             Select Case iDescriptionType
                 Case QDeDescriptionType.ObjectName
@@ -1419,7 +1419,7 @@ Friend Class QDbQuery
     End Property
 
 
-    Public ReadOnly Property VariableOrder() As Communication.QDbArea
+    Public ReadOnly Property VariableOrder() As QDbArea
         Get
             Return mVariableOrder
         End Get
@@ -1430,9 +1430,9 @@ Friend Class QDbQuery
     ''' Sets this query's verdict per command. The base call that follows can still adjust
     ''' cResult.
     ''' </summary>
-    Public Overrides Sub CommandAllowed(ByVal iCommand As Communication.QDbCommandBase, _
-        ByVal iCommandContext As Communication.QDbCommandContext, _
-        ByRef cResult As Communication.QDeCommandAllowed)
+    Public Overrides Sub CommandAllowed(ByVal iCommand As QDbCommandBase, _
+        ByVal iCommandContext As QDbCommandContext, _
+        ByRef cResult As QDeCommandAllowed)
         Select Case iCommand.Name
             Case "SaveQuery", "Check", "PropertiesQuery", "DeleteQuery"
                 ToCommandAllowed(Not IsInitial AndAlso Changed, cResult)
@@ -1456,7 +1456,7 @@ Friend Class QDbQuery
     End Sub
 
 
-    Public Overrides Sub OnRedisplayNecessary(ByVal iEventArgs As Communication.QDaChangeDetailEventArgs)
+    Public Overrides Sub OnRedisplayNecessary(ByVal iEventArgs As QDaChangeDetailEventArgs)
         MyBase.OnRedisplayNecessary(iEventArgs)
         ' TextOnly is compared by reference. A text-only change does not redisplay the filter,
         ' sheet or areas.
@@ -1469,7 +1469,7 @@ Friend Class QDbQuery
     End Sub
 
 
-    Public Overrides Sub DebugProtocol(ByVal cProtocol As Communication.IQDProtocolOutput)
+    Public Overrides Sub DebugProtocol(ByVal cProtocol As IQDProtocolOutput)
         cProtocol.WriteLine(_Debug)
     End Sub
 

@@ -274,12 +274,12 @@ Partial Friend Class QDbRestrictedKeyfigure
 
     Public ReadOnly Property Characteristic() As QDbCharacteristic Implements IQDValueType.Characteristic
         Get
-            Return com.sap.bi.et.Communication.QDmMetaBase.MetaKeyfigure
+            Return QDmMetaBase.MetaKeyfigure
         End Get
     End Property
 
     Public Function DisplayCharacteristic(ByVal iView As IQDView) As QDbCharacteristic Implements IQDValueType.DisplayCharacteristic
-        Return com.sap.bi.et.Communication.QDmMetaBase.MetaKeyfigure
+        Return QDmMetaBase.MetaKeyfigure
     End Function
 
 #Region "Overrides for QDbSelectionCommon"
