@@ -597,7 +597,7 @@ Friend Class QDbCommandEditElement
     ''' Text and MenuBar wording switches between display and edit according to DisplayMode. MenuBar
     ''' names the variable only when exactly one view is involved.
     ''' </summary>
-    Default Public Overrides ReadOnly Property Description(ByVal iDescriptionType As com.sap.bi.et.common.detom.QDeDescriptionType) As String
+    Default Public Overrides ReadOnly Property Description(ByVal iDescriptionType As QDeDescriptionType) As String
         Get
             Dim lDescription As String = ""
             Select Case iDescriptionType

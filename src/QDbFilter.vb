@@ -608,7 +608,7 @@ Friend Class QDbFilter
 
 		' Pasting needs change access and works only from the info provider. Dragging a filter
 		' itself is refused.
-		If AccessAchieved() >= QDeAccessMode.Change _
+		If AccessAchieved() >= QDeAccess.Change _
 			AndAlso Not cPasteInfo.SourceIsFilter Then  ' change not as filter 
 
 			Select Case cPasteInfo.SourceAreaType

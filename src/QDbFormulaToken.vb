@@ -538,7 +538,7 @@ Friend Class QDbFormulaToken
         ' BexOwnerChangeable access on that element. After that, the model object, or the base
         ' class for nested tokens, checks the same result.
         If Not Me.Tokens Is Nothing AndAlso Not Me.Tokens.CollectionParent Is Nothing AndAlso TypeOf Me.Tokens.CollectionParent Is QDbElement Then
-            Dim vChangeAllowed As Boolean = CType(Me.Tokens.CollectionParent, QDbElement).AccessAchieved >= QDeMemberAccess.BexOwnerChangeable
+            Dim vChangeAllowed As Boolean = CType(Me.Tokens.CollectionParent, QDbElement).AccessAchieved >= QDeAccess.Change
 
             Select Case iCommand.Name
 

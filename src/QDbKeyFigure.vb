@@ -55,9 +55,9 @@ Friend Class QDbKeyFigure
 #End Region
 
 #Region "Properties <InfoObjectFile>"
-    Public Overrides ReadOnly Property LowHighFlag() As QDgEnum.QDeLowHighFlag
+    Public Overrides ReadOnly Property LowHighFlag() As QDeLowHighFlag
         Get
-            Return QDgEnum.QDeLowHighFlag.Value
+            Return QDeLowHighFlag.Value
         End Get
     End Property
 
@@ -100,7 +100,7 @@ Friend Class QDbKeyFigure
         mKeyFigureType = QDgEnum.ToKeyFigureType(isInfoObject.KYFTP)
     End Sub
 
-    Public Overrides ReadOnly Property Description(ByVal iDescriptionType As QDgEnum.QDeDescriptionType) As String
+    Public Overrides ReadOnly Property Description(ByVal iDescriptionType As QDeDescriptionType) As String
         Get
             Select Case iDescriptionType
                 Case QDeDescriptionType.ObjectName
@@ -214,7 +214,7 @@ Friend Class QDbKeyFigure
 #End Region
 
 #Region "IQDCallLate"
-    Public ReadOnly Property AggregationGeneral() As QDgEnum.QDeAggregationType Implements IQDCallLate.AggregationGeneral
+    Public ReadOnly Property AggregationGeneral() As QDeAggregationType Implements IQDCallLate.AggregationGeneral
         Get
             Return Aggregation.General
         End Get
@@ -224,7 +224,7 @@ Friend Class QDbKeyFigure
     ''' NotDefined counts as Summation before the comparison. With General = Summation, both
     ''' NotDefined and Summation return True and every other value returns False.
     ''' </summary>
-    Private Function CallLateAllowed(ByVal iAggregation As QDgEnum.QDeAggregationType) As Boolean Implements IQDCallLate.CallLateAllowed
+    Private Function CallLateAllowed(ByVal iAggregation As QDeAggregationType) As Boolean Implements IQDCallLate.CallLateAllowed
         If iAggregation = QDeAggregationType.NotDefined Then
             iAggregation = QDeAggregationType.Summation
         End If

@@ -368,7 +368,7 @@ Partial Friend Class QDbStructureMemberFormula
 
 #End Region
 
-  Protected Overrides Function CopyListAdd(ByVal iCopyMode As QDbCopyInfo.QDeMode, ByVal cCopyList As QDcElement) As Boolean
+  Protected Overrides Function CopyListAdd(ByVal iCopyMode As QDeMode, ByVal cCopyList As QDcElement) As Boolean
 
     ' If the structure member refuses the copy, the base is not asked and the result is False.
     If mStructureMember.CopyListAdd(iCopyMode, cCopyList) Then
@@ -474,19 +474,19 @@ Partial Friend Class QDbStructureMemberFormula
     End Get
   End Property
 
-  Public Overrides Function AccessAchieved() As QDbElement.QDeAccess
+  Public Overrides Function AccessAchieved() As QDeAccess
     Return mStructureMember.AccessAchieved()
   End Function
 
-  Public Overloads Overrides Function AccessAllowed() As QDbElement.QDeAccess
+  Public Overloads Overrides Function AccessAllowed() As QDeAccess
     Return mStructureMember.AccessAllowed()
   End Function
 
-  Public Overloads Overrides Function RequestAccessLevel(ByVal iLevel As QDbElement.QDeAccess) As Boolean
+  Public Overloads Overrides Function RequestAccessLevel(ByVal iLevel As QDeAccess) As Boolean
     Return mStructureMember.RequestAccessLevel(iLevel)
   End Function
 
-  Public Overrides Function ReleaseAccessLevel(ByVal iLevel As QDbElement.QDeAccess) As Boolean
+  Public Overrides Function ReleaseAccessLevel(ByVal iLevel As QDeAccess) As Boolean
     Return mStructureMember.ReleaseAccessLevel(iLevel)
   End Function
 
@@ -583,7 +583,7 @@ Partial Friend Class QDbStructureMemberFormula
     End Get
   End Property
 
-  Public Overrides Function ToDisplayHeader(ByVal cView As QDbQuery.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDbElement.QDeToDisplayResult
+  Public Overrides Function ToDisplayHeader(ByVal cView As QDbQuery.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
     Dim lDisplayed As QDeThreeState
 
     ' Dispose stays the result if the member returns none of the three states.
@@ -603,7 +603,7 @@ Partial Friend Class QDbStructureMemberFormula
     End If
   End Function
 
-  Public Overrides Function ToDisplayDetail(ByVal cView As QDbQuery.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDbElement.QDeToDisplayResult
+  Public Overrides Function ToDisplayDetail(ByVal cView As QDbQuery.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
     Dim lDisplayed As QDeThreeState
 
     ToDisplayDetail = QDeToDisplayResult.Dispose

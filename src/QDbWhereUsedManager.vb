@@ -261,7 +261,7 @@ Friend Class QDbSelectorVariableEditor
         End Select
 
         ' A variable is created only when the NewVariable command's authority check passes.
-        If lCharacteristic IsNot Nothing AndAlso CType(QDbApplicationData.Commands()("NewVariable"), QDbCommandNewVariable).CreateVarAuthtyCheck = QDeAuthorityCheckResult.Ok Then
+        If lCharacteristic IsNot Nothing AndAlso CType(QDbApplicationData.Commands()("NewVariable"), QDbCommandNewVariable).CreateVarAuthtyCheck = QDeCheckVarAuthty.CheckOk Then
             mVariable = New QDbVariable(lCharacteristic, iContextQDIsFilterArea)
             mVariable.VariableType.Value = lVariableType
             CType(mVariable, QDbSelection).Text.Value = QDgGlobal.TextPool("ZUR", "New Variable")

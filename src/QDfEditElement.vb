@@ -116,7 +116,7 @@ Friend Class QDfEditElement
                 lObject = iCommandContext.FirstView.ModelObject
                 If TypeOf lObject Is QDbElement Then
                     lElement = lObject
-                    oOK.Enabled = lElement.AccessAchieved >= QDbCommand.QDeAuthorizationLevel.Normal
+                    oOK.Enabled = lElement.AccessAchieved >= QDeAccess.Change
                 End If
             End If
         End Set
@@ -193,12 +193,12 @@ Friend Class QDfEditElement
             lObject = oProperties.CommandContext.FirstView.ModelObject
             If TypeOf lObject Is QDbElement Then
                 lElement = lObject
-                If lElement.AccessAchieved >= QDbCommand.QDeAuthorizationLevel.Normal Then
+                If lElement.AccessAchieved >= QDeAccess.Change Then
                     oOK.Enabled = True
-                    Text = lElement.Description(QDbObject.QDeDescriptionType.EditorTitle)
+                    Text = lElement.Description(QDeDescriptionType.EditorTitle)
                 Else
                     oOK.Enabled = False
-                    Text = lElement.Description(QDbObject.QDeDescriptionType.EditorDisplayTitle)
+                    Text = lElement.Description(QDeDescriptionType.EditorDisplayTitle)
                 End If
             End If
 

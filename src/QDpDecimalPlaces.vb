@@ -66,7 +66,7 @@ Friend Class QDpDecimalPlaces
 
     Public ReadOnly Property PrioIndex() As Integer Implements IQDPropertyPrio.PrioIndex
         Get
-            Return QDcPropertyPrios.Decimalplaces
+            Return QDePrioProperties.DecimalPlaces
         End Get
     End Property
 

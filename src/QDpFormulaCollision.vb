@@ -50,7 +50,7 @@ Friend Class QDpFormulaCollision
     ''' </summary>
     Public ReadOnly Property PrioIndex() As Integer Implements IQDPropertyPrio.PrioIndex
         Get
-            Return QDcPropertyPrios.FormulaCollision
+            Return QDePrioProperties.FmlCollsn
         End Get
     End Property
 

@@ -101,7 +101,7 @@ Friend Class QDuCondition
     Private ReadOnly Property DisplayMode() As Boolean
         Get
             ' Any access level below Change counts as read-only. mCondition must be set.
-            Return (mCondition.AccessAchieved < QDeAccessMode.Change)
+            Return (mCondition.AccessAchieved < QDeAccess.Change)
         End Get
     End Property
 

@@ -117,7 +117,7 @@ Friend Class QDuExceptionCellRestriction
         Get
             ' This needs mException to be set. Every caller reaches it only after an exception was
             ' assigned.
-            Return (Me.mException.AccessAchieved < QDeAccessMode.Personalize)
+            Return (Me.mException.AccessAchieved < QDeAccess.Change)
         End Get
     End Property
 

@@ -97,7 +97,7 @@ Partial Friend Class QDuFormula
     Public Sub UpdateReadonly()
         Dim mEnabled As Boolean = False
         If Not mFormula Is Nothing Then
-            mEnabled = mFormula.AccessAchieved >= QDeAccessPermission.Planning
+            mEnabled = mFormula.AccessAchieved >= QDeAccess.Change
             oKey9.Enabled = mEnabled
             oKey8.Enabled = mEnabled
             oKey7.Enabled = mEnabled
@@ -217,7 +217,7 @@ Partial Friend Class QDuFormula
 
         ' Formula must be set before keys reach the edit control. Editing needs at least Planning
         ' access, the same threshold UpdateReadonly uses.
-        If Not e.Handled AndAlso Formula.AccessAchieved >= QDeAccessPermission.Planning Then
+        If Not e.Handled AndAlso Formula.AccessAchieved >= QDeAccess.Change Then
             Select Case e.KeyCode
                 Case System.Windows.Forms.Keys.OemPeriod, System.Windows.Forms.Keys.Decimal
                     oKeyDot.Execute()

@@ -375,12 +375,12 @@ Friend Class QDuPropItemTextBoxNamedObject
         If Me.IsVariable Then
             oCommandVariable = CType(oCommandManager.CommandGet("SelectVariable"), QDbCommandSelectVariable)
             oCommandVariable.IsContextDependent = False
-            oCommandVariable.ParameterSelection = com.sap.bi.et.selector.api.QDeParameterSelection.Single
+            oCommandVariable.ParameterSelection = QDeParameterSelection.Single
             oCommandVariable.Characteristic = Me.Characteristic
             If IsNumeric Then
-                oCommandVariable.VariableType = com.sap.bi.et.selector.api.QDeVariableType.Cell
+                oCommandVariable.VariableType = QDeVariableType.Cell
             Else
-                oCommandVariable.VariableType = com.sap.bi.et.selector.api.QDeVariableType.Characteristic
+                oCommandVariable.VariableType = QDeVariableType.Characteristic
             End If
             If TypeOf Me.Value Is QDbVariable Then
                 oCommandVariable.SelectedVariable = CType(Me.Value, QDbVariable)
@@ -394,7 +394,7 @@ Friend Class QDuPropItemTextBoxNamedObject
         Else
             oCommandValue = CType(oCommandManager.CommandGet("SelectValue"), QDbCommandSelectValue)
             oCommandValue.IsContextDependent = False
-            oCommandValue.ParameterSelection = com.sap.bi.et.selector.api.QDeParameterSelection.Single
+            oCommandValue.ParameterSelection = QDeParameterSelection.Single
             oCommandValue.Characteristic = Me.Characteristic
             If TypeOf Me.Value Is QDbValue Then
                 oCommandValue.SelectedValue = CType(Me.Value, QDbValue)

@@ -267,9 +267,9 @@ Partial Friend Class QDuPropPageBase
 	Public Overridable Function CanDisplay(ByVal iModelObject As IQDDisplayable) As Boolean Implements IQDPropertyPage.CanDisplay
 		Dim result As Boolean = True
 		If TypeOf iModelObject Is QDbElement Then
-			' Relies on the order of QDeAccessMode values: LimitedRead or any higher mode
+			' Relies on the order of QDeAccess values: Display or any higher level
 			' allows display. Objects that are not QDbElement are always displayable.
-			result = CType(iModelObject, QDbElement).AccessAllowed() >= QDeAccessMode.LimitedRead
+			result = CType(iModelObject, QDbElement).AccessAllowed() >= QDeAccess.Display
 		End If
 		Return result
 	End Function 'CanDisplay

@@ -146,7 +146,7 @@ Partial Friend Class QDuPropPageQuery
             oTextBoxDescription.FromPropertyMulti(lTextProperty)
             oTextBoxKeyDate.FromPropertyMulti(lKeyDateProperty)
 
-            oLastChanged.Text = lQuery.Description(QDmBase.QDeDescriptionType.LastChanged)
+            oLastChanged.Text = lQuery.Description(QDeDescriptionType.LastChanged)
 
             'Display Options
             oCheckBoxShowStyles.FromPropertyMulti(lShowStylesProperty)

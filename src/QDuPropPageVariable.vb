@@ -488,7 +488,7 @@ Friend Class QDuPropPageVariable
                     ' A range qualifies only when its low value is a variable and it has no high
                     ' value, and only if access is at least Change.
                     lShowTab = (.LowIsVariable AndAlso (.High Is Nothing))
-                    If lShowTab Then lShowTab = (CType(.Low, QDbVariable).AccessAllowed >= QDeAccessControlType.Change)
+                    If lShowTab Then lShowTab = (CType(.Low, QDbVariable).AccessAllowed >= QDeAccess.Change)
                 End With
             Else
                 ' Any other object that is neither a range nor a variable gives False.
