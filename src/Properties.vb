@@ -923,7 +923,7 @@ Friend Class QDpLocalAggregationOnItems
     ''' <summary>
     ''' The owner as a QDbElement, or Nothing when the owner is any other kind of object.
     ''' </summary>
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim iElement As QDbElement = Nothing
 
@@ -1005,7 +1005,7 @@ Friend Class QDpLocalAggregationOnResult
     End Property
 
 
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim iElement As QDbElement = Nothing
             Dim iStructureMember As QDbElement = TryCast(pOwner, QDbElement)

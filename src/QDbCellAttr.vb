@@ -3,16 +3,16 @@ Imports com.sap.bi.et.common.appl
 #End Region
 
 Partial Friend Class QDbCell
-	Implements IQDCell
+
 
 
 #Region "Events"
 
 #Region "IQDCollectionEntry"
-	Public Event KeyChanged(ByVal iSender As IQDCollectionEntry, ByVal iOldKey As String) Implements IQDCollectionEntry.KeyChanged
+	Public Event KeyChanged(ByVal iSender As IQDCollectionEntry, ByVal iOldKey As String)
 #End Region
 #Region "IQDDisposable"
-	Public Event IsDisposing(ByVal iSender As IQDDisposable) Implements IQDDisposable.IsDisposing
+	Public Event IsDisposing(ByVal iSender As IQDDisposable)
 #End Region
 
 #End Region
@@ -204,7 +204,7 @@ Partial Friend Class QDbCell
 		End Get
 	End Property
 
-	Public Property AreaType() As QDeAreaType Implements IQDCell.AreaType
+	Public Property AreaType() As QDeAreaType
 		Get
 			' The getter always returns CellNormal; the setter writes to mCell only.
 			Return QDeAreaType.CellNormal
@@ -230,7 +230,7 @@ Partial Friend Class QDbCell
 		Next lCurrentElement
 	End Sub
 
-	Public Sub SwitchValueUpdate() Implements IQDCell.SwitchValueUpdate
+	Public Sub SwitchValueUpdate()
 		Dim lElement As QDbElement
 
 		If Not mCell.WithSwitch Then
@@ -430,7 +430,7 @@ Partial Friend Class QDbCell
 		End If
 	End Sub
 
-	Public Sub Dispose() Implements IQDDisposable.Dispose
+	Public Sub Dispose()
 		Dispose(True)
 		System.GC.SuppressFinalize(Me)
 	End Sub
@@ -489,7 +489,7 @@ Partial Friend Class QDbCell
 		Return QDeToDisplayResult.Display
 	End Function
 
-	Public Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As QDeCommandAllowed) Implements IQDDisplayable.CommandAllowed
+	Public Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As QDeCommandAllowed)
 		Select Case iCommand.Name
 			Case "EditText"
 				QDgGlobal.ToCommandAllowed(False, cResult)
@@ -525,11 +525,11 @@ Partial Friend Class QDbCell
 		End If
 	End Sub
 
-	Public Function IsMultiSelectAllowed(ByVal iIQDDisplayable As IQDDisplayable, Optional ByVal iAreaType As QDeAreaType = QDeAreaType.Nil) As Boolean Implements IQDDisplayable.IsMultiSelectAllowed
+	Public Function IsMultiSelectAllowed(ByVal iIQDDisplayable As IQDDisplayable, Optional ByVal iAreaType As QDeAreaType = QDeAreaType.Nil) As Boolean
 		Return TypeOf (iIQDDisplayable) Is IQDCell
 	End Function
 
-	Public Function PasteAllowed(ByVal cPasteInfo As QDbPasteInfo) As QDeRelativePositions Implements IQDDisplayable.PasteAllowed
+	Public Function PasteAllowed(ByVal cPasteInfo As QDbPasteInfo) As QDeRelativePositions
 		Dim lAllowedPositions As QDeRelativePositions
 
 		' A paste needs an available source that does not contain this cell. Otherwise the result
@@ -556,7 +556,7 @@ Partial Friend Class QDbCell
 		End Get
 	End Property
 
-	Public Function PropertyParent(ByVal iProperty As QDpPropertyBase) As Object Implements IQDDisplayable.PropertyParent
+	Public Function PropertyParent(ByVal iProperty As QDpPropertyBase) As Object
 		' Only text and input-mode properties are owned by the cell element; all others return
 		' Nothing.
 		If (TypeOf (iProperty) Is QDpText OrElse TypeOf (iProperty) Is QDpInputMode) Then
@@ -569,7 +569,7 @@ Partial Friend Class QDbCell
 #End Region
 
 #Region "Methods Private Access"
-	Private Property IQDCollectionEntry_Key() As String Implements IQDCollectionEntry.Key
+	Private Property IQDCollectionEntry_Key() As String
 		Get
 			' The key is always empty, and assignments are ignored.
 			Return ""

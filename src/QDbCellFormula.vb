@@ -99,7 +99,7 @@ Partial Friend Class QDbCellFormula
         End Get
     End Property
 
-    Protected ReadOnly Property InputModeDefault() As String
+    Protected ReadOnly Property InputModeDefault() As String Implements IQDCell.InputModeDefault
         Get
             Dim lDefault As String = mCell(InputMode)
 

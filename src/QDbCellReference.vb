@@ -213,7 +213,7 @@ Class QDbCellReference
         End Get
     End Property
 
-    Public ReadOnly Property AggregationType() As QDeAggregationType Implements QDmCell.IQDCell.AggregationType
+    Public ReadOnly Property AggregationType() As QDeAggregationType
         Get
             Dim lAggregationType As QDeAggregationType = QDeAggregationType.Nil
 
@@ -256,8 +256,7 @@ Class QDbCellReference
         End Get
     End Property
 
-    Public ReadOnly Property DisaggregationNO2Default() As String _
-    Implements QDmCell.IQDCell.DisaggregationNO2Default
+    Public ReadOnly Property DisaggregationNO2Default() As String
         Get
             DisaggregationNO2Default = mCell(QDbCell.DisaggregationNO2)
             If DisaggregationNO2Default = "#" Then DisaggregationNO2Default = _

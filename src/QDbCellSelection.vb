@@ -228,7 +228,7 @@ Class QDbCellSelection
         End Get
     End Property
 
-    Public ReadOnly Property DisaggregationNO2Default() As String Implements QDmCell.IQDCell.DisaggregationNO2Default
+    Public ReadOnly Property DisaggregationNO2Default() As String
         Get
             DisaggregationNO2Default = mCell(QDbCell.DisaggregationNO2)
             If DisaggregationNO2Default = "#" Then DisaggregationNO2Default = MyBase.DisaggregationNO2Default

@@ -909,13 +909,13 @@ Friend MustInherit Class QDbCommandBase : Implements IQDDisposable, IQDCollectio
         End Set
     End Property
 
-    Public Event KeyChanged(ByVal obj As IQDCollectionEntry) Implements IQDCollectionEntry.KeyChanged
+    Public Event KeyChanged(ByVal obj As IQDCollectionEntry, ByVal iEventArgs As QDaKeyChangedEventArgs) Implements IQDCollectionEntry.KeyChanged
 
 #End Region
 
 #Region " IQDDisposable "
 
-    Public Event IsDisposing(ByVal obj As IQDDisposable) Implements IQDDisposable.IsDisposing
+    Public Event IsDisposing(ByVal obj As IQDCollectionEntry, ByVal iEventArgs As QDaDisposeEventArgs) Implements IQDDisposable.IsDisposing
 
 
     Public Sub Dispose() Implements IQDDisposable.Dispose

@@ -304,7 +304,7 @@ Partial Friend Class QDbConditionLine
         End Set
     End Property
 
-    Public Event RedisplayNecessary() Implements IQDNamedObject.RedisplayNecessary
+    Public Event RedisplayNecessary(ByVal iSender As Object, ByVal iEventArgs As QDaChangeDetailEventArgs) Implements IQDNamedObject.RedisplayNecessary
 
     Public ReadOnly Property Text() As QDpText Implements IQDNamedObject.Text
         Get
@@ -316,7 +316,7 @@ Partial Friend Class QDbConditionLine
     ''' <summary>
     ''' Collects Low, High and both member elements that match iType.
     ''' </summary>
-    Public Sub ElementsGet(ByVal cElements As QDcElement, Optional ByVal iType As System.Type = Nothing) Implements IQDNamedObject.ElementsGet
+    Public Sub ElementsGet(ByVal cElements As QDcElement, Optional ByVal iType As System.Type = Nothing)
         Dim lElement As QDbElement
 
         If QDgGlobal.TypeChecks.IsType(Low.Value, iType, True) Then
@@ -339,7 +339,7 @@ Partial Friend Class QDbConditionLine
 
     End Sub
 
-    Public Overloads Sub ExchangeElementDetail(ByVal iElementSource As QDbElement, ByVal iElementTarget As QDbElement, ByVal iCopyInfo As QDbCopyInfo) Implements IQDNamedObject.ExchangeElementDetail
+    Public Overloads Sub ExchangeElementDetail(ByVal iElementSource As QDbElement, ByVal iElementTarget As QDbElement, ByVal iCopyInfo As QDbCopyInfo)
 
         ' Only the two member references are re-pointed to the target Uid.
         If StrMem1Element Is iElementSource Then

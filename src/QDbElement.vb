@@ -9,7 +9,7 @@ Imports com.sap.bi.et.common.gui
 <DebuggerDisplay("{_Debug()}")>
 Partial Friend MustInherit Class QDbElement
   Inherits QDbModelBase
-  Implements IQDNamedObject, System.ComponentModel.ISupportInitialize
+  Implements IQDNamedObject, IQDModel, IQDOwner, System.ComponentModel.ISupportInitialize
 
 #Region "Initialization and Events"
 
@@ -828,7 +828,7 @@ Partial Friend MustInherit Class QDbElement
 
 #Region "Property Uid"
 
-  Public Property Uid() As String Implements IQDNamedObject.Uid
+  Public Property Uid() As String
     Get
       Return Me.Key
     End Get
@@ -842,7 +842,7 @@ Partial Friend MustInherit Class QDbElement
 
 #Region "Property IsPrivate"
 
-  Public Overridable ReadOnly Property IsPrivate() As Boolean Implements IQDNamedObject.IsPrivate
+  Public Overridable ReadOnly Property IsPrivate() As Boolean
     Get
       Return False
     End Get
@@ -898,7 +898,7 @@ Partial Friend MustInherit Class QDbElement
   ''' Setting True is turned into False unless ReusableAllowed is True, and the base class never
   ''' allows it.
   ''' </summary>
-  Public Overridable Property Reusable() As Boolean Implements IQDNamedObject.Reusable
+  Public Overridable Property Reusable() As Boolean
     Get
       Return mReusable
     End Get
@@ -921,7 +921,7 @@ Partial Friend MustInherit Class QDbElement
 
   Private mAreaType As QDeAreaType
 
-  Public Overridable Property AreaType() As QDeAreaType Implements IQDNamedObject.AreaType
+  Public Overridable Property AreaType() As QDeAreaType
     Get
       Return mAreaType
     End Get
@@ -967,7 +967,7 @@ Partial Friend MustInherit Class QDbElement
 
 #End Region
 
-  Public Overridable ReadOnly Property VersionLoaded() As Integer Implements IQDNamedObject.VersionLoaded
+  Public Overridable ReadOnly Property VersionLoaded() As Integer
     Get
       Return mVersion
     End Get
@@ -996,7 +996,7 @@ Partial Friend MustInherit Class QDbElement
 
 #End Region
 
-  Public Overridable ReadOnly Property VersionMax() As Integer Implements IQDNamedObject.VersionMax
+  Public Overridable ReadOnly Property VersionMax() As Integer
     Get
       Return 131
     End Get
@@ -1005,7 +1005,7 @@ Partial Friend MustInherit Class QDbElement
 
   Private mCreated As QDsChangeData
 
-  Public Property Created() As QDsChangeData Implements IQDNamedObject.Created
+  Public Property Created() As QDsChangeData
     Get
       Return mCreated
     End Get
@@ -1016,7 +1016,7 @@ Partial Friend MustInherit Class QDbElement
 
   Private mLastChanged As QDsChangeData
 
-  Public Property LastChanged() As QDsChangeData Implements IQDNamedObject.LastChanged
+  Public Property LastChanged() As QDsChangeData
     Get
       Return mLastChanged
     End Get
@@ -1037,7 +1037,7 @@ Partial Friend MustInherit Class QDbElement
   ''' Walks WhereUsed depth-first and returns the first reusable element it meets, or Nothing. The
   ''' flag stops cycles in the usage graph.
   ''' </summary>
-  Public Overridable Function ParentComponent() As QDbElement Implements IQDNamedObject.ParentComponent
+  Public Overridable Function ParentComponent() As QDbElement
     Dim lParent As QDbElement = Nothing
 
     'a component is defined as an instance of an reusable(!) element
@@ -1086,7 +1086,7 @@ Partial Friend MustInherit Class QDbElement
   ''' When no info provider is set, it is taken from the parent component and kept; later changes
   ''' on the parent are not picked up.
   ''' </summary>
-  Public Property InfoProvider() As QDbInfoProvider Implements IQDNamedObject.InfoProvider
+  Public Property InfoProvider() As QDbInfoProvider
     Get
       If mInfoProvider Is Nothing Then
         mInfoProvider = Me.ParentInfoProvider
@@ -4404,7 +4404,7 @@ Partial Friend MustInherit Class QDbElement
 
 #Region "Method LowHighFlag"
 
-  Public Overridable ReadOnly Property LowHighFlag() As QDeLowHighFlag
+  Public Overridable ReadOnly Property LowHighFlag() As QDeLowHighFlag Implements IQDNamedObject.LowHighFlag
     Get
       Return QDeLowHighFlag.UID
     End Get
@@ -4492,7 +4492,7 @@ Partial Friend MustInherit Class QDbElement
   ''' <summary>
   ''' An area type of Nothing (0) means the element's own area type.
   ''' </summary>
-  Public Overridable Overloads Function ToDisplay(Optional ByVal iAreaType As QDeAreaType = QDeAreaType.Nil) As IQDView Implements IQDNamedObject.ToDisplay
+  Public Overridable Overloads Function ToDisplay(Optional ByVal iAreaType As QDeAreaType = QDeAreaType.Nil) As IQDView
     Dim lAreaType As QDeAreaType
     Dim lDispContext As QDbDisplayContext
 

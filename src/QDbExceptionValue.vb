@@ -47,7 +47,7 @@ Class QDbExceptionValue
         End Set
     End Property
 
-    Public Event RedisplayNecessary1() Implements IQDNamedObject.RedisplayNecessary
+    Public Event RedisplayNecessary1(ByVal iSender As Object, ByVal iEventArgs As QDaChangeDetailEventArgs) Implements IQDNamedObject.RedisplayNecessary
 
 
 #End Region 'Properties

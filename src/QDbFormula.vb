@@ -1013,7 +1013,7 @@ exit_:
         If lCommandAllowed Then MyBase.CommandAllowed(iCommand, iCommandContext, cResult)
     End Sub
 
-    Public Overridable Function PropertyParent(ByVal iProperty As QDpPropertyBase) As Object
+    Public Overridable Function PropertyParent(ByVal iProperty As QDpPropertyBase) As Object Implements IQDPropertyProvider.PropertyParent
         Return Nothing
     End Function
     Private Property IQDProperties_Name() As String Implements IQDProperties.Name

@@ -328,9 +328,9 @@ Friend Class QDbHierarchyMeta
     Private mHierarchyDisaggregation As New QDpString(Me, "HierarchyDisaggregation")
 
 #Region "IQDCollectionEntry"
-    Public Event KeyChanged(ByVal iCollectionEntryCount As Integer) Implements IQDCollectionEntry.KeyChanged
+    Public Event KeyChanged(ByVal iSender As IQDCollectionEntry, ByVal iEventArgs As QDaKeyChangedEventArgs) Implements IQDCollectionEntry.KeyChanged
 
-    Public Shadows Event IsDisposing() Implements IQDDisposable.IsDisposing
+    Public Shadows Event IsDisposing(ByVal iSender As IQDCollectionEntry, ByVal iEventArgs As QDaDisposeEventArgs) Implements IQDDisposable.IsDisposing
 
     ''' <summary>
     ''' The key is always rebuilt from the four identity fields. The setter ignores its value, and

@@ -173,13 +173,13 @@ Friend Class QDbKeyFigure
     Private mScalingFactor As New QDpScalingFactor(Me)
     Friend Aggregation As QDsAggregation
     Private mKeyFigureType As QDeKeyFigureType
-    Public ReadOnly Property ScalingFactor() As QDpScalingFactor Implements IQDPropertiesKeyfigure.ScalingFactor
+    Public ReadOnly Property ScalingFactor() As QDpScalingFactor
         Get
             Return mScalingFactor
         End Get
     End Property
 
-    Public ReadOnly Property DecimalPlaces() As QDpDecimalPlaces Implements IQDPropertiesKeyfigure.DecimalPlaces
+    Public ReadOnly Property DecimalPlaces() As QDpDecimalPlaces
         Get
             Return mDecimalPlaces
         End Get
@@ -214,7 +214,7 @@ Friend Class QDbKeyFigure
 #End Region
 
 #Region "IQDCallLate"
-    Public ReadOnly Property AggregationGeneral() As QDgEnum.QDeAggregationType Implements IQDCallLate.AggregationGeneral
+    Public ReadOnly Property AggregationGeneral() As QDgEnum.QDeAggregationType Implements IQDKeyfigure.AggregationGeneral
         Get
             Return Aggregation.General
         End Get
@@ -254,7 +254,7 @@ Friend Class QDbKeyfigureHierarchy
         mNodes = New QDcKeyfigureHierarchy(QDgGlobal.DisplayClassAndMethod)
     End Sub
 
-    Public Event IsDisposing As IQDDisposable.IsDisposingEventHandler
+    Public Event IsDisposing As IQDDisposable.IsDisposingEventHandler Implements IQDDisposable.IsDisposing
 
     Protected Sub OnIsDisposing()
         RaiseEvent IsDisposing(Me, QDaDisposeEventArgs.Empty)
@@ -273,7 +273,7 @@ Friend Class QDbKeyfigureHierarchy
         Me.disposed = True
     End Sub
 
-    Public Overloads Sub Dispose()
+    Public Overloads Sub Dispose() Implements IQDDisposable.Dispose
         Dispose(True)
         GC.SuppressFinalize(Me)
     End Sub

@@ -13,9 +13,9 @@ Friend Class QDbNamedObject
 
   Public Event KeyChanged(ByVal iSender As IQDCollectionEntry, ByVal iEventArgs As QDaKeyChangedEventArgs) Implements IQDCollectionEntry.KeyChanged
 
-  Public Event IsDisposing(ByVal sender As IQDDisposable, ByVal e As QDaDisposeEventArgs) Implements IQDDisposable.IsDisposing
+  Public Event IsDisposing(ByVal sender As IQDCollectionEntry, ByVal e As QDaDisposeEventArgs) Implements IQDDisposable.IsDisposing
 
-  Public Event ViewsGet(ByVal iSender As IQDDisplayable, ByRef cViewList As QDcView) Implements IQDDisplayable.ViewsGet
+  Public Event ViewsGet(ByVal iSender As IQDDisplayable, ByVal cViewList As QDcView) Implements IQDDisplayable.ViewsGet
 
   Public Event RedisplayNecessary(ByVal sender As Object, ByVal e As QDaChangeDetailEventArgs) Implements IQDDisplayable.RedisplayNecessary
 
@@ -94,7 +94,7 @@ Friend Class QDbNamedObject
   ''' <summary>
   ''' The area type is ignored, so one expanded flag is shared by every area.
   ''' </summary>
-  Public Overridable Property Expanded(ByVal iAreaType As QDeAreaType) As Boolean
+  Public Overridable Property Expanded(ByVal iAreaType As QDeAreaType) As Boolean Implements IQDDisplayable.Expanded
     Get
       Return mExpanded
     End Get
@@ -112,7 +112,7 @@ Friend Class QDbNamedObject
     End Set
   End Property
 
-  Public Overridable Property ExpandOnNextRefresh() As Boolean
+  Public Overridable Property ExpandOnNextRefresh() As Boolean Implements IQDDisplayable.ExpandOnNextRefresh
     Get
       Return mExpandOnNextRefresh
     End Get
@@ -121,7 +121,7 @@ Friend Class QDbNamedObject
     End Set
   End Property
 
-  Public Property FocusOnNextRefresh() As QDeAreaType
+  Public Property FocusOnNextRefresh() As QDeAreaType Implements IQDDisplayable.FocusOnNextRefresh
     Get
       Return mFocusOnNextRefresh
     End Get
@@ -130,7 +130,7 @@ Friend Class QDbNamedObject
     End Set
   End Property
 
-  Public Property EditOnNextRefresh() As QDeAreaType
+  Public Property EditOnNextRefresh() As QDeAreaType Implements IQDDisplayable.EditOnNextRefresh
     Get
       Return mEditOnNextRefresh
     End Get
@@ -139,7 +139,7 @@ Friend Class QDbNamedObject
     End Set
   End Property
 
-  Public Overridable ReadOnly Property LowHighFlag() As QDeLowHighFlag
+  Public Overridable ReadOnly Property LowHighFlag() As QDeLowHighFlag Implements IQDNamedObject.LowHighFlag
     Get
       Return QDeLowHighFlag.InfoObject
     End Get
@@ -162,7 +162,7 @@ Friend Class QDbNamedObject
     End Set
   End Property
 
-  Public Overridable ReadOnly Property Name() As QDpName
+  Public Overridable ReadOnly Property Name() As QDpName Implements IQDNamedObject.Name, IQDProperties.Name
     Get
       Return pName
     End Get
@@ -177,7 +177,7 @@ Friend Class QDbNamedObject
     End Get
   End Property
 
-  Public Overridable ReadOnly Property Text() As QDpText
+  Public Overridable ReadOnly Property Text() As QDpText Implements IQDNamedObject.Text
     Get
       Return pText
     End Get
@@ -197,7 +197,7 @@ Friend Class QDbNamedObject
   ''' The pool id is the instance id plus the context extension in parentheses, for example "7"
   ''' with extension "abc" gives "7(abc)". Without a context it is the instance id alone.
   ''' </summary>
-  Public Overridable ReadOnly Property ViewPoolId(ByVal iDisplayContext As QDbDisplayContext) As String
+  Public Overridable ReadOnly Property ViewPoolId(ByVal iDisplayContext As QDbDisplayContext) As String Implements IQDDisplayable.ViewPoolId
     Get
       Dim dExtension As String = ""
       If iDisplayContext IsNot Nothing Then
@@ -207,19 +207,19 @@ Friend Class QDbNamedObject
     End Get
   End Property
 
-  Public ReadOnly Property IconId() As Integer
+  Public ReadOnly Property IconId() As Integer Implements IQDDisplayable.IconId
     Get
       Return pIconId
     End Get
   End Property
 
-  Public ReadOnly Property ActionSource() As IQDDisplayable
+  Public ReadOnly Property ActionSource() As IQDDisplayable Implements IQDDisplayable.ActionSource
     Get
       Return Me
     End Get
   End Property
 
-  Public Overridable Function ToDisplay(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
+  Public Overridable Function ToDisplay(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult Implements IQDDisplayable.ToDisplay
     Dim dResult As QDeToDisplayResult = ToDisplayHeader(cView, iDisplayContext)
     ' Detail runs only when the header returns Display, so an override of the header can stop
     ' the display early.
@@ -229,13 +229,13 @@ Friend Class QDbNamedObject
     Return dResult
   End Function
 
-  Public Overridable Function ToDisplayViewGet(ByVal iDisplayContext As QDbDisplayContext, Optional ByVal iKeyExtension As String = "") As IQDView
+  Public Overridable Function ToDisplayViewGet(ByVal iDisplayContext As QDbDisplayContext, Optional ByVal iKeyExtension As String = "") As IQDView Implements IQDDisplayable.ToDisplayViewGet
     Dim dView As QDbViewNode = QDbViewNode.Create(iDisplayContext, ViewPoolId(iDisplayContext) & iKeyExtension)
     CType(dView, IQDView).ModelObject = Me
     Return dView
   End Function
 
-  Public Overridable Function ToDisplayHeader(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
+  Public Overridable Function ToDisplayHeader(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult Implements IQDDisplayable.ToDisplayHeader
     cView.ModelObject = Me
     cView.DisplayContext = iDisplayContext
     If QDgConstants.InstanceDebug Then
@@ -265,21 +265,21 @@ Friend Class QDbNamedObject
     Return QDeToDisplayResult.Display
   End Function
 
-  Public Overridable Function ToDisplayDetail(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
+  Public Overridable Function ToDisplayDetail(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult Implements IQDDisplayable.ToDisplayDetail
     Return QDeToDisplayResult.Display
   End Function
 
-  Public Overridable Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As QDeCommandAllowed)
+  Public Overridable Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As QDeCommandAllowed) Implements IQDDisplayable.CommandAllowed
   End Sub
 
-  Public Overridable Sub ContextMenu(ByVal iCommandContext As QDbCommandContext, ByRef cPopupMenu As QDePopupMenu)
+  Public Overridable Sub ContextMenu(ByVal iCommandContext As QDbCommandContext, ByRef cPopupMenu As QDePopupMenu) Implements IQDDisplayable.ContextMenu
   End Sub
 
   ''' <summary>
   ''' TaskBarDetails builds on the ObjectName and TaskBarNameAndText descriptions of this same
   ''' property. ObjectName falls to the debug class name unless overridden.
   ''' </summary>
-  Public Overridable ReadOnly Property Description(ByVal iDescriptionType As QDeDescriptionType) As String
+  Public Overridable ReadOnly Property Description(ByVal iDescriptionType As QDeDescriptionType) As String Implements IQDDisplayable.Description
     Get
       Dim dResult As String
       Select Case iDescriptionType
@@ -299,7 +299,7 @@ Friend Class QDbNamedObject
   ''' <summary>
   ''' The decision rests only on the runtime type of the other object checked against this one.
   ''' </summary>
-  Public Overridable Function IsMultiSelectAllowed(ByVal iIQDDisplayable As IQDDisplayable, Optional ByVal iAreaType As QDeAreaType = QDeAreaType.Nil) As Boolean
+  Public Overridable Function IsMultiSelectAllowed(ByVal iIQDDisplayable As IQDDisplayable, Optional ByVal iAreaType As QDeAreaType = QDeAreaType.Nil) As Boolean Implements IQDDisplayable.IsMultiSelectAllowed
     Dim dType As Type = iIQDDisplayable.GetType()
     Return QDgGlobal.TypeChecks.IsType(Me, dType, True)
   End Function
@@ -311,30 +311,30 @@ Friend Class QDbNamedObject
     dViewList.DebugOutput()
   End Sub
 
-  Public Overridable ReadOnly Property _Debug() As String
+  Public Overridable ReadOnly Property _Debug() As String Implements IQDDebugSupport._Debug
     Get
       ' Example: text "Revenue" and name "REV" give "NO: Revenue (REV)".
       Return String.Format("NO: {0} ({1})", Text.Value, Name.Value)
     End Get
   End Property
 
-  Public Overridable Sub DebugOutput()
+  Public Overridable Sub DebugOutput() Implements IQDDebugSupport.DebugOutput
     QDgDebug.DebugOutput(CType(Me, IQDDebugSupport))
   End Sub
 
-  Public Sub DebugOutputToFile()
+  Public Sub DebugOutputToFile() Implements IQDDebugSupport.DebugOutputToFile
     QDgDebug.DebugOutput(CType(Me, IQDDebugSupport), "")
   End Sub
 
-  Public Overridable Sub DebugProtocol(ByVal cProtocol As IQDProtocolOutput)
+  Public Overridable Sub DebugProtocol(ByVal cProtocol As IQDProtocolOutput) Implements IQDDebugSupport.DebugProtocol
     cProtocol.WriteLine(_Debug)
   End Sub
 
-  Public Overridable Sub DebugTree()
+  Public Overridable Sub DebugTree() Implements IQDDebugSupport.DebugTree
     QDgDebug.DebugTree(Me)
   End Sub
 
-  Public Overridable Sub DebugTreeNode(ByVal iParent As QDbProtocolNode)
+  Public Overridable Sub DebugTreeNode(ByVal iParent As QDbProtocolNode) Implements IQDDebugSupport.DebugTreeNode
     iParent.Nodes.Add(New QDbProtocolNode(_Debug))
   End Sub
 

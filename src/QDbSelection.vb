@@ -60,7 +60,7 @@ Friend MustInherit Class QDbSelection
     End Property
 
 
-    Public Overridable ReadOnly Property Keyfigure() As com.sap.bi.et.QueryDesigner.IQDPropertiesKeyfigure Implements IQDPropertiesKeyfigure.Keyfigure
+    Public Overridable ReadOnly Property Keyfigure() As com.sap.bi.et.QueryDesigner.IQDPropertiesKeyfigure
         Get
             Dim eKeyfigure As com.sap.bi.et.QueryDesigner.IQDPropertiesKeyfigure = Nothing
             If IsSelectionSpace Then
@@ -85,8 +85,7 @@ Friend MustInherit Class QDbSelection
 
     Private pIsKeyfigure As Boolean
 
-    Public Overrides ReadOnly Property IsKeyfigure() As Boolean Implements _
-        com.sap.bi.et.QueryDesigner.IQDPropertiesKeyfigure.IsKeyfigure
+    Public Overrides ReadOnly Property IsKeyfigure() As Boolean
         Get
             Dim lSelLine As QDbSelectionLine
 
@@ -107,8 +106,7 @@ Friend MustInherit Class QDbSelection
         End Get
     End Property
 
-    Public Overridable ReadOnly Property AggregationType() As com.sap.bi.et.QueryDesigner.QDeAggregationType Implements _
-        IQDPropertiesKeyfigure.AggregationType
+    Public Overridable ReadOnly Property AggregationType() As com.sap.bi.et.QueryDesigner.QDeAggregationType
         Get
             Dim aggType As QDeAggregationType = QDeAggregationType.Nil
 

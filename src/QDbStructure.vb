@@ -767,7 +767,7 @@ Friend Class QDbStructure
     End Sub
 
 
-    Public Overridable Function PropertyParent(ByVal iProperty As IQDProperty.QDpPropertyBase) As Object Implements IQDPropertyProvider.PropertyParent
+    Public Overridable Function PropertyParent(ByVal iProperty As QDpPropertyBase) As Object Implements IQDPropertyProvider.PropertyParent
         ' Only text properties resolve against this instance. All other properties resolve
         ' against the shared Empty template and its defaults.
         If TypeOf iProperty Is QDpText Then

@@ -4,11 +4,11 @@ Imports com.sap.bi.et.QueryDesignerAppl
 Imports com.sap.bi.et.Common.Appl
 
 Friend Class QDbStructureMember
-    Implements QDfDisplay.IQDStructureMember
-    Implements QDfDisplay.IQDPropertyProvider
+    Implements QDfDisplay.IQDCollectionEntry, QDfDisplay.IQDDebugSupport
+    Implements QDfDisplay.ICopySource, QDfDisplay.IQDDeleteSource, QDfDisplay.IQDPasteTarget, QDfDisplay.IQDDebugging, QDfDisplay.IQDDisplayBase, QDfDisplay.IQDDisplayableBase
 
-    Event RedisplayNecessary As QDfDisplay.IQDDisplayable.RedisplayNecessaryEventHandler Implements QDfDisplay.IQDDisplayable.RedisplayNecessary
-    Event ViewsGet As QDfDisplay.IQDDisplayable.ViewsGetEventHandler Implements QDfDisplay.IQDDisplayable.ViewsGet
+    Event RedisplayNecessary As QDfDisplay.IQDDisplayable.RedisplayNecessaryEventHandler
+    Event ViewsGet As QDfDisplay.IQDDisplayable.ViewsGetEventHandler
     Event KeyChanged As QDfDisplay.IQDCollectionEntry.KeyChangedEventHandler Implements QDfDisplay.IQDCollectionEntry.KeyChanged
     Event IsDisposing As QDfDisplay.IQDDisposable.IsDisposingEventHandler Implements QDfDisplay.IQDDisposable.IsDisposing
 
@@ -17,7 +17,7 @@ Friend Class QDbStructureMember
     Private mParentMember As QDfDisplay.IQDStructureMember
     Private mChildMembers As New QDcElement("QDbStructureMember-ChildMembers")
 
-    Public Sub OnViewsGet(ByRef cViewList As QDcView) Implements QDfDisplay.IQDDisplayable.OnViewsGet
+    Public Sub OnViewsGet(ByRef cViewList As QDcView)
     End Sub
 
     ''' <summary>
@@ -50,7 +50,7 @@ Friend Class QDbStructureMember
 #Region "ParentStructure"
     Private WithEvents mParentStructure As QDbStructure
 
-    Public Property ParentStructure() As QDbStructure Implements QDfDisplay.IQDStructureMember.ParentStructure
+    Public Property ParentStructure() As QDbStructure
         Get
             Return mParentStructure
         End Get
@@ -80,8 +80,8 @@ Friend Class QDbStructureMember
 #End Region
 
 #Region "IQDStructureMember.Expanded"
-    Property Expanded(ByVal iAreaType As QDeAreaType) As Boolean _
-              Implements QDfDisplay.IQDStructureMember.Expanded
+    Property Expanded(ByVal iAreaType As QDeAreaType) As Boolean
+
         Get
             Return mStructureMember.Expanded(iAreaType)
         End Get
@@ -92,7 +92,7 @@ Friend Class QDbStructureMember
 #End Region
 
 #Region "ParentMember"
-    Public Property ParentMember() As QDfDisplay.IQDStructureMember Implements QDfDisplay.IQDStructureMember.ParentMember
+    Public Property ParentMember() As QDfDisplay.IQDStructureMember
         Get
             Return mParentMember
         End Get
@@ -124,7 +124,7 @@ Friend Class QDbStructureMember
         End Set
     End Property
 
-    Public ReadOnly Property ChildMembers() As QDcElement Implements QDfDisplay.IQDStructureMember.ChildMembers
+    Public ReadOnly Property ChildMembers() As QDcElement
         Get
             Return mChildMembers
         End Get
@@ -134,7 +134,7 @@ Friend Class QDbStructureMember
     ''' Iterates a snapshot, so changes to the child list during recursion do not break the loop.
     ''' Only children that are structure members are visited.
     ''' </summary>
-    Public Sub ChildMembersDeep(ByVal cMembers As QDcElement) Implements QDfDisplay.IQDStructureMember.ChildMembersDeep
+    Public Sub ChildMembersDeep(ByVal cMembers As QDcElement)
         Dim lMember As QDbElement = Nothing
 
         If Not ChildMembers Is Nothing Then
@@ -146,7 +146,7 @@ Friend Class QDbStructureMember
         End If
     End Sub
 
-    Property Uid() As String Implements QDfDisplay.IQDStructureMember.Uid
+    Property Uid() As String
         Get
             Return ""
         End Get
@@ -157,7 +157,7 @@ Friend Class QDbStructureMember
 #End Region
 
 #Region "IsChangeGranted"
-    ReadOnly Property IsChangeGranted() As Boolean Implements QDfDisplay.IQDStructureMember.IsChangeGranted
+    ReadOnly Property IsChangeGranted() As Boolean
         Get
             Return mParentStructure.IsChangeGranted
         End Get
@@ -165,7 +165,7 @@ Friend Class QDbStructureMember
 #End Region 'IsChangeGranted
 
 #Region "IQDStructureMember.IsKeyfigure"
-    ReadOnly Property IsKeyfigure() As Boolean Implements QDfDisplay.IQDStructureMember.IsKeyfigure
+    ReadOnly Property IsKeyfigure() As Boolean
         Get
             Return False
         End Get
@@ -447,7 +447,7 @@ Friend Class QDbStructureMember
     ''' <summary>
     ''' Cells are left out, so their changed state survives.
     ''' </summary>
-    Sub ChangedClear(ByVal iResetRepair As Boolean) Implements QDfDisplay.IQDChangeable.Clear
+    Sub ChangedClear(ByVal iResetRepair As Boolean)
         For Each lCur As QDbElement In CType(mStructureMember, QDbElement).Using
             If Not (TypeOf lCur Is QDfDisplay.IQDCell) _
                  Then
@@ -456,7 +456,7 @@ Friend Class QDbStructureMember
         Next
     End Sub
 
-    Public Sub WhereUsedAdd(ByVal iElement As QDbElement) Implements QDfDisplay.IQDStructureMember.WhereUsedAdd
+    Public Sub WhereUsedAdd(ByVal iElement As QDbElement)
         ' Only structures matter here. Adding the current parent confirms membership and drops a
         ' pending repair entry. Adding any other structure moves the member to it.
         If TypeOf iElement Is QDbStructure Then
@@ -474,7 +474,7 @@ Friend Class QDbStructureMember
         End If
     End Sub
 
-    Public Sub WhereUsedRemove(ByVal iElement As QDbElement) Implements QDfDisplay.IQDStructureMember.WhereUsedRemove
+    Public Sub WhereUsedRemove(ByVal iElement As QDbElement)
         ' Removing a structure that is not the current parent changes nothing.
         If iElement Is ParentStructure Then
             ParentStructure = Nothing
@@ -482,7 +482,7 @@ Friend Class QDbStructureMember
     End Sub
 
 #Region "Display"
-    Default ReadOnly Property ToDisplayText(ByVal iDisplayContext As QDbDisplayContext) As String Implements QDfDisplay.IQDDisplayable.Item
+    Default ReadOnly Property ToDisplayText(ByVal iDisplayContext As QDbDisplayContext) As String
         Get
             Return ""
         End Get
@@ -515,7 +515,7 @@ Friend Class QDbStructureMember
         End If
     End Sub
 
-    Public Overridable Sub ContextMenu(ByVal iCommandContext As QDbCommandContext, ByRef cPopupMenu As QDePopupMenu) Implements QDfDisplay.IQDDisplayable.ContextMenu
+    Public Overridable Sub ContextMenu(ByVal iCommandContext As QDbCommandContext, ByRef cPopupMenu As QDePopupMenu)
         ' EditElement is always offered; the FormulaEdit area adds nothing beyond it.
         cPopupMenu = cPopupMenu Or QDePopupMenu.EditElement
         Select Case iCommandContext.AreaType
@@ -611,63 +611,63 @@ Friend Class QDbStructureMember
 #End Region
 
 #Region "Don't use"
-    Property IsReloaded() As Boolean Implements QDfDisplay.IQDDisplayable.IsReloaded
+    Property IsReloaded() As Boolean
         Get
             Return False
         End Get
         Set(ByVal Value As Boolean)
         End Set
     End Property
-    Property ExpandOnNextRefresh() As Boolean Implements QDfDisplay.IQDDisplayable.ExpandOnNextRefresh
+    Property ExpandOnNextRefresh() As Boolean
         Get
             Return False
         End Get
         Set(ByVal Value As Boolean)
         End Set
     End Property
-    Property FocusOnNextRefresh() As QDeAreaType Implements QDfDisplay.IQDDisplayable.FocusOnNextRefresh
+    Property FocusOnNextRefresh() As QDeAreaType
         Get
             Return QDeAreaType.Nil
         End Get
         Set(ByVal Value As QDeAreaType)
         End Set
     End Property
-    Property EditOnNextRefresh() As QDeAreaType Implements QDfDisplay.IQDDisplayable.EditOnNextRefresh
+    Property EditOnNextRefresh() As QDeAreaType
         Get
             Return QDeAreaType.Nil
         End Get
         Set(ByVal Value As QDeAreaType)
         End Set
     End Property
-    ReadOnly Property ActionSource() As QDfDisplay.IQDDisplayable Implements QDfDisplay.IQDDisplayable.ActionSource
+    ReadOnly Property ActionSource() As QDfDisplay.IQDDisplayable
         Get
             Return Nothing
         End Get
     End Property
-    ReadOnly Property Description(ByVal iDescriptionType As QDeDescriptionType) As String Implements QDfDisplay.IQDDisplayable.Description
+    ReadOnly Property Description(ByVal iDescriptionType As QDeDescriptionType) As String
         Get
             Return ""
         End Get
     End Property
-    ReadOnly Property IconId() As Integer Implements QDfDisplay.IQDDisplayable.IconId
+    ReadOnly Property IconId() As Integer
         Get
             Return -1
         End Get
     End Property
-    ReadOnly Property DisplayKey() As String Implements QDfDisplay.IQDDisplayable.Key
+    ReadOnly Property DisplayKey() As String
         Get
             Return ""
         End Get
     End Property
-    ReadOnly Property Text() As String Implements QDfDisplay.IQDDisplayable.Text
+    ReadOnly Property Text() As String
         Get
             Return ""
         End Get
     End Property
-    Function ToDisplay(ByVal cView As QDfDisplay.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult Implements QDfDisplay.IQDDisplayable.ToDisplay
+    Function ToDisplay(ByVal cView As QDfDisplay.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
         Return QDeToDisplayResult.Dispose
     End Function
-    Function ToDisplayHeader(ByVal cView As QDfDisplay.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult Implements QDfDisplay.IQDDisplayable.ToDisplayHeader
+    Function ToDisplayHeader(ByVal cView As QDfDisplay.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
         Return QDeToDisplayResult.Dispose
     End Function
     Function ToDisplayDetail(ByVal cView As QDfDisplay.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult Implements QDfDisplay.IQDDisplayableBase.ToDisplayDetail
@@ -775,11 +775,11 @@ Friend Class QDbStructureMember
     ''' <summary>
     ''' Both Undo and Redo report success without changing anything.
     ''' </summary>
-    Public Function Undo(ByVal cUndoBuffer As QDbUndoRedoBuffer, ByRef cRedoBuffer As QDbUndoRedoBuffer) As Boolean Implements QDfDisplay.IQDChangeable.Undo
+    Public Function Undo(ByVal cUndoBuffer As QDbUndoRedoBuffer, ByRef cRedoBuffer As QDbUndoRedoBuffer) As Boolean
         Return True
     End Function
 
-    Public Function Redo(ByVal cRedoBuffer As QDbUndoRedoBuffer) As Boolean Implements QDfDisplay.IQDChangeable.Redo
+    Public Function Redo(ByVal cRedoBuffer As QDbUndoRedoBuffer) As Boolean
         Return True
     End Function
 #End Region
@@ -834,7 +834,7 @@ Friend Class QDbStructureMember
     ''' Text and input mode belong to the owning member; any other property has no parent here and
     ''' returns Nothing.
     ''' </summary>
-    Public Function PropertyParent(ByVal iProperty As QDpPropertyBase) As Object Implements QDfDisplay.IQDPropertyProvider.PropertyParent
+    Public Function PropertyParent(ByVal iProperty As QDpPropertyBase) As Object
         Dim LPropertyParent As Object = Nothing
 
         Select Case True
@@ -1042,7 +1042,7 @@ Friend Class QDbStructureMember
     ''' True when iParent is any ancestor, found by walking up the parent chain. A member is never
     ''' its own child.
     ''' </summary>
-    Function IsChild(ByVal iParent As QDfDisplay.IQDStructureMember) As Boolean Implements QDfDisplay.IQDStructureMember.IsChild
+    Function IsChild(ByVal iParent As QDfDisplay.IQDStructureMember) As Boolean
         If ParentMember Is Nothing Then
             Return False
         End If
@@ -1072,7 +1072,7 @@ Friend Class QDbStructureMember
     ''' Collects formulas, conditions and exceptions that use this member, plus the cells that take
     ''' it as either coordinate.
     ''' </summary>
-    Public Sub GetSwitchDependencies(ByVal cElements As QDcElement) Implements QDfDisplay.IQDStructureMember.GetSwitchDependencies
+    Public Sub GetSwitchDependencies(ByVal cElements As QDcElement)
 
 
         For Each lCur As QDbElement In CType(mStructureMember, QDbElement).WhereUsed
@@ -1100,7 +1100,7 @@ Friend Class QDbStructureMember
     ''' <summary>
     ''' Returns the version number to save, according to the current element
     ''' </summary>
-    Public ReadOnly Property VersionToSave(ByVal iStrMem As QDbElement) As Integer Implements QDfDisplay.IQDStructureMember.VersionToSave
+    Public ReadOnly Property VersionToSave(ByVal iStrMem As QDbElement) As Integer
         Get
             ' Starts at 0 when nothing relevant is set. Each later check assigns a fixed value, so
             ' the last matching check wins: DisaggregationNO2 "3" yields 124 even after a

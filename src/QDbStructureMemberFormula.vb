@@ -99,11 +99,11 @@ Partial Friend Class QDbStructureMemberFormula
     End Set
   End Property
 
-  Public Property ParentMember() As QDbQuery.IQDStructureMember Implements IQDStructureMember.ParentMember
+  Public Property ParentMember() As IQDStructureMember Implements IQDStructureMember.ParentMember
     Get
       Return mStructureMember.ParentMember
     End Get
-    Set(ByVal Value As QDbQuery.IQDStructureMember)
+    Set(ByVal Value As IQDStructureMember)
       mStructureMember.ParentMember = Value
     End Set
   End Property
@@ -583,7 +583,7 @@ Partial Friend Class QDbStructureMemberFormula
     End Get
   End Property
 
-  Public Overrides Function ToDisplayHeader(ByVal cView As QDbQuery.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDbElement.QDeToDisplayResult
+  Public Overrides Function ToDisplayHeader(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDbElement.QDeToDisplayResult
     Dim lDisplayed As QDeThreeState
 
     ' Dispose stays the result if the member returns none of the three states.
@@ -603,7 +603,7 @@ Partial Friend Class QDbStructureMemberFormula
     End If
   End Function
 
-  Public Overrides Function ToDisplayDetail(ByVal cView As QDbQuery.IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDbElement.QDeToDisplayResult
+  Public Overrides Function ToDisplayDetail(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDbElement.QDeToDisplayResult
     Dim lDisplayed As QDeThreeState
 
     ToDisplayDetail = QDeToDisplayResult.Dispose
@@ -642,7 +642,7 @@ Partial Friend Class QDbStructureMemberFormula
 
 #Region "ContextMenu"
 
-  Public Overrides Sub ContextMenu(ByVal iCommandContext As QDbQuery.QDbCommandContext, ByRef cPopupMenu As QDePopupMenu)
+  Public Overrides Sub ContextMenu(ByVal iCommandContext As QDbCommandContext, ByRef cPopupMenu As QDePopupMenu)
     mStructureMember.ContextMenu(iCommandContext, cPopupMenu)
     MyBase.ContextMenu(iCommandContext, cPopupMenu)
 
@@ -656,7 +656,7 @@ Partial Friend Class QDbStructureMemberFormula
 
 #End Region
 
-  Public Overrides Function IsMultiSelectAllowed(ByVal iIQDDisplayable As QDbQuery.IQDDisplayable, Optional ByVal iAreaType As QDeAreaType = QDeAreaType.Nil) As Boolean
+  Public Overrides Function IsMultiSelectAllowed(ByVal iIQDDisplayable As IQDDisplayable, Optional ByVal iAreaType As QDeAreaType = QDeAreaType.Nil) As Boolean
     Return mStructureMember.IsMultiSelectAllowed(iIQDDisplayable, iAreaType)
   End Function
 
@@ -771,7 +771,7 @@ Partial Friend Class QDbStructureMemberFormula
       WithCells = False
       For Each lCandidate In [Using]
         If TypeOf lCandidate Is IQDCell Then
-          lCellCandidate = DirectCast(lCandidate, QDbQuery.IQDCell)
+          lCellCandidate = DirectCast(lCandidate, IQDCell)
           ' Cells that use this formula as one of their own coordinates do not count. Only other
           ' cells make this True.
           If lCellCandidate.Coordinate1 IsNot Me AndAlso lCellCandidate.Coordinate2 IsNot Me Then
@@ -888,7 +888,7 @@ Partial Friend Class QDbStructureMemberFormula
     End Set
   End Property
 
-  Public Overrides Property InversionReference() As QueryDesigner.QDbElement
+  Public Overrides Property InversionReference() As QueryDesigner.QDbElement Implements IQDFormulaInverse.InversionReference
     Get
       Return MyBase.InversionReference()
     End Get
@@ -920,7 +920,7 @@ Partial Friend Class QDbStructureMemberFormula
     End Get
   End Property
 
-  Public Overrides Function IsInvertable() As Boolean
+  Public Overrides Function IsInvertable() As Boolean Implements IQDFormulaInverse.IsInvertable
     ' Only formulas in a key figure structure can be inverted. Otherwise the result is False,
     ' and ParentStructure must not be Nothing.
     If Me.ParentStructure.IsKeyfigure() Then

@@ -839,7 +839,7 @@ Friend Class QDbStructureMemberSelection
 
 #Region "IsChild"
 
-    Public Overridable Function IsChild(ByVal iParent As IQDStructureMember) As Boolean
+    Public Overridable Function IsChild(ByVal iParent As IQDStructureMember) As Boolean Implements IQDStructureMember.IsChild
         Return mStructureMember.IsChild(iParent)
     End Function
 
@@ -850,7 +850,7 @@ Friend Class QDbStructureMemberSelection
     ''' <summary>
     ''' Adds this member once, then its descendants through the structure member.
     ''' </summary>
-    Public Sub ChildMembersDeep(ByVal cMembers As QDcElement)
+    Public Sub ChildMembersDeep(ByVal cMembers As QDcElement) Implements IQDStructureMember.ChildMembersDeep
 
         If cMembers.Contains(Me) = False Then cMembers.Add(Me, False)
 
@@ -897,7 +897,7 @@ Friend Class QDbStructureMemberSelection
 
     End Function
 
-    Public Function RemovePriorityEntry() As Boolean
+    Public Function RemovePriorityEntry() As Boolean Implements IQDStructureMember.RemovePriorityEntry
 
         Dim lRetVal As Boolean = True
 
@@ -957,7 +957,7 @@ Friend Class QDbStructureMemberSelection
     ''' True means unchanged. For example, loaded "A" and now "B" gives False. An element whose map
     ''' name was never loaded always gives True.
     ''' </summary>
-    Public Function CheckMapNameChanged() As Boolean
+    Public Function CheckMapNameChanged() As Boolean Implements IQDStructureMember.CheckMapNameChanged
         Dim lReturn As Boolean = True
 
         If mMapNameLoaded <> "" Then lReturn = (MapName.Value = mMapNameLoaded)

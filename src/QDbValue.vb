@@ -128,7 +128,7 @@ Friend Class QDbValue
      End Set
   End Property
 
-  Public ReadOnly Property Characteristic() As QDbCharacteristic
+  Public ReadOnly Property Characteristic() As QDbCharacteristic Implements IQDValueType.Characteristic
      Get
         Return pCharacteristic
      End Get
@@ -139,7 +139,7 @@ Friend Class QDbValue
   ''' takes the axis model object as the characteristic. iView must be a QDbViewNode. A null view
   ''' returns Nothing without asserting.
   ''' </summary>
-  Public Function DisplayCharacteristic(ByVal iView As IQDView) As QDbCharacteristic
+  Public Function DisplayCharacteristic(ByVal iView As IQDView) As QDbCharacteristic Implements IQDValueType.DisplayCharacteristic
      Dim nDisplayCharacteristic As QDbCharacteristic = Nothing
      If Not iView Is Nothing Then
         Dim nViewHierVar As QDbViewNode = CType(CType(iView, QDbViewNode).Parent, QDbViewNode)
@@ -313,26 +313,26 @@ Friend Class QDbValue
  ''' <summary>
  ''' All value representations return the technical name unchanged.
  ''' </summary>
- Public ReadOnly Property InternalValue() As String Implements IQDValueType.InternalValue
+ Public ReadOnly Property InternalValue() As String
    Get
      Return TechName
    End Get
  End Property
 
- Public ReadOnly Property InternalValueNC() As String Implements IQDValueType.InternalValueNC
+ Public ReadOnly Property InternalValueNC() As String
    Get
      Return TechName
    End Get
  End Property
 
 
- Public ReadOnly Property ExternalValueNC() As String Implements IQDValueType.ExternalValueNC
+ Public ReadOnly Property ExternalValueNC() As String
    Get
      Return TechName
    End Get
  End Property
 
- Public Property NodeIObjName() As String Implements IQDValueType.NodeIObjName
+ Public Property NodeIObjName() As String
    Get
      ' Always "0HIER_NODE"; the setter ignores writes. IsLeafNode likewise always returns False.
      Return "0HIER_NODE"
@@ -340,7 +340,7 @@ Friend Class QDbValue
    Set(ByVal Value As String)
    End Set
  End Property
- Public Property IsLeafNode() As Boolean Implements IQDValueType.IsLeafNode
+ Public Property IsLeafNode() As Boolean
    Get
      Return False
    End Get

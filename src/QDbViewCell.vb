@@ -130,7 +130,7 @@ Friend Class QDbViewCell
     ''' Re-renders the last bound grid cell. A child uses its parent's grid when it has none of
     ''' its own.
     ''' </summary>
-    Public Sub UpdateCell() Implements IQDView.UpdateCell
+    Public Sub UpdateCell()
 
         Dim lGrid As QDiGrid = Nothing
 
@@ -160,7 +160,7 @@ Friend Class QDbViewCell
     ''' Binds the cell to this view. The Tag lets grid code find the view from the cell. A
     ''' pending message replaces the display text as the tooltip.
     ''' </summary>
-    Public Sub UpdateCell(ByVal iGridCell As Syncfusion.Windows.Forms.Grid.GridStyleInfo) Implements IQDView.UpdateCell
+    Public Sub UpdateCell(ByVal iGridCell As Syncfusion.Windows.Forms.Grid.GridStyleInfo)
         If iGridCell Is Nothing Then Return
 
         mGridCell = iGridCell
@@ -186,7 +186,7 @@ Friend Class QDbViewCell
         End If
     End Sub
 
-    Public Sub SetGrid(ByVal iGrid As QDiGrid) Implements IQDView.SetGrid
+    Public Sub SetGrid(ByVal iGrid As QDiGrid)
         mGrid = iGrid
     End Sub
 
@@ -199,7 +199,7 @@ Friend Class QDbViewCell
     ''' <summary>
     ''' A child always reports its root's grid, even if its own mGrid was set.
     ''' </summary>
-    Public ReadOnly Property Grid() As QDiGrid Implements IQDView.Grid
+    Public ReadOnly Property Grid() As QDiGrid
         Get
             If mRoot Is Nothing Then Return mGrid
             Return mRoot.Grid
@@ -210,7 +210,7 @@ Friend Class QDbViewCell
     ''' Grid coordinates are the model coordinates plus one, and both share mRow. For example,
     ''' RowModel 0 is RowGrid 1, and setting RowGrid to 3 stores 2.
     ''' </summary>
-    Public Property RowGrid() As Integer Implements IQDView.RowGrid
+    Public Property RowGrid() As Integer
         Get
             Return mRow + 1
         End Get
@@ -218,7 +218,7 @@ Friend Class QDbViewCell
             mRow = Value - 1
         End Set
     End Property
-    Public Property ColumnGrid() As Integer Implements IQDView.ColumnGrid
+    Public Property ColumnGrid() As Integer
         Get
             Return mColumn + 1
         End Get
@@ -226,7 +226,7 @@ Friend Class QDbViewCell
             mColumn = Value - 1
         End Set
     End Property
-    Public Property RowModel() As Integer Implements IQDView.RowModel
+    Public Property RowModel() As Integer
         Get
             Return mRow
         End Get
@@ -235,7 +235,7 @@ Friend Class QDbViewCell
         End Set
     End Property
 
-    Public Property ColumnModel() As Integer Implements IQDView.ColumnModel
+    Public Property ColumnModel() As Integer
         Get
             Return mColumn
         End Get
@@ -244,7 +244,7 @@ Friend Class QDbViewCell
         End Set
     End Property
 
-    Public Property SuppressRefresh() As Boolean Implements IQDView.SuppressRefresh
+    Public Property SuppressRefresh() As Boolean
         Get
             Return mSuppressRefresh
         End Get
@@ -362,7 +362,7 @@ Friend Class QDbViewCell
     ''' The identity check also covers Nothing being replaced by Nothing. The old model loses
     ''' all three subscriptions, including disposal.
     ''' </summary>
-    Public Sub ChangeModelObject(ByVal iModelObject As IQDDisplayable, ByVal iInheritSettings As Boolean)
+    Public Sub ChangeModelObject(ByVal iModelObject As IQDDisplayable, ByVal iInheritSettings As Boolean) Implements IQDView.ChangeModelObject
 
         ' No model or same model
         If mModelObject Is iModelObject Then
@@ -390,7 +390,7 @@ Friend Class QDbViewCell
 #End Region
 
 #Region "IQDHasDisplayText"
-    Public Overridable Property Text() As String Implements IQDHasDisplayText.Text
+    Public Overridable Property Text() As String Implements IQDHasDisplayText.Text, IQDView.Text
         Get
             Return mText
         End Get
@@ -404,7 +404,7 @@ Friend Class QDbViewCell
         End Set
     End Property
 
-    Public Overridable Property Name() As String
+    Public Overridable Property Name() As String Implements IQDView.Name
         Get
             Return mName
         End Get
@@ -446,7 +446,7 @@ Friend Class QDbViewCell
 
 
 
-    Property Expanded() As Boolean
+    Property Expanded() As Boolean Implements IQDView.Expanded
         Get
             Return False
         End Get

@@ -66,7 +66,7 @@ Friend Class QDbViewNode
 
 #Region "Redisplay"
 	Public Event RedisplayNecessary(ByVal iSender As IQDView, ByVal iChangeDetail As QDaChangeDetailEventArgs) Implements IQDView.RedisplayNecessary
-	Public Sub OnRedisplayNecessary(ByVal iChangeDetail As QDaChangeDetailEventArgs)
+	Public Sub OnRedisplayNecessary(ByVal iChangeDetail As QDaChangeDetailEventArgs) Implements IQDView.OnRedisplayNecessary
 		RaiseEvent RedisplayNecessary(Me, iChangeDetail)
 	End Sub
 #End Region
@@ -149,7 +149,7 @@ Friend Class QDbViewNode
            End Get
        End Property
 
-       Public Property IsInClipboard() As Boolean
+       Public Property IsInClipboard() As Boolean Implements IQDView.IsInClipboard
            Get
                Return pIsInClipboard
            End Get
@@ -379,7 +379,7 @@ Friend Class QDbViewNode
            End Set
        End Property
 
-	Public Overridable Property UID() As String Implements IQDView.UID
+	Public Overridable Property UID() As String
 		Get
 			Return mUID
 		End Get
@@ -499,7 +499,7 @@ Friend Class QDbViewNode
            End Set
        End Property
 
-       Public Property Expander() As Boolean Implements IQDView.Expander
+       Public Property Expander() As Boolean
            Get
                ' Reports True only until the node has been expanded once.
                Expander = mExpander And Not ExpandedOnce
@@ -571,7 +571,7 @@ Friend Class QDbViewNode
 
 #End Region
 
-       Public ReadOnly Property IsDisposed() As Boolean Implements IQDDisposable.IsDisposed
+       Public ReadOnly Property IsDisposed() As Boolean Implements IQDView.IsDisposed
            Get
                Return mIsDisposed
            End Get
@@ -705,7 +705,7 @@ Friend Class QDbViewNode
 #End Region
 #End Region
 
-       Public Sub InitNodes() Implements IQDView.InitNodes
+       Public Sub InitNodes()
            If Not Tree Is Nothing Then
                Tree.InitNodes(Me)
            End If
@@ -713,7 +713,7 @@ Friend Class QDbViewNode
 
 
 #Region "Dispose"
-       Public Sub DisposeWithChildren() Implements IQDView.DisposeWithChildren
+       Public Sub DisposeWithChildren()
            DisposeWithChildren(Me)
        End Sub
 

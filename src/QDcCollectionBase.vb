@@ -120,7 +120,7 @@ Friend MustInherit Class QDcCollectionBase
 
 #Region "IQDDisplayable Interface ambiguous from here"
 #Region "RedisplayNecessary: call from within child and allow to be catched / handled by parent, the displaying component"
-    Public Event RedisplayNecessary(ByVal cSender As IQDDisplayable, ByVal iEventArgs As QDaChangeDetailEventArgs) Implements IQDDisplayable.RedisplayNecessary
+    Public Event RedisplayNecessary(ByVal cSender As Object, ByVal iEventArgs As QDaChangeDetailEventArgs) Implements IQDDisplayable.RedisplayNecessary
 
     ''' <summary>Sends the RedisplayNecessary event to parent so that it can be redisplayed</summary>
     ''' <remarks>Call this function within any child as this collection sends the notification to its parent automatically</remarks>
@@ -931,7 +931,7 @@ Friend MustInherit Class QDcCollectionBase
 
     ''' <summary>Collection must override the static method and add all commands necessary to real work</summary>
     ''' <remarks>Method must use the added Command objects, their RowValues and State collection to instruct allowed commands.</remarks>
-    Public Overridable Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As QDeCommandAllowed)
+    Public Overridable Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As QDeCommandAllowed) Implements IQDDisplayable.CommandAllowed
         ' Only Collapse is allowed by default; all other commands leave cResult unchanged.
         Select Case iCommand.Name
             Case "Collapse"
@@ -942,7 +942,7 @@ Friend MustInherit Class QDcCollectionBase
     ''' <summary>Must be overriden by real classes and add all commands to the popout</summary>
     ''' <remarks>Method must create Command objects, set their RowValues and State collection, Text and Command.
     ''' Finally the Menupopout instance given must be filled with commands via the Add method</remarks>
-    Public Overridable Sub ContextMenu(ByVal iCommandContext As QDbCommandContext, ByRef cPopupMenu As QDePopupMenu)
+    Public Overridable Sub ContextMenu(ByVal iCommandContext As QDbCommandContext, ByRef cPopupMenu As QDePopupMenu) Implements IQDDisplayable.ContextMenu
     End Sub
 
     ''' <summary>Return taskbar or details strings</summary>
@@ -1553,14 +1553,14 @@ Friend MustInherit Class QDcCollectionBase
     ''' <summary>
     ''' Shows debug information in a msgbox.
     ''' </summary>
-    Public Overridable Sub DebugOutput()
+    Public Overridable Sub DebugOutput() Implements IQDDebugSupport.DebugOutput
         QDgDebug.DebugOutput(Me)
     End Sub
 
     ''' <summary>
     ''' Shows debug information in a file.
     ''' </summary>
-    Public Sub DebugOutputToFile()
+    Public Sub DebugOutputToFile() Implements IQDDebugSupport.DebugOutputToFile
         QDgDebug.DebugOutput(Me, "")
     End Sub
 

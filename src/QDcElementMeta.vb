@@ -189,7 +189,7 @@ Friend Class QDcElementMeta : Inherits QDcElement
 	''' <param name="iReload">
 	'''     <para language = "C++">Specifies whether to reload</para>
 	''' </param >
-	Public Overridable Function GetValues(Optional ByVal iReload As Boolean = False) As Boolean
+	Public Overridable Function GetValues(Optional ByVal iReload As Boolean = False) As Boolean Implements IQDLoadOnDemand.GetValues
 		' load values
 		If Not mLoaded OrElse iReload Then
 			' Variables come from the parent characteristic and all other types from the
@@ -224,7 +224,7 @@ Friend Class QDcElementMeta : Inherits QDcElement
 	''' <summary >
 	'''		<para language = "C++">calls OnRedisplayNecessary with a variablem action</para>
 	''' </summary >
-	Public Overloads Sub Redisplay() Implements IQDLoadOnDemand.Redisplay
+	Public Overloads Sub Redisplay()
 		' inform the UI that a re- or new display is necessary
 		Me.OnRedisplayNecessary(QDaChangeDetailEventArgs.TextAndUsing)
 	End Sub                                                                              ' Redisplay

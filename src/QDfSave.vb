@@ -22,7 +22,7 @@ Friend Class QDfSave
 
 #Region "Base class"
 
-    Public Overloads Overrides Property Cursor() As System.Windows.Forms.Cursor
+    Public Overloads Overrides Property Cursor() As System.Windows.Forms.Cursor Implements IQDControl.Cursor
         Get
             Return MyBase.Cursor
         End Get
@@ -52,7 +52,7 @@ Friend Class QDfSave
 #End Region
 
 #Region "properties"
-    Public Property TechnicalNamePresentation() As QDeTechnicalNamePresentation
+    Public Property TechnicalNamePresentation() As QDeTechnicalNamePresentation Implements IQDControl.TechnicalNamePresentation
         Get
             Return mTechnicalNamePresentation
         End Get

@@ -150,7 +150,7 @@ Friend Class QDiBarItem
             End If
         End Set
     End Property
-    Public Overrides Property Tag() As Object
+    Public Overrides Property Tag() As Object Implements IQDBarItem.Tag
         Get
             Return MyBase.Tag
         End Get

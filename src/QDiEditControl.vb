@@ -100,7 +100,7 @@ Partial Friend Class QDiEditControl
     End Property
 
     <Browsable(False), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property DisplayContext() As QDbDisplayContext
+    Public ReadOnly Property DisplayContext() As QDbDisplayContext Implements IQDViewControl.DisplayContext
         Get
             ' Root must be set before this is read.
             Return Root.DisplayContext

@@ -88,7 +88,7 @@ Friend Class QDiGrid
 
     ' *** commands and context menus ***
     ' (Qi) initialize commands and context menus
-    Public Sub InitCommands()
+    Public Sub InitCommands() Implements IQDControl.InitCommands
     End Sub
 
     Public Overridable Property TechnicalNamePresentation() As QDeTechnicalNamePresentation Implements IQDControl.TechnicalNamePresentation
@@ -106,7 +106,7 @@ Friend Class QDiGrid
 #Region "interface - IQDViewControl"
 
 #Region "Public properties"
-    Public Overrides Property Cursor() As System.Windows.Forms.Cursor Implements IQDViewControl.Cursor
+    Public Overrides Property Cursor() As System.Windows.Forms.Cursor Implements IQDControl.Cursor
         Get
             Return MyBase.Cursor
         End Get
@@ -384,7 +384,7 @@ Friend Class QDiGrid
     End Property
 
     <System.ComponentModel.Browsable(False)> _
-    Public ReadOnly Property DisplayContext() As QDbDisplayContext
+    Public ReadOnly Property DisplayContext() As QDbDisplayContext Implements IQDViewControl.DisplayContext
         Get
             Dim context As QDbDisplayContext
             If Root Is Nothing Then
@@ -423,7 +423,7 @@ Friend Class QDiGrid
     ''' collected. The loop stops past RowCount or ColCount, so whole-row or whole-column ranges do
     ''' not run beyond the grid.
     ''' </summary>
-    Public Function SelectedViewNodes(ByVal iIsDragDrop As Boolean) As QDcView
+    Public Function SelectedViewNodes(ByVal iIsDragDrop As Boolean) As QDcView Implements IQDViewControl.SelectedViewNodes
         Static viewNodes As QDcView
         Dim rangeList As Syncfusion.Windows.Forms.Grid.GridRangeInfoList = Nothing
         Dim range As Syncfusion.Windows.Forms.Grid.GridRangeInfo = Nothing
@@ -463,7 +463,7 @@ Friend Class QDiGrid
         Return viewNodes
     End Function
 
-    Public Function EnsureVisible(ByVal iViews As QDcView) As Boolean
+    Public Function EnsureVisible(ByVal iViews As QDcView) As Boolean Implements IQDViewControl.EnsureVisible
         Dim isVisible As Boolean
         Dim viewCell As QDbViewCell
         If TypeOf iViews(0) Is QDbViewCell Then

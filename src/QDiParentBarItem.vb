@@ -29,7 +29,7 @@ Friend Class QDiParentBarItem
         End Set
     End Property
 
-    Public Overrides Property Tag() As Object
+    Public Overrides Property Tag() As Object Implements IQDBarItem.Tag
         Get
             Return MyBase.Tag
         End Get

@@ -57,7 +57,7 @@ Friend Class QDpFormulaCollision
     ''' <summary>
     ''' Nothing when the owner is not a QDbElement.
     ''' </summary>
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim lElement As QDbElement = Nothing
             If TypeOf pOwner Is QDbElement Then

@@ -53,7 +53,7 @@ Friend Class QDpDisaggregation
     ''' <summary>
     ''' Nothing when the owner is not a QDbElement.
     ''' </summary>
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim ownerElement As QDbElement = Nothing
             If (TypeOf Me.pOwner Is QDbElement) Then
@@ -122,7 +122,7 @@ Friend Class QDpDisaggregationNO2
         End Get
     End Property
 
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim ownerElement As QDbElement = Nothing
             If (TypeOf Me.pOwner Is QDbElement) Then
@@ -232,7 +232,7 @@ Friend Class QDpSignInversion
         MyBase.New(iOwner, iPropertyName)
     End Sub
 
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim ownerElement As QDbElement = Nothing
             If (TypeOf Me.pOwner Is QDbElement) Then
@@ -267,7 +267,7 @@ Friend Class QDpLocalAggregationCumulated
         MyBase.New(iOwner, iPropertyName)
     End Sub
 
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim ownerElement As QDbElement = Nothing
             If (TypeOf Me.pOwner Is QDbElement) Then
@@ -301,7 +301,7 @@ Friend Class QDpHighlight
         MyBase.New(iOwner, iPropertyName)
     End Sub
 
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim ownerElement As QDbElement = Nothing
             If (TypeOf Me.pOwner Is QDbElement) Then
@@ -577,7 +577,7 @@ Friend Class QDpDisaggregationFunction
         End Get
     End Property
 
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim ownerElement As QDbElement = Nothing
             If (TypeOf Me.pOwner Is QDbElement) Then

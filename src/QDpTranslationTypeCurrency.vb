@@ -227,7 +227,7 @@ Friend Class QDpTranslationTypeCurrency
         End Get
     End Property
 
-    Property AbapValue() As String Implements IQDPropertyPrio.AbapValue
+    Property AbapValue() As String
         Get
             Return QDgGlobal.GetValue(pValue)
         End Get

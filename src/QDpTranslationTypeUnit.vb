@@ -225,7 +225,7 @@ Friend Class QDpTranslationTypeUnit
         End Get
     End Property
 
-    Property AbapValue() As String Implements IQDPropertyPrio.AbapValue
+    Property AbapValue() As String
         Get
             Return QDgGlobal.GetValue(pValue)
         End Get

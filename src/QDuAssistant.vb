@@ -171,7 +171,7 @@ Friend Class QDuAssistant
         Me.oAssistantMessageHelp.InitCommands(lCommands)
     End Sub
 
-    Public Sub InitCommandManager(ByVal iCommandManager As QDbCommandManager) Implements IQDControl.InitCommandManager
+    Public Sub InitCommandManager(ByVal iCommandManager As QDbCommandManager)
         ' Because the field is WithEvents, assigning it moves the ContextChanged subscription to
         ' the new manager. Nothing stops page tracking.
         mCommandManager = iCommandManager

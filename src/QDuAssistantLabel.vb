@@ -6,7 +6,7 @@ Partial Friend Class QDuAssistantLabel
     Implements IQDCollectionEntry
 #Region "Class Fields"
     Event KeyChanged(ByVal obj As IQDCollectionEntry, ByVal args As QDaKeyChangedEventArgs) Implements IQDCollectionEntry.KeyChanged
-    Event IsDisposing(ByVal obj As IQDDisposable, ByVal args As QDaDisposeEventArgs) Implements IQDDisposable.IsDisposing
+    Event IsDisposing(ByVal obj As IQDCollectionEntry, ByVal args As QDaDisposeEventArgs) Implements IQDDisposable.IsDisposing
 
     Public Event HeightChanged(ByVal iSource As Object, ByVal iNewHeight As Integer)
     Public Event LinkClicked(ByVal iSource As Object, ByVal iCommandId As QDbCommandBase)

@@ -79,7 +79,7 @@ Friend Class QDuCondition
 
 #Region "Properties"
     <Browsable(False), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> _
-    Public Overrides Property Cursor() As Cursor
+    Public Overrides Property Cursor() As Cursor Implements IQDControl.Cursor
         Get
             Return MyBase.Cursor
         End Get
@@ -167,7 +167,7 @@ Friend Class QDuCondition
     ''' Must run before Init. InitCommandContexts passes the context to these command fields and
     ''' fails while they are Nothing.
     ''' </summary>
-    Public Sub InitCommands()
+    Public Sub InitCommands() Implements IQDControl.InitCommands
         mCommandNewConditionLine = CType(QDbApplicationData.Commands("NewConditionLine"), QDbCommandNewConditionLine)
         ' AreaType and, later, the command context are set on the clone, not on the object taken
         ' from QDbApplicationData.Commands.

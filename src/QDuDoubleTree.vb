@@ -67,7 +67,7 @@ Friend Class QDuDoubleTree
 #End Region
 
 
-  Public Overrides Property Cursor() As System.Windows.Forms.Cursor
+  Public Overrides Property Cursor() As System.Windows.Forms.Cursor Implements IQDControl.Cursor
     Get
       Return MyBase.Cursor
     End Get

@@ -73,7 +73,7 @@ Friend Class QDuDropDownTree
 #End Region
 
 #Region " --- Overrides --- "
-  Public Overrides Property Cursor() As System.Windows.Forms.Cursor
+  Public Overrides Property Cursor() As System.Windows.Forms.Cursor Implements IQDControl.Cursor
     Get
       Return MyBase.Cursor
     End Get

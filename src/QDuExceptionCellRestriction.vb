@@ -27,7 +27,7 @@ Friend Class QDuExceptionCellRestriction
 
     End Sub
 
-    Public Overrides Property Cursor() As System.Windows.Forms.Cursor
+    Public Overrides Property Cursor() As System.Windows.Forms.Cursor Implements IQDControl.Cursor
         Get
             Return MyBase.Cursor
         End Get
@@ -158,7 +158,7 @@ Friend Class QDuExceptionCellRestriction
     ''' Call this before Init. InitCommandContexts uses these command fields and fails while they
     ''' are Nothing.
     ''' </summary>
-    Public Sub InitCommands()
+    Public Sub InitCommands() Implements IQDControl.InitCommands
 
         ' Each command is cloned from the registry before its area type is set, so this panel
         ' configures its own instance.

@@ -25,7 +25,7 @@ Friend Class QDuExceptionValue
         Me.InitializeComponent()
     End Sub
 
-    Public Overloads Overrides Property Cursor() As Cursor
+    Public Overloads Overrides Property Cursor() As Cursor Implements IQDControl.Cursor
         Get
             Cursor = MyBase.Cursor
         End Get

@@ -30,13 +30,13 @@ Partial Friend Class QDuFormula
 
     End Sub
 
-    Public Overridable Sub InitTexts()
+    Public Overridable Sub InitTexts() Implements IQDControl.InitTexts
     End Sub
 
-    Public Sub InitCommands()
+    Public Sub InitCommands() Implements IQDControl.InitCommands
     End Sub
 
-    Public Overridable Sub InitContextMenu(ByVal iPopupMenuManager As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenusManager, ByVal iPopupMenu As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu)
+    Public Overridable Sub InitContextMenu(ByVal iPopupMenuManager As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenusManager, ByVal iPopupMenu As Syncfusion.Windows.Forms.Tools.XPMenus.PopupMenu) Implements IQDControl.InitContextMenu
         ' The tree and the edit control share one popup menu.
         oDoubleTree.InitContextMenu(iPopupMenuManager, iPopupMenu)
         iPopupMenuManager.SetXPContextMenu(oEditControl, iPopupMenu)
@@ -50,7 +50,7 @@ Partial Friend Class QDuFormula
         Me.InitImageLists()
     End Sub
 
-    Overridable Property TechnicalNamePresentation() As QDeTechnicalNamePresentation
+    Overridable Property TechnicalNamePresentation() As QDeTechnicalNamePresentation Implements IQDControl.TechnicalNamePresentation
         Get
             Return oDoubleTree.TechnicalNamePresentation
         End Get
@@ -123,7 +123,7 @@ Partial Friend Class QDuFormula
         End If
     End Sub
 
-    Public Overrides Property Cursor() As System.Windows.Forms.Cursor
+    Public Overrides Property Cursor() As System.Windows.Forms.Cursor Implements IQDControl.Cursor
         Get
             Return MyBase.Cursor
         End Get

@@ -383,7 +383,7 @@ Friend Class QDuHeaderTree
 	'Arguments    : iPopupMenuManager - the control owning the menu
 	'               iPopupMenu - the context menu of this window
 	'Returns      :
-	Public Overridable Sub InitContextMenu(ByVal iPopupMenuManager as XPMenus.PopupMenusManager, ByVal iPopupMenu as XPMenus.PopupMenu) implements IQDViewControl.InitContextMenu
+	Public Overridable Sub InitContextMenu(ByVal iPopupMenuManager as XPMenus.PopupMenusManager, ByVal iPopupMenu as XPMenus.PopupMenu) Implements IQDControl.InitContextMenu
 		iPopupMenuManager.SetXPContextMenu(trvTree, iPopupMenu)
 		iPopupMenuManager.SetXPContextMenu(labeltext, iPopupMenu)
 		mPopupMenuViewer = iPopupMenuManager
@@ -427,7 +427,7 @@ Friend Class QDuHeaderTree
 	'Arguments	:	
 	'Returns		:	
 	'---------------------------------------------------------------------------------------------------------------
-	Public Sub InitCommands()
+	Public Sub InitCommands() Implements IQDControl.InitCommands
     End Sub
 #End Region
 
@@ -526,7 +526,7 @@ Friend Class QDuHeaderTree
         End Set
     End Property
 
-	Public Overrides Property Cursor() As System.Windows.Forms.Cursor
+	Public Overrides Property Cursor() As System.Windows.Forms.Cursor Implements IQDControl.Cursor
 		Get
 			Return MyBase.Cursor
 		End Get
@@ -664,7 +664,7 @@ Friend Class QDuHeaderTree
 	End Property
 
 	<DefaultValue(GetType(QDeTechnicalNamePresentation), "Text")> _
-	Public Overridable Property TechnicalNamePresentation As QDeTechnicalNamePresentation
+	Public Overridable Property TechnicalNamePresentation As QDeTechnicalNamePresentation Implements IQDControl.TechnicalNamePresentation
 		Get
 			Return mTechnicalNamePresentation
 		End Get

@@ -38,7 +38,7 @@ Friend Class QDuPropItemDefault
     ''' These members use Shadows, so calls made through a base-class reference reach the base
     ''' members directly. Calls through IQDPropItemDefault reach these.
     ''' </summary>
-    Overridable Shadows Property Enabled() As Boolean Implements com.sap.bi.et.QueryDesigner.IQDPropItemDefault.Enabled
+    Overridable Shadows Property Enabled() As Boolean
         Get
             Return MyBase.Enabled
         End Get
@@ -142,7 +142,7 @@ Friend Class QDuPropItemDefault
 
     <System.ComponentModel.Description("Sets or gets if changes are allowed to the value"), _
      System.ComponentModel.DefaultValue(False)> _
-     Overridable Property DefaultReadOnly() As Boolean
+     Overridable Property DefaultReadOnly() As Boolean Implements IQDPropItemDefault.DefaultReadOnly
         Get
             DefaultReadOnly = [ReadOnly]
         End Get

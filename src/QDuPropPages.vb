@@ -129,7 +129,7 @@ Partial Friend Class QDuPropPages
 
 #Region "init/endinit"
 
-    Public Sub BeginInitCommand()
+    Public Sub BeginInitCommand() Implements IQDPropPageContainer.BeginInitCommand
         ' Only the outermost call starts a fresh batch. Nested calls keep the properties already
         ' collected. A counter left negative by surplus EndInitCommand calls is reset to 0 here.
         If mDeferCommand <= 0 Then
@@ -140,7 +140,7 @@ Partial Friend Class QDuPropPages
         mDeferCommand += 1
     End Sub
 
-    Public Sub EndInitCommand()
+    Public Sub EndInitCommand() Implements IQDPropPageContainer.EndInitCommand
         mDeferCommand -= 1
         ' The assert only fires in debug builds. In release the counter can go negative until the
         ' next BeginInitCommand resets it.

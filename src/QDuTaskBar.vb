@@ -103,13 +103,13 @@ Partial Friend Class QDuTaskBar
     ''' Because mCommandManager is WithEvents, this assignment attaches ContextChangedHandler,
     ''' and passing Nothing detaches it.
     ''' </summary>
-    Public Sub InitCommandManager(ByVal iCommandManager As QDbCommandManager) Implements IQDControl.InitCommandManager
+    Public Sub InitCommandManager(ByVal iCommandManager As QDbCommandManager)
         mCommandManager = iCommandManager
     End Sub
 #End Region
 
 #Region " Control Property Overrides "
-    Public Overrides Property Cursor() As System.Windows.Forms.Cursor
+    Public Overrides Property Cursor() As System.Windows.Forms.Cursor Implements IQDControl.Cursor
         Get
             Return MyBase.Cursor
         End Get

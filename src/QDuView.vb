@@ -26,7 +26,7 @@ Friend Class QDuView
 
 #End Region
 
-    Public Overridable Sub InitTexts()
+    Public Overridable Sub InitTexts() Implements IQDControl.InitTexts
         Me.oAggregated.HeaderText = QDgGlobal.TextPool("055", "Aggregated")
         Me.oAggregated.BackgroundText = QDgGlobal.TextPool("239", "Drop items here")
         Me.oAggregated.DisplayBackgroundText = True
@@ -42,7 +42,7 @@ Friend Class QDuView
         LabelImage.ImageIndex = QDgConstants.IconId.PreviewLocal
     End Sub
 
-    Public Overridable Sub InitContextMenu(ByVal iPopupMenuManager As PopupMenusManager, ByVal iPopupMenu As PopupMenu)
+    Public Overridable Sub InitContextMenu(ByVal iPopupMenuManager As PopupMenusManager, ByVal iPopupMenu As PopupMenu) Implements IQDControl.InitContextMenu
         Me.oAggregated.InitContextMenu(iPopupMenuManager, iPopupMenu)
         Me.oColumns.InitContextMenu(iPopupMenuManager, iPopupMenu)
         Me.oRows.InitContextMenu(iPopupMenuManager, iPopupMenu)
@@ -58,11 +58,11 @@ Friend Class QDuView
         Me.InitImageLists()
     End Sub
 
-    Public Sub InitCommands()
+    Public Sub InitCommands() Implements IQDControl.InitCommands
 
     End Sub
 
-    Public Overridable Property TechnicalNamePresentation As QDeTechnicalNamePresentation
+    Public Overridable Property TechnicalNamePresentation As QDeTechnicalNamePresentation Implements IQDControl.TechnicalNamePresentation
         Get
             ' The getter reads only oAggregated. The setter keeps all three trees on the same
             ' value.
@@ -77,7 +77,7 @@ Friend Class QDuView
 
 #Region " Event Handlers "
 
-    Public Overrides Property Cursor() As System.Windows.Forms.Cursor
+    Public Overrides Property Cursor() As System.Windows.Forms.Cursor Implements IQDControl.Cursor
         Get
             Return MyBase.Cursor
         End Get

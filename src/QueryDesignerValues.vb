@@ -203,7 +203,7 @@ Friend MustInherit Class QDmMetaBase
         End If
     End Function
 
-    Public Overrides Function GetValues(Optional ByVal iReload As Boolean = False) As Boolean
+    Public Overrides Function GetValues(Optional ByVal iReload As Boolean = False) As Boolean Implements IQDLoadOnDemand.GetValues
         Return MyBase.GetValues(iReload)
     End Function
 
@@ -231,7 +231,7 @@ Friend MustInherit Class QDmMetaBase
     ''' Assignments are ignored. The name is always InfoObjectName, for example
     ''' "1SCALING_FACTOR".
     ''' </summary>
-    Public Overloads Property Name() As String Implements IQDLoadOnDemand.Name
+    Public Overloads Property Name() As String
         Get
             Return InfoObjectName
         End Get

@@ -230,7 +230,7 @@ Friend Class QDcValue
     ''' Asks the characteristic for values only when not loaded, or when iReload is set. A
     ''' redisplay is requested in every case.
     ''' </summary>
-    Public Overridable Function GetValues(Optional ByVal iReload As Boolean = False) As Boolean
+    Public Overridable Function GetValues(Optional ByVal iReload As Boolean = False) As Boolean Implements IQDLoadOnDemand.GetValues
         If Not Loaded Or iReload Then
             pLoaded = Characteristic.GetValues(iReload)
         End If
@@ -239,7 +239,7 @@ Friend Class QDcValue
 
     End Function
 
-    Public Overridable ReadOnly Property IsAllowed() As Boolean
+    Public Overridable ReadOnly Property IsAllowed() As Boolean Implements IQDLoadOnDemand.IsAllowed
         Get
             Return True
         End Get

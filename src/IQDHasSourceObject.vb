@@ -1,0 +1,8 @@
+''' <summary>
+''' Something that shows a model object.
+''' </summary>
+Friend Interface IQDHasSourceObject
+
+    Property SourceObject() As IQDDisplayable
+
+End Interface
