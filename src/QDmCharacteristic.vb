@@ -57,7 +57,7 @@ Friend Class QDmCharacteristic
     ''' Default property. It keeps only loaded values whose info object is found in the current
     ''' provider and is not technical.
     ''' </summary>
-    Default Public ReadOnly Property ValuesNonTechnical(Optional ByVal iFilter As QDeInfoObjectFilter = QDeInfoObjectFilter.All) As QDcValue
+    Default Public ReadOnly Property ValuesNonTechnical(ByVal iFilter As QDeInfoObjectFilter) As QDcValue
         Get
             Dim lResult As New QDcValue(Me, QDgGlobal.DisplayClassAndMethod)
 

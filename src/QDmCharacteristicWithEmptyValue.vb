@@ -63,8 +63,7 @@ Friend Class QDmCharacteristicWithEmptyValue
     ''' Values of characteristics no longer present are dropped. A current InfoProvider is
     ''' required.
     ''' </summary>
-    Default Public ReadOnly Property ValuesNonTechnical(Optional ByVal iFilter As QDeInfoObjectFilter = _
-        QDeInfoObjectFilter.All) As QDcValue
+    Default Public ReadOnly Property ValuesNonTechnical(ByVal iFilter As QDeInfoObjectFilter) As QDcValue
         Get
             Dim lCollection As New QDcValue(Me, QDgGlobal.DisplayClassAndMethod)
             Dim loNonTechValue As QDbValue = Nothing
