@@ -19,10 +19,7 @@ Friend Interface IQDDisplayable
     Property ExpandOnNextRefresh() As Boolean
     Property FocusOnNextRefresh() As QDeAreaType
     Property EditOnNextRefresh() As QDeAreaType
-    Property Bold() As Boolean
-    Property CollectionParent() As IQDDisplayable
     ReadOnly Property ViewPoolId(ByVal iDisplayContext As QDbDisplayContext) As String
-    ReadOnly Property ReDisplayOnError() As Boolean
     Function ToDisplayHeader(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
     Function ToDisplayDetail(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
     Sub OnViewsGet(ByRef cViewList As QDcView)

@@ -3,8 +3,6 @@
 ''' </summary>
 Friend Interface IQDPropPageContainer
 
-    Sub InitCommands()
-    Sub InitCommandManager(ByVal iCommandManager As QDbCommandManager)
     Sub BeginInitCommand()
     Sub EndInitCommand()
     Sub PropertyItemChangedHandler(ByVal iSource As Object, ByVal iE As QDaPropertyItemChangedEventArgs)

@@ -3,5 +3,6 @@
 ''' figures. It is the parent that a key figure property at default takes its value from.
 ''' </summary>
 Friend Interface IQDPropertiesKeyfigure
+    Inherits IQDProperties
 
 End Interface

@@ -2,7 +2,7 @@
 ''' A view (tree node or grid cell) that shows a model object (IQDDisplayable) in a view control.
 ''' </summary>
 Friend Interface IQDView
-    Inherits IQDCollectionEntry, IQDHasIconId
+    Inherits IQDCollectionEntry, IQDHasIconId, IQDDebugSupport
 
     ''' <summary>Raised when the view must be redisplayed.</summary>
     Event RedisplayNecessary(ByVal iSender As IQDView, ByVal iChangeDetail As QDaChangeDetailEventArgs)

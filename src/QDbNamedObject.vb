@@ -149,7 +149,7 @@ Friend Class QDbNamedObject
   ''' KeyChanged is raised only on a real change. The old name is read before assignment so the
   ''' event carries both old and new names.
   ''' </summary>
-  Public Overridable Property _Name() As String
+  Public Overridable Property _Name() As String Implements IQDCollectionEntry.Key, IQDNamedObject.Name, IQDProperties.Name
     Get
       Return pName.Value
     End Get
@@ -162,7 +162,7 @@ Friend Class QDbNamedObject
     End Set
   End Property
 
-  Public Overridable ReadOnly Property Name() As QDpName Implements IQDNamedObject.Name, IQDProperties.Name
+  Public Overridable ReadOnly Property Name() As QDpName
     Get
       Return pName
     End Get

@@ -715,7 +715,7 @@ Friend MustInherit Class QDcCollectionBase
     ''' <value>Bold True or False</value>
     ''' <remarks>Bold is only seen as constant value not connected to cyclic detection. 
     ''' </remarks>
-    Public Property Bold() As Boolean Implements IQDDisplayable.Bold
+    Public Property Bold() As Boolean
         Get
             Return mBold
         End Get
@@ -766,7 +766,7 @@ Friend MustInherit Class QDcCollectionBase
 #End Region
 
 #Region "Set and Get Collection Parent and calling from there the methods of inherited interfaces"
-    Public Overridable Property CollectionParent() As IQDDisplayable Implements IQDDisplayable.CollectionParent
+    Public Overridable Property CollectionParent() As IQDDisplayable
         Get
             Return pCollectionParent
         End Get

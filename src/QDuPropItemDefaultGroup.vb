@@ -10,7 +10,7 @@ Partial Friend Class QDuPropItemDefaultGroup     'not public, its only needed in
 
     Implements IQDPropItemDefault
 
-    Public Event DefaultChanged(ByVal iSender As IQDPropItemDefault, ByVal e As QDaCheckedStateEventArgs) Implements IQDPropItemDefault.DefaultChanged
+    Public Event DefaultChanged(ByVal iSender As Object, ByVal e As QDaCheckedStateEventArgs) Implements IQDPropItemDefault.DefaultChanged
 
     Protected Sub OnDefaultChanged(ByVal e As QDaCheckedStateEventArgs)
         RaiseEvent DefaultChanged(Me, e)

@@ -108,11 +108,11 @@ Partial Friend Class QDuPropPages
 #End Region 'UI
 
 #Region "InitCommand(Manager)"
-    Public Sub InitCommands() Implements IQDPropPageContainer.InitCommands
+    Public Sub InitCommands()
         QDbApplicationData.Commands()
     End Sub
 
-    Public Sub InitCommandManager(ByVal iCommandManager As QDbCommandManager) Implements IQDPropPageContainer.InitCommandManager
+    Public Sub InitCommandManager(ByVal iCommandManager As QDbCommandManager)
         mCommandManager = iCommandManager
     End Sub
 
