@@ -40,7 +40,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' Expand the root node of this view only once during next refresh.
     ''' </summary>
     ''' <remarks>After the refresh, proprty Expanded is used again.</remarks>
-    Public Overridable Property ExpandOnNextRefresh() As Boolean
+    Public Overridable Property ExpandOnNextRefresh() As Boolean Implements IQDDisplayable.ExpandOnNextRefresh
         Get
             Return mExpandOnNextRefresh
         End Get
@@ -59,7 +59,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' Set focus on root node of this view only once during next refresh.
     ''' </summary>
     ''' <remarks>After the refresh, Focus() is used again.</remarks>
-    Public Property FocusOnNextRefresh() As QDeAreaType
+    Public Property FocusOnNextRefresh() As QDeAreaType Implements IQDDisplayable.FocusOnNextRefresh
         Get
             Return mFocusOnNextRefresh
         End Get
@@ -76,7 +76,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' Go into edit mode of this view only once during next refresh.
     ''' </summary>
     ''' <remarks>Even after the refresh, Focus() will be also used again.</remarks>
-    Public Property EditOnNextRefresh() As QDeAreaType
+    Public Property EditOnNextRefresh() As QDeAreaType Implements IQDDisplayable.EditOnNextRefresh
         Get
             Return mEditOnNextRefresh
         End Get
@@ -97,7 +97,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' The node will be expanded during next refresh. If not set, it will be collapsed.
     ''' </summary>
     ''' <remarks></remarks>
-    Public Overridable Property Expanded(ByVal iAreaType As QDeAreaType) As Boolean
+    Public Overridable Property Expanded(ByVal iAreaType As QDeAreaType) As Boolean Implements IQDDisplayable.Expanded
         Get
             ' Where-used views keep their own expand state. All other area types share
             ' mExpanded.
@@ -156,7 +156,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' cleanup to avoid memory leaks
     ''' </summary>
     ''' <remarks>maybe base objects get disposed before derived are - depends on call sequence</remarks>
-    Public Sub Dispose() Implements IDisposable.Dispose, IQDDisposable.Dispose
+    Public Sub Dispose() Implements IDisposable.Dispose
         Dispose(True)
         GC.SuppressFinalize(Me)
     End Sub
@@ -247,7 +247,7 @@ Partial Friend MustInherit Class QDbModelBase
 
 #Region "ViewList - Pooling"
 
-    Public Overridable ReadOnly Property ViewPoolId(ByVal iDisplayContext As QDbDisplayContext) As String
+    Public Overridable ReadOnly Property ViewPoolId(ByVal iDisplayContext As QDbDisplayContext) As String Implements IQDDisplayable.ViewPoolId
         Get
             Dim ExtensionKey As String = ""
             If Not iDisplayContext Is Nothing AndAlso iDisplayContext.ViewKeyExtension <> "" Then
@@ -360,7 +360,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' <returns></returns>
     ''' <remarks>default called from ToDisplay, usefull for derived classes, if not called no redisplay-event-implementation necessary</remarks>
     Public Overridable Function ToDisplayHeader(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) _
-                    As QDeToDisplayResult
+                    As QDeToDisplayResult Implements IQDDisplayable.ToDisplayHeader
         Dim cMessage As QDbMessage = Nothing
         Dim eAreaType As QDeAreaType = iDisplayContext.AreaType
         cView.ModelObject = Me
@@ -407,7 +407,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Overridable Function ToDisplayDetail(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) _
-                    As QDeToDisplayResult
+                    As QDeToDisplayResult Implements IQDDisplayable.ToDisplayDetail
         ToDisplayDetail = QDeToDisplayResult.Display
         'QDcModelBase.ToDisplay called only by activate expand
         If Not Deps Is Nothing Then
@@ -449,7 +449,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' <param name="iCommand">Recall Info Constant</param>
     ''' <returns>True - allowed, False - may be displayed but not selectable</returns>
     ''' <remarks>QDcModelBase.CommandAllowed called only for enabled commands, change result only to disabled commands</remarks>
-    Public Overridable Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As QDeCommandAllowed)
+    Public Overridable Sub CommandAllowed(ByVal iCommand As QDbCommandBase, ByVal iCommandContext As QDbCommandContext, ByRef cResult As QDeCommandAllowed) Implements IQDDisplayable.CommandAllowed
         ' The base disables EditText for every model object; all other commands keep the
         ' incoming result.
         If iCommand.Name = "EditText" Then
@@ -464,7 +464,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' <param name="cPopupMenu"></param>
     ''' <remarks>QDcModelBase.CommandAllowed called only for enabled commands, change result only to disabled commands</remarks>
     Public Overridable Sub ContextMenu(ByVal iCommandContext As QDbCommandContext, _
-            ByRef cPopupMenu As QDePopupMenu)
+            ByRef cPopupMenu As QDePopupMenu) Implements IQDDisplayable.ContextMenu
         If iCommandContext.AreaType = QDeAreaType.FilterState Or iCommandContext.AreaType = QDeAreaType.FilterSpace Then
             ' Or adds the Filter entry and keeps any bits already set in cPopupMenu.
             cPopupMenu = cPopupMenu Or QDePopupMenu.Filter
@@ -475,7 +475,7 @@ Partial Friend MustInherit Class QDbModelBase
 
 #Region "Description"
 
-    Public Overridable ReadOnly Property Description(ByVal iDescriptionType As QDeDescriptionType) As String
+    Public Overridable ReadOnly Property Description(ByVal iDescriptionType As QDeDescriptionType) As String Implements IQDDisplayable.Description
         Get
             ' TaskBar texts are built from the ObjectName description. In this base ObjectName
             ' falls through to Case Else, which ends the recursion. An override must not build
@@ -502,7 +502,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' <param name="iIQDDisplayable">check against this object</param>
     ''' <returns></returns>
     ''' <remarks>override for more detailed multi select checks; additional parameters added as needed</remarks>
-    Public Overridable Function IsMultiSelectAllowed(ByVal iIQDDisplayable As IQDDisplayable, Optional ByVal iAreaType As QDeAreaType = QDeAreaType.Nil) As Boolean
+    Public Overridable Function IsMultiSelectAllowed(ByVal iIQDDisplayable As IQDDisplayable, Optional ByVal iAreaType As QDeAreaType = QDeAreaType.Nil) As Boolean Implements IQDDisplayable.IsMultiSelectAllowed
         Dim [cType] As Type
         ' The check is made against the runtime type of the other selected object.
         [cType] = iIQDDisplayable.GetType
@@ -514,7 +514,7 @@ Partial Friend MustInherit Class QDbModelBase
 #Region "Operations (Undo, Redo, Cut, Copy, Paste)"
 
     Private pUndoExpanded As Boolean
-    Public Overridable Sub PrepareUndo(ByVal iView As IQDView)
+    Public Overridable Sub PrepareUndo(ByVal iView As IQDView) Implements IQDChangeable.PrepareUndo
         pUndoExpanded = iView.Expanded
     End Sub
     ''' <summary>
@@ -526,10 +526,10 @@ Partial Friend MustInherit Class QDbModelBase
     ''' <remarks>cRedoBuffer only used if Me leads to changes in the Ancestors and not the ancestors leads to changes in Me
     '''          for most undo calls, undoing Me leads to changes in the ancestors, so an Ancestor is called with .Undo(, cRedoBuffer)
     '''            EditorWrittable.Classchanged(cRedoBuffer) raises Ancestor.Undo(cRedoBuffer, cRedoBuffer)</remarks>
-    Public Overridable Function Undo(ByVal cUndoBuffer As QDbUndoRedoBuffer, ByRef cRedoBuffer As QDbUndoRedoBuffer) As Boolean
+    Public Overridable Function Undo(ByVal cUndoBuffer As QDbUndoRedoBuffer, ByRef cRedoBuffer As QDbUndoRedoBuffer) As Boolean Implements IQDChangeable.Undo
         Return False
     End Function
-    Public Overridable Function Redo(ByVal cRedoBuffer As QDbUndoRedoBuffer) As Boolean
+    Public Overridable Function Redo(ByVal cRedoBuffer As QDbUndoRedoBuffer) As Boolean Implements IQDChangeable.Redo
         ' Redo runs Undo with the same buffer as both undo and redo buffer. With the base Undo
         ' it returns False.
         Return Undo(cRedoBuffer, cRedoBuffer)
@@ -541,7 +541,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' <param name="cPasteInfo">Contains either "Current clipboard contents" or "Selected objects"</param>
     ''' <returns>Possible relative positions that can be paste, if any.</returns>
     ''' <remarks></remarks>
-    Public Overridable Function PasteAllowed(ByVal cPasteInfo As QDbPasteInfo) As QDeRelativePositions
+    Public Overridable Function PasteAllowed(ByVal cPasteInfo As QDbPasteInfo) As QDeRelativePositions Implements IQDChangeable.PasteAllowed
         ' Base objects accept no paste position; Paste below reports False.
         Return QDeRelativePositions.Nil
     End Function
@@ -554,7 +554,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' <param name="eUndoBuffer">Contains the information to undo (Revert) the changes induced by the paste.</param>
     ''' <returns>True, if successful.</returns>
     ''' <remarks></remarks>
-    Public Overridable Function Paste(ByVal iPasteInfo As QDbPasteInfo, ByVal iRelativePosition As QDeRelativePositions, ByRef eUndoBuffer As QDbUndoRedoBuffer) As Boolean
+    Public Overridable Function Paste(ByVal iPasteInfo As QDbPasteInfo, ByVal iRelativePosition As QDeRelativePositions, ByRef eUndoBuffer As QDbUndoRedoBuffer) As Boolean Implements IQDChangeable.Paste
         Return False
     End Function
 
