@@ -20,6 +20,12 @@ Namespace Syncfusion.ComponentModel
 End Namespace
 Namespace Syncfusion.Drawing
     Public Class BrushInfo
+        Public BackColor As Color
+        Public Sub New()
+        End Sub
+        Public Sub New(ByVal iColor As Color)
+            BackColor = iColor
+        End Sub
     End Class
     Public Enum GradientStyle
         Horizontal = 1
@@ -169,49 +175,6 @@ Namespace Syncfusion.Windows.Forms.Tools
     End Class
     Public Class StatusBarAdvPanel
         Inherits Label
-    End Class
-    Public Class StyleNamePair
-    End Class
-    Public Class TreeViewAdv
-        Inherits TreeView
-    End Class
-    Public Class TreeNodeAdv
-        Inherits TreeNode
-    End Class
-    Public Class TreeNodeAdvCollection
-    End Class
-    Public Class TreeNodeAdvStyleInfo
-    End Class
-    Public Class TreeNodeAdvBeforeEditEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class TreeNodeAdvCancelableEditEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class TreeNodeAdvEditEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class TreeNodeAdvPaintEventArgs
-        Inherits EventArgs
-    End Class
-    Public Enum TreeNodeAdvSortType
-        Text = 0
-    End Enum
-    Public Enum TreeSelectionMode
-        [Single] = 0
-        MultiSameParent = 1
-        MultiSelectAll = 2
-    End Enum
-    Public Class TreeViewAdvNodeEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class TreeViewAdvCancelableNodeEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class TreeViewAdvCancelableSelectionEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class TreeViewAdvDragHighlightTracker
     End Class
     Public Class WizardContainer
         Inherits Panel
