@@ -153,16 +153,6 @@ Namespace Syncfusion.Windows.Forms.Tools
     Public Class ComboDropDown
         Inherits UserControl
     End Class
-    Public Class DockingManager
-        Inherits System.ComponentModel.Component
-    End Class
-    Public Enum DockingStyle
-        Left = 0
-        Right = 1
-        Top = 2
-        Bottom = 3
-        Tabbed = 4
-    End Enum
     Public Class GradientPanel
         Inherits Panel
     End Class
