@@ -50,9 +50,6 @@ Namespace Syncfusion.Windows.Forms
         [Default] = 0
         Office2003 = 1
     End Enum
-    Public Class CancelMouseEventArgs
-        Inherits System.ComponentModel.CancelEventArgs
-    End Class
     Public Class ToolTipAdv
         Inherits System.ComponentModel.Component
     End Class
@@ -63,90 +60,6 @@ End Namespace
 Namespace Syncfusion.Windows.Forms.Edit
     Public Class EditControl
         Inherits UserControl
-    End Class
-End Namespace
-Namespace Syncfusion.Windows.Forms.Grid
-    Public Class GridControl
-        Inherits UserControl
-    End Class
-    Public Class GridStyleInfo
-    End Class
-    Public Class GridBaseStyle
-    End Class
-    Public Class GridBorder
-    End Class
-    Public Enum GridBorderStyle
-        None = 0
-        Solid = 1
-    End Enum
-    Public Enum GridCellActivateAction
-        None = 0
-    End Enum
-    Public Class GridCellClickEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class GridCellCursorEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class GridCellHitTestEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class GridColWidth
-    End Class
-    Public Enum GridControllerOptions
-        None = 0
-    End Enum
-    Public Class GridCurrentCellActivatingEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class GridCurrentCellControlKeyMessageEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class GridCutPasteEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class GridDrawCellDisplayTextEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class GridDrawCellEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class GridDrawCurrentCellBorderEventArgs
-        Inherits EventArgs
-    End Class
-    Public Enum GridHorizontalAlignment
-        Left = 0
-    End Enum
-    Public Enum GridVerticalAlignment
-        Middle = 1
-    End Enum
-    Public Enum GridImageSizeMode
-        Outset = 0
-    End Enum
-    Public Class GridRangeInfo
-    End Class
-    Public Class GridRangeInfoList
-    End Class
-    Public Enum GridResizeCellsBehavior
-        None = 0
-    End Enum
-    Public Class GridSelectionChangedEventArgs
-        Inherits EventArgs
-    End Class
-    Public Class GridSelectionChangingEventArgs
-        Inherits EventArgs
-    End Class
-    Public Enum GridSelectionFlags
-        None = 0
-    End Enum
-    Public Enum GridSelectionReason
-        MouseDown = 0
-        MouseMove = 1
-    End Enum
-    Public Enum GridSetCurrentCellOptions
-        BeginEndUpdate = 0
-    End Enum
-    Public Class GridStyleInfoStore
     End Class
 End Namespace
 Namespace Syncfusion.Windows.Forms.Tools
