@@ -555,13 +555,6 @@ Namespace Syncfusion.Windows.Forms.Tools
         End Sub
     End Class
 
-    ''' <summary>A small label shown by a tree for help texts and tooltips.</summary>
-    Public Class TreeHelpLabel
-        Inherits Label
-        Public BackgroundColor As Syncfusion.Drawing.BrushInfo
-        Public RestrictWidth As Integer
-    End Class
-
     ''' <summary>A tree view with a root node, multiple selection and in-place editing.</summary>
     Public Class TreeViewAdv
         Inherits TreeView
@@ -578,8 +571,8 @@ Namespace Syncfusion.Windows.Forms.Tools
         Private mBackground As Syncfusion.Drawing.BrushInfo
         Private mStateImageList As ImageList
         Private mLabelEdit As Boolean
-        Private mHelpText As New TreeHelpLabel()
-        Private mToolTip As New TreeHelpLabel()
+        Private mHelpText As New Syncfusion.Windows.Forms.ToolTipAdv()
+        Private mToolTip As New Syncfusion.Windows.Forms.ToolTipAdv()
         Private mInSelect As Boolean
 
         Public BackgroundText As String
@@ -618,6 +611,7 @@ Namespace Syncfusion.Windows.Forms.Tools
             MyBase.New()
             MyBase.HideSelection = False
             Root = New TreeNodeAdv()
+            Controls.Add(mHelpText)
         End Sub
 
         Friend ReadOnly Property BaseNodes() As TreeNodeCollection
@@ -695,13 +689,13 @@ Namespace Syncfusion.Windows.Forms.Tools
             End Set
         End Property
 
-        Public ReadOnly Property HelpTextControl() As TreeHelpLabel
+        Public ReadOnly Property HelpTextControl() As Syncfusion.Windows.Forms.ToolTipAdv
             Get
                 Return mHelpText
             End Get
         End Property
 
-        Public ReadOnly Property ToolTipControl() As TreeHelpLabel
+        Public ReadOnly Property ToolTipControl() As Syncfusion.Windows.Forms.ToolTipAdv
             Get
                 Return mToolTip
             End Get
@@ -966,6 +960,23 @@ Namespace Syncfusion.Windows.Forms.Tools
                 Return
             End If
             MyBase.OnMouseDown(e)
+        End Sub
+
+        ''' <summary>Shows the help text of the node under the mouse, if it has one.</summary>
+        Protected Overrides Sub OnMouseMove(ByVal e As MouseEventArgs)
+            MyBase.OnMouseMove(e)
+            Dim lNode As TreeNodeAdv = GetNodeAtPoint(e.X, e.Y)
+            If lNode Is Nothing OrElse String.IsNullOrEmpty(lNode.HelpText) Then
+                mHelpText.HidePopup()
+            ElseIf Not mHelpText.Visible OrElse mHelpText.Text <> lNode.HelpText Then
+                mHelpText.Text = lNode.HelpText
+                mHelpText.ShowPopup(New Point(lNode.TextBounds.Left, lNode.TextBounds.Bottom + 2))
+            End If
+        End Sub
+
+        Protected Overrides Sub OnMouseLeave(ByVal e As EventArgs)
+            MyBase.OnMouseLeave(e)
+            mHelpText.HidePopup()
         End Sub
 
         Protected Overrides Sub OnNodeMouseDoubleClick(ByVal e As TreeNodeMouseClickEventArgs)
