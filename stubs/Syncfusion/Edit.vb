@@ -148,6 +148,12 @@ Namespace Syncfusion.Windows.Forms.Edit
         Public ShowVerticalSplitters As Boolean
         Public SaveOnClose As Boolean
         Public LoadConfigFile As Boolean = True
+        Public ContextMenuEnabled As Boolean = True
+        Public DropAllFiles As Boolean
+        Public FileExtensions As String()
+        Public ShowIndicatorMargin As Boolean
+        ''' <summary>The text is shown only here; the formula editor changes it through the program.</summary>
+        Public [ReadOnly] As Boolean
 
         Public Sub New()
             DoubleBuffered = True
@@ -183,10 +189,13 @@ Namespace Syncfusion.Windows.Forms.Edit
             End Set
         End Property
 
-        Public ReadOnly Property Configurator() As Syncfusion.Windows.Forms.Edit.Implementation.Config.Config
+        Public Property Configurator() As Syncfusion.Windows.Forms.Edit.Implementation.Config.Config
             Get
                 Return mConfig
             End Get
+            Set(ByVal Value As Syncfusion.Windows.Forms.Edit.Implementation.Config.Config)
+                mConfig = If(Value, New Syncfusion.Windows.Forms.Edit.Implementation.Config.Config())
+            End Set
         End Property
 
         Public ReadOnly Property Parser() As Object

@@ -221,6 +221,8 @@ Namespace Syncfusion.Windows.Forms.Grid
         Friend mValues As New Dictionary(Of String, Object)
         Friend mGrid As GridControl
         Private mFont As New GridFontInfo()
+        ''' <summary>The cell this style belongs to; Nothing for base and free styles.</summary>
+        Public CellIdentity As GridCellIdentity
         Private mBorders As New GridBordersInfo()
         Public Tag As Object
 
@@ -662,6 +664,16 @@ Namespace Syncfusion.Windows.Forms.Grid
         End Function
     End Class
 
+    ''' <summary>Where a cell style sits in its grid.</summary>
+    Public Class GridCellIdentity
+        Public ReadOnly RowIndex As Integer
+        Public ReadOnly ColIndex As Integer
+        Friend Sub New(ByVal iRow As Integer, ByVal iCol As Integer)
+            RowIndex = iRow
+            ColIndex = iCol
+        End Sub
+    End Class
+
     Public Class GridCellView
         Public ReadOnly StyleInfo As GridStyleInfo
         Friend Sub New(ByVal iStyle As GridStyleInfo)
@@ -945,6 +957,7 @@ Namespace Syncfusion.Windows.Forms.Grid
                 If Not mCells.TryGetValue(lKey, lStyle) Then
                     lStyle = New GridStyleInfo()
                     lStyle.mGrid = Me
+                    lStyle.CellIdentity = New GridCellIdentity(iRow, iCol)
                     mCells(lKey) = lStyle
                 End If
                 Return lStyle
@@ -1067,6 +1080,12 @@ Namespace Syncfusion.Windows.Forms.Grid
             If lBounds.Top < 0 Then lScroll.Y += lBounds.Top
             AutoScrollPosition = lScroll
         End Sub
+
+        Public ReadOnly Property Initializing() As Boolean
+            Get
+                Return mInit > 0
+            End Get
+        End Property
 
         Public Sub BeginInit() Implements ISupportInitialize.BeginInit
             mInit += 1

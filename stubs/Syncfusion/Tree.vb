@@ -232,17 +232,14 @@ Namespace Syncfusion.Windows.Forms.Tools
         End Sub
     End Class
 
-    ''' <summary>The child nodes of a node (of the root: the tree's top nodes).</summary>
-    Public Class TreeNodeAdvCollection
-        Implements IEnumerable
+    ''' <summary>The child nodes of a node (of the root: the tree's top nodes), kept in the
+    ''' base tree's own collection; as an ArrayList it reads and changes that collection.</summary>
+    Public Class TreeNodeAdvList
+        Inherits ArrayList
 
-        Private mOwner As TreeNodeAdv
+        Friend mOwner As TreeNodeAdv
 
         Public Event CollectionChanged As CollectionChangeEventHandler
-
-        Friend Sub New(ByVal iOwner As TreeNodeAdv)
-            mOwner = iOwner
-        End Sub
 
         Private ReadOnly Property Physical() As TreeNodeCollection
             Get
@@ -250,70 +247,110 @@ Namespace Syncfusion.Windows.Forms.Tools
             End Get
         End Property
 
-        Private Sub Changed(ByVal iAction As CollectionChangeAction, ByVal iElement As Object)
+        Protected Sub Changed(ByVal iAction As CollectionChangeAction, ByVal iElement As Object)
             mOwner.Style.ApplyImage()
             RaiseEvent CollectionChanged(Me, New CollectionChangeEventArgs(iAction, iElement))
         End Sub
 
-        Public ReadOnly Property Count() As Integer
+        Public Overrides ReadOnly Property Count() As Integer
             Get
                 Return Physical.Count
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(ByVal iIndex As Integer) As TreeNodeAdv
+        Default Public Overrides Property Item(ByVal index As Integer) As Object
             Get
-                Return CType(Physical(iIndex), TreeNodeAdv)
+                Return Physical(index)
             End Get
+            Set(ByVal value As Object)
+                Physical(index) = CType(value, TreeNode)
+                Changed(CollectionChangeAction.Refresh, value)
+            End Set
         End Property
 
-        Public Function Add(ByVal iNode As TreeNodeAdv) As Integer
-            Add = Physical.Add(iNode)
-            Changed(CollectionChangeAction.Add, iNode)
+        Public Overrides Function Add(ByVal value As Object) As Integer
+            Add = Physical.Add(CType(value, TreeNode))
+            Changed(CollectionChangeAction.Add, value)
         End Function
 
-        Public Sub AddRange(ByVal iNodes() As TreeNodeAdv)
-            Physical.AddRange(iNodes)
+        Public Overrides Sub AddRange(ByVal c As ICollection)
+            For Each lNode As TreeNode In c
+                Physical.Add(lNode)
+            Next
             Changed(CollectionChangeAction.Refresh, Nothing)
         End Sub
 
-        Public Sub Insert(ByVal iIndex As Integer, ByVal iNode As TreeNodeAdv)
-            Physical.Insert(iIndex, iNode)
-            Changed(CollectionChangeAction.Add, iNode)
+        Public Overrides Sub Insert(ByVal index As Integer, ByVal value As Object)
+            Physical.Insert(index, CType(value, TreeNode))
+            Changed(CollectionChangeAction.Add, value)
         End Sub
 
-        Public Sub Remove(ByVal iNode As TreeNodeAdv)
-            Physical.Remove(iNode)
-            Changed(CollectionChangeAction.Remove, iNode)
+        Public Overrides Sub Remove(ByVal obj As Object)
+            If TypeOf obj Is TreeNode Then Physical.Remove(CType(obj, TreeNode))
+            Changed(CollectionChangeAction.Remove, obj)
         End Sub
 
-        Public Sub RemoveAt(ByVal iIndex As Integer)
-            Dim lNode As TreeNode = Physical(iIndex)
-            Physical.RemoveAt(iIndex)
+        Public Overrides Sub RemoveAt(ByVal index As Integer)
+            Dim lNode As TreeNode = Physical(index)
+            Physical.RemoveAt(index)
             Changed(CollectionChangeAction.Remove, lNode)
         End Sub
 
-        Public Sub Clear()
+        Public Overrides Sub Clear()
             Physical.Clear()
             Changed(CollectionChangeAction.Refresh, Nothing)
         End Sub
 
-        Public Function Contains(ByVal iNode As TreeNodeAdv) As Boolean
-            Return Physical.Contains(iNode)
+        Public Overrides Function Contains(ByVal item As Object) As Boolean
+            Return TypeOf item Is TreeNode AndAlso Physical.Contains(CType(item, TreeNode))
         End Function
 
-        Public Function IndexOf(ByVal iNode As TreeNodeAdv) As Integer
-            Return Physical.IndexOf(iNode)
+        Public Overrides Function IndexOf(ByVal value As Object) As Integer
+            If Not TypeOf value Is TreeNode Then Return -1
+            Return Physical.IndexOf(CType(value, TreeNode))
         End Function
 
-        Public Function ToArray() As TreeNodeAdv()
-            Dim lNodes(Physical.Count - 1) As TreeNodeAdv
+        Public Overrides Function ToArray() As Object()
+            Dim lNodes(Physical.Count - 1) As Object
             Physical.CopyTo(lNodes, 0)
             Return lNodes
         End Function
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Public Overrides Function Clone() As Object
+            Return New ArrayList(ToArray())
+        End Function
+
+        Public Overrides Sub CopyTo(ByVal array As Array, ByVal arrayIndex As Integer)
+            Physical.CopyTo(array, arrayIndex)
+        End Sub
+
+        Public Overrides Function GetEnumerator() As IEnumerator
             Return ToArray().GetEnumerator()
+        End Function
+    End Class
+
+    ''' <summary>The child nodes of a node, typed as nodes.</summary>
+    Public Class TreeNodeAdvCollection
+        Inherits TreeNodeAdvList
+
+        Friend Sub New(ByVal iOwner As TreeNodeAdv)
+            mOwner = iOwner
+        End Sub
+
+        Default Public Shadows ReadOnly Property Item(ByVal iIndex As Integer) As TreeNodeAdv
+            Get
+                Return CType(MyBase.Item(iIndex), TreeNodeAdv)
+            End Get
+        End Property
+
+        Public Overloads Sub AddRange(ByVal iNodes() As TreeNodeAdv)
+            MyBase.AddRange(iNodes)
+        End Sub
+
+        Public Overloads Function ToArray() As TreeNodeAdv()
+            Dim lNodes(Count - 1) As TreeNodeAdv
+            CopyTo(lNodes, 0)
+            Return lNodes
         End Function
     End Class
 
@@ -325,6 +362,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         Private mStyle As TreeNodeAdvStyleInfo
         Friend mRootOf As TreeViewAdv
         Private mTextBounds As Rectangle
+        Private mHeight As Integer
         Public HelpText As String = ""
         Public ExpandedOnce As Boolean
         Public Enabled As Boolean = True
@@ -499,11 +537,16 @@ Namespace Syncfusion.Windows.Forms.Tools
             End Get
         End Property
 
-        Public ReadOnly Property Height() As Integer
+        ''' <summary>The node's height; set it for a text of several lines (the base tree draws every row alike).</summary>
+        Public Property Height() As Integer
             Get
+                If mHeight > 0 Then Return mHeight
                 If MyBase.TreeView Is Nothing Then Return 0
                 Return MyBase.TreeView.ItemHeight
             End Get
+            Set(ByVal Value As Integer)
+                mHeight = Value
+            End Set
         End Property
 
         ''' <summary>The left edge of the node's image.</summary>
