@@ -18,7 +18,7 @@ Imports QueryTableName = com.sap.bi.et.Communication.IRZX0.QueryTableName
 Namespace com.sap.bi.et.Communication
 
   Public Class RZX0file
-    Implements IRZX0
+    Inherits IRZX0
 
     Friend Const MessageClass As String = "QDSTORE"
 
@@ -285,7 +285,7 @@ Namespace com.sap.bi.et.Communication
     End Sub
 
     ''' <summary>Hands over what the last failing call queued: all ("0000") or the next one.</summary>
-    Public Sub rszxMessagesGet(ByVal iFixedType As String, ByVal cMessages As RRX_MESGTable, ByRef eNumberOfErrors As Integer) Implements IRZX0.rszxMessagesGet
+    Public Overrides Sub rszxMessagesGet(ByVal iFixedType As String, ByVal cMessages As RRX_MESGTable, ByRef eNumberOfErrors As Integer)
       Dim lCount As Integer = If(iFixedType = "0000", mMessages.Count, Math.Min(1, mMessages.Count))
       cMessages.AddRange(mMessages.GetRange(0, lCount))
       mMessages.RemoveRange(0, lCount)
@@ -296,10 +296,10 @@ Namespace com.sap.bi.et.Communication
 
 #Region "Components"
 
-    Public Sub rszxComponentGet(ByVal iName As String, ByVal iCompUid As String, ByVal iGenUniId As String, ByVal iListMode As Boolean,
+    Public Overrides Sub rszxComponentGet(ByVal iName As String, ByVal iCompUid As String, ByVal iGenUniId As String, ByVal iListMode As Boolean,
                                 ByVal iDeftp As String, ByVal iInfoCube As String, ByVal iIobjnm As String, ByVal iSelMode As String,
                                 ByRef eTransaction As String, ByRef eFlag As Boolean, ByRef eTables As Hashtable, ByRef eRc As Integer,
-                                ByVal iEqApplication As String) Implements IRZX0.rszxComponentGet
+                                ByVal iEqApplication As String)
       Dim lStore As List(Of Stored) = LoadAll()
       Dim lRows As Dictionary(Of QueryTableName, List(Of Object)) = Union(lStore)
       eTables = NewTableSet()
@@ -354,9 +354,9 @@ Namespace com.sap.bi.et.Communication
     ''' Saves the components in the tables (each one with a COMPDIR row gets its own file) after
     ''' the query check; virtual uids get new ones, reported in the caller's UID_SERVER table.
     ''' </summary>
-    Public Sub rszxComponentSetNew(ByVal iCompUid As String, ByVal iReserved1 As Object, ByVal iReserved2 As Object, ByVal iRole As String,
+    Public Overrides Sub rszxComponentSetNew(ByVal iCompUid As String, ByVal iReserved1 As Object, ByVal iReserved2 As Object, ByVal iRole As String,
                                    ByVal iNode As String, ByVal iTables As Hashtable, ByRef eSaveRequired As Boolean,
-                                   ByRef eTransaction As String, ByRef eRc As Integer) Implements IRZX0.rszxComponentSetNew
+                                   ByRef eTransaction As String, ByRef eRc As Integer)
       eSaveRequired = False
       If Not Check(iCompUid, iTables) Then
         eRc = 4
@@ -459,7 +459,7 @@ Namespace com.sap.bi.et.Communication
     End Sub
 
     ''' <summary>Removes a stored component, unless another one uses it.</summary>
-    Public Sub rszxComponentDelete(ByVal iCompUid As String, ByVal iMode As String, ByVal iIsVariable As Boolean, ByRef eRc As Integer) Implements IRZX0.rszxComponentDelete
+    Public Overrides Sub rszxComponentDelete(ByVal iCompUid As String, ByVal iMode As String, ByVal iIsVariable As Boolean, ByRef eRc As Integer)
       Dim lStore As List(Of Stored) = LoadAll()
       Dim lFound As Stored = Find(lStore, "", iCompUid, "", "")
       If lFound Is Nothing Then
@@ -478,9 +478,9 @@ Namespace com.sap.bi.et.Communication
     End Sub
 
     ''' <summary>rc 0; eIsNew True when no component has the name (or uid), else its uid, GENUNIID, type and InfoProvider.</summary>
-    Public Sub rszxComponentExist(ByVal iName As String, ByVal iCompUid As String, ByVal iFlag1 As Boolean, ByVal iFlag2 As Boolean,
+    Public Overrides Sub rszxComponentExist(ByVal iName As String, ByVal iCompUid As String, ByVal iFlag1 As Boolean, ByVal iFlag2 As Boolean,
                                   ByVal iFlag3 As Boolean, ByRef eCompUid As String, ByRef eGenUniId As String, ByRef eIsNew As Boolean,
-                                  ByRef eDeftp As String, ByRef eInfoCube As String, ByRef eReserved As String, ByRef eRc As Integer) Implements IRZX0.rszxComponentExist
+                                  ByRef eDeftp As String, ByRef eInfoCube As String, ByRef eReserved As String, ByRef eRc As Integer)
       Dim lFound As Stored = Find(LoadAll(), If(iName, ""), If(iName <> "", "", If(iCompUid, "")), "", "")
       eRc = 0
       eIsNew = lFound Is Nothing
@@ -501,7 +501,7 @@ Namespace com.sap.bi.et.Communication
     End Function
 
     ''' <summary>A technical name: 1 to 30 capital letters, digits or "_", starting with a letter.</summary>
-    Public Sub rszxComponentNameCheck(ByVal iName As String, ByRef eRc As Integer) Implements IRZX0.rszxComponentNameCheck
+    Public Overrides Sub rszxComponentNameCheck(ByVal iName As String, ByRef eRc As Integer)
       eRc = 0
       If IsValidName(iName) Then Return
       Fail(2, iName)
@@ -509,8 +509,8 @@ Namespace com.sap.bi.et.Communication
     End Sub
 
     ''' <summary>Allowed when System.xml has an Authority row for the type (or "*") and activity (or "*"), and the InfoProvider exists.</summary>
-    Public Sub rszxComponentAuthtyCheck(ByVal iInfoCube As String, ByVal iCompId As String, ByVal iReserved1 As String, ByVal iReserved2 As String,
-                                        ByVal iDeftp As String, ByVal iActivity As String, ByRef eRc As Integer) Implements IRZX0.rszxComponentAuthtyCheck
+    Public Overrides Sub rszxComponentAuthtyCheck(ByVal iInfoCube As String, ByVal iCompId As String, ByVal iReserved1 As String, ByVal iReserved2 As String,
+                                        ByVal iDeftp As String, ByVal iActivity As String, ByRef eRc As Integer)
       eRc = 0
       If iInfoCube <> "" AndAlso Not File.Exists(InfoProviderFile(iInfoCube)) Then
         Fail(7, iInfoCube)
@@ -534,8 +534,8 @@ Namespace com.sap.bi.et.Communication
     End Function
 
     ''' <summary>Locks a component by a lock file holding user and process; someone else's living lock refuses.</summary>
-    Public Sub rszxComponentEnqueue(ByVal iName As String, ByVal iCompUid As String, ByVal iReserved As String, ByVal iMode As String,
-                                    ByRef eLockSuccess As Boolean, ByVal cTasks As RSZ_X_ELTTASKTable, ByRef eRc As Integer) Implements IRZX0.rszxComponentEnqueue
+    Public Overrides Sub rszxComponentEnqueue(ByVal iName As String, ByVal iCompUid As String, ByVal iReserved As String, ByVal iMode As String,
+                                    ByRef eLockSuccess As Boolean, ByVal cTasks As RSZ_X_ELTTASKTable, ByRef eRc As Integer)
       Dim lFile As String = LockFile(iCompUid)
       Dim lOwn As String = UserName & " " & Diagnostics.Process.GetCurrentProcess().Id
       If File.Exists(lFile) Then
@@ -561,16 +561,16 @@ Namespace com.sap.bi.et.Communication
       End Try
     End Function
 
-    Public Sub rszxComponentDequeue(ByVal iName As String, ByVal iCompUid As String, ByVal iReserved As String, ByVal iMode As String,
-                                    ByRef eRc As Integer) Implements IRZX0.rszxComponentDequeue
+    Public Overrides Sub rszxComponentDequeue(ByVal iName As String, ByVal iCompUid As String, ByVal iReserved As String, ByVal iMode As String,
+                                    ByRef eRc As Integer)
       Dim lFile As String = LockFile(iCompUid)
       If File.Exists(lFile) AndAlso File.ReadAllText(lFile) = UserName & " " & Diagnostics.Process.GetCurrentProcess().Id Then File.Delete(lFile)
       eRc = 0
     End Sub
 
     ''' <summary>eReselectPossible when the stored component is newer than iTimestamp and this process did not write it.</summary>
-    Public Sub rszxComponentTimestampChk(ByVal iName As String, ByVal iCompUid As String, ByVal iReserved As String, ByVal iTimestamp As String,
-                                         ByRef eTransaction As String, ByRef eReselectPossible As Boolean, ByRef eRc As Integer) Implements IRZX0.rszxComponentTimestampChk
+    Public Overrides Sub rszxComponentTimestampChk(ByVal iName As String, ByVal iCompUid As String, ByVal iReserved As String, ByVal iTimestamp As String,
+                                         ByRef eTransaction As String, ByRef eReselectPossible As Boolean, ByRef eRc As Integer)
       eRc = 0
       eReselectPossible = False
       Dim lFound As Stored = Find(LoadAll(), "", iCompUid, "", "")
@@ -584,7 +584,7 @@ Namespace com.sap.bi.et.Communication
       End If
     End Sub
 
-    Public Sub rszxQueryCheck(ByVal iQueryUid As String, ByVal iFlag As Boolean, ByVal iTables As Hashtable, ByRef eRc As Integer) Implements IRZX0.rszxQueryCheck
+    Public Overrides Sub rszxQueryCheck(ByVal iQueryUid As String, ByVal iFlag As Boolean, ByVal iTables As Hashtable, ByRef eRc As Integer)
       eRc = If(Check(iQueryUid, iTables), 0, 4)
     End Sub
 
@@ -681,7 +681,7 @@ Namespace com.sap.bi.et.Communication
       Return lResult
     End Function
 
-    Public Sub rszxWhereUsedListGet(ByVal iUid As String, ByVal iIsQuery As Boolean, ByVal cResult As RSZ_X_WHERE_USED_INFOTable, ByRef eRc As Integer) Implements IRZX0.rszxWhereUsedListGet
+    Public Overrides Sub rszxWhereUsedListGet(ByVal iUid As String, ByVal iIsQuery As Boolean, ByVal cResult As RSZ_X_WHERE_USED_INFOTable, ByRef eRc As Integer)
       cResult.AddRange(WhereUsed(LoadAll(), iUid))
       eRc = 0
     End Sub
@@ -711,7 +711,7 @@ Namespace com.sap.bi.et.Communication
     End Function
 
     ''' <summary>A documentation URL when Docs/&lt;name&gt;.html exists, else "".</summary>
-    Public Sub rszxDocuUrlGet(ByVal iType As String, ByVal iName As String, ByRef eUrl As String) Implements IRZX0.rszxDocuUrlGet
+    Public Overrides Sub rszxDocuUrlGet(ByVal iType As String, ByVal iName As String, ByRef eUrl As String)
       eUrl = ""
       If File.Exists(Path.Combine(Path.Combine(Folder, "Docs"), iName & ".html")) Then
         Dim lBase As String = CommunicationFactory.SAPConnection.UrlBase
@@ -723,11 +723,11 @@ Namespace com.sap.bi.et.Communication
 
 #Region "InfoProviders and InfoObjects"
 
-    Public Sub rszxInfoObjectsGet(ByVal iInfoProvider As String, ByRef eText As String, ByRef eCalculatedExist As Boolean,
+    Public Overrides Sub rszxInfoObjectsGet(ByVal iInfoProvider As String, ByRef eText As String, ByRef eCalculatedExist As Boolean,
                                   ByRef eRestrictedExist As Boolean, ByRef eStructuresExist As Boolean,
                                   ByVal cCapabilities As RSZ_X_INFOPROV_CAPABILITIES, ByRef eCobPro As RSZ_X_COBPROTable,
                                   ByRef eIobjCmp As RSZ_X_IOBJ_CMPTable, ByRef eDimensions As RSZ_X_DIMETTable,
-                                  ByRef eFolders As RSZ_X_IOBJ_HIETable, ByRef eRc As Integer) Implements IRZX0.rszxInfoObjectsGet
+                                  ByRef eFolders As RSZ_X_IOBJ_HIETable, ByRef eRc As Integer)
       eCobPro = New RSZ_X_COBPROTable() : eIobjCmp = New RSZ_X_IOBJ_CMPTable()
       eDimensions = New RSZ_X_DIMETTable() : eFolders = New RSZ_X_IOBJ_HIETable()
       Dim lFile As String = InfoProviderFile(If(iInfoProvider, ""))
@@ -766,9 +766,9 @@ Namespace com.sap.bi.et.Communication
     End Sub
 
     ''' <summary>A characteristic's values and texts; selections on the characteristic (EQ, CP) and 1ROWCOUNT LE n apply.</summary>
-    Public Sub rszxValuesGet(ByVal iParameters As RSZX_IPAR_VAL_GETTable, ByVal iAttributes As RSZX_ATTRINMTable, ByVal iSelOpt As RSZX_SELOPTTable,
+    Public Overrides Sub rszxValuesGet(ByVal iParameters As RSZX_IPAR_VAL_GETTable, ByVal iAttributes As RSZX_ATTRINMTable, ByVal iSelOpt As RSZX_SELOPTTable,
                              ByVal cExport As RSZX_EPAR_VAL_GETTable, ByVal cValues As RSZX_VALUESTable, ByVal cKeyText As RSZX_CHAVLKEYTEXTTable,
-                             ByRef eRc As Integer) Implements IRZX0.rszxValuesGet
+                             ByRef eRc As Integer)
       eRc = 0
       If iParameters Is Nothing OrElse iParameters.Count = 0 Then Return
       Dim lChanm As String = iParameters(0).CHANM
@@ -788,14 +788,14 @@ Namespace com.sap.bi.et.Communication
       Next
     End Sub
 
-    Public Sub rszxAttributesGet(ByVal iChanm As String, ByVal iReserved As String, ByVal cResult As RSZ_X_ATTRIBUTESTable, ByRef eRc As Integer) Implements IRZX0.rszxAttributesGet
+    Public Overrides Sub rszxAttributesGet(ByVal iChanm As String, ByVal iReserved As String, ByVal cResult As RSZ_X_ATTRIBUTESTable, ByRef eRc As Integer)
       cResult.AddRange(CType(TableOf(InfoObjectTables(iChanm), "RSZ_X_ATTRIBUTES"), RSZ_X_ATTRIBUTESTable))
       eRc = 0
     End Sub
 
     ''' <summary>Checks members: "1VALUE" must be a number (written back in invariant form), others a stored value (written back as stored).</summary>
-    Public Sub rszxMultiMemberTextGet(ByVal iReserved1 As Object, ByVal iReserved2 As Object, ByVal cMembers As RSZX_MEMBERTable,
-                                      ByVal iReserved3 As Object, ByRef eRc As Integer) Implements IRZX0.rszxMultiMemberTextGet
+    Public Overrides Sub rszxMultiMemberTextGet(ByVal iReserved1 As Object, ByVal iReserved2 As Object, ByVal cMembers As RSZX_MEMBERTable,
+                                      ByVal iReserved3 As Object, ByRef eRc As Integer)
       eRc = 0
       mMessages.Clear()
       For Each lMember As RSZX_MEMBER In cMembers
@@ -840,18 +840,18 @@ Namespace com.sap.bi.et.Communication
       Return lResult
     End Function
 
-    Public Sub rszxMemberTextGet(ByVal iMethod As String, ByVal iObjectVers As String, ByVal iReserved1 As Object, ByVal iReserved2 As Object,
+    Public Overrides Sub rszxMemberTextGet(ByVal iMethod As String, ByVal iObjectVers As String, ByVal iReserved1 As Object, ByVal iReserved2 As Object,
                                  ByVal iReserved3 As Object, ByVal iOnlyActive As String, ByVal iReserved4 As Object, ByVal iLanguage As String,
                                  ByVal iReserved5 As Object, ByVal iReserved6 As Object, ByVal iImport As RSZX_IPAR_MEMBER_TEXT_GETTable,
-                                 ByVal iReserved7 As Object, ByVal cResult As RSRDEPTable, ByRef eRc As Integer) Implements IRZX0.rszxMemberTextGet
+                                 ByVal iReserved7 As Object, ByVal cResult As RSRDEPTable, ByRef eRc As Integer)
       cResult.AddRange(ConversionTargets(iMethod, iObjectVers))
       eRc = 0
     End Sub
 
-    Public Sub rszxMemberTextGet740(ByVal iMethod As String, ByVal iObjectVers As String, ByVal iReserved1 As Object, ByVal iReserved2 As Object,
+    Public Overrides Sub rszxMemberTextGet740(ByVal iMethod As String, ByVal iObjectVers As String, ByVal iReserved1 As Object, ByVal iReserved2 As Object,
                                     ByVal iReserved3 As Object, ByVal iOnlyActive As String, ByVal iReserved4 As Object, ByVal iLanguage As String,
                                     ByVal iReserved5 As Object, ByVal iReserved6 As Object, ByVal iImport As RSZX_IPAR_MEMBER_TEXT_GETTable,
-                                    ByVal iReserved7 As Object, ByVal cResult As RSR_X_DEPTable, ByRef eRc As Integer) Implements IRZX0.rszxMemberTextGet740
+                                    ByVal iReserved7 As Object, ByVal cResult As RSR_X_DEPTable, ByRef eRc As Integer)
       For Each lRow As RSRDEP In ConversionTargets(iMethod, iObjectVers)
         cResult.Add(New RSR_X_DEP With {.CHANM = lRow.CHANM, .CHAVL_EXT = lRow.CHAVL_EXT, .CHAVL_INT = lRow.CHAVL_INT, .TXTSH = lRow.TXTSH})
       Next
@@ -859,7 +859,7 @@ Namespace com.sap.bi.et.Communication
     End Sub
 
     ''' <summary>A hierarchy's properties from the characteristic's RSZ_X_HIER_INFO rows; none found leaves the output empty.</summary>
-    Public Sub rszxHiernodePropGet(ByVal iInput As RSZX_IPAR_HIER_PROP_GETTable, ByVal cOutput As RSZX_EPAR_HIER_PROP_GETTable, ByRef eRc As Integer) Implements IRZX0.rszxHiernodePropGet
+    Public Overrides Sub rszxHiernodePropGet(ByVal iInput As RSZX_IPAR_HIER_PROP_GETTable, ByVal cOutput As RSZX_EPAR_HIER_PROP_GETTable, ByRef eRc As Integer)
       eRc = 0
       If iInput Is Nothing OrElse iInput.Count = 0 Then Return
       Dim lIn As RSZX_IPAR_HIER_PROP_GET = iInput(0)
@@ -873,7 +873,7 @@ Namespace com.sap.bi.et.Communication
     End Sub
 
     ''' <summary>The formula operators of Operators.xml.</summary>
-    Public Sub rszxQueryDesignerInit(ByRef eOperators As RSZ_X_OPERATORTable, ByRef eRc As Integer) Implements IRZX0.rszxQueryDesignerInit
+    Public Overrides Sub rszxQueryDesignerInit(ByRef eOperators As RSZ_X_OPERATORTable, ByRef eRc As Integer)
       eOperators = New RSZ_X_OPERATORTable()
       Dim lFile As String = Path.Combine(Folder, "Operators.xml")
       If File.Exists(lFile) Then eOperators.AddRange(CType(TableOf(TableXml.Read(lFile), "RSZ_X_OPERATOR"), RSZ_X_OPERATORTable))
