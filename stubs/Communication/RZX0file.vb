@@ -43,6 +43,25 @@ Namespace com.sap.bi.et.Communication
       QueryTableName.RSZ_X_ELTPRIO_2, QueryTableName.RSZ_X_ELTATTR, QueryTableName.RSZ_X_COMPDIR, QueryTableName.RSZ_X_COMPIC,
       QueryTableName.RSZ_X_SELECT, QueryTableName.RSZ_X_RANGE, QueryTableName.RSZ_X_CALC, QueryTableName.RSZ_X_CEL, QueryTableName.RSZ_X_VAR}
 
+    ''' <summary>The row type of a table: the enum's own ToString may give an alias.</summary>
+    Private Shared Function TableName(ByVal iName As QueryTableName) As String
+      Select Case iName
+        Case QueryTableName.RSZ_X_ELTDIR : Return "RSZ_X_ELTDIR"
+        Case QueryTableName.RSZ_X_ELTXREF : Return "RSZ_X_ELTXREF"
+        Case QueryTableName.RSZ_X_ELTPROP : Return "RSZ_X_ELTPROP"
+        Case QueryTableName.RSZ_X_ELTPRIO : Return "RSZ_X_ELTPRIO"
+        Case QueryTableName.RSZ_X_ELTPRIO_2 : Return "RSZ_X_ELTPRIO_2"
+        Case QueryTableName.RSZ_X_ELTATTR : Return "RSZ_X_ELTATTR"
+        Case QueryTableName.RSZ_X_COMPDIR : Return "RSZ_X_COMPDIR"
+        Case QueryTableName.RSZ_X_COMPIC : Return "RSZ_X_COMPIC"
+        Case QueryTableName.RSZ_X_SELECT : Return "RSZ_X_SELECT"
+        Case QueryTableName.RSZ_X_RANGE : Return "RSZ_X_RANGE"
+        Case QueryTableName.RSZ_X_CALC : Return "RSZ_X_CALC"
+        Case QueryTableName.RSZ_X_CEL : Return "RSZ_X_CEL"
+        Case Else : Return "RSZ_X_VAR"
+      End Select
+    End Function
+
     ''' <summary>The element types the store accepts (ELTDIR.DEFTP).</summary>
     Private Shared ReadOnly ElementTypes As String() = {"REP", "STR", "SEL", "CKF", "RKF", "VAR", "SOB", "FML", "ATR", "FLT", "CON", "EXC", "CHA", "CEL", "STM", "SHT", "DIM", "STI", "CEI"}
 
@@ -88,9 +107,9 @@ Namespace com.sap.bi.et.Communication
 
       Public Function Table(ByVal iName As QueryTableName) As IList
         Dim lTable As IList = Nothing
-        If Not Tables.TryGetValue(iName.ToString(), lTable) Then
-          lTable = TableXml.NewTable(iName.ToString())
-          Tables(iName.ToString()) = lTable
+        If Not Tables.TryGetValue(TableName(iName), lTable) Then
+          lTable = TableXml.NewTable(TableName(iName))
+          Tables(TableName(iName)) = lTable
         End If
         Return lTable
       End Function
@@ -208,7 +227,7 @@ Namespace com.sap.bi.et.Communication
     Private Shared Sub AddRows(ByVal cTables As Hashtable, ByVal iRows As Dictionary(Of QueryTableName, List(Of Object)),
                                ByVal iUids As HashSet(Of String), ByVal cTaken As HashSet(Of Object))
       For Each lName As QueryTableName In ComponentTables
-        If Not cTables.ContainsKey(lName) Then cTables.Add(lName, TableXml.NewTable(lName.ToString()))
+        If Not cTables.ContainsKey(lName) Then cTables.Add(lName, TableXml.NewTable(TableName(lName)))
         Dim lTable As IList = CType(cTables(lName), IList)
         For Each lRow As Object In iRows(lName)
           If iUids.Contains(KeyOf(lName, lRow)) AndAlso cTaken.Add(lRow) Then lTable.Add(TableXml.CopyRow(lRow, Nothing))
@@ -219,7 +238,7 @@ Namespace com.sap.bi.et.Communication
     Private Shared Function NewTableSet() As Hashtable
       Dim lTables As New Hashtable
       For Each lName As QueryTableName In ComponentTables
-        lTables.Add(lName, TableXml.NewTable(lName.ToString()))
+        lTables.Add(lName, TableXml.NewTable(TableName(lName)))
       Next
       Return lTables
     End Function
@@ -445,7 +464,7 @@ Namespace com.sap.bi.et.Communication
         Dim lTables As New List(Of IList)
         Dim lCompId As String = ""
         For Each lName As QueryTableName In ComponentTables
-          Dim lTable As IList = TableXml.NewTable(lName.ToString())
+          Dim lTable As IList = TableXml.NewTable(TableName(lName))
           For Each lRow As Object In lRows(lName)
             If lPair.Value.Contains(KeyOf(lName, lRow)) Then lTable.Add(lRow)
             If lName = QueryTableName.RSZ_X_COMPDIR AndAlso KeyOf(lName, lRow) = lPair.Key Then lCompId = CType(lRow, RSZ_X_COMPDIR).COMPID
@@ -599,7 +618,7 @@ Namespace com.sap.bi.et.Communication
       mMessages.Clear()
       Dim lGet = Function(iName As QueryTableName) As IList
                    Dim lTable As IList = TryCast(iTables(iName), IList)
-                   Return If(lTable, TableXml.NewTable(iName.ToString()))
+                   Return If(lTable, TableXml.NewTable(TableName(iName)))
                  End Function
       Dim lElements As New HashSet(Of String)
       For Each lRow As RSZ_X_ELTDIR In lGet(QueryTableName.RSZ_X_ELTDIR)
@@ -621,7 +640,7 @@ Namespace com.sap.bi.et.Communication
         If lName = QueryTableName.RSZ_X_ELTDIR Then Continue For
         For Each lRow As Object In lGet(lName)
           Dim lKey As String = KeyOf(lName, lRow)
-          If Not lKnown(lKey) Then Queue(4, lKey, lName.ToString())
+          If Not lKnown(lKey) Then Queue(4, lKey, TableName(lName))
           If lName = QueryTableName.RSZ_X_ELTXREF AndAlso Not lKnown(TableXml.Value(lRow, "TELTUID")) Then Queue(4, TableXml.Value(lRow, "TELTUID"), lKey)
         Next
       Next
