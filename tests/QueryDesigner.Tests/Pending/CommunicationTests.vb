@@ -1,0 +1,93 @@
+Imports System.IO
+Imports com.sap.bi.et.Communication
+Imports com.sap.bi.et.QueryDesigner
+Imports Xunit
+
+' The program against the back-end stand-in: each test logs on to a fresh copy of the sample data
+' (stubs/Communication/data: InfoProvider SALES01, query SALES01_Q001), so writes stay in a temp folder.
+Public Class CommunicationTests
+
+  Private Shared Function LogonToCopy() As String
+    Dim lCopy As String = Path.Combine(Path.GetTempPath(), "QDStore_" & Guid.NewGuid().ToString("N"))
+    Microsoft.VisualBasic.FileIO.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"), lCopy)
+    CommunicationFactory.Logon(lCopy)
+    QDbMessageManager.MessageList.Clear()
+    If QDbMessageManager.MainWindow Is Nothing Then QDbMessageManager.MainWindow = New QDfMain()
+    Return lCopy
+  End Function
+
+  ''' <summary>Element type and text of everything the query reaches, sorted.</summary>
+  Private Shared Function Describe(ByVal iQuery As QDbQuery) As List(Of String)
+    Dim lResult As New List(Of String)
+    For Each lElement As QDbElement In iQuery.UsingDeep()
+      lResult.Add(lElement.ElementType.ToString() & " " & lElement.Text.Value)
+    Next
+    lResult.Sort(StringComparer.Ordinal)
+    Return lResult
+  End Function
+
+  Private Shared Function HasStoreMessage(ByVal iNumber As Integer, ByVal iTextPart As String) As Boolean
+    For Each lMessage As QDbMessage In QDbMessageManager.MessageList
+      If lMessage.Class = "QDSTORE" AndAlso lMessage.Number = iNumber AndAlso lMessage.Text.Contains(iTextPart) Then Return True
+    Next
+    Return False
+  End Function
+
+  <Fact>
+  Public Sub InfoProviderLoadsTheSampleCharacteristicsAndKeyFigures()
+    LogonToCopy()
+    Dim lProvider As QDbInfoProvider = QDbInfoProvider.Create("SALES01", True)
+    Assert.True(lProvider.IsLoaded)
+    Assert.IsAssignableFrom(Of QDbCharacteristic)(lProvider.InfoObjects()("REGION"))
+    Assert.IsAssignableFrom(Of QDbCharacteristic)(lProvider.InfoObjects()("0CALMONTH"))
+    Assert.NotNull(lProvider.KeyFigures("AMOUNT"))
+    Assert.NotNull(lProvider.KeyFigures("QUANTITY"))
+    Assert.Null(lProvider.KeyFigures("REGION"))
+  End Sub
+
+  <Fact>
+  Public Sub UnknownInfoProviderStaysUnloadedWithTheStandInsMessage()
+    LogonToCopy()
+    Dim lProvider As QDbInfoProvider = QDbInfoProvider.Create("NOSUCH", True)
+    Assert.False(lProvider.IsLoaded)
+    Assert.True(HasStoreMessage(7, "NOSUCH"))
+  End Sub
+
+  <Fact>
+  Public Sub QuerySavedUnderANewNameLoadsBackWithTheSameElements()
+    Dim lFolder As String = LogonToCopy()
+    Dim lQuery As QDbQuery = QDbQuery.Load("SALES01_Q001")
+    Assert.NotNull(lQuery)
+    Dim lOriginal As List(Of String) = Describe(lQuery)
+    Assert.Contains(lOriginal, Function(s) s.EndsWith(" Average Price"))
+    Assert.Contains(lOriginal, Function(s) s.EndsWith(" Sales Amount Europe"))
+
+    Dim lCopy As QDbQuery = lQuery.Copy(QDeMode.FlatWithRoot)
+    lCopy.Name.Value = "SALES01_Q002"
+    Assert.True(lCopy.Save())
+    Assert.True(File.Exists(Path.Combine(Path.Combine(lFolder, "Components"), "SALES01_Q002.xml")))
+
+    Dim lBack As QDbQuery = QDbQuery.Load("SALES01_Q002")
+    Assert.NotNull(lBack)
+    Assert.NotEqual(lQuery.Uid, lBack.Uid)
+    Assert.Equal(lOriginal, Describe(lBack))
+  End Sub
+
+  <Fact>
+  Public Sub UnknownQueryIsNotLoadedAndTheStandInsMessageArrives()
+    LogonToCopy()
+    Assert.Null(QDbQuery.Load("NO_SUCH_QUERY"))
+    Assert.True(HasStoreMessage(1, "NO_SUCH_QUERY"))
+  End Sub
+
+  <Fact>
+  Public Sub ServerCheckOfABrokenQueryBringsTheStandInsMessage()
+    LogonToCopy()
+    Dim lQuery As QDbQuery = QDbQuery.Load("SALES01_Q001")
+    Assert.True(lQuery.Check())
+    lQuery.InfoProvider = QDbInfoProvider.Create("NOSUCH")
+    Assert.False(lQuery.Check())
+    Assert.True(HasStoreMessage(7, "NOSUCH"))
+  End Sub
+
+End Class
