@@ -1,0 +1,76 @@
+' Stands in for the maker's save-as dialog (com.sap.bi.et.BExOpenSaveServices): a plain WinForms
+' dialog for the technical name and the description of a new object.
+Imports System.Drawing
+Imports System.Windows.Forms
+
+Namespace com.sap.bi.et.BExOpenSaveServices
+
+    ''' <summary>Asks for technical name and description; OK is enabled only while the name is not empty.</summary>
+    Public Class OSSaveAsDialog
+        Inherits Form
+
+        Public ReadOnly txtTechName As New TextBox
+        Public ReadOnly txtDescription As New TextBox
+        Public ReadOnly btnOk As New Button
+        Public ReadOnly btnCancel As New Button
+
+        Public Sub New(ByVal iTitle As String, ByVal iTechName As String, ByVal iText As String)
+            Text = iTitle
+            FormBorderStyle = FormBorderStyle.FixedDialog
+            MinimizeBox = False
+            MaximizeBox = False
+            ShowInTaskbar = False
+            StartPosition = FormStartPosition.CenterParent
+            ClientSize = New Size(420, 120)
+
+            Dim lDescriptionLabel As New Label
+            lDescriptionLabel.Text = "Description"
+            lDescriptionLabel.SetBounds(12, 15, 100, 20)
+            txtDescription.Name = "txtDescription"
+            txtDescription.Text = If(iText, "")
+            txtDescription.SetBounds(118, 12, 290, 20)
+
+            Dim lTechNameLabel As New Label
+            lTechNameLabel.Text = "Technical Name"
+            lTechNameLabel.SetBounds(12, 45, 100, 20)
+            txtTechName.Name = "txtTechName"
+            txtTechName.Text = If(iTechName, "")
+            txtTechName.SetBounds(118, 42, 290, 20)
+
+            btnOk.Name = "btnOk"
+            btnOk.Text = "Save"
+            btnOk.DialogResult = DialogResult.OK
+            btnOk.SetBounds(252, 85, 75, 23)
+            btnCancel.Name = "btnCancel"
+            btnCancel.Text = "Cancel"
+            btnCancel.DialogResult = DialogResult.Cancel
+            btnCancel.SetBounds(333, 85, 75, 23)
+
+            Controls.AddRange(New Control() {lDescriptionLabel, txtDescription, lTechNameLabel, txtTechName, btnOk, btnCancel})
+            AcceptButton = btnOk
+            CancelButton = btnCancel
+
+            AddHandler txtTechName.TextChanged, AddressOf TechNameTextChanged
+            TechNameTextChanged(Nothing, EventArgs.Empty)
+        End Sub
+
+        ''' <summary>The technical name entered, without surrounding blanks.</summary>
+        Public ReadOnly Property TechName() As String
+            Get
+                Return txtTechName.Text.Trim()
+            End Get
+        End Property
+
+        Public ReadOnly Property Description() As String
+            Get
+                Return txtDescription.Text
+            End Get
+        End Property
+
+        Private Sub TechNameTextChanged(ByVal sender As Object, ByVal e As EventArgs)
+            btnOk.Enabled = TechName <> ""
+        End Sub
+
+    End Class
+
+End Namespace
