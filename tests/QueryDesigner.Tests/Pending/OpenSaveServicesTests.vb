@@ -19,7 +19,7 @@ Public Class OpenSaveServicesTests
     lTimer.Interval = 50
     AddHandler lTimer.Tick,
       Sub()
-        For Each lForm As Form In Application.OpenForms
+        For Each lForm As Form In System.Windows.Forms.Application.OpenForms
           Dim lDialog As OSOpenDialog = TryCast(lForm, OSOpenDialog)
           If lDialog IsNot Nothing AndAlso lDialog.Visible Then
             lTimer.Stop()
