@@ -8,7 +8,7 @@ Imports Xunit
 ' Job 2, Open query: the open dialog lists the stand-in's queries; the one the user picks is loaded.
 Public Class OpenSaveServicesTests
 
-  Private Const cSampleQuery As String = "SAMPLE_QUERY"
+  Private Const cSampleQuery As String = "SALES01_Q001"
 
   ''' <summary>
   ''' Runs iUser on the first open dialog that shows up while iAction runs (the dialog is modal, so
