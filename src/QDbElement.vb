@@ -4572,7 +4572,7 @@ Partial Friend MustInherit Class QDbElement
   ''' initial.
   ''' </summary>
   Public Overrides Function ToDisplayDetail(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
-    Dim lMainWindow As QDbMainWindow
+    Dim lMainWindow As QDfMain
 
     If iDisplayContext.AreaType = QDeAreaType.PropertySelector Then
       Dim lCommandManager As QDbCommandManager

@@ -263,6 +263,15 @@ Partial Friend MustInherit Class QDbModelBase
 
 #Region "Display (Overrides)"
 
+    ''' <summary>
+    ''' The dependent objects that are displayed and debugged below this one; none by default.
+    ''' </summary>
+    Protected Overridable ReadOnly Property Deps() As QDcCollectionBase
+        Get
+            Return Nothing
+        End Get
+    End Property
+
     Public Overridable ReadOnly Property IconId() As Integer Implements IQDDisplayable.IconId
         Get
             Return pIconId

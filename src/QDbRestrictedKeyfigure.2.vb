@@ -52,6 +52,7 @@ Partial Friend Class QDbRestrictedKeyfigure
     End Function
 
 
+    Private mFolder As String
     ReadOnly Property Folder() As String
         Get
             Return mFolder

@@ -10,6 +10,18 @@ Partial Friend Class QDbWhereUsedInfo
 #Region "Data"
     Private mType As QDeWhereUsedType
     Private mElement As QDbElement
+    ''' <summary>
+    ''' Child nodes, made on first access by mChildren.
+    ''' </summary>
+    Private gChildren As QDcWhereUsedInfo
+    ''' <summary>
+    ''' Type code, type text, technical name and text of an object known only from a table row.
+    ''' </summary>
+    Private mObjectType As String
+    Private mObjectTypeText As String
+    Private mObjectName As String
+    Private mObjectText As String
+    Private mLoaded As Boolean
 #End Region
 
 

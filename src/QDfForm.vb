@@ -146,7 +146,7 @@ Partial Friend Class QDfForm
 
     End Sub
 
-    Public Overridable ReadOnly Property EventDispatcher() As QDdEventDispatcher
+    Public Overridable ReadOnly Property EventDispatcher() As QDdEventDispatcher Implements IQDEventDispatcher.EventDispatcher
         Get
             ' The base form has no dispatcher, so callers must handle Nothing.
             Return Nothing

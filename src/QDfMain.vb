@@ -136,8 +136,6 @@ Private mIsDisposing As Boolean
 Private mExitToolbar As Syncfusion.Windows.Forms.Tools.CommandBar
 Private mToolbarsInitialized As Boolean
 
-'New timer for Refresh-Toolbar update
-Friend WithEvents mViewCommandUpdateTimer As System.Windows.Forms.Timer
 
 #End Region
 
