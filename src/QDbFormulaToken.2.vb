@@ -33,6 +33,7 @@ Friend Class QDbFormulaTokenEmpty
     ''' <summary>
     ''' get&amp;set - the parent token of the token in the hierarchical tree
     ''' </summary>
+    Private mParentToken As QDbFormulaToken
     Public Overloads Property ParentToken() As QDbFormulaToken
         Get
             Return mParentToken
