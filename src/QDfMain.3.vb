@@ -55,10 +55,20 @@ Partial Friend Class QDfMain
         If iControl Is Nothing Then Exit Sub
         oDockingManager.SetDockVisibility(iControl, iOpen)
         If iOpen Then oDockingManager.ActivateControl(iControl)
-        Dim lItem As IQDBarItem = TryCast(iControl.Tag, IQDBarItem)
-        If lItem IsNot Nothing AndAlso lItem.Command IsNot Nothing Then
-            lItem.Command.Checked = oDockingManager.GetDockVisibility(iControl)
-        End If
+        UpdateViewCommands()
+    End Sub
+
+    ''' <summary>
+    ''' Each pane's view command, reached through the bar item in the pane's Tag, is checked
+    ''' while the pane is shown.
+    ''' </summary>
+    Private Sub UpdateViewCommands()
+        For Each lControl As Control In mViewControlList
+            Dim lItem As IQDBarItem = TryCast(lControl.Tag, IQDBarItem)
+            If lItem IsNot Nothing AndAlso lItem.Command IsNot Nothing Then
+                lItem.Command.Checked = oDockingManager.GetDockVisibility(lControl)
+            End If
+        Next
     End Sub
 
     ''' <summary>

@@ -99,6 +99,7 @@ Partial Friend Class QDfMain
         InitIcons()
         InitDockingTexts()
         oDockingManager.UnlockHostFormUpdate()
+        UpdateViewCommands()
     End Sub
 
     ''' <summary>
@@ -456,6 +457,7 @@ Partial Friend Class QDfMain
         ' command for GUI Components
         oTaskBar.InitCommands()
         oProperties.InitCommands()
+        UpdateViewCommands()
     End Sub
 
 
