@@ -6,10 +6,12 @@ Namespace com.sap.bi.et.BExCommon.FormulaParser
 
     ''' <summary>
     ''' The kind of a formula token as the editor sees it; the parser tokens of the grammar have
-    ''' the same names.
+    ''' the same names. An empty editor slot is the token whose kind can't be told
+    ''' (UNIDENTIFIABLE = EMPTY): QDbFormulaToken.CanBeUnary looks past it to the token before.
     ''' </summary>
     Public Enum QDeTokenType
         EMPTY = 0
+        UNIDENTIFIABLE = 0
         OPERAND = 1
         [FUNCTION] = 2
         OPENING_BRACKET = 3
@@ -21,7 +23,6 @@ Namespace com.sap.bi.et.BExCommon.FormulaParser
         OPERATOR_PRIO_3 = 9
         OPERATOR_PRIO_4 = 10
         [ERROR] = 11
-        UNIDENTIFIABLE = 12
     End Enum
 
     ''' <summary>
