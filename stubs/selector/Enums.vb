@@ -29,10 +29,10 @@ Namespace com.sap.bi.et.selector.api
 
     ''' <summary>
     ''' The kind of a low, high or hierarchy value. The program hands these values to and from
-    ''' its own low/high flag (QDgGlobal.GetValueFlag, QDgGlobal.CreateValue), so they are its
-    ''' numbers: 0 none, 1 a value, 2 a variable. QDbCommandSelectHierarchyForVar writes 0 for no
-    ''' join type and 1 for one (NotSet, SingleValue); QDbCommandSelectHierarchy and
-    ''' QDbCommandSelectValues treat Interval and SELT_C_LOWHIGH_VARIABLE alike (the variable's
+    ''' its own low/high flag (QDgGlobal.GetValueFlag, QDgGlobal.CreateValue: the LOWFLAG codes 0
+    ''' none, 1 a value, 3 a variable), so they are its numbers. QDbCommandSelectHierarchyForVar
+    ''' writes 0 for no join type and 1 for one (NotSet, SingleValue); QDbCommandSelectHierarchy
+    ''' and QDbCommandSelectValues treat Interval and SELT_C_LOWHIGH_VARIABLE alike (a variable's
     ''' value and name), QDbCommandSelectVariable reads a variable's uid under
     ''' VariableCharacteristic.
     ''' </summary>
@@ -41,10 +41,10 @@ Namespace com.sap.bi.et.selector.api
         SingleValue = 1
         SELT_SINGLE_VALUE = 1
         SELT_C_LOWHIGH_ELEM = 1
-        VariableCharacteristic = 2
-        SELT_VARIABLE = 2
-        SELT_C_LOWHIGH_VARIABLE = 2
-        Interval = 2
+        VariableCharacteristic = 3
+        SELT_VARIABLE = 3
+        SELT_C_LOWHIGH_VARIABLE = 3
+        Interval = 3
     End Enum
 
     ''' <summary>
