@@ -167,28 +167,28 @@ Namespace com.sap.bi.et.selector.api
         Public Property ValueLowExt() As String = "" Implements ISelFullSelectedValue.ValueLowExt
         Public Property ValueLowExtNC() As String = "" Implements ISelFullSelectedValue.ValueLowExtNC
         Public Property ValueLowText() As String = "" Implements ISelFullSelectedValue.ValueLowText
-        Public Property LowFlag() As SELTLowHighFlag Implements ISelFullSelectedValue.LowFlag
+        Public Property LowFlag() As String = "0" Implements ISelFullSelectedValue.LowFlag
         Public Property ShiftLow() As String = "" Implements ISelFullSelectedValue.ShiftLow
         Public Property ValueHighInt() As String = "" Implements ISelFullSelectedValue.ValueHighInt
         Public Property ValueHighExt() As String = "" Implements ISelFullSelectedValue.ValueHighExt
         Public Property ValueHighExtNC() As String = "" Implements ISelFullSelectedValue.ValueHighExtNC
         Public Property ValueHighText() As String = "" Implements ISelFullSelectedValue.ValueHighText
-        Public Property HighFlag() As SELTLowHighFlag Implements ISelFullSelectedValue.HighFlag
+        Public Property HighFlag() As String = "0" Implements ISelFullSelectedValue.HighFlag
         Public Property ShiftHigh() As String = "" Implements ISelFullSelectedValue.ShiftHigh
         Public Property HierName() As String = "" Implements ISelFullSelectedValue.HierName
         Public Property HierNameExt() As String = "" Implements ISelFullSelectedValue.HierNameExt
         Public Property HierText() As String = "" Implements ISelFullSelectedValue.HierText
-        Public Property HierNameFlag() As SELTLowHighFlag Implements ISelFullSelectedValue.HierNameFlag
+        Public Property HierNameFlag() As String = "0" Implements ISelFullSelectedValue.HierNameFlag
         Public Property HierVersion() As String = "" Implements ISelFullSelectedValue.HierVersion
         Public Property HierVersionExt() As String = "" Implements ISelFullSelectedValue.HierVersionExt
         Public Property HierVersionText() As String = "" Implements ISelFullSelectedValue.HierVersionText
-        Public Property HierVersionFlag() As SELTLowHighFlag Implements ISelFullSelectedValue.HierVersionFlag
+        Public Property HierVersionFlag() As String = "0" Implements ISelFullSelectedValue.HierVersionFlag
         Public Property HierDateTo() As String = "" Implements ISelFullSelectedValue.HierDateTo
         Public Property HierDateToExt() As String = "" Implements ISelFullSelectedValue.HierDateToExt
         Public Property HierDateToText() As String = "" Implements ISelFullSelectedValue.HierDateToText
-        Public Property HierDateToFlag() As SELTLowHighFlag Implements ISelFullSelectedValue.HierDateToFlag
+        Public Property HierDateToFlag() As String = "0" Implements ISelFullSelectedValue.HierDateToFlag
         Public Property TempHierValue() As String = "" Implements ISelFullSelectedValue.TempHierValue
-        Public Property TempHierFlag() As SELTLowHighFlag Implements ISelFullSelectedValue.TempHierFlag
+        Public Property TempHierFlag() As String = "0" Implements ISelFullSelectedValue.TempHierFlag
     End Class
 
     Public Class SelFullSelectedValues

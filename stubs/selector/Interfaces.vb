@@ -130,9 +130,10 @@ Namespace com.sap.bi.et.selector.api
     End Class
 
     ''' <summary>
-    ''' One chosen entry: a single value, a range, a variable or a hierarchy. The sign and
-    ''' operator are the ABAP codes ("I"/"E", "EQ"/"BT"...), the flags say what the low, high and
-    ''' hierarchy fields hold.
+    ''' One chosen entry: a single value, a range, a variable or a hierarchy. Like the sign and
+    ''' operator ("I"/"E", "EQ"/"BT"...) the flags are ABAP codes, the number of a
+    ''' SELTLowHighFlag as text: the program passes them to QDgGlobal.CreateValue, whose
+    ''' overloads take a flag as String or as the program's own enum.
     ''' </summary>
     Public Interface ISelFullSelectedValue
         Property InfoObjectName() As String
@@ -142,28 +143,28 @@ Namespace com.sap.bi.et.selector.api
         Property ValueLowExt() As String
         Property ValueLowExtNC() As String
         Property ValueLowText() As String
-        Property LowFlag() As SELTLowHighFlag
+        Property LowFlag() As String
         Property ShiftLow() As String
         Property ValueHighInt() As String
         Property ValueHighExt() As String
         Property ValueHighExtNC() As String
         Property ValueHighText() As String
-        Property HighFlag() As SELTLowHighFlag
+        Property HighFlag() As String
         Property ShiftHigh() As String
         Property HierName() As String
         Property HierNameExt() As String
         Property HierText() As String
-        Property HierNameFlag() As SELTLowHighFlag
+        Property HierNameFlag() As String
         Property HierVersion() As String
         Property HierVersionExt() As String
         Property HierVersionText() As String
-        Property HierVersionFlag() As SELTLowHighFlag
+        Property HierVersionFlag() As String
         Property HierDateTo() As String
         Property HierDateToExt() As String
         Property HierDateToText() As String
-        Property HierDateToFlag() As SELTLowHighFlag
+        Property HierDateToFlag() As String
         Property TempHierValue() As String
-        Property TempHierFlag() As SELTLowHighFlag
+        Property TempHierFlag() As String
     End Interface
 
     ''' <summary>

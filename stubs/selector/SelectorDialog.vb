@@ -56,7 +56,7 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
                     lValue.InfoObjectName = SelectorContext.SelectionObject.TechName
                     lValue.HierName = lName
                     lValue.HierText = lName
-                    lValue.HierNameFlag = SELTLowHighFlag.SingleValue
+                    lValue.HierNameFlag = CInt(SELTLowHighFlag.SingleValue).ToString
                     Selections.Add(lValue)
                 End If
             End Using
@@ -227,7 +227,7 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
 
         Private Sub AddChosen(ByVal iValue As ISelFullSelectedValue)
             Dim lDisplay As String
-            If iValue.LowFlag = SELTLowHighFlag.VariableCharacteristic Then
+            If iValue.LowFlag = CInt(SELTLowHighFlag.VariableCharacteristic).ToString Then
                 lDisplay = "&" & iValue.ValueLowExt & "& " & iValue.ValueLowText
             ElseIf iValue.ValueOperator = "BT" OrElse iValue.ValueOperator = "NB" Then
                 lDisplay = Format(iValue.ValueLowExt, iValue.ValueLowText) & " - " & Format(iValue.ValueHighExt, iValue.ValueHighText)
@@ -266,7 +266,7 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
             cValue.ValueLowExt = iEntry.Key
             cValue.ValueLowExtNC = iEntry.Key
             cValue.ValueLowText = iEntry.Text
-            cValue.LowFlag = SELTLowHighFlag.SingleValue
+            cValue.LowFlag = CInt(SELTLowHighFlag.SingleValue).ToString
         End Sub
 
         Private Sub btnAdd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnAdd.Click
@@ -291,7 +291,7 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
                 lValue.ValueLowInt = lEntry.Uid
                 lValue.ValueLowExt = lEntry.Key
                 lValue.ValueLowText = lEntry.Text
-                lValue.LowFlag = SELTLowHighFlag.VariableCharacteristic
+                lValue.LowFlag = CInt(SELTLowHighFlag.VariableCharacteristic).ToString
                 AddChosen(lValue)
             Next
             lstValues.ClearSelected()
@@ -314,7 +314,7 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
             lValue.ValueHighExt = lHigh.Key
             lValue.ValueHighExtNC = lHigh.Key
             lValue.ValueHighText = lHigh.Text
-            lValue.HighFlag = SELTLowHighFlag.SingleValue
+            lValue.HighFlag = CInt(SELTLowHighFlag.SingleValue).ToString
             AddChosen(lValue)
             lstValues.ClearSelected()
         End Sub
