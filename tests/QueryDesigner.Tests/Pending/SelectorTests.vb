@@ -77,7 +77,7 @@ Public Class SelectorTests
     Assert.True(lShown)
     Assert.Null(lFailure)
     Assert.True(lCommand.ExecutionResult)
-    Dim lLine As QDbSelectionLine = lDrilldown.SelectionLinesSpace(lDrilldown.SelectionLinesSpace.Count - 1)
+    Dim lLine As QDbSelectionLine = lDrilldown.SelectionLinesSpace.Item(lDrilldown.SelectionLinesSpace.Count - 1)
     Assert.Equal(2, lLine.Ranges.Count)
     Assert.Equal(lFirst, QDgGlobal.GetValue(lLine.Ranges(0).Low))
     Assert.Equal(lSecond, QDgGlobal.GetValue(lLine.Ranges(1).Low))
