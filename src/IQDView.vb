@@ -2,12 +2,11 @@
 ''' A view (tree node or grid cell) that shows a model object (IQDDisplayable) in a view control.
 ''' </summary>
 Friend Interface IQDView
-    Inherits IQDCollectionEntry, IQDHasIconId, IQDDebugSupport
+    Inherits IQDCollectionEntry, IQDHasIconId, IQDDebugSupport, IQDViewParts
 
     ''' <summary>Raised when the view must be redisplayed.</summary>
     Event RedisplayNecessary(ByVal iSender As IQDView, ByVal iChangeDetail As QDaChangeDetailEventArgs)
 
-    Property ModelObject() As IQDDisplayable
     Property DisplayContext() As QDbDisplayContext
     Property Text() As String
     Property Name() As String

@@ -2,6 +2,7 @@
 ''' A control that shows views (a tree or a grid) and reports what the user does with its items.
 ''' </summary>
 Friend Interface IQDViewControl
+    Inherits System.ComponentModel.ISupportInitialize
 
     Event ItemDoubleClick(ByVal iSender As Object, ByVal iE As EventArgs)
     Event ItemSelectionChanged(ByVal iSender As Object, ByVal iE As EventArgs)

@@ -90,7 +90,7 @@ Partial Friend Class QDuPropPages
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
         MyBase.OnLoad(e)
         InitUI()
-        AddHandler QDiBarItem.ToolbarClicked, AddressOf ToolbarClickHandler
+        AddHandler QDiBarItem.ToolbarClicked, AddressOf ToolbarClickedHandler
     End Sub
 #End Region 'OnLoad
 
