@@ -6,6 +6,5 @@ Friend Interface IQDKeyfigure
 
     ReadOnly Property KeyFigureType() As QDeKeyFigureType
     ReadOnly Property AggregationGeneral() As QDeAggregationType
-    ReadOnly Property Folder() As String
 
 End Interface

@@ -206,7 +206,7 @@ Friend Class QDbKeyFigure
         End Get
     End Property
 
-    Public ReadOnly Property Folder() As String Implements IQDKeyfigure.Folder
+    Public ReadOnly Property Folder() As String
         Get
             Return ""
         End Get

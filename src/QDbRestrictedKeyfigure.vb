@@ -31,7 +31,7 @@ Partial Friend Class QDbRestrictedKeyfigure
         Return Empty
     End Function
 
-    ReadOnly Property Folder() As String Implements IQDKeyfigure.Folder
+    ReadOnly Property Folder() As String
         Get
             Return mFolder
         End Get
