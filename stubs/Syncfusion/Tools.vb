@@ -70,7 +70,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         Private mAlignment As HorizontalAlignment
         Public BackgroundColor As Syncfusion.Drawing.BrushInfo
         Public BorderColor As Color
-        Public PreferredSize As Size
+        Public Shadows PreferredSize As Size
 
         Public Sub New()
             TextAlign = ContentAlignment.MiddleLeft

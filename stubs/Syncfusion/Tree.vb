@@ -558,7 +558,7 @@ Namespace Syncfusion.Windows.Forms.Tools
             End Get
         End Property
 
-        Public Sub EnsureVisible()
+        Public Shadows Sub EnsureVisible()
             If MyBase.TreeView IsNot Nothing Then MyBase.EnsureVisible()
         End Sub
 
