@@ -33,13 +33,13 @@ Namespace Syncfusion.Windows.Forms.Tools
 
         ''' <summary>Fits the strip's width to its visible items (the length asked for is not a limit here).</summary>
         Public Sub CalcCommandBarMaxLength(ByVal iMaxLength As Integer)
-            Dim lWidth As Integer = Padding.Horizontal
+            Dim lWidth As Integer = Padding.Horizontal + 4
             For Each lItem As ToolStripItem In Items
-                If lItem.Visible Then lWidth += lItem.Width + lItem.Margin.Horizontal
+                If lItem.Visible OrElse lItem.Available Then lWidth += lItem.GetPreferredSize(Size.Empty).Width + lItem.Margin.Horizontal
             Next
-            If GripStyle = ToolStripGripStyle.Visible Then lWidth += GripRectangle.Width + GripMargin.Horizontal
+            If GripStyle = ToolStripGripStyle.Visible Then lWidth += GripRectangle.Width + GripMargin.Horizontal + 4
             AutoSize = False
-            Width = lWidth
+            Width = Math.Max(lWidth, GetPreferredSize(Size.Empty).Width)
         End Sub
     End Class
 

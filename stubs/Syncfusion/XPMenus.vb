@@ -261,7 +261,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             If iItem.Owner Is Nothing OrElse TypeOf iItem.Owner Is MenuStrip OrElse TypeOf iItem.OwnerItem Is ToolStripMenuItem Then
                 Try
                     iItem.ShortcutKeys = lKeys
-                Catch ex As System.ComponentModel.InvalidEnumArgumentException
+                Catch ex As ArgumentException
                     iItem.ShortcutKeyDisplayString = ShortcutText
                 End Try
             End If
@@ -685,6 +685,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
                 If lItem.Manager Is Nothing Then lItem.Manager = Me
                 iControl.Items.Add(lItem.CreateView(lInMenu, Me))
             Next
+            If Not lInMenu Then iControl.CalcCommandBarMaxLength(0)
         End Sub
 
         Friend Sub RefreshBar(ByVal iBar As Bar)
