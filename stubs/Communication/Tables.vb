@@ -117,6 +117,20 @@ Namespace com.sap.bi.et.Communication
       Return If(lAttribute Is Nothing, "", lAttribute.Value)
     End Function
 
+    ''' <summary>The fields with the keys (uids) first, for a reader of the files.</summary>
+    Private Function WriteOrder(ByVal iRowType As Type) As List(Of FieldInfo)
+      Dim lKeys As String() = {"COMPUID", "ELTUID", "SELTUID", "TELTUID", "VARUNIID"}
+      Dim lResult As New List(Of FieldInfo)(Fields(iRowType))
+      lResult.Sort(Function(a, b)
+                     Dim lA As Integer = Array.IndexOf(lKeys, a.Name), lB As Integer = Array.IndexOf(lKeys, b.Name)
+                     If lA < 0 Then lA = lKeys.Length
+                     If lB < 0 Then lB = lKeys.Length
+                     If lA <> lB Then Return lA.CompareTo(lB)
+                     Return a.MetadataToken.CompareTo(b.MetadataToken)
+                   End Function)
+      Return lResult
+    End Function
+
     Friend Sub Write(ByVal iFile As String, ByVal iTables As IEnumerable(Of IList))
       Dim lRoot As New XElement("Tables")
       For Each lTable As IList In iTables
@@ -125,7 +139,7 @@ Namespace com.sap.bi.et.Communication
         Dim lTableElement As New XElement(lType.Name)
         For Each lRow As Object In lTable
           Dim lRowElement As New XElement("Row")
-          For Each lField As FieldInfo In Fields(lType)
+          For Each lField As FieldInfo In WriteOrder(lType)
             Dim lValue As String = CStr(lField.GetValue(lRow))
             If lValue <> "" Then lRowElement.Add(New XAttribute(lField.Name, lValue))
           Next
