@@ -8,6 +8,7 @@
 '   InfoObjects/<IOBJNM>.xml        RSZX_CHAVLKEYTEXT (values, texts), RSZ_X_ATTRIBUTES, RSZ_X_HIER_INFO
 '   ConversionTypes/<method>/<key>.xml  RSRDEP rows: the targets of a conversion type
 '   Locks/<COMPUID>.lock            written while a component is locked
+'   Docs/<name>.html                documentation pages, served under the UrlBase setting (optional)
 ' Every answer is read from these files and the input; a failing call queues its messages
 ' (message class MessageClass) for rszxMessagesGet.
 Imports System.IO
@@ -729,13 +730,15 @@ Namespace com.sap.bi.et.Communication
       Return lResult
     End Function
 
-    ''' <summary>A documentation URL when Docs/&lt;name&gt;.html exists, else "".</summary>
+    ''' <summary>The URL of Docs/&lt;name&gt;.html under the UrlBase setting when the store has that page, else "".</summary>
+    Friend Function DocuUrl(ByVal iName As String) As String
+      If iName = "" OrElse Not File.Exists(Path.Combine(Path.Combine(Folder, "Docs"), iName & ".html")) Then Return ""
+      Dim lBase As String = CommunicationFactory.SAPConnection.UrlBase
+      Return If(lBase.EndsWith("/"), lBase, lBase & "/") & "docs/" & Uri.EscapeDataString(iName) & ".html"
+    End Function
+
     Public Overrides Sub rszxDocuUrlGet(ByVal iType As String, ByVal iName As String, ByRef eUrl As String)
-      eUrl = ""
-      If File.Exists(Path.Combine(Path.Combine(Folder, "Docs"), iName & ".html")) Then
-        Dim lBase As String = CommunicationFactory.SAPConnection.UrlBase
-        eUrl = If(lBase.EndsWith("/"), lBase, lBase & "/") & "docs/" & Uri.EscapeDataString(iName) & ".html"
-      End If
+      eUrl = DocuUrl(iName)
     End Sub
 
 #End Region

@@ -174,8 +174,9 @@ Namespace com.sap.bi.et.Communication
       End Get
     End Property
 
+    ''' <summary>The help page of the topic in the store's Docs folder, "" when there is none.</summary>
     Public Shared Function GetDocuUrl(ByVal iTopic As BExTopic, ByVal iQueryId As String, ByVal iMessage As RSR_XLS_RFC.BICS_PROV_T_MESSAGE) As String
-      Return UrlBase & "help?topic=" & iTopic.ToString() & "&query=" & Uri.EscapeDataString(If(iQueryId, ""))
+      Return CType(CommunicationFactory.RZX0, RZX0file).DocuUrl(iTopic.ToString())
     End Function
 
     Public Shared Function ConstructStartURL(ByVal iObjectType As Object, ByVal iName As String, ByVal iParameters As String, ByVal iMode As Integer,
