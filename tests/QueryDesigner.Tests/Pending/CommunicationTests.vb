@@ -64,7 +64,7 @@ Public Class CommunicationTests
 
     Dim lCopy As QDbQuery = lQuery.Copy(QDeMode.FlatWithRoot)
     lCopy.Name.Value = "SALES01_Q002"
-    Assert.True(lCopy.Save())
+    Assert.True(lCopy.Save(Nothing, "0000000000"))
     Assert.True(File.Exists(Path.Combine(Path.Combine(lFolder, "Components"), "SALES01_Q002.xml")))
 
     Dim lBack As QDbQuery = QDbQuery.Load("SALES01_Q002")
