@@ -425,13 +425,15 @@ Namespace com.sap.bi.et.Communication
         lCompDir.TSTPTIM = lStamp.Substring(8)
         lCompDir.TSTPNM = UserName
       Next
+      Dim lStore As List(Of Stored) = LoadAll()
       For Each lCompIc As RSZ_X_COMPIC In lRows(QueryTableName.RSZ_X_COMPIC)
-        If lCompIc.GENUNIID = "" Then lCompIc.GENUNIID = NewUid()
+        ' A GENUNIID is new, or it stays with the component that has it.
+        Dim lHolder As Stored = If(lCompIc.GENUNIID = "", Nothing, Find(lStore, "", "", lCompIc.GENUNIID, ""))
+        If lCompIc.GENUNIID = "" OrElse (lHolder IsNot Nothing AndAlso lHolder.CompDir.COMPUID <> lCompIc.COMPUID) Then lCompIc.GENUNIID = NewUid()
         If lCompIc.COMPUID = lRoot Then eTransaction = lCompIc.GENUNIID
       Next
       ' Each component takes the elements it reaches without entering another component; the
       ' root takes the rest, except elements that another stored component owns.
-      Dim lStore As List(Of Stored) = LoadAll()
       Dim lForeign As New HashSet(Of String)
       For Each lStored As Stored In lStore
         If Not lComponents.Contains(lStored.CompDir.COMPUID) Then
