@@ -65,7 +65,7 @@ Namespace com.sap.bi.et.selector.api
         Public Property AllowExcludeOption() As Boolean = True Implements ISelAttribute.AllowExcludeOption
         Public Property AllowHistory() As Boolean
         Public Property AllowSettings() As Boolean
-        Public Property AllowVariableMaintenance() As Boolean
+        Public Property AllowVariableMaintenance() As Boolean = True
         Public Property ValueMultiplicity() As SELTMultiplicity = SELTMultiplicity.Multiply
         Public Property RangeMultiplicity() As SELTMultiplicity = SELTMultiplicity.Multiply
         Public Property HierMultiplicity() As SELTMultiplicity = SELTMultiplicity.Multiply

@@ -106,6 +106,7 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
         Private WithEvents btnAddRange As New Button
         Private WithEvents btnRemove As New Button
         Private WithEvents chkExclude As New CheckBox
+        Private WithEvents btnNewVariable As New Button
         Private WithEvents btnOK As New Button
         Private WithEvents btnCancel As New Button
 
@@ -138,6 +139,8 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
             btnRemove.Text = "< Remove"
             SetUp(chkExclude, "chkExclude", 270, 160, 100, 24)
             chkExclude.Text = "Exclude"
+            SetUp(btnNewVariable, "btnNewVariable", 10, 366, 120, 26)
+            btnNewVariable.Text = "New Variable..."
             SetUp(btnOK, "btnOK", 440, 366, 85, 26)
             btnOK.Text = "OK"
             btnOK.DialogResult = DialogResult.OK
@@ -152,6 +155,7 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
             btnAddRange.Enabled = mInfoObject.AllowValues AndAlso mInfoObject.RangeMultiplicity <> SELTMultiplicity.NoValues
             chkExclude.Visible = mInfoObject.AllowExcludeOption
             lstVariables.Visible = mInfoObject.AllowVariables
+            btnNewVariable.Visible = mInfoObject.AllowVariables AndAlso mInfoObject.AllowVariableMaintenance AndAlso mInfoObject.VariableEditor IsNot Nothing
             If mInfoObject.AllowVariables Then Controls.Add(lLabelVariables)
 
             LoadEntries(lValuesAllowed OrElse btnAddRange.Enabled)
@@ -323,6 +327,28 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
             For i As Integer = lstSelected.Items.Count - 1 To 0 Step -1
                 If lstSelected.GetSelected(i) Then lstSelected.Items.RemoveAt(i)
             Next
+        End Sub
+
+        ''' <summary>
+        ''' Has the program's variable editor make a variable for the characteristic and lists it,
+        ''' marked.
+        ''' </summary>
+        Private Sub btnNewVariable_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnNewVariable.Click
+            Dim lType As SELTVariableType = mInfoObject.VariableType
+            ' Single, multiple and exit variables are variables on characteristic values.
+            If lType = SELTVariableType.SELT_REP_VARIABLE_TYPE_SINGLE OrElse lType = SELTVariableType.SELT_REP_VARIABLE_TYPE_MULTIPLE OrElse lType = SELTVariableType.SELT_REP_VARIABLE_TYPE_EXIT Then
+                lType = SELTVariableType.Characteristic
+            End If
+            If Not mInfoObject.VariableEditor.newVariable(lType, mInfoObject.TechName, SELContextFactory.ContextQDIsFilterArea) Then Exit Sub
+            Dim lUid As String = "", lName As String = "", lText As String = ""
+            Dim lContextFree, lIsDate, lIsVersion As Boolean
+            Dim lParameterSelection As SELTParameterSelection
+            mInfoObject.VariableEditor.getEditorResult(lUid, lName, lType, lText, lContextFree, lParameterSelection, lIsDate, lIsVersion)
+            If lUid = "" Then Exit Sub
+            Dim lEntry As New Entry With {.Key = lName, .Text = lText, .Uid = lUid, .Display = Format(lName, lText)}
+            lstVariables.Items.Add(lEntry)
+            lstVariables.ClearSelected()
+            lstVariables.SelectedItem = lEntry
         End Sub
 
         Private Sub lstValues_DoubleClick(ByVal sender As Object, ByVal e As EventArgs) Handles lstValues.DoubleClick, lstVariables.DoubleClick
