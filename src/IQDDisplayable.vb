@@ -3,7 +3,7 @@
 ''' views that show it and tells them when they must be redisplayed.
 ''' </summary>
 Friend Interface IQDDisplayable
-    Inherits IQDDisposable
+    Inherits IQDDisposable, IQDDebugSupport
 
     ''' <summary>Raised when the views showing the object must be redisplayed.</summary>
     Event RedisplayNecessary(ByVal iSender As Object, ByVal iEventArgs As QDaChangeDetailEventArgs)

@@ -10,8 +10,10 @@ Friend Interface IQDFormulaInverse
     Function Group() As QDcElement
     Sub GroupAdd(ByVal iFormulaInverse As IQDFormulaInverse)
     Sub GroupRemove(ByVal iFormulaInverse As IQDFormulaInverse)
-    Property GroupIndexOf(ByVal iFormulaInverse As IQDFormulaInverse) As Integer
+    Default Property GroupIndexOf(ByVal iFormulaInverse As IQDFormulaInverse) As Integer
+    Property Formula(ByVal iFormulaInverse As IQDFormulaInverse) As Integer
     Property GroupParent() As IQDFormulaInverse
+    ReadOnly Property Root() As QDbElement
     Property GroupParentCalculationHint() As Integer
     ReadOnly Property IsInverse() As Boolean
     Property InversionReference() As QDbElement

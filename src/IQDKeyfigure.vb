@@ -6,5 +6,6 @@ Friend Interface IQDKeyfigure
 
     ReadOnly Property KeyFigureType() As QDeKeyFigureType
     ReadOnly Property AggregationGeneral() As QDeAggregationType
+    ReadOnly Property Folder() As String
 
 End Interface

@@ -3,6 +3,7 @@
 ''' parent member and its child members.
 ''' </summary>
 Friend Interface IQDStructureMember
+    Inherits IQDDisplayable
 
     Property Uid() As String
     Property ParentStructure() As QDbStructure
@@ -13,5 +14,7 @@ Friend Interface IQDStructureMember
     Sub IncreasePrioForAllNonDefalutProperties()
     Function RemovePriorityEntry() As Boolean
     Function CheckMapNameChanged() As Boolean
+    ReadOnly Property IsKeyfigure() As Boolean
+    Function UidGet(ByVal iToTableInfo As QDbCopyInfo) As String
 
 End Interface

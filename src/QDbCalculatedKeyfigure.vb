@@ -43,7 +43,7 @@ Partial Class QDbCalculatedKeyfigure
     ''' Information where CAL key figure belongs to, set during table load.
     ''' </summary>
     Private mFolder As String
-    Public ReadOnly Property Folder() As String
+    Public ReadOnly Property Folder() As String Implements IQDKeyfigure.Folder
         Get
             Return mFolder
         End Get

@@ -440,7 +440,7 @@ Partial Friend Class QDbCellFormula
         Me.GetAreaCellExternal.UsingRemove(CType(iFormulaInverse, QDbElement))
     End Sub
 
-    Public Property GroupIndexOf(ByVal iFormulaInverse As IQDFormulaInverse) As Integer Implements IQDFormulaInverse.GroupIndexOf
+    Public Property GroupIndexOf(ByVal iFormulaInverse As IQDFormulaInverse) As Integer Implements IQDFormulaInverse.GroupIndexOf, IQDFormulaInverse.Formula
         Get
             ' The index is the position in the whole Using list of the area, not within this
             ' formula's group alone.
@@ -458,6 +458,19 @@ Partial Friend Class QDbCellFormula
         Set(ByVal value As IQDFormulaInverse)
             mParentCell = CType(value, QDbCellFormula)
         End Set
+    End Property
+
+    ''' <summary>
+    ''' The formula at the top of the inverse group: the last GroupParent upwards.
+    ''' </summary>
+    Public ReadOnly Property Root() As QDbElement Implements IQDFormulaInverse.Root
+        Get
+            Dim lRoot As IQDFormulaInverse = Me
+            Do While lRoot.GroupParent IsNot Nothing
+                lRoot = lRoot.GroupParent
+            Loop
+            Return CType(lRoot, QDbElement)
+        End Get
     End Property
 
     Public Property GroupParentCalculationHint() As Integer Implements IQDFormulaInverse.GroupParentCalculationHint

@@ -206,7 +206,7 @@ Friend Class QDbKeyFigure
         End Get
     End Property
 
-    Public ReadOnly Property Folder() As String
+    Public ReadOnly Property Folder() As String Implements IQDKeyfigure.Folder
         Get
             Return ""
         End Get

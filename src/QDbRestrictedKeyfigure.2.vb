@@ -53,7 +53,7 @@ Partial Friend Class QDbRestrictedKeyfigure
 
 
     Private mFolder As String
-    ReadOnly Property Folder() As String
+    ReadOnly Property Folder() As String Implements IQDKeyfigure.Folder
         Get
             Return mFolder
         End Get

@@ -259,7 +259,7 @@ Partial Friend Class QDbStructureMemberFormula
 
 #End Region
 
-  Public Overrides Function UidGet(ByVal iToTableInfo As QDbCopyInfo) As String
+  Public Overrides Function UidGet(ByVal iToTableInfo As QDbCopyInfo) As String Implements IQDStructureMember.UidGet
     Return MyBase.UidGet(iToTableInfo)
   End Function
 
@@ -452,7 +452,7 @@ Partial Friend Class QDbStructureMemberFormula
 
 #Region "Changeable"
 
-  Public Overrides ReadOnly Property IsKeyfigure() As Boolean
+  Public Overrides ReadOnly Property IsKeyfigure() As Boolean Implements IQDStructureMember.IsKeyfigure
     Get
       ' The Static flag is kept per instance and stops re-entry while the parent structure is
       ' being asked. A re-entrant call, or a formula with no selection reference and no parent
@@ -847,7 +847,7 @@ Partial Friend Class QDbStructureMemberFormula
     Me.ChildMembers.Remove(DirectCast(iFormulaInverse, QDbElement))
   End Sub
 
-  Public Property GroupIndexOf(ByVal iFormulaInverse As IQDFormulaInverse) As Integer Implements IQDFormulaInverse.GroupIndexOf
+  Public Property GroupIndexOf(ByVal iFormulaInverse As IQDFormulaInverse) As Integer Implements IQDFormulaInverse.GroupIndexOf, IQDFormulaInverse.Formula
     Get
       Return Me.ChildMembers.IndexOf(DirectCast(iFormulaInverse, QDbElement))
     End Get
@@ -876,6 +876,20 @@ Partial Friend Class QDbStructureMemberFormula
     Set(value As IQDFormulaInverse)
       Me.ParentMember = DirectCast(value, IQDStructureMember)
     End Set
+  End Property
+
+  ''' <summary>
+  ''' The formula at the top of the inverse group: the last parent member upwards that is a
+  ''' formula of the group (GroupParent is the parent member).
+  ''' </summary>
+  Public ReadOnly Property Root() As QDbElement Implements IQDFormulaInverse.Root
+    Get
+      Dim lRoot As IQDStructureMember = Me
+      Do While TypeOf lRoot.ParentMember Is IQDFormulaInverse
+        lRoot = lRoot.ParentMember
+      Loop
+      Return CType(lRoot, QDbElement)
+    End Get
   End Property
 
   Public Property GroupParentCalculationHint As Integer Implements IQDFormulaInverse.GroupParentCalculationHint

@@ -124,7 +124,7 @@ Friend Class QDbStructureMemberSelection
 
     ''' <exclude />
     <System.Obsolete("Do not use from External project. ", False)>
-    Public Overrides ReadOnly Property IsKeyfigure() As Boolean
+    Public Overrides ReadOnly Property IsKeyfigure() As Boolean Implements IQDStructureMember.IsKeyfigure
 		Get
 			Return MyBase.IsKeyfigure
 		End Get
@@ -239,7 +239,7 @@ Friend Class QDbStructureMemberSelection
 
 #Region "EltDir"
 
-    Public Overrides Function UidGet(ByVal iToTableInfo As QDbCopyInfo) As String
+    Public Overrides Function UidGet(ByVal iToTableInfo As QDbCopyInfo) As String Implements IQDStructureMember.UidGet
         Return MyBase.UidGet(iToTableInfo)
     End Function
 

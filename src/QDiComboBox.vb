@@ -5,6 +5,14 @@
 Friend Class QDiComboBox
     Inherits ComboBox
 
+    ''' <summary>Raised after the drop-down list closed.</summary>
+    Public Event QDDropDownClose(ByVal iSender As Object)
+
+    Protected Overrides Sub OnDropDownClosed(ByVal e As EventArgs)
+        MyBase.OnDropDownClosed(e)
+        RaiseEvent QDDropDownClose(Me)
+    End Sub
+
     ''' <summary>
     ''' Adds an entry with the key iKey and the text iText; returns its index.
     ''' </summary>
