@@ -10,5 +10,6 @@ Friend Interface IQDPropItemDefault
     Property ThreeState() As Boolean
     Property DefaultReadOnly() As Boolean
     Function DefaultControl() As QDuPropItemDefault
+    Sub Reset(ByVal iIsInternalChange As Boolean)
 
 End Interface

@@ -7,6 +7,9 @@ Friend Interface IQDPropertyPage
 
     Property CommandContext() As QDbCommandContext
     Property Visible() As Boolean
+    Property AutoScroll() As Boolean
+    Property MultilineTabs() As Boolean
+    ReadOnly Property TabControl() As TabControl
     Function CanDisplay(ByVal iModelObject As IQDDisplayable) As Boolean
 
 End Interface

@@ -35,7 +35,7 @@ Partial Friend Class QDcFormulaLine
 	Public Overridable Overloads Sub Insert(ByVal iIndex As Integer, ByVal iValue As QDbFormulaLine)
 		Insert(iIndex, CType(iValue, IQDCollectionEntry), False)
 	End Sub
-	Public Overridable Overloads Property Item(ByVal iIndex As Integer) As QDbFormulaLine
+	Default Public Overridable Overloads Property Item(ByVal iIndex As Integer) As QDbFormulaLine
 		Get
 			Return CType(MyBase.Item(iIndex), QDbFormulaLine)
 		End Get
@@ -43,7 +43,7 @@ Partial Friend Class QDcFormulaLine
 			MyBase.Item(iIndex) = CType(Value, IQDCollectionEntry)
 		End Set
 	End Property
-	Public Overridable Overloads Property Item(ByVal iKey As String) As QDbFormulaLine
+	Default Public Overridable Overloads Property Item(ByVal iKey As String) As QDbFormulaLine
 		Get
 			Return CType(MyBase.Item(iKey), QDbFormulaLine)
 		End Get

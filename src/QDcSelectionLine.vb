@@ -76,7 +76,7 @@ Partial Friend Class QDcSelectionLine
 		Insert(iIndex, CType(iValue, IQDCollectionEntry), False)
 
 	End Sub
-	Public Overridable Overloads Property Item(ByVal iIndex As Integer) As QDbSelectionLine
+	Default Public Overridable Overloads Property Item(ByVal iIndex As Integer) As QDbSelectionLine
 		Get
 			Return CType(MyBase.Item(iIndex), QDbSelectionLine)
 		End Get
@@ -87,7 +87,7 @@ Partial Friend Class QDcSelectionLine
 			RefreshSelection()
 		End Set
 	End Property
-	Public Overridable Overloads Property Item(ByVal iKey As String) As QDbSelectionLine
+	Default Public Overridable Overloads Property Item(ByVal iKey As String) As QDbSelectionLine
 		Get
 			Return CType(MyBase.Item(iKey), QDbSelectionLine)
 		End Get
@@ -131,7 +131,7 @@ Partial Friend Class QDcSelectionLine
 		Return Contains(iCharacteristic.Name.Value)
 
 	End Function
-	Public Overridable Overloads Property Item(ByVal iCharacteristic As QDbCharacteristic) As QDbSelectionLine
+	Default Public Overridable Overloads Property Item(ByVal iCharacteristic As QDbCharacteristic) As QDbSelectionLine
 		Get
 			Return Item(iCharacteristic.Name.Value)
 		End Get

@@ -175,7 +175,7 @@ Friend Class QDuPropItemDefault
 
 #End Region
 
-    Public Sub Reset(ByVal iIsInternalChange As Boolean)
+    Public Sub Reset(ByVal iIsInternalChange As Boolean) Implements IQDPropItemDefault.Reset
         ' With True, the uncheck below raises no DefaultChanged. The flag is cleared again
         ' afterwards in both cases.
         mIsInternalChange = iIsInternalChange

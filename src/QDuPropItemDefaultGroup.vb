@@ -223,7 +223,7 @@ Partial Friend Class QDuPropItemDefaultGroup     'not public, its only needed in
 
 #Region "IQDPropItemDefault"
 
-    Public Sub Reset(ByVal iIsInternalChange As Boolean)
+    Public Sub Reset(ByVal iIsInternalChange As Boolean) Implements IQDPropItemDefault.Reset
         oDefault.Reset(iIsInternalChange)
         ' The flags are cleared to False, not True, so later sets merge with the reset state
         ' instead of replacing it.

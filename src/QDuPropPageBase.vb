@@ -289,7 +289,7 @@ Partial Friend Class QDuPropPageBase
 		End Set
 	End Property 'Visible
 
-	Public Overrides Property AutoScroll() As Boolean
+	Public Overrides Property AutoScroll() As Boolean Implements IQDPropertyPage.AutoScroll
 		Get
 			Return mAutoScroll
 		End Get
@@ -303,7 +303,7 @@ Partial Friend Class QDuPropPageBase
 		End Set
 	End Property 'AutoScroll
 
-	Public Overridable Property MultilineTabs() As Boolean
+	Public Overridable Property MultilineTabs() As Boolean Implements IQDPropertyPage.MultilineTabs
 		Get
 			Return mMultilineTabs
 		End Get
@@ -322,7 +322,7 @@ Partial Friend Class QDuPropPageBase
 #End Region
 
 #Region "Must override"
-	Public Overridable ReadOnly Property TabControl() As TabControl
+	Public Overridable ReadOnly Property TabControl() As TabControl Implements IQDPropertyPage.TabControl
 		Get
 			' can only be implemented in derived classes
 			If Not Me.DesignMode Then

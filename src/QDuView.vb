@@ -51,7 +51,7 @@ Friend Class QDuView
     End Sub
 
     Protected Overridable Sub InitImageLists()
-        Dim iImgLst As IQDImageList = QDgGlobal.ImageList
+        Dim iImgLst As ImageList = QDgGlobal.ImageList
 
     End Sub
     Private Sub IQDControl_InitImageLists() Implements IQDControl.InitImageLists
