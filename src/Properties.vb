@@ -708,7 +708,7 @@ Friend Class QDpHierarchySuppressPostableNodes
         ' The owner must be a QDbDrilldown; DirectCast throws for any other owner. The
         ' presentation hierarchy's meta is read without a Nothing check.
         Dim iDrilldown As QDbDrilldown = DirectCast(pOwner, QDbDrilldown)
-        Dim iHierarchy As QDsHierarchyMeta = iDrilldown.PresentationHierarchy.GetHierachyMeta(iDrilldown.Characteristic, True)
+        Dim iHierarchy As QDbHierarchyMeta = iDrilldown.PresentationHierarchy.GetHierachyMeta(iDrilldown.Characteristic, True)
         Return iHierarchy.HierarchySuppressPostableNodes.Value
     End Function
 

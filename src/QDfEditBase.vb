@@ -11,6 +11,11 @@ Friend MustInherit Class QDfEditBase
     Private mDeferCommand As Integer
     Private mProperties As New ArrayList
     Private mIsVisibleChangeable As Boolean = True
+    ''' <summary>
+    ''' Set while the dialog itself refills its page (a new context): the changes the page reports
+    ''' meanwhile are not the user's and are not sent.
+    ''' </summary>
+    Protected pPreventPropertyChange As Boolean
 
     ''' <summary>The property page that the dialog hosts.</summary>
     Protected MustOverride Function PropPageGet() As QDuPropPageBase
@@ -72,6 +77,7 @@ Friend MustInherit Class QDfEditBase
     ''' Collects a changed property of the page; a property changed twice in one batch is sent once.
     ''' </summary>
     Protected Sub PropertyItemChangedHandler(ByVal iSource As Object, ByVal iE As QDaPropertyItemChangedEventArgs) Implements IQDPropPageContainer.PropertyItemChangedHandler
+        If pPreventPropertyChange Then Exit Sub
         Dim lMulti As QDpPropertyMulti = iE.PropertyItem.ToPropertyMulti
         If Not mProperties.Contains(lMulti) Then
             mProperties.Add(lMulti)

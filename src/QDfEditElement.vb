@@ -95,7 +95,7 @@ Friend Class QDfEditElement
         Set(ByVal iCommandContext As QDbCommandContext)
             Dim lToolbarChangeEditDisplay As QDbCommandChangeEditDisplay
             Dim lToolbarSaveElement As QDbCommandSaveElement
-            Dim lObject As QDbObject
+            Dim lObject As IQDDisplayable
             Dim lElement As QDbElement
 
             MyBase.CommandContext = iCommandContext
@@ -167,7 +167,7 @@ Friend Class QDfEditElement
     End Sub
 
     Private Sub ContextChangedHandler(ByVal iSender As Object, ByVal iCommandContext As QDbCommandContext) Handles pCommandManager.ContextChanged
-        Dim lObject As QDbObject
+        Dim lObject As IQDDisplayable
         Dim lElement As QDbElement
 
         ' Nur ein Kontext verarbeitet werden, der am 1. View hängt.

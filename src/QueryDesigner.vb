@@ -344,7 +344,7 @@ Private Sub New()
 End Sub
 
 Shared Sub New()
-Dim MetaKeyfigure As QDbKeyFigureMeta = QDmMetaBase.MetaKeyfigure
+Dim MetaKeyfigure As QDmKeyfigure = QDmMetaBase.MetaKeyfigure
 ' The global Elements list is marked as not holding query elements.
 Elements.IsContainingQueryElements = False
 End Sub
