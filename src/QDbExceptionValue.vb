@@ -115,7 +115,7 @@ Class QDbExceptionValue
         End Get
     End Property
 
-    Protected mExceptionLineList As QDcFilterValues = Nothing
+    Protected mExceptionLineList As QDcExceptionLine = Nothing
 
     ''' <summary>
     ''' The high value is loaded whatever the operator is. It is only discarded later, when
