@@ -8,6 +8,18 @@ Friend Class QDiButtonOperator
 
     Private mOperand As IQDDisplayable
     Private mEditControl As QDiEditControl
+    Private mOffset As Integer
+
+    ''' <summary>Designer setting of the keypad keys (always 0 there).</summary>
+    <System.ComponentModel.DefaultValue(0)> _
+    Public Property Offset() As Integer
+        Get
+            Return mOffset
+        End Get
+        Set(ByVal Value As Integer)
+            mOffset = Value
+        End Set
+    End Property
 
     ''' <summary>
     ''' A digit key: its operand is the constant value of the digit, as the formula holds digits.
