@@ -374,7 +374,7 @@ Friend Class QDbFormulaTokenError
     ''' <summary>
     ''' get&amp;set - the value of the operand - can be a BEx element key, G value or a string value
     ''' </summary>
-    Private mValue As String = ""
+    Friend mValue As String = ""
 
 
 #Region "Properties"

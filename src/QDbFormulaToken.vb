@@ -403,7 +403,7 @@ Friend Class QDbFormulaToken
             If Me Is ModelObject Then
                 sName = Name
             ElseIf TypeOf ModelObject Is IQDDebugSupport Then
-                sName = ModelObject._Debug
+                sName = CType(ModelObject, IQDDebugSupport)._Debug
             Else
                 sName = Name
             End If

@@ -10,6 +10,11 @@ Friend Class QDbMessage
     Public Shared Root As QDbMessage
     Private Shared sDefaultMessage As System.Collections.Specialized.StringDictionary
     Private Shared sDefaultLongtext As System.Collections.Specialized.StringDictionary
+    ''' <summary>
+    ''' Long text of a message that has neither help text nor a default long text. Details puts
+    ''' the heading in place of its &lt;BODY&gt; tag.
+    ''' </summary>
+    Private Const cDefaultMissing As String = "<BODY><P>No further information is available.</P></BODY>"
 
     Private mType As QDeMessageType
     ''' <summary>

@@ -18,6 +18,8 @@ Partial Friend Class QDbRestrictedKeyfigure
 
 #Region "Constructor"
 
+    Public Shared Empty As QDbRestrictedKeyfigure
+
     ''' <summary>
     ''' This builds the shared Empty prototype that EmptyInstance returns. It holds the defaults
     ''' used for a newly created restricted keyfigure.
