@@ -93,6 +93,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         End Sub
         Public Overrides Sub Clear()
             MyBase.Clear()
+            If TypeOf mOwner Is ParentBarItem Then CType(mOwner, ParentBarItem).mMergedSeparators.Clear()
             Changed()
         End Sub
         ''' <summary>The item with this ID, or Nothing.</summary>
@@ -360,15 +361,23 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             End Get
         End Property
 
-        ''' <summary>Appends the items of another parent, after a separator where both have items.</summary>
+        ''' <summary>Appends the items of another parent that are not here yet, after a separator
+        ''' where both have items, keeping the source's separators; Items.Clear forgets them again.</summary>
         Public Sub MergeItems(ByVal iSource As ParentBarItem)
             If iSource Is Nothing Then Return
-            If mItems.Count > 0 AndAlso iSource.Items.Count > 0 Then SeparatorIndices.Add(mItems.Count)
-            For Each lIndex As Integer In iSource.SeparatorIndices
-                If lIndex > 0 Then SeparatorIndices.Add(mItems.Count + lIndex)
+            Dim lNew As New ArrayList()
+            For lIndex As Integer = 0 To iSource.Items.Count - 1
+                Dim lItem As Object = iSource.Items(lIndex)
+                If mItems.Contains(lItem) OrElse lNew.Contains(lItem) Then Continue For
+                If (lNew.Count = 0 AndAlso mItems.Count > 0) OrElse (lNew.Count > 0 AndAlso iSource.SeparatorIndices.Contains(lIndex)) Then
+                    mMergedSeparators.Add(mItems.Count + lNew.Count)
+                End If
+                lNew.Add(lItem)
             Next
-            mItems.AddRange(iSource.Items)
+            mItems.AddRange(lNew)
         End Sub
+
+        Friend ReadOnly mMergedSeparators As New List(Of Integer)
 
         Public Overridable Sub OnPopupClosed(ByVal args As EventArgs)
             RaiseEvent PopupClosed(Me, args)
@@ -403,7 +412,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         Friend Sub FillDropDown(ByVal iTarget As ToolStripItemCollection, ByVal iManager As BarManager)
             BarItem.ForgetViews(iTarget)
             For lIndex As Integer = 0 To mItems.Count - 1
-                If lIndex > 0 AndAlso SeparatorIndices.Contains(lIndex) Then iTarget.Add(New ToolStripSeparator())
+                If lIndex > 0 AndAlso (SeparatorIndices.Contains(lIndex) OrElse mMergedSeparators.Contains(lIndex)) Then iTarget.Add(New ToolStripSeparator())
                 Dim lItem As BarItem = CType(mItems(lIndex), BarItem)
                 If TypeOf lItem Is ListBarItem Then
                     For Each lView As ToolStripItem In CType(lItem, ListBarItem).CreateViews(iManager)
