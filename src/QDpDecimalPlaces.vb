@@ -66,14 +66,14 @@ Friend Class QDpDecimalPlaces
 
     Public ReadOnly Property PrioIndex() As Integer Implements IQDPropertyPrio.PrioIndex
         Get
-            Return QDcPropertyPrios.Decimalplaces
+            Return QDePrioProperties.DecimalPlaces
         End Get
     End Property
 
     ''' <summary>
     ''' Nothing when the owner is not a QDbElement.
     ''' </summary>
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim lElement As QDbElement = Nothing
             If TypeOf pOwner Is QDbElement Then

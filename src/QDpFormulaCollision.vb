@@ -50,14 +50,14 @@ Friend Class QDpFormulaCollision
     ''' </summary>
     Public ReadOnly Property PrioIndex() As Integer Implements IQDPropertyPrio.PrioIndex
         Get
-            Return QDcPropertyPrios.FormulaCollision
+            Return QDePrioProperties.FmlCollsn
         End Get
     End Property
 
     ''' <summary>
     ''' Nothing when the owner is not a QDbElement.
     ''' </summary>
-    Public ReadOnly Property Element() As QDbElement
+    Public ReadOnly Property Element() As QDbElement Implements IQDPropertyPrio.Element
         Get
             Dim lElement As QDbElement = Nothing
             If TypeOf pOwner Is QDbElement Then
