@@ -281,10 +281,6 @@ Namespace Syncfusion.Windows.Forms.Tools
             InfoOf(iControl).Page.Text = iLabel
         End Sub
 
-        Public Function GetDockLabel(ByVal iControl As Control) As String
-            Return InfoOf(iControl).Page.Text
-        End Function
-
         Public Sub SetDockIcon(ByVal iControl As Control, ByVal iImageIndex As Integer)
             InfoOf(iControl).Page.ImageIndex = iImageIndex
         End Sub

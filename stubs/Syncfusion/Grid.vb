@@ -265,15 +265,6 @@ Namespace Syncfusion.Windows.Forms.Grid
             End Set
         End Property
 
-        Public Property CellValue() As Object
-            Get
-                Return Text
-            End Get
-            Set(ByVal Value As Object)
-                Text = Convert.ToString(Value)
-            End Set
-        End Property
-
         Public Property BaseStyle() As String
             Get
                 Return CStr(GetValue("BaseStyle", ""))
@@ -650,17 +641,9 @@ Namespace Syncfusion.Windows.Forms.Grid
                 Return GridRangeInfo.Cell(mRow, mCol)
             End Get
         End Property
-        Public ReadOnly Property IsEditing() As Boolean
-            Get
-                Return mGrid.IsEditing
-            End Get
-        End Property
         ''' <summary>Makes a cell the current one; False when CurrentCellActivating cancels.</summary>
         Public Function MoveTo(ByVal iRow As Integer, ByVal iCol As Integer, ByVal iOptions As GridSetCurrentCellOptions, ByVal iScrollInView As Boolean) As Boolean
             Return mGrid.SetCurrentCell(iRow, iCol, iScrollInView)
-        End Function
-        Public Function MoveTo(ByVal iRow As Integer, ByVal iCol As Integer) As Boolean
-            Return mGrid.SetCurrentCell(iRow, iCol, True)
         End Function
     End Class
 
@@ -990,14 +973,14 @@ Namespace Syncfusion.Windows.Forms.Grid
             Return If(Properties.RowHeaders, 0, 1)
         End Function
 
-        Public Function ColWidth(ByVal iCol As Integer) As Integer
+        Private Function ColWidth(ByVal iCol As Integer) As Integer
             If mCols.Hidden(iCol) Then Return 0
             Dim lWidth As Integer
             If mColWidths.TryGetValue(iCol, lWidth) Then Return lWidth
             Return DefaultColWidth
         End Function
 
-        Public Function RowHeight(ByVal iRow As Integer) As Integer
+        Private Function RowHeight(ByVal iRow As Integer) As Integer
             If mRows.Hidden(iRow) Then Return 0
             Dim lHeight As Integer
             If mRowHeights.TryGetValue(iRow, lHeight) Then Return lHeight
@@ -1021,7 +1004,7 @@ Namespace Syncfusion.Windows.Forms.Grid
         End Function
 
         ''' <summary>The rectangle of a cell in client coordinates.</summary>
-        Public Function RangeInfoToRectangle(ByVal iRange As GridRangeInfo) As Rectangle
+        Private Function RangeInfoToRectangle(ByVal iRange As GridRangeInfo) As Rectangle
             Dim lOffset As Point = AutoScrollPosition
             Return New Rectangle(ColLeft(iRange.Left) + lOffset.X, RowTop(iRange.Top) + lOffset.Y, _
                                  ColLeft(iRange.Right + 1) - ColLeft(iRange.Left), RowTop(iRange.Bottom + 1) - RowTop(iRange.Top))

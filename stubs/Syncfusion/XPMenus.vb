@@ -855,12 +855,6 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             End If
         End Sub
 
-        Public Function GetXPContextMenu(ByVal iControl As Control) As PopupMenu
-            Dim lMenu As PopupMenu = Nothing
-            mMenus.TryGetValue(iControl, lMenu)
-            Return lMenu
-        End Function
-
         Private Sub MouseUpHandler(ByVal sender As Object, ByVal e As MouseEventArgs)
             If e.Button <> MouseButtons.Right Then Return
             Dim lMenu As PopupMenu = Nothing
