@@ -617,6 +617,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         Private mHelpText As New Syncfusion.Windows.Forms.ToolTipAdv()
         Private mToolTip As New Syncfusion.Windows.Forms.ToolTipAdv()
         Private mInSelect As Boolean
+        Private WithEvents mEditTimer As New Timer()
 
         Public BackgroundText As String
         Public DisplayBackgroundText As Boolean
@@ -993,16 +994,23 @@ Namespace Syncfusion.Windows.Forms.Tools
 #End Region
 
 #Region "Mouse, keys and drag"
+        ''' <summary>A click on the text of the only selected node edits it, unless a second click follows.</summary>
         Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
             Dim lNode As TreeNodeAdv = GetNodeAtPoint(e.X, e.Y)
+            mEditTimer.Stop()
             If e.Button = MouseButtons.Right Then mRMouseDownNode = lNode
-            If e.Button = MouseButtons.Left AndAlso mLabelEdit AndAlso lNode IsNot Nothing AndAlso _
-                lNode Is SelectedNode AndAlso mSelected.Count = 1 AndAlso lNode.TextBounds.Contains(e.X, e.Y) AndAlso e.Clicks = 1 Then
-                MyBase.OnMouseDown(e)
-                BeginEdit(lNode)
-                Return
+            If e.Button = MouseButtons.Left AndAlso mLabelEdit AndAlso lNode IsNot Nothing AndAlso e.Clicks = 1 AndAlso _
+                lNode Is SelectedNode AndAlso mSelected.Count = 1 AndAlso lNode.TextBounds.Contains(e.X, e.Y) Then
+                mEditTimer.Interval = SystemInformation.DoubleClickTime
+                mEditTimer.Tag = lNode
+                mEditTimer.Start()
             End If
             MyBase.OnMouseDown(e)
+        End Sub
+
+        Private Sub EditTimerTickHandler(ByVal sender As Object, ByVal e As EventArgs) Handles mEditTimer.Tick
+            mEditTimer.Stop()
+            If mEditTimer.Tag Is SelectedNode Then BeginEdit(SelectedNode)
         End Sub
 
         ''' <summary>Shows the help text of the node under the mouse, if it has one.</summary>
