@@ -785,14 +785,16 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
     Public Class PopupMenu
         Inherits Component
 
-        Private mStrip As New ContextMenuStrip()
+        Friend ReadOnly Strip As New ContextMenuStrip()
+        Private mPrepared As Boolean
         Public ParentBarItem As ParentBarItem
         Public SynchronousPopup As Boolean
 
         Public Event BeforePopup As CancelEventHandler
 
         Public Sub New()
-            AddHandler mStrip.Closed, AddressOf ClosedHandler
+            AddHandler Strip.Opening, AddressOf OpeningHandler
+            AddHandler Strip.Closed, AddressOf ClosedHandler
         End Sub
 
         Public Sub New(ByVal iContainer As IContainer)
@@ -802,23 +804,39 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
 
         Public ReadOnly Property IsShowing() As Boolean
             Get
-                Return mStrip.Visible
+                Return Strip.Visible
             End Get
         End Property
 
-        ''' <summary>Shows the menu at a point of a control, unless BeforePopup cancels it.</summary>
-        Public Sub Show(ByVal iControl As Control, ByVal iLocation As Point)
+        ''' <summary>Raises BeforePopup (of the menu, then of its parent item) and fills the strip; False when cancelled or empty.</summary>
+        Private Function Prepare() As Boolean
             Dim lArgs As New CancelEventArgs()
             RaiseEvent BeforePopup(Me, lArgs)
-            If lArgs.Cancel OrElse ParentBarItem Is Nothing Then Return
-            If Not ParentBarItem.DoBeforePopup() Then Return
-            ParentBarItem.FillDropDown(mStrip.Items, ParentBarItem.Manager)
-            If mStrip.Items.Count = 0 Then Return
-            mStrip.Show(iControl, iLocation)
+            If lArgs.Cancel OrElse ParentBarItem Is Nothing Then Return False
+            If Not ParentBarItem.DoBeforePopup() Then Return False
+            ParentBarItem.FillDropDown(Strip.Items, ParentBarItem.Manager)
+            Return Strip.Items.Count > 0
+        End Function
+
+        ''' <summary>Shows the menu at a point of a control, unless BeforePopup cancels it.</summary>
+        Public Sub Show(ByVal iControl As Control, ByVal iLocation As Point)
+            If Not Prepare() Then Return
+            mPrepared = True
+            Strip.Show(iControl, iLocation)
         End Sub
 
         Public Sub Hide()
-            mStrip.Close()
+            Strip.Close()
+        End Sub
+
+        ''' <summary>A right click on a control that has this menu opens it here.</summary>
+        Private Sub OpeningHandler(ByVal sender As Object, ByVal e As CancelEventArgs)
+            If mPrepared Then
+                mPrepared = False
+                e.Cancel = False
+            Else
+                e.Cancel = Not Prepare()
+            End If
         End Sub
 
         Private Sub ClosedHandler(ByVal sender As Object, ByVal e As ToolStripDropDownClosedEventArgs)
@@ -826,16 +844,14 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         End Sub
 
         Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-            If disposing Then mStrip.Dispose()
+            If disposing Then Strip.Dispose()
             MyBase.Dispose(disposing)
         End Sub
     End Class
 
-    ''' <summary>Gives controls a popup menu shown on a right click.</summary>
+    ''' <summary>Gives controls a popup menu, opened by a right click or the context-menu key.</summary>
     Public Class PopupMenusManager
         Inherits Component
-
-        Private mMenus As New Dictionary(Of Control, PopupMenu)
 
         Public Sub New()
         End Sub
@@ -847,18 +863,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         ''' <summary>Sets (or with Nothing removes) the popup menu of a control.</summary>
         Public Sub SetXPContextMenu(ByVal iControl As Control, ByVal iMenu As PopupMenu)
             If iControl Is Nothing Then Return
-            If mMenus.ContainsKey(iControl) Then RemoveHandler iControl.MouseUp, AddressOf MouseUpHandler
-            mMenus.Remove(iControl)
-            If iMenu IsNot Nothing Then
-                mMenus(iControl) = iMenu
-                AddHandler iControl.MouseUp, AddressOf MouseUpHandler
-            End If
-        End Sub
-
-        Private Sub MouseUpHandler(ByVal sender As Object, ByVal e As MouseEventArgs)
-            If e.Button <> MouseButtons.Right Then Return
-            Dim lMenu As PopupMenu = Nothing
-            If mMenus.TryGetValue(CType(sender, Control), lMenu) Then lMenu.Show(CType(sender, Control), e.Location)
+            If iMenu Is Nothing Then iControl.ContextMenuStrip = Nothing Else iControl.ContextMenuStrip = iMenu.Strip
         End Sub
     End Class
 
