@@ -138,7 +138,12 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             Set(ByVal Value As String)
                 mText = If(Value, "")
                 For Each lView As ToolStripItem In mViews
-                    If TypeOf lView Is ToolStripMenuItem Then lView.Text = mText Else lView.ToolTipText = ToolTipOf()
+                    If TypeOf lView Is ToolStripMenuItem Then
+                        lView.Text = mText
+                    Else
+                        lView.ToolTipText = ToolTipOf()
+                        If lView.DisplayStyle = ToolStripItemDisplayStyle.Text Then lView.Text = mText.Replace("&", "")
+                    End If
                 Next
             End Set
         End Property
@@ -216,7 +221,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             Set(ByVal Value As Integer)
                 mImageIndex = Value
                 For Each lView As ToolStripItem In mViews
-                    lView.Image = ImageOf()
+                    ApplyImage(lView)
                 Next
             End Set
         End Property
@@ -307,12 +312,20 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             Return lView
         End Function
 
-        Protected Sub InitView(ByVal iView As ToolStripItem)
+        ''' <summary>Shows the item's image; a toolbar button without one shows the text instead.</summary>
+        Private Sub ApplyImage(ByVal iView As ToolStripItem)
             iView.Image = ImageOf()
-            If iView.Image Is Nothing AndAlso TypeOf iView Is ToolStripButton Then
+            If TypeOf iView Is ToolStripMenuItem Then Return
+            If iView.Image Is Nothing Then
                 iView.DisplayStyle = ToolStripItemDisplayStyle.Text
                 iView.Text = mText.Replace("&", "")
+            Else
+                iView.DisplayStyle = ToolStripItemDisplayStyle.Image
             End If
+        End Sub
+
+        Protected Sub InitView(ByVal iView As ToolStripItem)
+            ApplyImage(iView)
             iView.Visible = mVisible
             iView.Enabled = mEnabled
             iView.ToolTipText = ToolTipOf()
