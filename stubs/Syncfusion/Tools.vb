@@ -561,7 +561,13 @@ Namespace Syncfusion.Windows.Forms.Tools
                     AddHandler lItem.Click, AddressOf PageItemClickHandler
                     mHeaderMenuItem.Items.Add(lItem)
                 Next
-                If mSelected Is Nothing AndAlso mPages.Length > 0 Then SelectedPage = mPages(0)
+                If mSelected Is Nothing AndAlso mPages.Length > 0 Then
+                    SelectedPage = mPages(0)
+                Else
+                    For Each lPage As XPTaskPage In mPages
+                        lPage.Visible = lPage Is mSelected
+                    Next
+                End If
             End Set
         End Property
 
