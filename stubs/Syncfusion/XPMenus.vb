@@ -93,6 +93,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         End Sub
         Public Overrides Sub Clear()
             MyBase.Clear()
+            If TypeOf mOwner Is ParentBarItem Then CType(mOwner, ParentBarItem).mMergedSeparators.Clear()
             Changed()
         End Sub
         ''' <summary>The item with this ID, or Nothing.</summary>
@@ -137,7 +138,12 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             Set(ByVal Value As String)
                 mText = If(Value, "")
                 For Each lView As ToolStripItem In mViews
-                    If TypeOf lView Is ToolStripMenuItem Then lView.Text = mText Else lView.ToolTipText = ToolTipOf()
+                    If TypeOf lView Is ToolStripMenuItem Then
+                        lView.Text = mText
+                    Else
+                        lView.ToolTipText = ToolTipOf()
+                        If lView.DisplayStyle = ToolStripItemDisplayStyle.Text Then lView.Text = mText.Replace("&", "")
+                    End If
                 Next
             End Set
         End Property
@@ -215,7 +221,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             Set(ByVal Value As Integer)
                 mImageIndex = Value
                 For Each lView As ToolStripItem In mViews
-                    lView.Image = ImageOf()
+                    ApplyImage(lView)
                 Next
             End Set
         End Property
@@ -306,12 +312,20 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             Return lView
         End Function
 
-        Protected Sub InitView(ByVal iView As ToolStripItem)
+        ''' <summary>Shows the item's image; a toolbar button without one shows the text instead.</summary>
+        Private Sub ApplyImage(ByVal iView As ToolStripItem)
             iView.Image = ImageOf()
-            If iView.Image Is Nothing AndAlso TypeOf iView Is ToolStripButton Then
+            If TypeOf iView Is ToolStripMenuItem Then Return
+            If iView.Image Is Nothing Then
                 iView.DisplayStyle = ToolStripItemDisplayStyle.Text
                 iView.Text = mText.Replace("&", "")
+            Else
+                iView.DisplayStyle = ToolStripItemDisplayStyle.Image
             End If
+        End Sub
+
+        Protected Sub InitView(ByVal iView As ToolStripItem)
+            ApplyImage(iView)
             iView.Visible = mVisible
             iView.Enabled = mEnabled
             iView.ToolTipText = ToolTipOf()
@@ -360,15 +374,23 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             End Get
         End Property
 
-        ''' <summary>Appends the items of another parent, after a separator where both have items.</summary>
+        ''' <summary>Appends the items of another parent that are not here yet, after a separator
+        ''' where both have items, keeping the source's separators; Items.Clear forgets them again.</summary>
         Public Sub MergeItems(ByVal iSource As ParentBarItem)
             If iSource Is Nothing Then Return
-            If mItems.Count > 0 AndAlso iSource.Items.Count > 0 Then SeparatorIndices.Add(mItems.Count)
-            For Each lIndex As Integer In iSource.SeparatorIndices
-                If lIndex > 0 Then SeparatorIndices.Add(mItems.Count + lIndex)
+            Dim lNew As New ArrayList()
+            For lIndex As Integer = 0 To iSource.Items.Count - 1
+                Dim lItem As Object = iSource.Items(lIndex)
+                If mItems.Contains(lItem) OrElse lNew.Contains(lItem) Then Continue For
+                If (lNew.Count = 0 AndAlso mItems.Count > 0) OrElse (lNew.Count > 0 AndAlso iSource.SeparatorIndices.Contains(lIndex)) Then
+                    mMergedSeparators.Add(mItems.Count + lNew.Count)
+                End If
+                lNew.Add(lItem)
             Next
-            mItems.AddRange(iSource.Items)
+            mItems.AddRange(lNew)
         End Sub
+
+        Friend ReadOnly mMergedSeparators As New List(Of Integer)
 
         Public Overridable Sub OnPopupClosed(ByVal args As EventArgs)
             RaiseEvent PopupClosed(Me, args)
@@ -403,7 +425,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         Friend Sub FillDropDown(ByVal iTarget As ToolStripItemCollection, ByVal iManager As BarManager)
             BarItem.ForgetViews(iTarget)
             For lIndex As Integer = 0 To mItems.Count - 1
-                If lIndex > 0 AndAlso SeparatorIndices.Contains(lIndex) Then iTarget.Add(New ToolStripSeparator())
+                If lIndex > 0 AndAlso (SeparatorIndices.Contains(lIndex) OrElse mMergedSeparators.Contains(lIndex)) Then iTarget.Add(New ToolStripSeparator())
                 Dim lItem As BarItem = CType(mItems(lIndex), BarItem)
                 If TypeOf lItem Is ListBarItem Then
                     For Each lView As ToolStripItem In CType(lItem, ListBarItem).CreateViews(iManager)
@@ -776,14 +798,16 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
     Public Class PopupMenu
         Inherits Component
 
-        Private mStrip As New ContextMenuStrip()
+        Friend ReadOnly Strip As New ContextMenuStrip()
+        Private mPrepared As Boolean
         Public ParentBarItem As ParentBarItem
         Public SynchronousPopup As Boolean
 
         Public Event BeforePopup As CancelEventHandler
 
         Public Sub New()
-            AddHandler mStrip.Closed, AddressOf ClosedHandler
+            AddHandler Strip.Opening, AddressOf OpeningHandler
+            AddHandler Strip.Closed, AddressOf ClosedHandler
         End Sub
 
         Public Sub New(ByVal iContainer As IContainer)
@@ -793,23 +817,39 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
 
         Public ReadOnly Property IsShowing() As Boolean
             Get
-                Return mStrip.Visible
+                Return Strip.Visible
             End Get
         End Property
 
-        ''' <summary>Shows the menu at a point of a control, unless BeforePopup cancels it.</summary>
-        Public Sub Show(ByVal iControl As Control, ByVal iLocation As Point)
+        ''' <summary>Raises BeforePopup (of the menu, then of its parent item) and fills the strip; False when cancelled or empty.</summary>
+        Private Function Prepare() As Boolean
             Dim lArgs As New CancelEventArgs()
             RaiseEvent BeforePopup(Me, lArgs)
-            If lArgs.Cancel OrElse ParentBarItem Is Nothing Then Return
-            If Not ParentBarItem.DoBeforePopup() Then Return
-            ParentBarItem.FillDropDown(mStrip.Items, ParentBarItem.Manager)
-            If mStrip.Items.Count = 0 Then Return
-            mStrip.Show(iControl, iLocation)
+            If lArgs.Cancel OrElse ParentBarItem Is Nothing Then Return False
+            If Not ParentBarItem.DoBeforePopup() Then Return False
+            ParentBarItem.FillDropDown(Strip.Items, ParentBarItem.Manager)
+            Return Strip.Items.Count > 0
+        End Function
+
+        ''' <summary>Shows the menu at a point of a control, unless BeforePopup cancels it.</summary>
+        Public Sub Show(ByVal iControl As Control, ByVal iLocation As Point)
+            If Not Prepare() Then Return
+            mPrepared = True
+            Strip.Show(iControl, iLocation)
         End Sub
 
         Public Sub Hide()
-            mStrip.Close()
+            Strip.Close()
+        End Sub
+
+        ''' <summary>A right click on a control that has this menu opens it here.</summary>
+        Private Sub OpeningHandler(ByVal sender As Object, ByVal e As CancelEventArgs)
+            If mPrepared Then
+                mPrepared = False
+                e.Cancel = False
+            Else
+                e.Cancel = Not Prepare()
+            End If
         End Sub
 
         Private Sub ClosedHandler(ByVal sender As Object, ByVal e As ToolStripDropDownClosedEventArgs)
@@ -817,16 +857,14 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         End Sub
 
         Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-            If disposing Then mStrip.Dispose()
+            If disposing Then Strip.Dispose()
             MyBase.Dispose(disposing)
         End Sub
     End Class
 
-    ''' <summary>Gives controls a popup menu shown on a right click.</summary>
+    ''' <summary>Gives controls a popup menu, opened by a right click or the context-menu key.</summary>
     Public Class PopupMenusManager
         Inherits Component
-
-        Private mMenus As New Dictionary(Of Control, PopupMenu)
 
         Public Sub New()
         End Sub
@@ -838,24 +876,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         ''' <summary>Sets (or with Nothing removes) the popup menu of a control.</summary>
         Public Sub SetXPContextMenu(ByVal iControl As Control, ByVal iMenu As PopupMenu)
             If iControl Is Nothing Then Return
-            If mMenus.ContainsKey(iControl) Then RemoveHandler iControl.MouseUp, AddressOf MouseUpHandler
-            mMenus.Remove(iControl)
-            If iMenu IsNot Nothing Then
-                mMenus(iControl) = iMenu
-                AddHandler iControl.MouseUp, AddressOf MouseUpHandler
-            End If
-        End Sub
-
-        Public Function GetXPContextMenu(ByVal iControl As Control) As PopupMenu
-            Dim lMenu As PopupMenu = Nothing
-            mMenus.TryGetValue(iControl, lMenu)
-            Return lMenu
-        End Function
-
-        Private Sub MouseUpHandler(ByVal sender As Object, ByVal e As MouseEventArgs)
-            If e.Button <> MouseButtons.Right Then Return
-            Dim lMenu As PopupMenu = Nothing
-            If mMenus.TryGetValue(CType(sender, Control), lMenu) Then lMenu.Show(CType(sender, Control), e.Location)
+            If iMenu Is Nothing Then iControl.ContextMenuStrip = Nothing Else iControl.ContextMenuStrip = iMenu.Strip
         End Sub
     End Class
 
