@@ -392,7 +392,7 @@ Friend Class QDbArea
         Return Paste(0, iRelativePosition, iPasteInfo, eUndoBuffer)
     End Function
 
-    Public Overridable Function Paste(ByVal iPosition As Integer, _
+    Public Overridable Overloads Function Paste(ByVal iPosition As Integer, _
                                       ByVal iRelativePosition As QDeRelativePositions, _
                                       ByVal iPasteInfo As QDbPasteInfo, _
                                       ByRef eUndoBuffer As QDbUndoRedoBuffer) As Boolean

@@ -348,7 +348,7 @@ Partial Class QDbCalculatedKeyfigure
     ''' <summary>
     ''' Is a calculated key figure call late?
     ''' </summary>
-    Private Function CallLateAllowed(ByVal iAggregation As QDeAggregationType) As Boolean Implements IQDCallLate.CallLateAllowed
+    Private Overloads Function CallLateAllowed(ByVal iAggregation As QDeAggregationType) As Boolean Implements IQDCallLate.CallLateAllowed
         Dim lOK As Boolean = False
 
         'The aggregation "Only Summation" (Condition: Type of values = Currency) we do NOT 

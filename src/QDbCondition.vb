@@ -223,7 +223,7 @@ Friend Class QDbCondition
 
     End Function
 
-    Private Function ToTable(ByVal isSelect As com.sap.bi.et.Communication.RZX0.RSZ_X_SELECT, ByVal iToTableInfo As QueryDesigner.QDbCopyInfo, ByVal iSort As Integer, ByVal iCONIOBJNM As String) As Boolean
+    Private Overloads Function ToTable(ByVal isSelect As com.sap.bi.et.Communication.RZX0.RSZ_X_SELECT, ByVal iToTableInfo As QueryDesigner.QDbCopyInfo, ByVal iSort As Integer, ByVal iCONIOBJNM As String) As Boolean
 
         isSelect.ELTUID = UidGet(iToTableInfo)
         isSelect.IOBJNM = "1CONDITION"

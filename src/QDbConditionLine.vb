@@ -4,6 +4,12 @@ Partial Friend Class QDbConditionLine
     Inherits QDbModelBase
     Implements IQDNamedObject
 
+    Friend Enum RangeLineType As Integer
+        Struct1 = 1
+        Struct2 = 2
+        Value = 3
+    End Enum
+
 #Region " Members"
     ''' <summary>
     ''' A condition line compares structure member 1 with structure member 2 or with a Low/High
@@ -262,7 +268,7 @@ Partial Friend Class QDbConditionLine
     ''' Writes a 1STRUC row: LOW holds the member Uid with the UID flag and Equal, and ATTRINM holds
     ''' the parent structure Uid. ParentStructure must not be Nothing.
     ''' </summary>
-    Private Function ToTable(ByVal isRange As Communication.RZX0.RSZ_X_RANGE, _
+    Private Overloads Function ToTable(ByVal isRange As Communication.RZX0.RSZ_X_RANGE, _
                                            ByVal iToTableInfo As QDbCopyInfo, _
                                            ByVal iStructureMember As IQDStructureMember) As Boolean
         Dim lResult As Boolean = True

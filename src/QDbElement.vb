@@ -11,6 +11,9 @@ Partial Friend MustInherit Class QDbElement
   Inherits QDbModelBase
   Implements IQDNamedObject, IQDModel, IQDOwner, System.ComponentModel.ISupportInitialize
 
+  ''' <summary>The shared empty instance of the element's own type.</summary>
+  Public MustOverride Function EmptyInstance() As QDbElement
+
 #Region "Initialization and Events"
 
   ''' <summary>

@@ -281,6 +281,13 @@ Partial Friend MustInherit Class QDbModelBase
 
     Private ReadOnly Property Text() As String Implements IQDDisplayable.Text
         Get
+            Return _Text
+        End Get
+    End Property
+
+    ''' <summary>The displayed text; the key unless a subclass has a text of its own.</summary>
+    Protected Overridable ReadOnly Property _Text() As String
+        Get
             Return Key
         End Get
     End Property

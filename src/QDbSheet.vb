@@ -914,7 +914,7 @@ Friend Class QDbSheet
         AddStructureMembers()
     End Sub
 
-    Public Sub FromTable(ByVal iElement As QDbElement, _
+    Public Overloads Sub FromTable(ByVal iElement As QDbElement, _
                         ByVal iElements As QDcElement)
         Dim lCell As IQDCell
         ' Callers must pass an IQDCell; any other element makes CType throw

@@ -230,7 +230,7 @@ Friend Class QDbStructure
         End If
     End Function
 
-    Public Shared Function Load(ByVal iInfoProvider As QDbInfoProvider) As QDcElement
+    Public Shared Shadows Function Load(ByVal iInfoProvider As QDbInfoProvider) As QDcElement
         Load = Load(iInfoProvider, QDeInfoObjectType.Nil)
     End Function
 
@@ -672,7 +672,7 @@ Friend Class QDbStructure
         Return Paste(0, iPasteInfo, iRelativePosition, eUndoBuffer)
     End Function
 
-    Public Function Paste(ByVal iPosition As Integer, _
+    Public Overloads Function Paste(ByVal iPosition As Integer, _
                           ByVal iPasteInfo As QDbPasteInfo, _
                           ByVal iRelativePosition As QDeRelativePositions, _
                           ByRef eUndoBuffer As QDbUndoRedoBuffer) As Boolean
