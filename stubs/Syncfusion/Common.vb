@@ -226,9 +226,7 @@ Namespace Syncfusion.Windows.Forms
     End Enum
 
     Public Enum PopupCloseType
-        Done = 0
-        Canceled = 1
-        Deactivated = 2
+        Deactivated = 0
     End Enum
 
     ''' <summary>A button with a flat or raised look.</summary>

@@ -43,7 +43,6 @@ Namespace Syncfusion.Windows.Forms.Grid
 
     Public Enum GridCellAppearance
         Flat = 0
-        Raised = 1
     End Enum
 
     Public Enum GridSelectionReason

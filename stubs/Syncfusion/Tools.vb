@@ -8,8 +8,7 @@ Namespace Syncfusion.Windows.Forms.Tools
 
     Public Enum HorzFlowAlign
         Left = 0
-        Center = 1
-        Right = 2
+        Right = 1
     End Enum
 
     ''' <summary>A panel with a background brush and a border.</summary>

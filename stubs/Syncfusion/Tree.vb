@@ -19,8 +19,7 @@ Namespace Syncfusion.Windows.Forms.Tools
 
     Public Enum TreeViewAdvAction
         None = 0
-        Keyboard = 1
-        Mouse = 2
+        Mouse = 1
     End Enum
 
     <Flags()> Public Enum TreeViewDropPositions
