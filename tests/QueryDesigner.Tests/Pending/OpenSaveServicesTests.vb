@@ -36,11 +36,16 @@ Public Class OpenSaveServicesTests
     End Try
   End Sub
 
+  Private Shared msApplicationData As QDbApplicationData
+
+  ''' <summary>One designer for the class: each QDbApplicationData registers its commands in a shared list.</summary>
   Private Shared Function StartDesigner() As QDbApplicationData
     CommunicationFactory.Logon(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"))
-    Dim lApplicationData As New QDbApplicationData()
-    lApplicationData.Init()
-    Return lApplicationData
+    If msApplicationData Is Nothing Then
+      msApplicationData = New QDbApplicationData()
+      msApplicationData.Init()
+    End If
+    Return msApplicationData
   End Function
 
   <Fact>
