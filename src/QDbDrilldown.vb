@@ -15,7 +15,7 @@ Friend Class QDbDrilldown
     ''' </summary>
     Shared Sub New()
         Empty = New QDbDrilldown
-        Empty.Text.Value = TextPool("ZZW", "<New drilldown characteristic>")
+        Empty.Text.Value = QDgGlobal.TextPool("ZZW", "<New drilldown characteristic>")
     End Sub
 
     ''' <summary>
@@ -56,7 +56,7 @@ Friend Class QDbDrilldown
     ''' and a uid held by another element type throws with its Uid set.
     ''' </summary>
     Friend Shared Function Create(ByVal iUid As String) As QDbDrilldown
-        Dim lElement As QDbElement = Elements.Item(iUid)
+        Dim lElement As QDbElement = QDgGlobal.Elements.Item(iUid)
         Select Case True
             Case lElement Is Nothing
                 lElement = New QDbDrilldown(iUid)
@@ -431,7 +431,7 @@ Friend Class QDbDrilldown
             lSheetText = isEltProp.HIETXTLG.Trim()
         End If
         mPresentationHierarchy.Name = _
-                        CreateValue(isEltProp.HIENMFLAG, _
+                        QDgGlobal.CreateValue(isEltProp.HIENMFLAG, _
                                     isEltProp.HIENM, _
                                     lSheetText, _
                                     iElements)
@@ -440,14 +440,14 @@ Friend Class QDbDrilldown
         If isEltProp.HIENM <> "" AndAlso mPresentationHierarchy.Name Is Nothing Then
             If isEltProp.HIENM.Length = 25 Then
                 mPresentationHierarchy.Name = _
-                    CreateValue(ToAbap(QDeLowHighFlag.Variable), _
+                    QDgGlobal.CreateValue(ToAbap(QDeLowHighFlag.Variable), _
                                 isEltProp.HIENM, _
                                 isEltProp.HIETXTLG, _
                                 iElements)
             End If
             If mPresentationHierarchy.Name Is Nothing Then
                 mPresentationHierarchy.Name = _
-                    CreateValue(ToAbap(QDeLowHighFlag.Value), _
+                    QDgGlobal.CreateValue(ToAbap(QDeLowHighFlag.Value), _
                                 isEltProp.HIENM, _
                                 isEltProp.HIETXTLG, _
                                 iElements)
@@ -458,12 +458,12 @@ Friend Class QDbDrilldown
         ' otherwise they keep their previous values.
         If mPresentationHierarchy.Name IsNot Nothing Then
             mPresentationHierarchy.Version = _
-                                        CreateValue(isEltProp.VERSIONFLAG, _
+                                        QDgGlobal.CreateValue(isEltProp.VERSIONFLAG, _
                                                     isEltProp.VERSION, _
                                                     QDmMetaBase.MetaHierarchyVersion)
 
             mPresentationHierarchy.DateTo = _
-                                CreateValue(isEltProp.DATETOFLAG, _
+                                QDgGlobal.CreateValue(isEltProp.DATETOFLAG, _
                                             isEltProp.DATETO, _
                                             QDmMetaBase.MetaDate)
 
@@ -474,7 +474,7 @@ Friend Class QDbDrilldown
             lSheetText = mPresentationHierarchy.GetHierachyMeta(Characteristic, True).Text
             If lSheetText <> "" Then
                 mPresentationHierarchy.Name = _
-                        CreateValue(isEltProp.HIENMFLAG, _
+                        QDgGlobal.CreateValue(isEltProp.HIENMFLAG, _
                                     isEltProp.HIENM, _
                                     lSheetText, _
                                     iElements)
@@ -638,22 +638,22 @@ Friend Class QDbDrilldown
         ' both from it.
         isEltProp.IOBJPRSNT = mValuePresentation.ToAbap(mValuePresentationText)
 
-        isEltProp.HIENM = GetValue(mPresentationHierarchy.Name, iToTableInfo)
+        isEltProp.HIENM = QDgGlobal.GetValue(mPresentationHierarchy.Name, iToTableInfo)
         ' Hierarchy fields are written only when a hierarchy name is saved; without one,
         ' HRY_ACTIVE is blank and version and date are left as the base set them.
         If isEltProp.HIENM <> "" Then
             isEltProp.HRY_ACTIVE = mHierarchyActive.AbapValue
-            isEltProp.HIENMFLAG = ToAbap(GetValueFlag(mPresentationHierarchy.Name))
-            isEltProp.VERSION = GetValue(mPresentationHierarchy.Version, iToTableInfo)
-            isEltProp.VERSIONFLAG = ToAbap(GetValueFlag(mPresentationHierarchy.Version))
+            isEltProp.HIENMFLAG = ToAbap(QDgGlobal.GetValueFlag(mPresentationHierarchy.Name))
+            isEltProp.VERSION = QDgGlobal.GetValue(mPresentationHierarchy.Version, iToTableInfo)
+            isEltProp.VERSIONFLAG = ToAbap(QDgGlobal.GetValueFlag(mPresentationHierarchy.Version))
             ' Only a variable date is written through the copy info; a fixed date is written
             ' as it stands.
             If mPresentationHierarchy.DateToIsVariable Then
-                isEltProp.DATETO = GetValue(mPresentationHierarchy.DateTo, iToTableInfo)
+                isEltProp.DATETO = QDgGlobal.GetValue(mPresentationHierarchy.DateTo, iToTableInfo)
             Else
-                isEltProp.DATETO = GetValue(mPresentationHierarchy.DateTo)
+                isEltProp.DATETO = QDgGlobal.GetValue(mPresentationHierarchy.DateTo)
             End If
-            isEltProp.DATETOFLAG = ToAbap(GetValueFlag(mPresentationHierarchy.DateTo))
+            isEltProp.DATETOFLAG = ToAbap(QDgGlobal.GetValueFlag(mPresentationHierarchy.DateTo))
             isEltProp.THJT = mPresentationHierarchy.TempHierJoinType
         Else
             isEltProp.HRY_ACTIVE = ""
@@ -746,7 +746,7 @@ Friend Class QDbDrilldown
         Get
             Select Case iDescriptionType
                 Case QDeDescriptionType.ObjectName
-                    Return TextPool("170", "Drilldown")
+                    Return QDgGlobal.TextPool("170", "Drilldown")
             End Select
             Return MyBase.Description(iDescriptionType)
         End Get
@@ -1335,7 +1335,7 @@ Friend Class QDbDrilldown
 
 
         Log.Debug.Assert(lFilter IsNot Nothing OrElse TypeOf Me Is QDbVariable, _
-                     DisplayClassAndMethod() & "- No filter area found", "")
+                     QDgGlobal.DisplayClassAndMethod() & "- No filter area found", "")
         Return lFilter
 
     End Function
@@ -1590,7 +1590,7 @@ Friend Class QDbDrilldown
         Dim lResult As Boolean = False
         Dim lFilterSpace As QDbAreaFilterSpace = Nothing
         Dim lRemoveList As QDcElement = _
-            New QDcElement(DisplayClassAndMethod() & "- RemoveList")
+            New QDcElement(QDgGlobal.DisplayClassAndMethod() & "- RemoveList")
 
 
         ' Removing from the filter space with a resolved sorted display removes the drilldown

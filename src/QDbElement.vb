@@ -28,6 +28,10 @@ Partial Friend MustInherit Class QDbElement
     ElementChangedEvent = Nothing
   End Sub
 
+  Private mElementAddDefered As Boolean
+  Private mElementRemoveDeferred As Boolean
+  Private mElementChangedDeferred As Boolean
+
   Protected Overridable Sub BeforeInitializePrepareEvents()
     mElementAddDefered = False
     mElementRemoveDeferred = False
@@ -95,6 +99,8 @@ Partial Friend MustInherit Class QDbElement
 
 #Region "ElementNumber properties"
 
+  Private Shared sElementNumber As Integer
+
   Protected Overridable Property psElementNumber() As Integer
     Get
       Return sElementNumber
@@ -112,7 +118,7 @@ Partial Friend MustInherit Class QDbElement
     sElementNumber = 0
   End Sub
 
-  Dim mElementNumber As Integer
+  Protected mElementNumber As Integer
 
   ''' <summary>
   ''' A number is drawn from the shared counter on the first call, or when iForceNew is set, and
@@ -204,6 +210,8 @@ Partial Friend MustInherit Class QDbElement
   Private mInfoProviderFolder As String
 
   Protected pParseTextForVariables As Boolean = False
+
+  Protected pIsExtended As Boolean
 
 #End Region
 
@@ -597,6 +605,9 @@ Partial Friend MustInherit Class QDbElement
 
 #Region "Property IsInconsistent"
 
+  Protected pLoadedTables As QueryTableName
+  Protected pRequiredTables As QueryTableName
+
   ''' <summary>
   ''' True while any required table has not been loaded for this element.
   ''' </summary>
@@ -855,6 +866,8 @@ Partial Friend MustInherit Class QDbElement
 
 #Region "Property ElementType"
 
+  Protected pElementType As QDeElementType
+
   Public Overridable ReadOnly Property ElementType() As QDeElementType
     Get
       Return pElementType
@@ -864,6 +877,8 @@ Partial Friend MustInherit Class QDbElement
 #End Region
 
 #Region "Property ElementSubType"
+
+  Protected pElementSubType As QDeElementType
 
   Public Overridable ReadOnly Property ElementSubType() As QDeElementType
     Get
@@ -941,6 +956,8 @@ Partial Friend MustInherit Class QDbElement
     End Get
   End Property
 
+  Private mMapName As QDpName
+
   ''' <summary>
   ''' Reusable elements use their technical name; other elements keep a separate map name.
   ''' </summary>
@@ -969,6 +986,9 @@ Partial Friend MustInherit Class QDbElement
   End Property
 
 #End Region
+
+  Private mVersion As Integer
+  Private mTimeStamp As String
 
   Public Overridable ReadOnly Property VersionLoaded() As Integer
     Get
@@ -1070,6 +1090,7 @@ Partial Friend MustInherit Class QDbElement
 
 #Region "Parent InfoProvider"
 
+  Private mInfoProvider As QDbInfoProvider
 
   Private Function ParentInfoProvider() As QDbInfoProvider
 
@@ -1131,7 +1152,7 @@ Partial Friend MustInherit Class QDbElement
     lUid = iUid
 
     If lUid = "" Then
-      lUid = NewVirtualUid()
+      lUid = QDgGlobal.NewVirtualUid()
     End If
 
     pKey = lUid
@@ -1141,7 +1162,7 @@ Partial Friend MustInherit Class QDbElement
 
     Name.Value = ""
 
-    Elements.Add(Me, False)
+    QDgGlobal.Elements.Add(Me, False)
   End Sub
 
 #End Region
@@ -1488,7 +1509,7 @@ Partial Friend MustInherit Class QDbElement
       ' An attribute row without ATTRUID gets a virtual uid written back into the row, so the
       ' later EltAttr pass finds the same element by it.
       If lEltAttrLine.ATTRUID = String.Empty Then
-        lEltAttrLine.ATTRUID = NewVirtualUid()
+        lEltAttrLine.ATTRUID = QDgGlobal.NewVirtualUid()
       End If
 
       lElement = QDbAttribute.Create(lEltAttrLine.ATTRUID, True)
@@ -2291,17 +2312,17 @@ Partial Friend MustInherit Class QDbElement
     mHidden.AbapValue = isEltProp.HIDDEN
     mSignInversion.AbapValue = isEltProp.SIGNINV
 
-    mConversionTypeCurrency.Value = CreateValue(QDeLowHighFlag.Value,
+    mConversionTypeCurrency.Value = QDgGlobal.CreateValue(QDeLowHighFlag.Value,
                                                 isEltProp.CTTNM,
                                                 QDmMetaBase.MetaTranslationTypeCurrency)
-    mTargetCurrency.Value = CreateValue(isEltProp.TCURFLAG,
+    mTargetCurrency.Value = QDgGlobal.CreateValue(isEltProp.TCURFLAG,
                                         isEltProp.TCUR,
                                         QDmMetaBase.MetaCurrency)
 
-    mConversionTypeUnit.Value = CreateValue(QDeLowHighFlag.Value,
+    mConversionTypeUnit.Value = QDgGlobal.CreateValue(QDeLowHighFlag.Value,
                                             isEltProp.UOMNM,
                                             QDmMetaBase.MetaTranslationTypeUnit)
-    mTargetUnit.Value = CreateValue(isEltProp.TUOMFLAG,
+    mTargetUnit.Value = QDgGlobal.CreateValue(isEltProp.TUOMFLAG,
                                     isEltProp.TUOM,
                                     QDmMetaBase.MetaUnit)
 
@@ -2356,7 +2377,7 @@ Partial Friend MustInherit Class QDbElement
 
     ' SWITCHID is taken only when set, so an empty value keeps the current switch.
     If isEltProp.SWITCHID <> Nothing Then
-      lSwitch = Normalize(isEltProp.SWITCHID)
+      lSwitch = QDgGlobal.Normalize(isEltProp.SWITCHID)
       mSwitch.Value = lSwitch
     End If
 
@@ -2684,8 +2705,8 @@ Partial Friend MustInherit Class QDbElement
     For Each lUidServer In itUidServer
       lUid = lUidServer.VIRTUAL
 
-      If IsVirtualUid(lUid) Then
-        lElement = Elements(lUid)
+      If QDgGlobal.IsVirtualUid(lUid) Then
+        lElement = QDgGlobal.Elements(lUid)
         lElement.Uid = lUidServer.ACTUAL
 
         For Each lUsing In lElement.WhereUsed
@@ -2960,7 +2981,7 @@ Partial Friend MustInherit Class QDbElement
 
       isCompDir.TIMESTMP = ""
 
-      isCompDir.TSTPNM = UserName.ToUpper
+      isCompDir.TSTPNM = QDgGlobal.UserName.ToUpper
       isCompDir.TSTPDAT = ToAbap(Now.Date)
       isCompDir.TSTPTIM = ToAbap(Now.TimeOfDay)
       isCompDir.ACCESS = ToAbap(AccessAllowed())
@@ -3837,7 +3858,7 @@ Partial Friend MustInherit Class QDbElement
     lCopiedUid = CStr(lTables.Item(Me))
 
     lCopiedElement = FromTables(lCopied, lCopiedUid,
-                                Elements)
+                                QDgGlobal.Elements)
 
     Return lCopiedElement
 
@@ -3926,7 +3947,7 @@ Partial Friend MustInherit Class QDbElement
       lKeyValuePair = CType(lEnumerator.Current, DictionaryEntry)
 
       lSource = CType(lKeyValuePair.Key, QDbElement)
-      lTarget = Elements(lKeyValuePair.Value.ToString)
+      lTarget = QDgGlobal.Elements(lKeyValuePair.Value.ToString)
 
       If lSource.GetType Is Me.GetType Then
         lSource.ExchangeElement(lTarget, iCopyInfo)
@@ -3941,7 +3962,7 @@ Partial Friend MustInherit Class QDbElement
 
       lSource = CType(lKeyValuePair.Key, QDbElement)
 
-      lTarget = Elements(lKeyValuePair.Value.ToString)
+      lTarget = QDgGlobal.Elements(lKeyValuePair.Value.ToString)
 
       'avoid corrupting inverse Formulas
       If lTarget Is Nothing AndAlso TypeOf lSource Is IQDFormulaInverse AndAlso CType(lSource, IQDFormulaInverse).IsInverse Then
@@ -4631,13 +4652,13 @@ Partial Friend MustInherit Class QDbElement
           Return Text.ValueResolvedPlain
 
         Case QDeDescriptionType.TaskBarDetails
-          Return DetailsEntry("130", "Selected", Me.Description(QDeDescriptionType.ObjectName)) &
+          Return QDgGlobal.DetailsEntry("130", "Selected", Me.Description(QDeDescriptionType.ObjectName)) &
                      Me.Description(QDeDescriptionType.TaskBarNameAndText) &
-                     DetailsEntry("133", "Reusable", Me.Reusable)
+                     QDgGlobal.DetailsEntry("133", "Reusable", Me.Reusable)
 
         Case QDeDescriptionType.TaskBarNameAndText
-          Return DetailsEntry("131", "Name", Name.Value) &
-                  DetailsEntry("132", "Text", Text.ValueResolved)
+          Return QDgGlobal.DetailsEntry("131", "Name", Name.Value) &
+                  QDgGlobal.DetailsEntry("132", "Text", Text.ValueResolved)
 
         Case QDeDescriptionType.PropertySelector
           Return Text.ValueResolved & " (" & Me.Description(QDeDescriptionType.ObjectName) & ")"
@@ -4877,7 +4898,7 @@ Partial Friend MustInherit Class QDbElement
       lElement = Create(lEltDirLine, lSerializedContent, False)
     Next
 
-    QDbElement.FromTables(cUndoBuffer.SerializedContent, Elements)
+    QDbElement.FromTables(cUndoBuffer.SerializedContent, QDgGlobal.Elements)
 
     OnElementChanged(QDaChangeDetailEventArgs.TextAndUsing)
 
@@ -5357,7 +5378,7 @@ Partial Friend MustInherit Class QDbElement
           lTask = lEltTaskLine.TASK
 
           If lTask <> String.Empty Then
-            ElementLookup(lEltTaskLine.ELTUID, lElement, Elements)
+            ElementLookup(lEltTaskLine.ELTUID, lElement, QDgGlobal.Elements)
 
             lElement.CorrectionRequest = lTask
           End If

@@ -140,8 +140,8 @@ Partial Friend MustInherit Class QDbModelBase
         ViewsGetEvent = Nothing
     End Sub
 
-    Private pIsDisposing As Boolean = False
-    Private pIsDisposed As Boolean = False
+    Protected pIsDisposing As Boolean = False
+    Protected pIsDisposed As Boolean = False
 #End Region
 
 #Region "Disposing"
@@ -192,7 +192,7 @@ Partial Friend MustInherit Class QDbModelBase
         RaiseEvent KeyChanged(Me, iEventArgs)
     End Sub
 
-    Private pKey As String = QDgGlobal.NewVirtualKey
+    Protected pKey As String = QDgGlobal.NewVirtualKey
     ''' <summary>
     ''' The key must be unique within one collection.
     ''' </summary>
@@ -529,7 +529,7 @@ Partial Friend MustInherit Class QDbModelBase
 
 #Region "Operations (Undo, Redo, Cut, Copy, Paste)"
 
-    Private pUndoExpanded As Boolean
+    Protected pUndoExpanded As Boolean
     Public Overridable Sub PrepareUndo(ByVal iView As IQDView) Implements IQDChangeable.PrepareUndo
         pUndoExpanded = iView.Expanded
     End Sub

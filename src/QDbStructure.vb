@@ -20,7 +20,7 @@ Friend Class QDbStructure
         ' "New structure" text.
         Empty = New QDbStructure
         Empty.Name.Value = ""
-        Empty.Text.Value = TextPool("076", "New structure")
+        Empty.Text.Value = QDgGlobal.TextPool("076", "New structure")
     End Sub
 
     Public Overrides Function EmptyInstance() As QDbElement
@@ -145,9 +145,9 @@ Friend Class QDbStructure
     Private ReadOnly Property TextDefault() As String
         Get
             If Me.IsKeyfigure Then
-                Return TextPool("236", "Keyfigures")
+                Return QDgGlobal.TextPool("236", "Keyfigures")
             Else
-                Return TextPool("157", "Structure")
+                Return QDgGlobal.TextPool("157", "Structure")
             End If
         End Get
     End Property
@@ -164,7 +164,7 @@ Friend Class QDbStructure
         ' An existing element with this Uid is reused if it is a structure. Any other element
         ' type with the same Uid raises an exception. A new structure is only built for an
         ' unknown Uid.
-        lElement = Elements.item(iUid)
+        lElement = QDgGlobal.Elements.item(iUid)
         If lElement Is Nothing Then
             Create = New QDbStructure(iUid)
         Else
@@ -199,7 +199,7 @@ Friend Class QDbStructure
             Case Else
                 lSel = ""
         End Select
-        QDgDebug.WriteTime(DisplayClassAndMethod() & "- FunctionModule ComponentGet")
+        QDgDebug.WriteTime(QDgGlobal.DisplayClassAndMethod() & "- FunctionModule ComponentGet")
 
         Dim ApplicationException As com.sap.bi.et.Communication.BExRfcException = Nothing
         ' A server exception is caught and handed to GetServerError together with the row
@@ -469,11 +469,11 @@ Friend Class QDbStructure
         Get
             Select Case iDescriptionType
                 Case QDeDescriptionType.ObjectName
-                    Return TextPool("157", "Structure")
+                    Return QDgGlobal.TextPool("157", "Structure")
                 Case QDeDescriptionType.SaveCommandText
-                    Return TextPool("119", "Save structure")
+                    Return QDgGlobal.TextPool("119", "Save structure")
                 Case QDeDescriptionType.SaveAsCommandText
-                    Return TextPool("116", "Save structure as...")
+                    Return QDgGlobal.TextPool("116", "Save structure as...")
                 Case Else
                     Return MyBase.Description(iDescriptionType)
             End Select
@@ -691,7 +691,7 @@ Friend Class QDbStructure
             If TypeOf lModelObject Is QDbElement Then
                 lStructureMember = CType(lModelObject, QDbElement)
             End If
-            Assert(Not lModelObject Is Nothing, DisplayClassAndMethod() & "- Missing ModelObject!", "")
+            Assert(Not lModelObject Is Nothing, QDgGlobal.DisplayClassAndMethod() & "- Missing ModelObject!", "")
             Select Case iPasteInfo.SourceAreaType
                 Case QDeAreaType.InfoProvider
                     If TypeOf lModelObject Is IQDValueType Then
@@ -743,7 +743,7 @@ Friend Class QDbStructure
     Public Sub UpdateUsingOrder()
         Dim lElement As QDbElement = Nothing
         Dim lStructureMember As IQDStructureMember = Nothing
-        Dim lSortedUsing As QDcElement = New QDcElement(DisplayClassAndMethod())
+        Dim lSortedUsing As QDcElement = New QDcElement(QDgGlobal.DisplayClassAndMethod())
 
         ' generates sorted using list sequence for root members 
         For Each lElement In [Using]
