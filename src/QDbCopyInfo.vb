@@ -9,6 +9,7 @@ Partial Friend Class QDbCopyInfo
     ''' </summary>
     Public CopyHash As Hashtable
     Public IsToUndo As Boolean
+    Public Query As QDbQuery
     Public CopyWithCells As Boolean = True
     Public CopyWithAttributes As Boolean = True
 
@@ -26,7 +27,7 @@ Partial Friend Class QDbCopyInfo
         End Get
     End Property
 
-    Public ReadOnly Property IsCopying(ByVal iElement As QDbElement) As Boolean
+    Default Public ReadOnly Property Item(ByVal iElement As QDbElement) As Boolean
         Get
             Return Not (CopyHash Is Nothing) AndAlso CopyHash.Contains(iElement)
         End Get

@@ -10,6 +10,7 @@ Partial Friend Class QDbDisplayContext
   Private gSkipNodeOnly As QDcElement
   Private gSkipWithChildren As QDcElement
 
+  Private mColumnStructure As QDbStructure
   Private mParentCharacteristic As QDbCharacteristic
   Private mRedisplayDetails As QDaChangeDetailEventArgs
   Private mViewKeyExtension As String

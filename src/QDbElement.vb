@@ -4110,7 +4110,7 @@ Partial Friend MustInherit Class QDbElement
     Log.Trace.Assert(iDeleteInfo.DeleteType = QDeMode.FlatWithRoot,
                            QDgGlobal.DisplayClassAndMethod() & "- DELETE mode " & iDeleteInfo.DeleteType.ToString & " not supported yet")
 
-    iDeleteInfo.IsDelete() = True
+    iDeleteInfo.IsDelete = True
 
     lStatus = DeletePrepare(iDeleteInfo, lDeleteList, eWhereUsed)
 
@@ -4136,10 +4136,10 @@ Partial Friend MustInherit Class QDbElement
 
     lIgnoreList = New QDcElement(QDgGlobal.DisplayClassAndMethod() & "- IgnoreList")
 
-    If iDeleteInfo.AreaType() <> 0 Then
+    If iDeleteInfo.AreaType <> 0 Then
       Dim lParentarea As QDbArea
 
-      lParentarea = ParentArea(iDeleteInfo.AreaType())
+      lParentarea = ParentArea(iDeleteInfo.AreaType)
       If lParentarea IsNot Nothing Then
         lIgnoreList.Add(lParentarea)
       End If
@@ -4182,7 +4182,7 @@ Partial Friend MustInherit Class QDbElement
     Log.Debug.Assert(cIgnoreList IsNot Nothing,
                QDgGlobal.DisplayClassAndMethod() & "- cIgnoreList can't be nothing")
 
-    If iDeleteInfo.AreaType() <> QDeAreaType.InfoProvider Then
+    If iDeleteInfo.AreaType <> QDeAreaType.InfoProvider Then
       For Each lWhereUsed In WhereUsed()
         If TypeOf lWhereUsed Is QDbArea Then
           cIgnoreList.Add(lWhereUsed, True)
@@ -4196,7 +4196,7 @@ Partial Friend MustInherit Class QDbElement
       Next
     End If
 
-    If iDeleteInfo.AreaType() = QDeAreaType.Report AndAlso
+    If iDeleteInfo.AreaType = QDeAreaType.Report AndAlso
                                 Not iDeleteInfo.IsDelete Then
       For Each lWhereUsed In WhereUsed()
         If lWhereUsed IsNot Nothing Then
@@ -5755,7 +5755,7 @@ Partial Friend MustInherit Class QDbElement
 
             CType(lWhereUsed, QDbFormula).CreateInverseFormula()
           Else
-            CType(lWhereUsed, QDbFormula).RemoveEmptyInverseFormula()
+            CType(lWhereUsed, QDbFormula).RemoveEmptyInverseFormula(False)
           End If
         End If
       Next
