@@ -9,6 +9,8 @@ Friend Class QDbDrilldown
 
 #Region "Constructors"
 
+    Private Shared Empty As QDbDrilldown
+
     ''' <summary>
     ''' One shared placeholder serves as Empty; EmptyInstance returns it, so every caller gets
     ''' the same instance.
@@ -46,7 +48,7 @@ Friend Class QDbDrilldown
     Public Sub New(ByVal iCharacteristic As QDbCharacteristic, ByVal iType As QDeAreaType)
         MyBase.New()
         Init()
-        Dim lSelectionLines As QDcSelectionLine = Me(ToType(iType))
+        Dim lSelectionLines As QDcSelectionLine = SelectionLines(ToType(iType))
         Dim lInt As New QDbSelectionLine(lSelectionLines, iCharacteristic)
         lSelectionLines.Add(lInt)
     End Sub
@@ -109,6 +111,9 @@ Friend Class QDbDrilldown
         New QDpIniViewPrio(Me)
     Private mVisualizationLevel As New QDpVisualizationLevel(Me)
     Private mCumulated As New QDpCumulated(Me)
+    Private mPresentationHierarchy As QDsHierarchy
+    Private mPropertyProvider As QDbDrilldown
+    Private mDirectDrop As Boolean
 
     Public ReadOnly Overrides Property Name As QDpName
         Get
@@ -138,7 +143,7 @@ Friend Class QDbDrilldown
         Get
             ' HierarchyText is rebuilt from the presentation hierarchy on every read, so a
             ' value written into it is overwritten on the next read.
-            mHierarchyText.Value = mPresentationHierarchy(True)
+            mHierarchyText.Value = mPresentationHierarchy.Text(True)
             Return mHierarchyText
         End Get
     End Property
