@@ -4,6 +4,7 @@
 Friend Class QDaPrioChangedEventArgs
     Inherits QDaEventArgs
 
+    Public Element As QDbElement
     Public PrioProperty As QDePrioProperties
 
     Public Sub New(ByVal iElement As QDbElement, ByVal iPrioProperty As QDePrioProperties)
@@ -41,6 +42,8 @@ End Class
 
 Friend Class QDaMessageChangedEventArgs
     Inherits QDaEventArgs
+
+    Public Message As QDbMessage
 
 #Region "Constructors"
     Public Sub New(ByVal iMessage As QDbMessage)
@@ -394,6 +397,8 @@ End Class
 
 Friend Class QDaElementEventArgs
     Inherits QDaEventArgs
+
+    Public Element As QDbElement
 
     Public Sub New(ByVal iElement As QDbElement)
         MyBase.New()

@@ -19,6 +19,8 @@ Imports System.Windows.Forms
 Friend Class QDbArea
     Inherits QDbGroup
 
+    Private Shared Empty As QDbArea
+
     Shared Sub New()
         ' This is one shared placeholder; EmptyInstance hands every caller this same object.
         Empty = New QDbArea

@@ -8,6 +8,8 @@ Friend Class QDbFilter
 
 #Region " Constructors "
 
+	Private Shared Empty As QDbFilter
+
 	Shared Sub New()
 
 		' Empty is built with the parameterless constructor, so Init does not run. It has no

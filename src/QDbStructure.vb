@@ -15,6 +15,8 @@ Friend Class QDbStructure
     Inherits QDbGroup
     Implements IQDPropertyProvider
 
+    Private Shared Empty As QDbStructure
+
     Shared Sub New()
         ' This is the shared template returned by EmptyInstance. It has an empty name and the
         ' "New structure" text.
