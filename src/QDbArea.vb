@@ -649,14 +649,14 @@ Friend Class QDbArea
 
                             'Clone lDrilldown to paste in area
                             Dim lSelectionLine As QDcSelectionLine = Nothing
-                            lSelectionLine = lOldDrilldown(lType)
+                            lSelectionLine = lOldDrilldown.SelectionLines(lType)
                             If lSelectionLine IsNot Nothing AndAlso lSelectionLine.Count > 0 Then
 
                                 ' Only the first selection line of the old drilldown is
                                 ' copied. Ranges whose Key already exists in the target line
                                 ' are skipped, and each copied range is a Clone, so the two
                                 ' drilldowns do not hold the same range object.
-                                lRanges = lOldDrilldown(lType)(0).Ranges
+                                lRanges = lOldDrilldown.SelectionLines(lType)(0).Ranges
                                 lNewRanges = lNewDrilldown.CreateSelectionLine(lSelection, lNewDrilldown.Characteristic).Ranges
                                 For Each lRange In lRanges
                                     If Not CType(lNewRanges, QDcCollectionBase).Contains(lRange.Key) Then
@@ -759,6 +759,8 @@ End Class
 '''</remarks>
 Friend Class QDbAreaAggregated
     Inherits QDbArea
+
+    Private mParentSheet As QDbSheet
 
 #Region "Construction / Initialisation"
 

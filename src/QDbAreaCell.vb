@@ -9,6 +9,8 @@ Imports QDcFieldContainer = com.sap.bi.et.Communication.RZX0
 Friend MustInherit Class QDbAreaCell
 	Inherits QDbArea
 
+	Protected pParentSheet As QDbSheet
+
 	Private Sub Init(ByVal iParentSheet As QDbSheet)
 		' Initialization is bracketed by BeginInit and EndInit.
 		BeginInit()

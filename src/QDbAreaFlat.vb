@@ -7,6 +7,8 @@ Imports com.sap.bi.et.common.appl
 Friend Class QDbAreaFlat
     Inherits QDbArea
 
+    Private mParentSheet As QDbSheet
+
     ''' ****************************************************************************************************
     ''' Private Method Init
     ''' ****************************************************************************************************

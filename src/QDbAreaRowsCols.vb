@@ -8,6 +8,7 @@ Friend Class QDbAreaRowsCols
     Inherits QDbArea
 
 #Region " Members"
+    Private mParentSheet As QDbSheet
     Private mDisplayAsHierarchy As New QDpBoolean(Me, "DisplayAsHierarchy")
     ''' <summary>
     ''' Field initializers run in declaration order, so mDisplayAsHierarchy must stay declared above

@@ -12,6 +12,8 @@ Friend Class QDbAttribute
     Private WithEvents mAttributeMeta As QDbAttributeMeta
     Private mValuePresentation As QDpValuePresentation
     Private mValuePresentationText As QDpValuePresentationText
+    Private mDisplayCharacteristic As QDbCharacteristic
+    Private Shadows mHidden As QDeHidden
     '
     Friend Shared Empty As New QDbAttribute()
     '

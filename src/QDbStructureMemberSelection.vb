@@ -56,6 +56,8 @@ Friend Class QDbStructureMemberSelection
 
 #Region "Element Number"
 
+	Private Shared sElementNumber As Integer
+
 	Public Shared Shadows Sub ResetElementNumber()
 		sElementNumber = 0
 	End Sub

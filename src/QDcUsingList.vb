@@ -15,6 +15,8 @@ Partial Friend Class QDcUsingList
 	''' </summary>
 	Private mIsWhereUsed As Boolean
 
+	Private mIsReadOnly As Boolean
+
 	''' <summary>Creates a new (internal) UsingList collection.</summary>
 	''' <param name="iParentElement">Element as parent for <paramref name="iIsWhereUsed"/> is used.</param>
 	''' <param name="iIsWhereUsed">True, if collection contains WhereUsed list of element,
