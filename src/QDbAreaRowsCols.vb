@@ -281,7 +281,7 @@ Friend Class QDbAreaRowsCols
     ''' <remarks>
     ''' documented in QDbApplicationData.(RepairStart,InfoProviderLoadFinish,RepairFinish
     ''' </remarks>
-    Friend Sub FromTable(ByVal isEltProp As Communication.RZX0.RSZ_X_ELTPROP)
+    Friend Overloads Sub FromTable(ByVal isEltProp As Communication.RZX0.RSZ_X_ELTPROP)
         ' Only Column and Row areas map to the table. Any other area type leaves both properties
         ' unchanged.
         If Me.AreaType = QDeAreaType.Column Then

@@ -86,7 +86,7 @@ Partial Friend Class QDbDisplayContext
   End Property
 
   Public Sub SkipElementAdd(ByVal iElement As QDbElement, _
-                            ByVal iNodeOnly As Boolean)
+                            Optional ByVal iNodeOnly As Boolean = True)
 
     Dim lSkipElements As QDcElement
 

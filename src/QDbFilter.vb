@@ -136,7 +136,7 @@ Friend Class QDbFilter
 			' Falschen Element Typ in Liste
 			' vorhanden. Das darf nicht passieren.
 			Throw New QDxElementException(String.Format("Element {0} ({1}) is of type {2}, requested type is {3}.", _
-													aElement.Text.Value, aElement.Uid, aElement.GetType.Name, NameOf(QDbSelectionObject))) With {.Uid = aElement.Uid}
+													aElement.Text.Value, aElement.Uid, aElement.GetType.Name, NameOf(QDbFilter))) With {.Uid = aElement.Uid}
 		End If
 
 		Return CType(aElement, QDbFilter)
@@ -389,7 +389,7 @@ Friend Class QDbFilter
 		End If
 	End Sub
 
-	Public Function Save(Optional iRole As String = Nothing, Optional iNode As String = "0000000000") As Boolean
+	Public Overloads Function Save(Optional iRole As String = Nothing, Optional iNode As String = "0000000000") As Boolean
 
 		Return Save(iRole, iNode, Nothing)
 	End Function

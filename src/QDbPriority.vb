@@ -33,6 +33,7 @@ Partial Friend Class QDbPriority
     RaiseEvent IsDisposing(Me, iEventArgs)
   End Sub
 
+  Private mQuery As QDbQuery
   Private WithEvents mElement As QDbElement
 
   Public Sub New(ByVal iQuery As QDbQuery, ByVal iElement As QDbElement)

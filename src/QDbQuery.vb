@@ -396,7 +396,7 @@ Friend Class QDbQuery
         Dim flat As Integer = CInt(isEltXRef.FLAT_POSN)
         If flat > 0 Then
             ElementLookup(isEltXRef.TELTUID, element, iElements)
-            Sheet.Flat(element) = Math.Max(0, flat - 1)
+            Sheet.Flat.UsingIndexOf(element) = Math.Max(0, flat - 1)
         End If
     End Sub
 
@@ -1039,7 +1039,7 @@ Friend Class QDbQuery
             If provider Is Nothing Then
                 Log.Debug.Assert(False, "Error during reading InfoProvider from server")
             Else
-                characteristic = CType(provider(QDeInfoObjectFilter.All)("0ACTUALDATA"), QDbCharacteristic)
+                characteristic = CType(provider.InfoObjects(QDeInfoObjectFilter.All)("0ACTUALDATA"), QDbCharacteristic)
                 If characteristic IsNot Nothing Then
                     result = CType(QDgGlobal.CreateValue(QDeLowHighFlag.Value, characteristic.ConstantValue.Name, characteristic), QDbValue)
                 End If
@@ -1068,7 +1068,7 @@ Friend Class QDbQuery
             If provider Is Nothing Then
                 Log.Debug.Assert(False, "Error during reading InfoProvider from server")
             Else
-                characteristic = CType(provider(QDeInfoObjectFilter.All)("0NEARLINE"), QDbCharacteristic)
+                characteristic = CType(provider.InfoObjects(QDeInfoObjectFilter.All)("0NEARLINE"), QDbCharacteristic)
                 If characteristic IsNot Nothing Then
                     If characteristic.ConstantValue Is Nothing Then
                         result = CType(QDgGlobal.CreateValue(QDeLowHighFlag.Value, " ", characteristic), QDbValue)

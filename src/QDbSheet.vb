@@ -39,6 +39,7 @@ Friend Class QDbSheet
     ''' Rebuilt by the Structures property on every read.
     ''' </summary>
     Private mStructures As QDcElement
+    Private mRelatedGroups As QDcElement
 
     'Variables blocking recursions in special cases
     Private mInAreaElementAdd As Boolean
@@ -1018,7 +1019,7 @@ Friend Class QDbSheet
         End If
     End Function
 
-    Public Function Copy(ByVal iCopyMode As QDeMode) As QDbSheet
+    Public Overloads Function Copy(ByVal iCopyMode As QDeMode) As QDbSheet
         Dim lCopyInfo As QDbCopyInfo = Nothing
 
         Return CType(Copy(iCopyMode, lCopyInfo), QDbSheet)

@@ -35,7 +35,7 @@ Friend Class QDbStructure
         pRequiredTables = QueryTableName.XREF_TABLE
         Expanded(QDeAreaType.Nil) = True
         Created = QDsChangeData.Create
-        LastChanged = Created.Clone
+        LastChanged = Created
         mZeroSuppression.Value = True
     End Sub
     ' assure that the default value constant in RSZ_C_COMMON 
@@ -50,6 +50,8 @@ Friend Class QDbStructure
         MyBase.New(iUid)
         Init()
     End Sub
+
+    Private mIsKeyfigure As Boolean
 
     ''' <summary>
     ''' Keyfigure, if it contains a keyfigure selection
@@ -95,6 +97,7 @@ Friend Class QDbStructure
     End Property
 
     Protected mZeroSuppression As New QDpBoolean(Me, "ZeroSuppression")
+    Private mHierarchyActive As Boolean
     Public ReadOnly Property ZeroSuppression() As QDpBoolean
         Get
             Return mZeroSuppression
@@ -693,7 +696,7 @@ Friend Class QDbStructure
             If TypeOf lModelObject Is QDbElement Then
                 lStructureMember = CType(lModelObject, QDbElement)
             End If
-            Assert(Not lModelObject Is Nothing, QDgGlobal.DisplayClassAndMethod() & "- Missing ModelObject!", "")
+            Debug.Assert(Not lModelObject Is Nothing, QDgGlobal.DisplayClassAndMethod() & "- Missing ModelObject!", "")
             Select Case iPasteInfo.SourceAreaType
                 Case QDeAreaType.InfoProvider
                     If TypeOf lModelObject Is IQDValueType Then

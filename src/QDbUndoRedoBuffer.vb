@@ -10,6 +10,8 @@ Partial Friend Class QDbUndoRedoBuffer
   Public  CommandContext As QDbCommandContext
   
   Public  SerializedContent As Hashtable
+
+  Public  RootElement As QDbElement
   
   ''' <param name="iRootElement">root element</param>
   Public Sub New(ByVal iRootElement As QDbElement)
