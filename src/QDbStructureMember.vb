@@ -102,7 +102,7 @@ Friend Class QDbStructureMember
             If Value Is Nothing OrElse Not mParentMember Is Value Then
                 ' Detach from current parent
                 If Not mParentMember Is Nothing Then
-                    mParentMember.ChildMembers.Remove(mStructureMember)
+                    mParentMember.ChildMembers.Remove(CType(mStructureMember, QDbElement))
                 End If
 
                 ' Adjust new parent
@@ -112,7 +112,7 @@ Friend Class QDbStructureMember
                 End If
                 ' Only direct children are checked here; IsChild walks the whole ancestry and is
                 ' what the paste check uses.
-                If Not Value Is Nothing AndAlso mChildMembers.Contains(Value) Then
+                If Not Value Is Nothing AndAlso mChildMembers.Contains(CType(Value, QDbElement)) Then
                     Value = Nothing  ' Avoid endless loop
                 End If
 
@@ -229,7 +229,7 @@ Friend Class QDbStructureMember
         If Not ParentStructure Is Nothing Then
             lQuery = CType(ParentStructure.Parent(QDeElementType.Query), QDbQuery)
             If Not lQuery Is Nothing Then
-                lPriority = New QDbPriority(lQuery, iStrMem)
+                lPriority = New QDbPriority(lQuery, CType(iStrMem, QDbElement))
                 If Not lQuery.Priorities.Contains(iStrMem.Uid) Then
                     lQuery.Priorities.Add(lPriority, False)
                 End If
@@ -591,7 +591,7 @@ Friend Class QDbStructureMember
             ' ColumnStructure is Nothing, both stay as they were.
             With CType(cView, QDbViewCell)
                 Dim lStructure As QDbStructure = ParentStructure
-                Dim lIndex As Integer = lStructure.UsingIndexOf(mStructureMember)
+                Dim lIndex As Integer = lStructure.UsingIndexOf(CType(mStructureMember, QDbElement))
                 If lStructure Is iDisplayContext.ColumnStructure Then
                     .RowModel = 0
                     .ColumnModel = lIndex + 1
@@ -731,7 +731,7 @@ Friend Class QDbStructureMember
                                 lResult = QDeRelativePositions.AboveAndBelow
                                 DoCheck = False
                             Else
-                                If mChildMembers.Contains(cPasteInfo.Source) Then
+                                If mChildMembers.Contains(CType(cPasteInfo.Source, QDbElement)) Then
                                     lResult = QDeRelativePositions.OnItem
                                     DoCheck = False
                                 End If
@@ -757,7 +757,7 @@ Friend Class QDbStructureMember
         If iPasteInfo.TargetAreaIsSheet Then
             ' Insertion index in the parent structure: a member at index 4 pasted Above inserts at
             ' 4, and Below inserts at 5. A position that includes the Above flag counts as Above.
-            Dim lIndex As Integer = mStructureMember.ParentStructure.UsingIndexOf(mStructureMember)
+            Dim lIndex As Integer = mStructureMember.ParentStructure.UsingIndexOf(CType(mStructureMember, QDbElement))
             If (iRelativePosition And QDeRelativePositions.Above) <> QDeRelativePositions.Above Then
                 lIndex += 1
             End If
