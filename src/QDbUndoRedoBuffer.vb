@@ -7,11 +7,12 @@ Imports System.Collections
 '''   Buffer for commands undo and redo
 ''' </summary>
 Partial Friend Class QDbUndoRedoBuffer
+  ''' <summary>The element whose state the buffer holds; Undo and Redo run on it.</summary>
+  Public  RootElement As QDbElement
+
   Public  CommandContext As QDbCommandContext
   
   Public  SerializedContent As Hashtable
-
-  Public  RootElement As QDbElement
   
   ''' <param name="iRootElement">root element</param>
   Public Sub New(ByVal iRootElement As QDbElement)
