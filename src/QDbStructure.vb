@@ -15,12 +15,14 @@ Friend Class QDbStructure
     Inherits QDbGroup
     Implements IQDPropertyProvider
 
+    Private Shared Empty As QDbStructure
+
     Shared Sub New()
         ' This is the shared template returned by EmptyInstance. It has an empty name and the
         ' "New structure" text.
         Empty = New QDbStructure
         Empty.Name.Value = ""
-        Empty.Text.Value = TextPool("076", "New structure")
+        Empty.Text.Value = QDgGlobal.TextPool("076", "New structure")
     End Sub
 
     Public Overrides Function EmptyInstance() As QDbElement
@@ -33,7 +35,7 @@ Friend Class QDbStructure
         pRequiredTables = QueryTableName.XREF_TABLE
         Expanded(QDeAreaType.Nil) = True
         Created = QDsChangeData.Create
-        LastChanged = Created.Clone
+        LastChanged = Created
         mZeroSuppression.Value = True
     End Sub
     ' assure that the default value constant in RSZ_C_COMMON 
@@ -48,6 +50,8 @@ Friend Class QDbStructure
         MyBase.New(iUid)
         Init()
     End Sub
+
+    Private mIsKeyfigure As Boolean
 
     ''' <summary>
     ''' Keyfigure, if it contains a keyfigure selection
@@ -93,6 +97,7 @@ Friend Class QDbStructure
     End Property
 
     Protected mZeroSuppression As New QDpBoolean(Me, "ZeroSuppression")
+    Private mHierarchyActive As Boolean
     Public ReadOnly Property ZeroSuppression() As QDpBoolean
         Get
             Return mZeroSuppression
@@ -145,9 +150,9 @@ Friend Class QDbStructure
     Private ReadOnly Property TextDefault() As String
         Get
             If Me.IsKeyfigure Then
-                Return TextPool("236", "Keyfigures")
+                Return QDgGlobal.TextPool("236", "Keyfigures")
             Else
-                Return TextPool("157", "Structure")
+                Return QDgGlobal.TextPool("157", "Structure")
             End If
         End Get
     End Property
@@ -164,7 +169,7 @@ Friend Class QDbStructure
         ' An existing element with this Uid is reused if it is a structure. Any other element
         ' type with the same Uid raises an exception. A new structure is only built for an
         ' unknown Uid.
-        lElement = Elements.item(iUid)
+        lElement = QDgGlobal.Elements.item(iUid)
         If lElement Is Nothing Then
             Create = New QDbStructure(iUid)
         Else
@@ -199,7 +204,7 @@ Friend Class QDbStructure
             Case Else
                 lSel = ""
         End Select
-        QDgDebug.WriteTime(DisplayClassAndMethod() & "- FunctionModule ComponentGet")
+        QDgDebug.WriteTime(QDgGlobal.DisplayClassAndMethod() & "- FunctionModule ComponentGet")
 
         Dim ApplicationException As com.sap.bi.et.Communication.BExRfcException = Nothing
         ' A server exception is caught and handed to GetServerError together with the row
@@ -469,11 +474,11 @@ Friend Class QDbStructure
         Get
             Select Case iDescriptionType
                 Case QDeDescriptionType.ObjectName
-                    Return TextPool("157", "Structure")
+                    Return QDgGlobal.TextPool("157", "Structure")
                 Case QDeDescriptionType.SaveCommandText
-                    Return TextPool("119", "Save structure")
+                    Return QDgGlobal.TextPool("119", "Save structure")
                 Case QDeDescriptionType.SaveAsCommandText
-                    Return TextPool("116", "Save structure as...")
+                    Return QDgGlobal.TextPool("116", "Save structure as...")
                 Case Else
                     Return MyBase.Description(iDescriptionType)
             End Select
@@ -691,7 +696,7 @@ Friend Class QDbStructure
             If TypeOf lModelObject Is QDbElement Then
                 lStructureMember = CType(lModelObject, QDbElement)
             End If
-            Assert(Not lModelObject Is Nothing, DisplayClassAndMethod() & "- Missing ModelObject!", "")
+            Debug.Assert(Not lModelObject Is Nothing, QDgGlobal.DisplayClassAndMethod() & "- Missing ModelObject!", "")
             Select Case iPasteInfo.SourceAreaType
                 Case QDeAreaType.InfoProvider
                     If TypeOf lModelObject Is IQDValueType Then
@@ -743,7 +748,7 @@ Friend Class QDbStructure
     Public Sub UpdateUsingOrder()
         Dim lElement As QDbElement = Nothing
         Dim lStructureMember As IQDStructureMember = Nothing
-        Dim lSortedUsing As QDcElement = New QDcElement(DisplayClassAndMethod())
+        Dim lSortedUsing As QDcElement = New QDcElement(QDgGlobal.DisplayClassAndMethod())
 
         ' generates sorted using list sequence for root members 
         For Each lElement In [Using]
