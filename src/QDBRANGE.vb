@@ -9,6 +9,25 @@ Partial Friend Class QDbRange
 
     Private WithEvents mLow As IQDNamedObject
     Private WithEvents mHigh As IQDNamedObject
+    Private mHierarchy As QDsHierarchy
+    Private mSelectionObjectType As QDeFilterType
+
+    ''' <summary>
+    ''' The range collection that owns this range; Nothing while the range is detached.
+    ''' </summary>
+    Public Property Ranges As QDcRange
+    Public Property Sign As QDeSign
+    Public Property [Operator] As QDeOpt
+    Public Property ShiftLow As Integer
+    Public Property ShiftHigh As Integer
+    Public Property Term As Integer
+    Public Property Factor As Integer
+    Public Property FactorType As Integer
+    Public Property FacInfoObject As QDbInfoObject
+    Public Property AlertLevel As Integer
+    Public Property UnitKey As String
+    Public Property CurrKey As String
+    Public Property ValuePresentation As QDpValuePresentation
 
 
     'Event handlers for evevnts
@@ -141,7 +160,7 @@ Partial Friend Class QDbRange
         Dim wRet As String = ""
         If mHierarchy.IsHierarchy Then
             If mLow IsNot Nothing Then
-                wRet = String.Format("{0} ({1})", mLow.Text.ValueResolvedPlain, mHierarchy(False))
+                wRet = String.Format("{0} ({1})", mLow.Text.ValueResolvedPlain, mHierarchy.Text(False))
             End If
         Else
             If mHigh Is Nothing Then

@@ -12,6 +12,7 @@
 	Use = 4
 	Edit = 8
 	Change = 8
+	ChangeProtected = 8
 	Update = 8
 	Text = 8
 	Delete = 16

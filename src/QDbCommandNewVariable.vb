@@ -33,6 +33,10 @@ Partial Friend Class QDbCommandNewVariable
     ''' </summary>
     Private mVariableCharacteristic As QDbCharacteristic
     ''' <summary>
+    ''' The variable created by the last execution (or the selected one it was placed after).
+    ''' </summary>
+    Private mVariableCreated As QDbVariable
+    ''' <summary>
     ''' The backend authority check runs at most once per command instance. After the first
     ''' visibility update, later updates reuse the stored result.
     ''' </summary>

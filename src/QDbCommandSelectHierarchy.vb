@@ -18,6 +18,7 @@ Friend Class QDbCommandSelectHierarchy
     ''' The currently selected drilldown. This is passed to the SelectHierarchy function.
     ''' </summary>
     ''' <remarks></remarks>
+    Protected pDrilldown As QDbDrilldown
     Protected pHierarchy As QDsHierarchy
 
 

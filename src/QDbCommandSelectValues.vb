@@ -7,6 +7,11 @@ Imports com.sap.bi.et.selector.api
 Friend Class QDbCommandSelectValues
     Inherits QDbCommandSelectorBase
 
+    ''' <summary>
+    ''' The selection line whose ranges the dialog shows and replaces.
+    ''' </summary>
+    Private mSelectionLine As QDbSelectionLine
+
     '***************************************************************************
     'Description: Init
     '***************************************************************************

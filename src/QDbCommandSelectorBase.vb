@@ -14,6 +14,10 @@ Friend Class QDbCommandSelectorBase
 
     Protected pSelector As SelUIDialog
 
+    ''' <summary>
+    ''' The element whose selection the dialog changes; its state goes to the undo buffer.
+    ''' </summary>
+    Protected pElement As QDbElement
     Protected pCharacteristic As QDbCharacteristic
     Protected pUndoBuffer As QDbUndoRedoBuffer
     Protected pRedoBuffer As QDbUndoRedoBuffer

@@ -18,6 +18,10 @@ Friend Class QDbException
     ''' Shared by all exceptions, so default names number across the whole designer.
     ''' </summary>
     Private Shared sElementNumber As Integer
+    ''' <summary>
+    ''' TERM filler of the structure rows; FromTable does not read it back.
+    ''' </summary>
+    Private Const cTERM As String = "0000"
 
     ''' <summary>
     ''' The shared empty instance is what EmptyInstance returns. Its DisplayOnDataCells is True,

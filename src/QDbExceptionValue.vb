@@ -118,6 +118,13 @@ Class QDbExceptionValue
     Protected mExceptionLineList As QDcExceptionLine = Nothing
 
     ''' <summary>
+    ''' Fillers for the range columns a row kind leaves unused: a value row is keyed by TERM and
+    ''' a cell restriction row by FACTOR. FromTable reads neither filler back.
+    ''' </summary>
+    Protected Const cTERM As String = "0000"
+    Protected Const cFACTOR As String = "0000"
+
+    ''' <summary>
     ''' The high value is loaded whatever the operator is. It is only discarded later, when
     ''' HighValue is read.
     ''' </summary>

@@ -13,6 +13,7 @@ Friend Class QDbSelectionLine
     '   M E M B E R   V A R I A B L E S 
     '------------------------------------------------------------------
     Private WithEvents mRanges As New QDcRange(Me, "QDbSelectionLine-Ranges", False)
+    Private mCharacteristic As QDbCharacteristic
 
     '------------------------------------------------------------------
     '   P R O P E R T I E S 
@@ -70,6 +71,18 @@ Friend Class QDbSelectionLine
             SelectionObjectType = Me.SelectionLines.SelectionObjectType
         End Get
     End Property
+
+
+    ''' <summary>
+    ''' The line's filter stays in place when the user navigates (written as CONSTSEL).
+    ''' </summary>
+    Public Property LocalConstantSelection As Boolean
+    ''' <summary>
+    ''' Positions of the line among the filter space and the filter state lines; 0 where it is
+    ''' in neither (written as SORT and SORT_SELSTATE).
+    ''' </summary>
+    Public Property SortSpace As Integer
+    Public Property SortState As Integer
 
 
     Public ReadOnly Property IsKeyfigure() As Boolean

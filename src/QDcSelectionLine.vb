@@ -8,6 +8,11 @@ Imports com.sap.bi.et.common.appl
 ''' </summary>
 Partial Friend Class QDcSelectionLine
 	Inherits QDcCollectionBase
+	Private mIsStandardCollection As Boolean
+	''' <summary>The selection whose lines these are.</summary>
+	Public Property Selection As QDbSelection
+	''' <summary>Whether the lines are the filter space or the filter state lines of the selection.</summary>
+	Public Property SelectionObjectType As QDeFilterType
 	Private Sub Init(ByVal iIsStandardCollection As Boolean)
 		' Decides whether Add and Insert take ownership of the line and trigger a redisplay.
 		mIsStandardCollection = iIsStandardCollection

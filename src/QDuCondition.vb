@@ -18,6 +18,13 @@ Friend Class QDuCondition
 
     Private mViews As QDcView = New QDcView(QDgGlobal.DisplayClassAndMethod)
 
+    ' The condition shown and the structures its lines refer to (set by Init)
+    Private mCondition As QDbCondition
+    Private mStructure1 As QDbStructure
+    Private mStructure2 As QDbStructure
+    ' The condition line last selected in the list
+    Private mSelectedLine As QDbConditionLine
+
     Private mLineChangeEnabled As Boolean = True
     Private mTextColStructure As String = ""
     Private mTextColOperator As String = ""

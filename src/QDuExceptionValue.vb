@@ -19,6 +19,9 @@ Friend Class QDuExceptionValue
     Private mCommandSelectExceptionValue As QDbCommandSelectExceptionValue
     Private mViews As New QDcView(QDgGlobal.DisplayClassAndMethod)
     Private mLineChangeEnabled As Boolean = True
+    ' The exception shown and the value line last selected in the list
+    Private mException As QDbException
+    Private mSelectedLine As QDbExceptionValue
 
     Sub New()
 
@@ -97,7 +100,7 @@ Friend Class QDuExceptionValue
         Get
             ' This needs mException to be set. It is True when the achieved access is below
             ' ChangeProtected.
-            Return (mException.AccessAchieved < QDbAccess.ChangeProtected)
+            Return (mException.AccessAchieved < QDeAccess.ChangeProtected)
         End Get
     End Property
 

@@ -12,6 +12,10 @@ Friend Class QDcRange
     ''' constructor. When True, Add and Insert neither set ownership nor refresh.
     ''' </summary>
     Private mIsStandardCollection As Boolean
+    ''' <summary>
+    ''' The selection line whose ranges these are.
+    ''' </summary>
+    Public Property SelectionLine As QDbSelectionLine
 
 #Region "Initialization"
     Private Sub Init(ByVal iIsStandardCollection As Boolean)
