@@ -19,6 +19,10 @@ Friend MustInherit Class QDbSelection
 
     Protected pSelectionLinesSpace As QDcSelectionLine = New QDcSelectionLine(Me, QDeFilterType.Space, "QDbSelection-SelectionSpace", False)
     Protected pSelectionLinesState As QDcSelectionLine = New QDcSelectionLine(Me, QDeFilterType.State, "QDbSelection-SelectionState", False)
+    ''' <summary>
+    ''' Which lists the loaded select rows filled (SOTP); FilterOff until a row has set it.
+    ''' </summary>
+    Protected pFilterType As QDeFilterType
 
 #Region "Properties"
 

@@ -578,9 +578,9 @@ Friend Class QDbVariable
             isVar.FLAGR = ReplaceWith.Value
         End If
 
-        isVar.FOFFSET = OffsetStart.Backend(4)
-        isVar.FLENGTH = OffsetLength.Backend(4)
-        isVar.TLENGTH = TextLength.Backend(4)
+        isVar.FOFFSET = OffsetStart.AbapValue(4)
+        isVar.FLENGTH = OffsetLength.AbapValue(4)
+        isVar.TLENGTH = TextLength.AbapValue(4)
 
         isVar.MWKZ = DimensionSign.AbapValue
         ' Replacement by an attribute whose base is the date characteristic stores MWKZ "D".
@@ -1548,6 +1548,12 @@ Friend Class QDbVariable
     Public QueryGenUniId As String = ""
     Public ReferenceAction As String = ""
     Public ReferenceUID As String = ""
+
+    ' Formula variables: factors of the currency and unit keys (WHFAC, MEFAC)
+    Public CurrencyFactor As Integer
+    Public UnitFactor As Integer
+    ' The variable's value may change during navigation (DYNCHANGE)
+    Public DynamicChange As Boolean
 
 #End Region
 

@@ -417,12 +417,20 @@ Namespace Syncfusion.Windows.Forms.Tools
             End Get
         End Property
 
-        ''' <summary>The tree this node shows in (the root knows its tree too).</summary>
-        Public Shadows ReadOnly Property TreeView() As TreeViewAdv
+        ''' <summary>The tree this node shows in (the root knows its tree too). Setting a tree makes
+        ''' this node its root; setting Nothing on a root gives its tree a new empty root.</summary>
+        Public Shadows Property TreeView() As TreeViewAdv
             Get
                 If mRootOf IsNot Nothing Then Return mRootOf
                 Return TryCast(MyBase.TreeView, TreeViewAdv)
             End Get
+            Set(ByVal Value As TreeViewAdv)
+                If Value IsNot Nothing Then
+                    Value.Root = Me
+                ElseIf mRootOf IsNot Nothing Then
+                    mRootOf.Root = Nothing
+                End If
+            End Set
         End Property
 
         ''' <summary>The parent node; the top nodes of a tree have its root as parent.</summary>
