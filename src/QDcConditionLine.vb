@@ -18,7 +18,7 @@ Friend Class QDcConditionLine
     Public Sub Remove(ByVal iValue As QDbConditionLine)
         MyBase.Remove(iValue)
     End Sub
-    Public Function Contains(ByVal iValue As QDbConditionLine) As Boolean
+    Public Overloads Function Contains(ByVal iValue As QDbConditionLine) As Boolean
         Return MyBase.Contains(iValue)
     End Function
     Public Sub Insert(ByVal iIndex As Integer, ByVal iValue As QDbConditionLine)

@@ -18,7 +18,7 @@ Friend Class QDcExceptionLine
     Public Sub Remove(ByVal iValue As QDbExceptionValue)
         MyBase.Remove(iValue)
     End Sub
-    Public Function Contains(ByVal iValue As QDbExceptionValue) As Boolean
+    Public Overloads Function Contains(ByVal iValue As QDbExceptionValue) As Boolean
         Return MyBase.Contains(iValue)
     End Function
     Public Sub Insert(ByVal iIndex As Integer, ByVal iValue As QDbExceptionValue)
