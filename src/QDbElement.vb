@@ -112,7 +112,7 @@ Partial Friend MustInherit Class QDbElement
     sElementNumber = 0
   End Sub
 
-  Dim mElementNumber As Integer
+  Protected mElementNumber As Integer
 
   ''' <summary>
   ''' A number is drawn from the shared counter on the first call, or when iForceNew is set, and
