@@ -7,6 +7,9 @@ Imports System.Collections
 '''   Buffer for commands undo and redo
 ''' </summary>
 Partial Friend Class QDbUndoRedoBuffer
+  ''' <summary>The element whose state the buffer holds; Undo and Redo run on it.</summary>
+  Public  RootElement As QDbElement
+
   Public  CommandContext As QDbCommandContext
   
   Public  SerializedContent As Hashtable
