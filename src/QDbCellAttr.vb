@@ -18,6 +18,7 @@ Partial Friend Class QDbCell
 #End Region
 
 #Region "private and protected fields (pxxxx)"
+	Private mCell As QDbElement
 	Private mCoordinate1 As IQDStructureMember
 	Private mCoordinate2 As IQDStructureMember
 #End Region
@@ -461,14 +462,14 @@ Partial Friend Class QDbCell
 				If Coordinate1 IsNot Nothing Then
 					lStructure1 = Coordinate1.ParentStructure
 					If lStructure1 IsNot Nothing Then
-						lCoordinate1Ndx = lStructure1.UsingIndexOf(Coordinate1)
+						lCoordinate1Ndx = lStructure1.UsingIndexOf(DirectCast(Coordinate1, QDbElement))
 					End If
 				End If
 
 				If Coordinate2 IsNot Nothing Then
 					lStructure2 = Coordinate2.ParentStructure
 					If lStructure2 IsNot Nothing Then
-						lCoordinate2Ndx = lStructure2.UsingIndexOf(Coordinate2)
+						lCoordinate2Ndx = lStructure2.UsingIndexOf(DirectCast(Coordinate2, QDbElement))
 					End If
 				End If
 

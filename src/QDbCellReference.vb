@@ -201,14 +201,14 @@ Class QDbCellReference
         Get
             ' "#" from the cell part means no cell-specific default, so the base default is used.
             ' The same rule applies to the other *Default properties below.
-            InputModeDefault = mCell(QDbCell.InputMode)
+            InputModeDefault = mCell(InputMode)
             If InputModeDefault = "#" Then InputModeDefault = MyBase.InputModeDefault
         End Get
     End Property
 
     Public ReadOnly Property DisaggregationDefault() As String Implements QDmCell.IQDCell.DisaggregationDefault
         Get
-            DisaggregationDefault = mCell(QDbCell.Disaggregation)
+            DisaggregationDefault = mCell(Disaggregation)
             If DisaggregationDefault = "#" Then DisaggregationDefault = MyBase.DisaggregationDefault
         End Get
     End Property
@@ -250,7 +250,7 @@ Class QDbCellReference
     Public ReadOnly Property DisaggregationFunctionDefault() As String _
     Implements QDmCell.IQDCell.DisaggregationFunctionDefault
         Get
-            DisaggregationFunctionDefault = mCell(QDbCell.DisaggregationFunction)
+            DisaggregationFunctionDefault = mCell(DisaggregationFunction)
             If DisaggregationFunctionDefault = "#" Then DisaggregationFunctionDefault = _
                 MyBase.DisaggregationFunctionDefault
         End Get
@@ -258,7 +258,7 @@ Class QDbCellReference
 
     Public ReadOnly Property DisaggregationNO2Default() As String
         Get
-            DisaggregationNO2Default = mCell(QDbCell.DisaggregationNO2)
+            DisaggregationNO2Default = mCell(DisaggregationNO2)
             If DisaggregationNO2Default = "#" Then DisaggregationNO2Default = _
                 MyBase.DisaggregationNO2Default
         End Get
