@@ -763,3 +763,11 @@ Friend Enum QueryChangedWith As Integer
 	TransientElementRequiresProcessing = 7
 	JavaQueryDesigner = 8
 End Enum
+
+''' <summary>
+''' Texts that several places show under one name; QDgGlobal.TextPool(entry) gives each its key and
+''' default. Command_Delete is the Delete command's own text (QDbCommandDelete.Init: "011").
+''' </summary>
+Friend Enum QDgTextPoolEntry As Integer
+	Command_Delete = 0
+End Enum

@@ -57,12 +57,13 @@ Friend Class QDbCommandDelete
     Dim lList As ArrayList
 
     Const cProcName As String = "ExecuteCommand"
+    Const cFileName As String = "QDbCommandDelete.vb"
 
     'get the list
     lList = CType(CurrentCommandContext.Views.Clone, ArrayList)
 
     'Delete called with empty list -> not allowed
-    Log.Debug.AssertShouldNotHappen(lList.Count <> 0, cFileName, "QDbCommandDelete.ExecuteCommand")
+    com.sap.bi.et.common.appl.Log.Debug.AssertShouldNotHappen(lList.Count <> 0, cFileName, "QDbCommandDelete.ExecuteCommand")
 
     Dim lListAllowed As New QDcElement(QDgGlobal.DisplayClassAndMethod)
     Dim lNotAllowedStringWriter As New StringWriter()
@@ -136,7 +137,7 @@ Friend Class QDbCommandDelete
 
           If Not lParentElement Is Nothing Then
             ' The parent is marked changed because its child list changed.
-            lParentElement.set_Changed(False, True)
+            lParentElement.Changed(False) = True
           End If
         Else
           ' One failure makes the command return False and skips the focus move. The remaining
@@ -147,7 +148,8 @@ Friend Class QDbCommandDelete
           lFailStringWriter.WriteLine("  - {0} {1}", lElement.Description(QDeDescriptionType.ObjectName), lElement.Text.ValueResolvedPlain)
 
           If Not lInitWhereUsed Then
-            QDbWhereUsedManager.InitWhereUsed()
+            QDbWhereUsedManager.InitWhereUsed(True)
+            lInitWhereUsed = True
           End If
           ' The where-used reasons of each failed element are recorded. lReason is then cleared
           ' so that the next failed delete starts empty.

@@ -86,7 +86,7 @@ Friend Class QDbCommandDeleteQuery
         ApplicationData.LoadInfo = lLoadInfo
 
         ' The old query is marked unchanged and its access is released before it is replaced.
-        lQuery.set_Changed(False, False)
+        lQuery.Changed(False) = False
         lQuery.ReleaseAccessLevel(QDeAccess.None)
 
         'replace the query by the empty query

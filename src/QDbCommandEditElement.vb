@@ -542,7 +542,7 @@ Friend Class QDbCommandEditElement
         lOperators.Text = QDgGlobal.TextPool("225", "Operators")
         lOperators.DisplayContext = lDisplayContext
         lOperators.Nodes.Clear()
-        CType(iSelectedView.ModelObject, QDbFormula).ToDisplay(lOperators, lDisplayContext)
+        CType(iSelectedView.ModelObject, IQDDisplayable).ToDisplay(lOperators, lDisplayContext)
 
         lDt.RightTree.Clear()
         lDt.RightTree.Root = lOperators

@@ -6,6 +6,7 @@ Friend Class QDbCommandEditText
 
     Protected pUndoBuffer As String
     Protected pRedoBuffer As String
+    Protected pElement As QDbElement
 
     '***************************************************************************
     'Description: Init

@@ -318,7 +318,7 @@ Friend Class QDbCommandManager
     For Each lCommand As QDbCommandBase In QDbApplicationData.Commands
       If TypeOf lCommand Is QDbCommandViewBase Then
         Dim lViewCommand As QDbCommandViewBase = CType(Me.CommandGet(lCommand.Name, lCommandContext), QDbCommandViewBase)
-        If lViewCommand.Item(iAreaType) Then
+        If lViewCommand.IsAreaType(iAreaType) Then
           lViewCommand.OpenMode = iOpenMode
           lViewCommand.Execute()
           Exit For
@@ -358,10 +358,10 @@ Friend Class QDbCommandManager
   Friend Sub DisplayBusy(ByVal iOn As Boolean, ByVal iCommand As QDbCommandBase)
     If iOn Then
       If iCommand.IsAsync Then
-        mWindow.InvokeDisplayBusy(Cursors.AppStarting, iCommand.Item(QDeDescriptionType.StatusBar))
+        mWindow.InvokeDisplayBusy(Cursors.AppStarting, iCommand.Description(QDeDescriptionType.StatusBar))
         mAsyncCounter += 1
       Else
-        mWindow.InvokeDisplayBusy(Cursors.WaitCursor, iCommand.Item(QDeDescriptionType.StatusBar))
+        mWindow.InvokeDisplayBusy(Cursors.WaitCursor, iCommand.Description(QDeDescriptionType.StatusBar))
         mSyncCounter += 1
       End If
     Else
@@ -386,9 +386,9 @@ Friend Class QDbCommandManager
       End If
 
       If mSyncCounter > 0 Then
-        mWindow.InvokeDisplayBusy(Cursors.WaitCursor, iCommand.Item(QDeDescriptionType.StatusBar))
+        mWindow.InvokeDisplayBusy(Cursors.WaitCursor, iCommand.Description(QDeDescriptionType.StatusBar))
       ElseIf mAsyncCounter > 0 Then
-        mWindow.InvokeDisplayBusy(Cursors.AppStarting, iCommand.Item(QDeDescriptionType.StatusBar))
+        mWindow.InvokeDisplayBusy(Cursors.AppStarting, iCommand.Description(QDeDescriptionType.StatusBar))
       Else
         mWindow.InvokeDisplayBusy(False)
       End If
@@ -457,7 +457,7 @@ Friend Class QDbCommandManager
   Private Sub UndoAdd(ByVal iCommand As QDbCommandBase, ByVal iWithRedo As Boolean)
     ' The viewer list and mUndoStack are kept in the same order, newest first, so a list index
     ' maps directly to a stack position.
-    mUndoRedoViewer.UndoAdd(iCommand.Item(QDeDescriptionType.UndoRedoList))
+    mUndoRedoViewer.UndoAdd(iCommand.Description(QDeDescriptionType.UndoRedoList))
     mUndoStack.Insert(0, iCommand)
     ' The history holds at most 20 commands. The 21st insert disposes the oldest one, which can
     ' then no longer be undone.
@@ -480,7 +480,7 @@ Friend Class QDbCommandManager
   End Sub
 
   Private Sub RedoAdd(ByVal iCommand As QDbCommandBase, ByVal iWithUndo As Boolean)
-    mUndoRedoViewer.RedoAdd(iCommand.Item(QDeDescriptionType.UndoRedoList))
+    mUndoRedoViewer.RedoAdd(iCommand.Description(QDeDescriptionType.UndoRedoList))
     mRedoStack.Push(iCommand)
     If iWithUndo Then
       mUndoRedoViewer.UndoRemove()

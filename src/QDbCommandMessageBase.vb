@@ -4,6 +4,11 @@
 Friend Class QDbCommandMessageBase
     Inherits QDbCommandBase
 
+    ''' <summary>
+    ''' The message of the single view in the context, set by UpdateVisibleState.
+    ''' </summary>
+    Protected pMessage As QDbMessage
+
     '***************************************************************************
     'Description: Init
     '***************************************************************************

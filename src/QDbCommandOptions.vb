@@ -26,7 +26,7 @@ Friend Class QDbCommandOptions
 
 #Region "Constructors/Destructors"
     Protected Overrides Sub Init()
-        Init("Options", CType(-1, QDgConstants.IconId), "023", "Options...")
+        Init("Options", QDgConstants.IconId.Nil, "023", "Options...")
     End Sub
 
     Protected Overloads Overrides Sub init(ByVal iName As String, ByVal iIconId As Integer, ByVal iTextKey As String, ByVal iDefaultText As String)

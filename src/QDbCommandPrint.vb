@@ -10,7 +10,7 @@ Friend Class QDbCommandPrint
     ''' Only visibility is defined for printing here, and it keeps the command hidden.
     ''' </summary>
     Protected Overrides Sub Init()
-        Init("Print", CType(-1, QDgConstants.IconId), "025", "Print...")
+        Init("Print", QDgConstants.IconId.Nil, "025", "Print...")
     End Sub
 
     Protected Overloads Overrides Sub init(ByVal iName As String, ByVal iIconId As Integer, ByVal iTextKey As String, ByVal iDefaultText As String)

@@ -140,7 +140,7 @@ Friend Class QDbCommandPropertyChange
                     ' Priority bookkeeping runs only when the new priority capability is
                     ' active and the property is a priority property owned by a structure
                     ' member.
-                    If QDgCapabilities.IsPropertyPrio_New AndAlso TypeOf lPropertyBase Is IQDPropertyPrio AndAlso TypeOf lPropertyBase.Owner Is IQDStructureMember Then
+                    If QDgCapabilities.IsPropertyPrio_New AndAlso TypeOf lPropertyBase Is IQDPropertyPrio AndAlso TypeOf lPropertyBase.pOwner Is IQDStructureMember Then
                         CurrentQuery.PrioChanged(CType(lPropertyBase, IQDPropertyPrio))
                     End If
 

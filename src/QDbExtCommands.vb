@@ -177,7 +177,7 @@ Friend Class QDbCommandWhereUsedQuery
         ' Only a saved reusable query has a where-used list; otherwise nothing is shown.
         If dbQuery.Reusable AndAlso Not dbQuery.IsNew Then
             QDbWhereUsedManager.InitWhereUsed(True)
-            QDbWhereUsedManager.InternalReferences.AddElementInfo(dbQuery)
+            QDbWhereUsedManager.InternalReferences.AddElementInfo(dbQuery, False)
             QDbWhereUsedManager.ExternalReferences.AddElementInfo(dbQuery, True)
             QDbWhereUsedManager.Display(MainWindow)
             CurrentCommandManager.DoViewCommand(QDeAreaType.WhereUsedInfo)
@@ -206,6 +206,7 @@ Friend Class QDbCommandRemoveVariableDefaultValues
 
     Protected pUndoBuffer As QDbUndoRedoBuffer
     Protected pRedoBuffer As QDbUndoRedoBuffer
+    Private mVariable As QDbVariable
 
 #Region " class methods "
     Protected Overrides Sub Init()

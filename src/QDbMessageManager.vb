@@ -634,7 +634,7 @@ Friend Class QDbMessageManager
         lCheckElements = New QDcElement(iQuery.InfoProvider, QDgGlobal.DisplayClassAndMethod())
         lCheckElements.AddRange(iQuery.InfoProvider.CalculatedKeyfigures, True)
         lCheckElements.AddRange(iQuery.InfoProvider.RestrictedKeyfigures, True)
-        lInfoObjects = iQuery.InfoProvider(QDeInfoObjectFilter.All)
+        lInfoObjects = iQuery.InfoProvider.InfoObjects(QDeInfoObjectFilter.All)
         For Each lInfoObject As QDbInfoObject In lInfoObjects.ToArray
             If TypeOf lInfoObject Is QDbCharacteristic Then
                 lCheckElements.AddRange(CType(lInfoObject, QDbCharacteristic).Variables, True)
@@ -1190,7 +1190,7 @@ Friend Class QDbMessageManager
                     lHierarchy IsNot QDbHierarchyMeta.Empty AndAlso _
                     Not lHierarchy.IsExisting Then
                     Dim lMessage As New QDbMessage(lDrilldown, lDrilldown.HierarchyText, QDeAreaType.FilterState, QDeMessageType.Warning, _
-                                                   983, lDrilldown.PresentationHierarchy(False), _
+                                                   983, lDrilldown.PresentationHierarchy.Text(False), _
                                                    iElement.Description(QDeDescriptionType.ObjectName), _
                                                    iElement.Description(QDeDescriptionType.Text))
                     lDrilldown.HierarchyText.Message = lMessage
@@ -1217,7 +1217,7 @@ Friend Class QDbMessageManager
             ElseIf lDrilldown.CheckFilterStateForPresentationHierarchy = False Then
                 iErrorList.Add(iElement, QDeAreaType.FilterState, QDeMessageType.Error, 26 _
                                , iElement.Description(QDeDescriptionType.ObjectName) _
-                               , iElement.Description(QDeDescriptionType.Text), lDrilldown.PresentationHierarchy(False))
+                               , iElement.Description(QDeDescriptionType.Text), lDrilldown.PresentationHierarchy.Text(False))
             End If
         End If
     End Sub

@@ -48,9 +48,7 @@ Friend Class QDcInfoObject : Inherits QDcCollectionBase
     ''' <summary>based on query infoobjects value object, the method responds to whether that infoobject exists.</summary>
     ''' <param name="iValue">infoobject to be checked for existence</param>
     ''' <returns>True if infoobject exists. False otherwise</returns>
-    Public Shadows Function Contains(ByVal iValue As QDbInfoObject) As Boolean
-        ' Shadows hides the base Contains overloads, so a key string cannot be checked through
-        ' a QDcInfoObject reference.
+    Public Overloads Function Contains(ByVal iValue As QDbInfoObject) As Boolean
         Return MyBase.Contains(iValue)
     End Function
 

@@ -83,6 +83,16 @@ Friend Class QDcMessage : Inherits QDcCollectionBase
         Return MyBase.Contains(iValue)
     End Function
 
+    ''' <summary>
+    ''' Union of two message lists: a new list holding each message of either list once.
+    ''' </summary>
+    Public Shared Operator Or(ByVal iMessages1 As QDcMessage, ByVal iMessages2 As QDcMessage) As QDcMessage
+        Dim lResult As New QDcMessage("QDcMessage::Or")
+        lResult.AddRange(iMessages1, True)
+        lResult.AddRange(iMessages2, True)
+        Return lResult
+    End Operator
+
 ''' <summary >
 '''		<para language = "C++">Add message to the list</para>
 ''' </summary >

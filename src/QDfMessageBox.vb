@@ -563,7 +563,7 @@ Partial Friend Class QDfMessageBox
         nIcon = MessageBoxIcon.Asterisk
         nDefaultButton = MessageBoxDefaultButton.Button1
 
-        MessageBox.Show(sText, _
+        System.Windows.Forms.MessageBox.Show(sText, _
                         "Test", _
                         nButtons, _
                         nIcon, _
@@ -585,7 +585,7 @@ Partial Friend Class QDfMessageBox
         nIcon = MessageBoxIcon.Hand
         nDefaultButton = MessageBoxDefaultButton.Button2
 
-        MessageBox.Show(sText2, _
+        System.Windows.Forms.MessageBox.Show(sText2, _
                         "Test", _
                         nButtons, _
                         nIcon, _
@@ -607,7 +607,7 @@ Partial Friend Class QDfMessageBox
         nIcon = MessageBoxIcon.Exclamation
         nDefaultButton = MessageBoxDefaultButton.Button2
 
-        MessageBox.Show(sText3, _
+        System.Windows.Forms.MessageBox.Show(sText3, _
                         "Test", _
                         nButtons, _
                         nIcon, _
@@ -629,7 +629,7 @@ Partial Friend Class QDfMessageBox
         nIcon = MessageBoxIcon.Hand
         nDefaultButton = MessageBoxDefaultButton.Button1
 
-        MessageBox.Show(sText4, _
+        System.Windows.Forms.MessageBox.Show(sText4, _
                         "Test", _
                         nButtons, _
                         nIcon, _
@@ -651,7 +651,7 @@ Partial Friend Class QDfMessageBox
         nIcon = MessageBoxIcon.Asterisk
         nDefaultButton = MessageBoxDefaultButton.Button2
 
-        MessageBox.Show(sText5, _
+        System.Windows.Forms.MessageBox.Show(sText5, _
                         "Test", _
                         nButtons, _
                         nIcon, _
@@ -675,7 +675,7 @@ Partial Friend Class QDfMessageBox
         nIcon = MessageBoxIcon.None
         nDefaultButton = MessageBoxDefaultButton.Button3
 
-        MessageBox.Show(sText6, _
+        System.Windows.Forms.MessageBox.Show(sText6, _
                         "Test", _
                         nButtons, _
                         nIcon, _
@@ -700,7 +700,7 @@ Partial Friend Class QDfMessageBox
         nIcon = MessageBoxIcon.Question
         nDefaultButton = MessageBoxDefaultButton.Button2
 
-        MessageBox.Show(sText7, _
+        System.Windows.Forms.MessageBox.Show(sText7, _
                         "Test", _
                         nButtons, _
                         nIcon, _
@@ -724,7 +724,7 @@ Partial Friend Class QDfMessageBox
         nIcon = MessageBoxIcon.Hand
         nDefaultButton = MessageBoxDefaultButton.Button1
 
-        MessageBox.Show(sText8, _
+        System.Windows.Forms.MessageBox.Show(sText8, _
                         "Test", _
                         nButtons, _
                         nIcon, _
@@ -748,7 +748,7 @@ Partial Friend Class QDfMessageBox
         nIcon = MessageBoxIcon.Exclamation
         nDefaultButton = MessageBoxDefaultButton.Button2
 
-        MessageBox.Show(sText9, _
+        System.Windows.Forms.MessageBox.Show(sText9, _
                         "Test", _
                         nButtons, _
                         nIcon, _

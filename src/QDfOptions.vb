@@ -36,8 +36,8 @@ Friend Class QDfOptions
 		
         Me.oLblTechnicalNamePresentation.Text = QDgGlobal.TextPool("339", "Display as...")
 		
-		oRdbQDLayout1.Text = QDbApplicationData.Commands().Item("PredefinedDefault").Item(QDeDescriptionType.text)
-		oRdbQDLayout2.Text = QDbApplicationData.Commands().Item("PredefinedOldQueryDesigner").Item(QDeDescriptionType.text)
+		oRdbQDLayout1.Text = QDbApplicationData.Commands().Item("PredefinedDefault").Description(QDeDescriptionType.text)
+		oRdbQDLayout2.Text = QDbApplicationData.Commands().Item("PredefinedOldQueryDesigner").Description(QDeDescriptionType.text)
 		
         Me.oGrbQDLayout.Text = QDgGlobal.TextPool("ZXT", "Predefined layout")
         Me.oCbxDisplayTextsForTesters.Text = QDgGlobal.TextPool("597", "Texts for Automatic Tests")
@@ -69,10 +69,10 @@ Friend Class QDfOptions
 		Dim lList As New ArrayList
 		mIsInit = True
 		
-		lList.Add(QDbApplicationData.Commands().Item("TechnicalNameText").Item(QDeDescriptionType.buttontext))
-		lList.Add(QDbApplicationData.Commands().Item("TechnicalNameTextKey").Item(QDeDescriptionType.buttontext))
-		lList.Add(QDbApplicationData.Commands().Item("TechnicalNameKeyText").Item(QDeDescriptionType.buttontext))
-		lList.Add(QDbApplicationData.Commands().Item("TechnicalNameKey").Item(QDeDescriptionType.buttontext))
+		lList.Add(QDbApplicationData.Commands().Item("TechnicalNameText").Description(QDeDescriptionType.buttontext))
+		lList.Add(QDbApplicationData.Commands().Item("TechnicalNameTextKey").Description(QDeDescriptionType.buttontext))
+		lList.Add(QDbApplicationData.Commands().Item("TechnicalNameKeyText").Description(QDeDescriptionType.buttontext))
+		lList.Add(QDbApplicationData.Commands().Item("TechnicalNameKey").Description(QDeDescriptionType.buttontext))
 		
 		' Assigning DataSource raises SelectedIndexChanged; mIsInit is already True, so the
 		' handler ignores it.
@@ -117,13 +117,13 @@ Friend Class QDfOptions
 
             ' Matching uses the displayed button texts. If none match, the old setting is kept but
             ' still copied to ApplicationData.
-            If lText = QDbApplicationData.Commands().Item("TechnicalNameText").Item(QDeDescriptionType.buttontext) Then
+            If lText = QDbApplicationData.Commands().Item("TechnicalNameText").Description(QDeDescriptionType.buttontext) Then
                 QDgUserSettings.TechnicalNamePresentation = 0
-            ElseIf lText = QDbApplicationData.Commands().Item("TechnicalNameTextKey").Item(QDeDescriptionType.buttontext) Then
+            ElseIf lText = QDbApplicationData.Commands().Item("TechnicalNameTextKey").Description(QDeDescriptionType.buttontext) Then
                 QDgUserSettings.TechnicalNamePresentation = 2
-            ElseIf lText = QDbApplicationData.Commands().Item("TechnicalNameKeyText").Item(QDeDescriptionType.buttontext) Then
+            ElseIf lText = QDbApplicationData.Commands().Item("TechnicalNameKeyText").Description(QDeDescriptionType.buttontext) Then
                 QDgUserSettings.TechnicalNamePresentation = 1
-            ElseIf lText = QDbApplicationData.Commands().Item("TechnicalNameKey").Item(QDeDescriptionType.buttontext) Then
+            ElseIf lText = QDbApplicationData.Commands().Item("TechnicalNameKey").Description(QDeDescriptionType.buttontext) Then
                 QDgUserSettings.TechnicalNamePresentation = 3
             End If
 

@@ -247,11 +247,11 @@ Friend Class QDgCapabilities
     Public Shared Function WithActualDataProperty() As Boolean
         ' The info provider is queried only when the release check passes, and both must hold.
         ' WithNLSProperty works the same way.
-        Return ServerReleaseCheck("QD_ACTUAL_DATA") AndAlso QDbInfoProvider.CurrentInfoProvider(QDeInfoObjectFilter.All).Contains(QDmMetaBase.MetaActualData)
+        Return ServerReleaseCheck("QD_ACTUAL_DATA") AndAlso QDbInfoProvider.CurrentInfoProvider.InfoObjects(QDeInfoObjectFilter.All).Contains(QDmMetaBase.MetaActualData)
     End Function
 
     Public Shared Function WithNLSProperty() As Boolean
-        Return ServerReleaseCheck("QD_ADD_NLS") AndAlso QDbInfoProvider.CurrentInfoProvider(QDeInfoObjectFilter.All).Contains(QDmMetaBase.MetaAddNLS)
+        Return ServerReleaseCheck("QD_ADD_NLS") AndAlso QDbInfoProvider.CurrentInfoProvider.InfoObjects(QDeInfoObjectFilter.All).Contains(QDmMetaBase.MetaAddNLS)
     End Function
 
     Public Shared Function WithEasyQuery() As Boolean

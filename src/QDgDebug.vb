@@ -41,6 +41,11 @@ Friend Class QDgDebug
   '''--------------------------------------------------------------------------
   Public Shared DebugView As IQDView
 
+  ''' <summary>
+  '''   Element of the last click in the property pages, for Table2HTML.
+  ''' </summary>
+  Public Shared LastClickedElement As QDbElement
+
 
   '''--------------------------------------------------------------------------
   ''' <summary>

@@ -10,6 +10,7 @@ Partial Friend Class QDmCharacteristicRowsCols
     Inherits QDmMetaBase
 
     Private Const cInfoObjectName As String = "1UNIVERSAL_PRESENTATION_HIERARCHY_EXPAND_LEVEL"
+    Private mAreaRowsCols As QDbAreaRowsCols
     Protected Overrides ReadOnly Property InfoObjectName() As String
         Get
             Return cInfoObjectName

@@ -50,7 +50,7 @@ Friend Class QDpAggregationReference
 
         ' GetValues must run before Values is read, or the list may be stale.
         lCharacteristic.GetValues(True)
-        lValuesAllowed.AddRange(lCharacteristic.Values(QDeInfoObjectFilter.InDimensions), False)
+        lValuesAllowed.AddRange(lCharacteristic.ValuesNonTechnical(QDeInfoObjectFilter.InDimensions), False)
 
         Return lValuesAllowed
     End Function

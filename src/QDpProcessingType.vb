@@ -180,7 +180,7 @@ Friend Class QDpProcessingType
                                     ' reference. With an empty list the previous reference
                                     ' stays.
                                     If lrBics(QDeInfoObjectFilter.All).Count > 0 Then
-                                        lrVariable.CharacteristicReference.Value = lrBics.Item(QDeInfoObjectFilter.All)(0).Name
+                                        lrVariable.CharacteristicReference.Value = lrBics(QDeInfoObjectFilter.All)(0).Name
                                     End If
 
                                     If Not lrVariable.CharacteristicReference.IsInitial Then
@@ -213,7 +213,7 @@ Friend Class QDpProcessingType
                                     lrVariable.VarInput.Value = False
 
                                     If lrBics(QDeInfoObjectFilter.All).Count > 0 Then
-                                        lrVariable.CharacteristicReference.Value = lrBics.Item(QDeInfoObjectFilter.All)(0).Name
+                                        lrVariable.CharacteristicReference.Value = lrBics(QDeInfoObjectFilter.All)(0).Name
                                     End If
 
                                     If Not lrVariable.CharacteristicReference.IsInitial Then

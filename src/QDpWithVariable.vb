@@ -12,6 +12,8 @@ Partial Friend Class QDpWithVariable
     ''' </summary>
     Public Const DynamicVariable As String = "5"
     Public Const StaticVariable As String = "3"
+
+    Private mVariable As QDbVariable
 #End Region
 
 #Region " Methods "

@@ -34,7 +34,7 @@ Friend Class QDuDoubleTree
 
 
   Protected Overridable Sub InitImageLists() Implements IQDControl.InitImageLists
-    Dim lImageList As System.Windows.Forms.ImageList = QDgGlobal.ImageList()
+    Dim lImageList As System.Windows.Forms.ImageList = QDgGlobal.ImageList
   End Sub
 
   Public Sub InitCommands() Implements IQDControl.InitCommands

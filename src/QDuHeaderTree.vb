@@ -314,6 +314,16 @@ Friend Class QDuHeaderTree
 		EndInit()
 	End Sub
 
+	''' <summary>
+	''' Repaints the tree on the thread that owns it; commands call it from their worker thread.
+	''' Without a window handle there is nothing to paint.
+	''' </summary>
+	Public Sub InvokeRefresh()
+		If Me.IsHandleCreated Then
+			Me.Invoke(New MethodInvoker(AddressOf Me.Refresh))
+		End If
+	End Sub
+
 	Public Sub LoadInfo()
 		Dim lInfoNode As QDbViewNode = QDbViewNode.CreateLoadInfo
 

@@ -37,7 +37,7 @@ Partial Friend Class QDuPropPageQuery
         mRoot = QDbViewNode.Create(mDisplayContext, "")
         ' Enables the technical name check before the base initialization runs.
         oTextBoxTechnicalName.CheckTechnicalName = True
-        oTextBoxKeyDate.Characteristic = QDmMetaBase.MetaDate()
+        oTextBoxKeyDate.Characteristic = QDmMetaBase.MetaDate
         MyBase.InitUI()
     End Sub
 
@@ -55,7 +55,7 @@ Partial Friend Class QDuPropPageQuery
     'copy model -> dialog
     Protected Overrides Sub ToDialog()
         ' The key date characteristic is set again on every fill, not only in InitUI.
-        oTextBoxKeyDate.Characteristic = QDmMetaBase.MetaDate()
+        oTextBoxKeyDate.Characteristic = QDmMetaBase.MetaDate
 
         Dim lDialogReadOnly As Boolean
         Dim lQuery As QDbQuery
@@ -161,22 +161,22 @@ Partial Friend Class QDuPropPageQuery
 
 
             ' Rows/Columns
-            oRadioResultCols.DataProvider = QDmMetaBase.MetaResultCols()
+            oRadioResultCols.DataProvider = QDmMetaBase.MetaResultCols
             ' Each DataProvider is set before its FromPropertyMulti call. Keep that order when
             ' adding fields.
             oRadioResultCols.FromPropertyMulti(lResultColsProperty)
-            oRadioResultRows.DataProvider = QDmMetaBase.MetaResultRows()
+            oRadioResultRows.DataProvider = QDmMetaBase.MetaResultRows
             oRadioResultRows.FromPropertyMulti(lResultRowsProperty)
 
-            oZeroSuppression.DataProvider = QDmMetaBase.MetaZeroSuppression()
+            oZeroSuppression.DataProvider = QDmMetaBase.MetaZeroSuppression
             oZeroSuppression.FromPropertyMulti(lZeroSuppressionProperty)
-            oZeroSuppressionUsage.DataProvider = QDmMetaBase.MetaZeroSuppressionUsage()
+            oZeroSuppressionUsage.DataProvider = QDmMetaBase.MetaZeroSuppressionUsage
             oZeroSuppressionUsage.FromPropertyMulti(lZeroSuppressionUsageProperty)
 
             ' Presentation
-            oSignPresentation.DataProvider = QDmMetaBase.MetaSignPresentation()
+            oSignPresentation.DataProvider = QDmMetaBase.MetaSignPresentation
             oSignPresentation.FromPropertyMulti(lSignPresentationProperty)
-            oZeroPresentation.DataProvider = QDmMetaBase.MetaZeroPresentation()
+            oZeroPresentation.DataProvider = QDmMetaBase.MetaZeroPresentation
             oZeroPresentation.FromPropertyMulti(lZeroPresentationProperty)
             oZeroString.FromPropertyMulti(lZeroStringProperty)
 
@@ -199,8 +199,8 @@ Partial Friend Class QDuPropPageQuery
 
             oUID.FromPropertyMulti(lUIDProperty)
 
-            oTextBoxActualData.DataProvider = QDmMetaBase.MetaActualData()
-            oTextBoxAddNLS.DataProvider = QDmMetaBase.MetaAddNLS()
+            oTextBoxActualData.DataProvider = QDmMetaBase.MetaActualData
+            oTextBoxAddNLS.DataProvider = QDmMetaBase.MetaAddNLS
             oTextBoxActualData.FromPropertyMulti(lActualDataProperty)
             oTextBoxAddNLS.FromPropertyMulti(lAddNLSProperty)
 

@@ -151,6 +151,17 @@ Public Shared Function TextPool(ByVal iKey As String, _
 
 Return TextPool(BExTextPool.EnumTextpools.Report, iKey, iIsMenuEntry, iDefault, iArguments)
 End Function
+
+''' <summary>
+''' The text of a named entry, with the key and default of the place that owns it.
+''' </summary>
+Public Shared Function TextPool(ByVal iEntry As QDgTextPoolEntry) As String
+Select Case iEntry
+Case QDgTextPoolEntry.Command_Delete
+	Return TextPool("011", "Delete")
+End Select
+Return ""
+End Function
 Public Shared Function TextMessage(ByVal iMessageClass As String, _
 						   ByVal iKey As Integer, _
 						   ByVal iDefault As String, _
@@ -267,9 +278,9 @@ End Property
 Public Shared Sub DoEvents()
 ' Pumps messages, blocks the UI thread for 100 ms, then pumps again for messages that
 ' arrived meanwhile.
-Application.DoEvents()
+System.Windows.Forms.Application.DoEvents()
 Thread.Sleep(100)
-Application.DoEvents()
+System.Windows.Forms.Application.DoEvents()
 End Sub
 
 Public Shared Function MessageBox(ByVal iText As String, _
@@ -453,7 +464,7 @@ Case QDeLowHighFlag.Value
 		If iInfoProvider Is Nothing Then
 			Result = InfoObjects(iValueString)
 		Else
-			Result = iInfoProvider(QDeInfoObjectFilter.All)(iValueString)
+			Result = iInfoProvider.InfoObjects(QDeInfoObjectFilter.All)(iValueString)
 		End If
 		If Result Is Nothing Then
 			Result = QDbInfoObject.Create(iValueString, QDeInfoObjectType.Nil)
@@ -485,7 +496,7 @@ Case QDeLowHighFlag.InfoObject
 		End If
 	Else
 		If iValueString IsNot Nothing Then
-			Result = iInfoProvider(QDeInfoObjectFilter.All)(iValueString)
+			Result = iInfoProvider.InfoObjects(QDeInfoObjectFilter.All)(iValueString)
 			If Result Is Nothing Then
 				Result = QDbInfoObject.Create(iValueString, QDeInfoObjectType.Nil)
 			End If
