@@ -134,7 +134,7 @@ Friend Class QDbCommandPropertyChange
                     If lProperty.PropertyChange(lElement) Then
                         ' The changed flag is set only when PropertyChange reports a change.
                         ' It is never reset here.
-                        lElement.ChangedOrSubItemChanged = True
+                        lElement.Changed = True
                     End If
 
                     ' Priority bookkeeping runs only when the new priority capability is

@@ -23,6 +23,14 @@ Friend Class QDbMessageManager
     ''' </summary>
     Public Shared MainWindow As QDfMain
 
+    ''' <summary>
+    ''' Kinds of server message a caller of GetServerError waits for; the value goes in as the
+    ''' minimum error level. UNKNOWN (any kind) is that parameter's default, 1.
+    ''' </summary>
+    Public Enum ServerMsgType As Integer
+        UNKNOWN = 1
+    End Enum
+
 #End Region
 
 
@@ -785,7 +793,7 @@ Friend Class QDbMessageManager
                 End If
                 ' Both coordinates must be part of the query's UsingDeep. Mark cells use 988
                 ' and the other types use 990.
-                If Not lTempUsing.Contains(lCoord1) OrElse Not lTempUsing.Contains(lCoord2) Then
+                If Not lTempUsing.Contains(CType(lCoord1, QDbElement)) OrElse Not lTempUsing.Contains(CType(lCoord2, QDbElement)) Then
                     If lCell.CellType = QDeCellType.Mark Then
                         lMessageNumber = 988
                     Else

@@ -7,6 +7,11 @@ Friend Class QDbQuery
     Inherits QDbElement
 
 #Region "Declarations"
+    ''' <summary>
+    ''' The query's demo data, read by Save As (its DesignMode). Nothing loads demo data, so it
+    ''' stays Nothing.
+    ''' </summary>
+    Public DemoData As Object
     Private mGenUniId As String = ""
     Private mKeyDate As New QDpNamedObject(Me, "KeyDate")
     Private mShowStyles As New QDpBoolean(Me, "ShowStyles")
