@@ -134,13 +134,13 @@ Friend Class QDbCommandPropertyChange
                     If lProperty.PropertyChange(lElement) Then
                         ' The changed flag is set only when PropertyChange reports a change.
                         ' It is never reset here.
-                        lElement.ChangedOrSubItemChanged = True
+                        lElement.Changed = True
                     End If
 
                     ' Priority bookkeeping runs only when the new priority capability is
                     ' active and the property is a priority property owned by a structure
                     ' member.
-                    If QDgCapabilities.IsPropertyPrio_New AndAlso TypeOf lPropertyBase Is IQDPropertyPrio AndAlso TypeOf lPropertyBase.Owner Is IQDStructureMember Then
+                    If QDgCapabilities.IsPropertyPrio_New AndAlso TypeOf lPropertyBase Is IQDPropertyPrio AndAlso TypeOf lPropertyBase.pOwner Is IQDStructureMember Then
                         CurrentQuery.PrioChanged(CType(lPropertyBase, IQDPropertyPrio))
                     End If
 

@@ -23,6 +23,14 @@ Friend Class QDbMessageManager
     ''' </summary>
     Public Shared MainWindow As QDfMain
 
+    ''' <summary>
+    ''' Kinds of server message a caller of GetServerError waits for; the value goes in as the
+    ''' minimum error level. UNKNOWN (any kind) is that parameter's default, 1.
+    ''' </summary>
+    Public Enum ServerMsgType As Integer
+        UNKNOWN = 1
+    End Enum
+
 #End Region
 
 
@@ -634,7 +642,7 @@ Friend Class QDbMessageManager
         lCheckElements = New QDcElement(iQuery.InfoProvider, QDgGlobal.DisplayClassAndMethod())
         lCheckElements.AddRange(iQuery.InfoProvider.CalculatedKeyfigures, True)
         lCheckElements.AddRange(iQuery.InfoProvider.RestrictedKeyfigures, True)
-        lInfoObjects = iQuery.InfoProvider(QDeInfoObjectFilter.All)
+        lInfoObjects = iQuery.InfoProvider.InfoObjects(QDeInfoObjectFilter.All)
         For Each lInfoObject As QDbInfoObject In lInfoObjects.ToArray
             If TypeOf lInfoObject Is QDbCharacteristic Then
                 lCheckElements.AddRange(CType(lInfoObject, QDbCharacteristic).Variables, True)
@@ -785,7 +793,7 @@ Friend Class QDbMessageManager
                 End If
                 ' Both coordinates must be part of the query's UsingDeep. Mark cells use 988
                 ' and the other types use 990.
-                If Not lTempUsing.Contains(lCoord1) OrElse Not lTempUsing.Contains(lCoord2) Then
+                If Not lTempUsing.Contains(CType(lCoord1, QDbElement)) OrElse Not lTempUsing.Contains(CType(lCoord2, QDbElement)) Then
                     If lCell.CellType = QDeCellType.Mark Then
                         lMessageNumber = 988
                     Else
@@ -1190,7 +1198,7 @@ Friend Class QDbMessageManager
                     lHierarchy IsNot QDbHierarchyMeta.Empty AndAlso _
                     Not lHierarchy.IsExisting Then
                     Dim lMessage As New QDbMessage(lDrilldown, lDrilldown.HierarchyText, QDeAreaType.FilterState, QDeMessageType.Warning, _
-                                                   983, lDrilldown.PresentationHierarchy(False), _
+                                                   983, lDrilldown.PresentationHierarchy.Text(False), _
                                                    iElement.Description(QDeDescriptionType.ObjectName), _
                                                    iElement.Description(QDeDescriptionType.Text))
                     lDrilldown.HierarchyText.Message = lMessage
@@ -1217,7 +1225,7 @@ Friend Class QDbMessageManager
             ElseIf lDrilldown.CheckFilterStateForPresentationHierarchy = False Then
                 iErrorList.Add(iElement, QDeAreaType.FilterState, QDeMessageType.Error, 26 _
                                , iElement.Description(QDeDescriptionType.ObjectName) _
-                               , iElement.Description(QDeDescriptionType.Text), lDrilldown.PresentationHierarchy(False))
+                               , iElement.Description(QDeDescriptionType.Text), lDrilldown.PresentationHierarchy.Text(False))
             End If
         End If
     End Sub
