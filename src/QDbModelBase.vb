@@ -13,7 +13,7 @@ Partial Friend MustInherit Class QDbModelBase
     ''' unique id of the object instance
     ''' </summary>
     ''' <remarks></remarks>
-    Private _Instance As String = QDgGlobal.NewInstanceId()
+    Protected _Instance As String = QDgGlobal.NewInstanceId()
 
 #End Region
 
