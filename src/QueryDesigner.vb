@@ -776,7 +776,7 @@ Dim Result As String = ""
 If Not iValue Is Nothing Then
 ' A string starting with a NUL character is treated as empty; Nothing also becomes
 ' "".
-If iValue.StartsWith("" & Chr(0)) Then 'workaround necessary because of .net bug
+If iValue.StartsWith("" & Chr(0), StringComparison.Ordinal) Then 'workaround necessary because of .net bug
 	Result = ""
 Else
 	Result = iValue

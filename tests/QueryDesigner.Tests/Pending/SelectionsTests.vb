@@ -41,8 +41,8 @@ Public Class SelectionsTests
 
   <Fact>
   Public Sub ARangeKeyTellsOperatorsAndShiftsApart()
-    Dim lLow As New QDbValue("A")
-    Dim lHigh As New QDbValue("B")
+    Dim lLow As IQDNamedObject = New QDbValue("A")
+    Dim lHigh As IQDNamedObject = New QDbValue("B")
     Dim lBetween As New QDbRange
     lBetween.Operator = QDeOpt.Between
     lBetween.ShiftLow = 2
