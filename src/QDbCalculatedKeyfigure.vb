@@ -16,6 +16,8 @@ Partial Class QDbCalculatedKeyfigure
     Implements IQDValueType, IQDCallLate
     Implements IQDKeyfigure
 
+    Public Shared Empty As QDbCalculatedKeyfigure
+
     ''' <summary>
     ''' Shared template instance for this type. EmptyInstance and PropertyParent both return it,
     ''' so the values set here are what properties of every calculated key figure are resolved
@@ -247,7 +249,7 @@ Partial Class QDbCalculatedKeyfigure
                                                         Me.Name.Value, _
                                                         "", _
                                                         "", _
-                                                        ElementType.ToAbap, _
+                                                        ToAbap(ElementType), _
                                                         "01", _
                                                         lRetCode)
                 Catch ex As BExRfcException
@@ -327,7 +329,7 @@ Partial Class QDbCalculatedKeyfigure
         Dim lICallLate As IQDCallLate = Nothing
         Dim lAgg As QDeAggregationType = QDeAggregationType.Nil
 
-        lAgg = AggregationException.Value.ToAggregationType
+        lAgg = ToAggregationType(AggregationException.Value)
 
         Dim lToken As QDbFormulaToken = Nothing
         ' Nothing means the element's own Tokens.
@@ -362,7 +364,7 @@ Partial Class QDbCalculatedKeyfigure
         End Select
 
         lOK = _
-            iAggregation = AggregationException.Value.ToAggregationType
+            iAggregation = ToAggregationType(AggregationException.Value)
 
         If lOK Then
             lOK = Me.CallLateAllowed

@@ -14,6 +14,8 @@ Partial Friend Class QDbCellFormula
     Implements IQDCell
     Implements IQDFormulaInverse
 
+    Public Shared Empty As QDbCellFormula
+
     Shared Sub New()
         Empty = New QDbCellFormula
         Empty.Name.Value = ""

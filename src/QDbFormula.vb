@@ -1432,7 +1432,7 @@ exit_:
     Private mTempIsInversionRoot As Boolean
     Private mTempInversionPosition As Integer
     Private mTempFormulaInverse As IQDFormulaInverse = Nothing
-    Private mInverseFormulaCalculationHint As QDpText = New QDpText(Me, "InverseFormulaCalculationHint")
+    Protected mInverseFormulaCalculationHint As QDpText = New QDpText(Me, "InverseFormulaCalculationHint")
     Public Overrides Sub EndInit()
         Dim lRefreshCorrection As Boolean
         Dim lRoot As QDbElement
@@ -1514,6 +1514,17 @@ exit_:
         End If
 
         MyBase.EndInit()
+    End Sub
+
+    ''' <summary>
+    ''' Shows iElement again in the property selector, so the inverse formulas added to it during
+    ''' the load appear there. Nothing happens while it has no view in the selector.
+    ''' </summary>
+    Private Sub ReshowSelector(ByVal iElement As QDbElement)
+        Dim lView As IQDView = iElement.FindMyView(QDeAreaType.PropertySelector)
+        If lView IsNot Nothing Then
+            lView.Redisplay()
+        End If
     End Sub
 
     Friend Overrides Sub FromTableMaPosit(ByVal isEltProp As com.sap.bi.et.Communication.RZX0.RSZ_X_ELTPROP, ByVal iElements As QDcElement)

@@ -369,7 +369,7 @@ Friend Class QDbFormulaTokenError
     ''' <summary>
     ''' get&amp;set - the value flag containing the type of the operand
     ''' </summary>
-    Private mValueFlag As QDeOperandFlag = QDeOperandFlag.Nil
+    Friend mValueFlag As QDeOperandFlag = QDeOperandFlag.Nil
 
     ''' <summary>
     ''' get&amp;set - the value of the operand - can be a BEx element key, G value or a string value

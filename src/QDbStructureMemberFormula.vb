@@ -22,6 +22,11 @@ Partial Friend Class QDbStructureMemberFormula
   Inherits QDbFormula
   Implements IQDStructureMember, IQDFormulaInverse
 
+  Private mStructureMember As QDbStructureMember
+  ''' <summary>The map name as loaded, compared by CheckMapNameChanged.</summary>
+  Private mMapNameLoaded As String
+  Private Shared sElementNumber As Integer
+  Public Shared Empty As QDbStructureMemberFormula
 
 #Region "static Create and Init"
 

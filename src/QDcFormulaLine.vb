@@ -17,6 +17,16 @@ Partial Friend Class QDcFormulaLine
 		Init()
 		Formula = iFormula
 	End Sub
+	Private mFormula As QDbFormula
+	''' <summary>The formula whose lines these are.</summary>
+	Public Property Formula() As QDbFormula
+		Get
+			Return mFormula
+		End Get
+		Set(ByVal Value As QDbFormula)
+			mFormula = Value
+		End Set
+	End Property
 #Region "BaseCollection"
 	Public Overridable Overloads Function Add(ByVal iValue As QDbFormulaLine) As Integer
 		' The back-reference is set before the base add, so the line already points to this

@@ -14,7 +14,7 @@ Friend Class QDcFormulaOperator
     Public Sub Remove(ByVal iValue As QDbFormulaOperator)
         MyBase.Remove(iValue)
     End Sub
-    Public Function Contains(ByVal iValue As QDbFormulaOperator) As Boolean
+    Public Overloads Function Contains(ByVal iValue As QDbFormulaOperator) As Boolean
         Return MyBase.Contains(iValue)
     End Function
     Public Sub Insert(ByVal iIndex As Integer, ByVal iValue As QDbFormulaOperator)

@@ -57,7 +57,7 @@ Friend Class QDcFormulaToken
         If iDisplayContext.AreaType = QDeAreaType.FormulaEdit Then
             ' The view pool key is the pool id plus iKeyExtension, so each extension gets its own
             ' token view.
-            vReturn = QDbViewToken.Create(iDisplayContext, Me.get_ViewPoolId(iDisplayContext) & iKeyExtension)
+            vReturn = QDbViewToken.Create(iDisplayContext, Me.ViewPoolId(iDisplayContext) & iKeyExtension)
             vReturn.ModelObject = Me
         Else
             vReturn = MyBase.ToDisplayViewGet(iDisplayContext, iKeyExtension)

@@ -14,7 +14,7 @@ Friend Class QDcHierarchyMeta
     Public Sub Remove(ByVal iValue As QDbHierarchyMeta)
         MyBase.Remove(iValue)
     End Sub
-    Public Function Contains(ByVal iValue As QDbHierarchyMeta) As Boolean
+    Public Overloads Function Contains(ByVal iValue As QDbHierarchyMeta) As Boolean
         Return MyBase.Contains(iValue)
     End Function
     Public Sub Insert(ByVal iIndex As Integer, ByVal iValue As QDbHierarchyMeta)
