@@ -38,7 +38,7 @@ Class QDbCellReference
         pIconId = QDgConstants.IconId.Cell
         ' These are the backend tables a cell reference reads and writes. Unlike a cell selection,
         ' this set has no RSZ_X_ELTDIR.
-        pRequiredTables = QueryTableName.RSZ_XREF_DATA + _
+        pRequiredTables = CType(QueryTableName.RSZ_XREF_DATA + _
                           QueryTableName.RSZ_XREF_TEXT + _
                           QueryTableName.RSZ_ATTENTION + _
                           QueryTableName.RSZ_X_ELTXREF + _
@@ -46,7 +46,7 @@ Class QDbCellReference
                           QueryTableName.RSZ_X_CEL + _
                           QueryTableName.RSZ_X_CELDEP + _
                           QueryTableName.RSZ_X_CELDYNFIL + _
-                          QueryTableName.RSZ_X_CELFILTER
+                          QueryTableName.RSZ_X_CELFILTER, QueryTableName)
         'Also: Graph
     End Sub
 

@@ -68,7 +68,7 @@ Class QDbCellSelection
         pElementSubType = QDeElementType.Cell
         pIconId = QDgConstants.IconId.StructureMemberSelection
         ' Same table set as a cell reference, plus RSZ_X_ELTDIR.
-        pRequiredTables = QueryTableName.RSZ_XREF_DATA + _
+        pRequiredTables = CType(QueryTableName.RSZ_XREF_DATA + _
                           QueryTableName.RSZ_XREF_TEXT + _
                           QueryTableName.RSZ_ATTENTION + _
                           QueryTableName.RSZ_X_ELTXREF + _
@@ -77,7 +77,7 @@ Class QDbCellSelection
                           QueryTableName.RSZ_X_CEL + _
                           QueryTableName.RSZ_X_CELDEP + _
                           QueryTableName.RSZ_X_CELDYNFIL + _
-                          QueryTableName.RSZ_X_CELFILTER
+                          QueryTableName.RSZ_X_CELFILTER, QueryTableName)
         'Also SelLine
     End Sub
 

@@ -115,7 +115,7 @@ Friend Class QDbHierarchyMeta
             End Try
 
             'if the meta data causes an error we should not create a meta data object
-            If QDbMessageManager.GetServerError(lReturnCode, lRFCException) Then
+            If QDbMessageManager.GetServerError(lReturnCode, lRFCException, QDbMessageManager.ServerMsgType.UNKNOWN, "") Then
                 lQDbHierarchy = New QDbHierarchyMeta
                 With lQDbHierarchy
                     ' The identity fields come from the arguments and not from the server output,
