@@ -25,6 +25,11 @@ Friend MustInherit Class QDmMetaBase
 
 #Region "Metamodel"
 
+    Shared Sub New()
+        ' Declared so that the shared initializers below run on first use and not earlier:
+        ' Mono runs them early for a class without one, while QDgGlobal.InfoObjects is Nothing.
+    End Sub
+
     ''' <summary>
     ''' Shared initializers run once, in declaration order, on first use of these shared
     ''' members. Each Create looks in QDgGlobal.InfoObjects first, so that registry must be
