@@ -13,8 +13,8 @@ Public Class OwnTypesTests
 
     lNode.Name = "NEW"
 
-    Assert.True(lNodes.Contains("NEW"))
-    Assert.False(lNodes.Contains("OLD"))
+    Assert.True(DirectCast(lNodes, QDcCollectionBase).Contains("NEW"))
+    Assert.False(DirectCast(lNodes, QDcCollectionBase).Contains("OLD"))
     Assert.Same(lNode, lNodes("NEW"))
   End Sub
 
@@ -29,7 +29,7 @@ Public Class OwnTypesTests
     lSecond.Name = "A"
 
     Assert.Same(lFirst, lNodes("A"))
-    Assert.False(lNodes.Contains("B"))
+    Assert.False(DirectCast(lNodes, QDcCollectionBase).Contains("B"))
   End Sub
 
   <Fact>
@@ -41,8 +41,8 @@ Public Class OwnTypesTests
 
     lNode.Dispose()
 
-    Assert.False(lNodes.Contains("GONE"))
-    Assert.True(lNodes.Contains("STAYS"))
+    Assert.False(DirectCast(lNodes, QDcCollectionBase).Contains("GONE"))
+    Assert.True(DirectCast(lNodes, QDcCollectionBase).Contains("STAYS"))
     Assert.Equal(1, lNodes.Count)
   End Sub
 
