@@ -1,5 +1,6 @@
-' Stands in for the back end's row and table types: each row is a class of String fields ("" at first),
-' each table a list of its rows (RowTable). Written from the fields the program reads and writes.
+' Stands in for the back end's row and table types: each row is a class of String fields, each table
+' a list of its rows (RowTable). Written from the fields the program reads and writes.
+' Fields are "" at first; numeric fields (positions, offsets, lengths, factors) start as zeros.
 Namespace com.sap.bi.et.Communication.RZX0
 
   Public Class RRX_MESG
@@ -163,7 +164,7 @@ Namespace com.sap.bi.et.Communication.RZX0
     Public [CALLATE] As String = ""
     Public [ELTUID] As String = ""
     Public [EXOT] As String = ""
-    Public [MEFAC] As String = ""
+    Public [MEFAC] As String = "0000000000"
     Public [O1FLG] As String = ""
     Public [O2FLG] As String = ""
     Public [OPER1] As String = ""
@@ -171,7 +172,7 @@ Namespace com.sap.bi.et.Communication.RZX0
     Public [OPERA] As String = ""
     Public [SIMPL] As String = ""
     Public [STEPNR] As String = ""
-    Public [WHFAC] As String = ""
+    Public [WHFAC] As String = "0000000000"
   End Class
 
   Public Class RSZ_X_CALCTable
@@ -380,7 +381,7 @@ Namespace com.sap.bi.et.Communication.RZX0
     Public [KEYDATE] As String = ""
     Public [KEYDATEFLAG] As String = ""
     Public [LAGGR_DIR] As String = ""
-    Public [MA_POSIT] As String = ""
+    Public [MA_POSIT] As String = "0"
     Public [MA_READ_MODE] As String = ""
     Public [MA_S_OBJ] As String = ""
     Public [NOMULTTXT] As String = ""
@@ -443,10 +444,10 @@ Namespace com.sap.bi.et.Communication.RZX0
   End Class
 
   Public Class RSZ_X_ELTXREF
-    Public [FLAT_POSN] As String = ""
+    Public [FLAT_POSN] As String = "0000000000"
     Public [LAYTP] As String = ""
     Public [OPTIONAL] As String = ""
-    Public [POSN] As String = ""
+    Public [POSN] As String = "0000000000"
     Public [SELTUID] As String = ""
     Public [TELTUID] As String = ""
   End Class
@@ -612,8 +613,8 @@ Namespace com.sap.bi.et.Communication.RZX0
     Public [ENTRYTP] As String = ""
     Public [FLAGLH] As String = ""
     Public [FLAGR] As String = ""
-    Public [FLENGTH] As String = ""
-    Public [FOFFSET] As String = ""
+    Public [FLENGTH] As String = "0000"
+    Public [FOFFSET] As String = "0000"
     Public [HIENM] As String = ""
     Public [HIGH] As String = ""
     Public [HIGHTXTLG] As String = ""
@@ -622,7 +623,7 @@ Namespace com.sap.bi.et.Communication.RZX0
     Public [LOW] As String = ""
     Public [LOWTXTLG] As String = ""
     Public [MEEHT] As String = ""
-    Public [MEFAC] As String = ""
+    Public [MEFAC] As String = "0000000000"
     Public [MWKZ] As String = ""
     Public [OPT] As String = ""
     Public [PERSON] As String = ""
@@ -630,7 +631,7 @@ Namespace com.sap.bi.et.Communication.RZX0
     Public [REFERENCE_ACTION] As String = ""
     Public [REFERENCE_UID] As String = ""
     Public [SIGN] As String = ""
-    Public [TLENGTH] As String = ""
+    Public [TLENGTH] As String = "0000"
     Public [TSTPNM] As String = ""
     Public [USE_STARTVIEW] As String = ""
     Public [VARINPUT] As String = ""
@@ -641,7 +642,7 @@ Namespace com.sap.bi.et.Communication.RZX0
     Public [VPARSEL] As String = ""
     Public [VPROCTP] As String = ""
     Public [WAERS] As String = ""
-    Public [WHFAC] As String = ""
+    Public [WHFAC] As String = "0000000000"
   End Class
 
   Public Class RSZ_X_VARTable

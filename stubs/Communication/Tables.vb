@@ -5,7 +5,8 @@
 '       <Row ELTUID="..." DEFTP="REP" TXTLG="Sales overview" />
 '     </RSZ_X_ELTDIR>
 '   </Tables>
-' One element per table, named after its row type; one Row per row, one attribute per non-empty field.
+' One element per table, named after its row type; one Row per row, one attribute per field that is
+' neither empty nor at its initial value.
 Imports System.IO
 Imports System.Reflection
 Imports System.Xml.Linq
@@ -137,11 +138,12 @@ Namespace com.sap.bi.et.Communication
         Dim lType As Type = RowType(lTable)
         If lType Is Nothing Then Continue For
         Dim lTableElement As New XElement(lType.Name)
+        Dim lInitial As Object = Activator.CreateInstance(lType)
         For Each lRow As Object In lTable
           Dim lRowElement As New XElement("Row")
           For Each lField As FieldInfo In WriteOrder(lType)
             Dim lValue As String = CStr(lField.GetValue(lRow))
-            If lValue <> "" Then lRowElement.Add(New XAttribute(lField.Name, lValue))
+            If lValue <> "" AndAlso lValue <> CStr(lField.GetValue(lInitial)) Then lRowElement.Add(New XAttribute(lField.Name, lValue))
           Next
           lTableElement.Add(lRowElement)
         Next

@@ -1,19 +1,15 @@
 Imports System.IO
-Imports com.sap.bi.et.Communication
 Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
-' The program against the back-end stand-in: each test logs on to a fresh copy of the sample data
-' (stubs/Communication/data: InfoProvider SALES01, query SALES01_Q001), so writes stay in a temp folder.
-Public Class CommunicationTests
+' The program against the back-end stand-in, on paths that show the stand-in's messages in the main
+' window (QDbMessageManager.MainWindow) or save a variable (QDpInteger.AbapValue(n)).
+Public Class CommunicationMessageTests
 
   Private Shared Function LogonToCopy() As String
-    Dim lCopy As String = Path.Combine(Path.GetTempPath(), "QDStore_" & Guid.NewGuid().ToString("N"))
-    Microsoft.VisualBasic.FileIO.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"), lCopy)
-    CommunicationFactory.Logon(lCopy)
-    QDbMessageManager.MessageList.Clear()
+    Dim lFolder As String = CommunicationTests.LogonToCopy()
     If QDbMessageManager.MainWindow Is Nothing Then QDbMessageManager.MainWindow = New QDfMain()
-    Return lCopy
+    Return lFolder
   End Function
 
   ''' <summary>Element type and text of everything the query reaches, sorted.</summary>
@@ -34,26 +30,6 @@ Public Class CommunicationTests
   End Function
 
   <Fact>
-  Public Sub InfoProviderLoadsTheSampleCharacteristicsAndKeyFigures()
-    LogonToCopy()
-    Dim lProvider As QDbInfoProvider = QDbInfoProvider.Create("SALES01", True)
-    Assert.True(lProvider.IsLoaded)
-    Assert.IsAssignableFrom(Of QDbCharacteristic)(lProvider.InfoObjects()("REGION"))
-    Assert.IsAssignableFrom(Of QDbCharacteristic)(lProvider.InfoObjects()("0CALMONTH"))
-    Assert.NotNull(lProvider.KeyFigures("AMOUNT"))
-    Assert.NotNull(lProvider.KeyFigures("QUANTITY"))
-    Assert.Null(lProvider.KeyFigures("REGION"))
-  End Sub
-
-  <Fact>
-  Public Sub UnknownInfoProviderStaysUnloadedWithTheStandInsMessage()
-    LogonToCopy()
-    Dim lProvider As QDbInfoProvider = QDbInfoProvider.Create("NOSUCH", True)
-    Assert.False(lProvider.IsLoaded)
-    Assert.True(HasStoreMessage(7, "NOSUCH"))
-  End Sub
-
-  <Fact>
   Public Sub QuerySavedUnderANewNameLoadsBackWithTheSameElements()
     Dim lFolder As String = LogonToCopy()
     Dim lQuery As QDbQuery = QDbQuery.Load("SALES01_Q001")
@@ -61,6 +37,7 @@ Public Class CommunicationTests
     Dim lOriginal As List(Of String) = Describe(lQuery)
     Assert.Contains(lOriginal, Function(s) s.EndsWith(" Average Price"))
     Assert.Contains(lOriginal, Function(s) s.EndsWith(" Sales Amount Europe"))
+    Assert.Contains(lOriginal, Function(s) s.EndsWith(" Calendar Month (Interval)"))
 
     Dim lCopy As QDbQuery = lQuery.Copy(QDeMode.FlatWithRoot)
     lCopy.Name.Value = "SALES01_Q002"
@@ -71,6 +48,14 @@ Public Class CommunicationTests
     Assert.NotNull(lBack)
     Assert.NotEqual(lQuery.Uid, lBack.Uid)
     Assert.Equal(lOriginal, Describe(lBack))
+  End Sub
+
+  <Fact>
+  Public Sub UnknownInfoProviderStaysUnloadedWithTheStandInsMessage()
+    LogonToCopy()
+    Dim lProvider As QDbInfoProvider = QDbInfoProvider.Create("NOSUCH", True)
+    Assert.False(lProvider.IsLoaded)
+    Assert.True(HasStoreMessage(7, "NOSUCH"))
   End Sub
 
   <Fact>

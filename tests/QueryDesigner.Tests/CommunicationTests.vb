@@ -1,0 +1,31 @@
+Imports System.IO
+Imports com.sap.bi.et.Communication
+Imports com.sap.bi.et.QueryDesigner
+Imports Xunit
+
+' The program against the back-end stand-in: each test logs on to a fresh copy of the sample data
+' (stubs/Communication/data: InfoProvider SALES01, query SALES01_Q001), so writes stay in a temp folder.
+Public Class CommunicationTests
+
+  ''' <summary>Logs on to a fresh copy of the sample data and returns its folder.</summary>
+  Friend Shared Function LogonToCopy() As String
+    Dim lCopy As String = Path.Combine(Path.GetTempPath(), "QDStore_" & Guid.NewGuid().ToString("N"))
+    Microsoft.VisualBasic.FileIO.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"), lCopy)
+    CommunicationFactory.Logon(lCopy)
+    QDbMessageManager.MessageList.Clear()
+    Return lCopy
+  End Function
+
+  <Fact>
+  Public Sub InfoProviderLoadsTheSampleCharacteristicsAndKeyFigures()
+    LogonToCopy()
+    Dim lProvider As QDbInfoProvider = QDbInfoProvider.Create("SALES01", True)
+    Assert.True(lProvider.IsLoaded)
+    Assert.IsAssignableFrom(Of QDbCharacteristic)(lProvider.InfoObjects()("REGION"))
+    Assert.IsAssignableFrom(Of QDbCharacteristic)(lProvider.InfoObjects()("0CALMONTH"))
+    Assert.NotNull(lProvider.KeyFigures("AMOUNT"))
+    Assert.NotNull(lProvider.KeyFigures("QUANTITY"))
+    Assert.Null(lProvider.KeyFigures("REGION"))
+  End Sub
+
+End Class
