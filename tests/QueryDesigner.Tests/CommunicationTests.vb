@@ -6,6 +6,14 @@ Imports Xunit
 ' The program against the back-end stand-in: each test logs on to a fresh copy of the sample data
 ' (stubs/Communication/data: InfoProvider SALES01, query SALES01_Q001), so writes stay in a temp folder.
 Public Class CommunicationTests
+  Implements IDisposable
+
+  Private mFolder As String
+
+  ''' <summary>Removes the copy of the data.</summary>
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If mFolder IsNot Nothing AndAlso Directory.Exists(mFolder) Then Directory.Delete(mFolder, True)
+  End Sub
 
   ''' <summary>Logs on to a fresh copy of the sample data and returns its folder.</summary>
   Friend Shared Function LogonToCopy() As String
@@ -18,7 +26,7 @@ Public Class CommunicationTests
 
   <Fact>
   Public Sub InfoProviderLoadsTheSampleCharacteristicsAndKeyFigures()
-    LogonToCopy()
+    mFolder = LogonToCopy()
     Dim lProvider As QDbInfoProvider = QDbInfoProvider.Create("SALES01", True)
     Assert.True(lProvider.IsLoaded)
     Assert.IsAssignableFrom(Of QDbCharacteristic)(lProvider.InfoObjects()("REGION"))

@@ -5,11 +5,18 @@ Imports Xunit
 ' The program against the back-end stand-in, on paths that show the stand-in's messages in the main
 ' window (QDbMessageManager.MainWindow) or save a variable (QDpInteger.AbapValue(n)).
 Public Class CommunicationMessageTests
+  Implements IDisposable
 
-  Private Shared Function LogonToCopy() As String
-    Dim lFolder As String = CommunicationTests.LogonToCopy()
+  Private mFolder As String
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If mFolder IsNot Nothing AndAlso Directory.Exists(mFolder) Then Directory.Delete(mFolder, True)
+  End Sub
+
+  Private Function LogonToCopy() As String
+    mFolder = CommunicationTests.LogonToCopy()
     If QDbMessageManager.MainWindow Is Nothing Then QDbMessageManager.MainWindow = New QDfMain()
-    Return lFolder
+    Return mFolder
   End Function
 
   ''' <summary>Element type and text of everything the query reaches, sorted.</summary>
