@@ -414,6 +414,12 @@ Namespace Syncfusion.Windows.Forms.Tools
     ''' <summary>A column of task bar boxes.</summary>
     Public Class XPTaskBar
         Inherits Panel
+        Implements ISupportInitialize
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
         Public AutoPersistStates As Boolean
         Public ThemesEnabled As Boolean
 
@@ -448,6 +454,12 @@ Namespace Syncfusion.Windows.Forms.Tools
 
     Public Class WizardPage
         Inherits Panel
+        Implements ISupportInitialize
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
         Public NextPage As WizardPage
         Public PreviousPage As WizardPage
         Public LayoutName As String = ""
@@ -473,6 +485,12 @@ Namespace Syncfusion.Windows.Forms.Tools
     ''' <summary>Shows one task page at a time under a header with its title and a menu of all pages.</summary>
     Public Class XPTaskPane
         Inherits Panel
+        Implements ISupportInitialize
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
 
         Private mHeader As New Panel()
         Private mHeaderLabel As New Label()
