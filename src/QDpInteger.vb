@@ -78,7 +78,7 @@ Friend Class QDpInteger
         Get
             ' PadLeft never truncates: "12345" with 4 digits stays "12345". A default value
             ' gives all zeros, e.g. "0000", and "-3" becomes "00-3".
-            Return AbapValue.PadLeft(iNumDigits, "0"c)
+            Return Me.AbapValue.PadLeft(iNumDigits, "0"c)
         End Get
     End Property
 
