@@ -15,18 +15,9 @@ Public Class CommunicationTests
     If mFolder IsNot Nothing AndAlso Directory.Exists(mFolder) Then Directory.Delete(mFolder, True)
   End Sub
 
-  ''' <summary>Logs on to a fresh copy of the sample data and returns its folder.</summary>
-  Friend Shared Function LogonToCopy() As String
-    Dim lCopy As String = Path.Combine(Path.GetTempPath(), "QDStore_" & Guid.NewGuid().ToString("N"))
-    Microsoft.VisualBasic.FileIO.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"), lCopy)
-    CommunicationFactory.Logon(lCopy)
-    QDbMessageManager.MessageList.Clear()
-    Return lCopy
-  End Function
-
   <Fact>
   Public Sub InfoProviderLoadsTheSampleCharacteristicsAndKeyFigures()
-    mFolder = LogonToCopy()
+    mFolder = Designer.LogonToCopy()
     Dim lProvider As QDbInfoProvider = QDbInfoProvider.Create("SALES01", True)
     Assert.True(lProvider.IsLoaded)
     Assert.IsAssignableFrom(Of QDbCharacteristic)(lProvider.InfoObjects()("REGION"))

@@ -36,21 +36,9 @@ Public Class OpenSaveServicesTests
     End Try
   End Sub
 
-  Private Shared msApplicationData As QDbApplicationData
-
-  ''' <summary>One designer for the class: each QDbApplicationData registers its commands in a shared list.</summary>
-  Private Shared Function StartDesigner() As QDbApplicationData
-    CommunicationFactory.Logon(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"))
-    If msApplicationData Is Nothing Then
-      msApplicationData = New QDbApplicationData()
-      msApplicationData.Init()
-    End If
-    Return msApplicationData
-  End Function
-
   <Fact>
   Public Sub OpenQueryLoadsTheQueryChosenInTheOpenDialog()
-    Dim lApplicationData As QDbApplicationData = StartDesigner()
+    Dim lApplicationData As QDbApplicationData = Designer.Start()
     Dim lListed As New List(Of String)
     WithOpenDialog(
       Sub(iDialog)
@@ -68,7 +56,7 @@ Public Class OpenSaveServicesTests
 
   <Fact>
   Public Sub CancelInTheOpenDialogLoadsNothing()
-    Dim lApplicationData As QDbApplicationData = StartDesigner()
+    Dim lApplicationData As QDbApplicationData = Designer.Start()
     Dim lQuery As QDbQuery = lApplicationData.Query
     WithOpenDialog(Sub(iDialog) iDialog.btnCancel.PerformClick(),
       Sub() lApplicationData.MainCommandManager.DoExecuteCommand(lApplicationData.MainCommandManager.CommandGet("OpenQuery")))

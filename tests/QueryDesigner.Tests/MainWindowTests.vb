@@ -8,8 +8,7 @@ Public Class MainWindowTests
 
   <Fact>
   Public Sub ViewMessagesClickTogglesTheMessagesPaneThroughTheDispatcher()
-    Dim lData As New QDbApplicationData()
-    lData.Init()
+    Dim lData As QDbApplicationData = Designer.Start()
     Dim lWindow As QDfMain = lData.MainWindow
     Assert.Same(lWindow.oEventDispatcher, lWindow.EventDispatcher)
     Dim lShown As Boolean = lWindow.ViewControlClosable(lWindow.oMessageList)

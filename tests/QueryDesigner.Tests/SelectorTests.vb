@@ -7,25 +7,14 @@ Imports Xunit
 ' adds them and confirms, and the command writes them into the filter restriction.
 Public Class SelectorTests
 
-  Private Shared Function DataFolder() As String
-    Dim lFolder As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-    Do Until lFolder Is Nothing OrElse IO.Directory.Exists(IO.Path.Combine(lFolder.FullName, "stubs/Communication/data"))
-      lFolder = lFolder.Parent
-    Loop
-    Return IO.Path.Combine(lFolder.FullName, "stubs/Communication/data")
-  End Function
-
   Private Shared Function Find(Of T As Control)(ByVal iForm As Form, ByVal iName As String) As T
     Return CType(iForm.Controls.Find(iName, True)(0), T)
   End Function
 
   <Fact>
   Public Sub TwoValuesPickedInTheSelectorBecomeTheFilterRestriction()
-    com.sap.bi.et.Communication.CommunicationFactory.Logon(DataFolder())
-    Dim lApplication As New QDbApplicationData()
-    lApplication.Init()
-    ' The InfoProvider that the program's own self test loads.
-    lApplication.SyncLoadInfoProvider("0D_DX_M01")
+    Dim lApplication As QDbApplicationData = Designer.Start()
+    lApplication.SyncLoadInfoProvider("SALES01")
 
     Dim lCharacteristic As QDbCharacteristic = Nothing
     For Each lObject As Object In lApplication.Query.InfoProvider.InfoObjects(QDeInfoObjectFilter.All)

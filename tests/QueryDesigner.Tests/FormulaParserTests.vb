@@ -6,14 +6,6 @@ Imports Xunit
 ' formula lines.
 Public Class FormulaParserTests
 
-  Private Shared Sub Logon()
-    Dim lFolder As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-    Do Until lFolder Is Nothing OrElse IO.Directory.Exists(IO.Path.Combine(lFolder.FullName, "stubs/Communication/data"))
-      lFolder = lFolder.Parent
-    Loop
-    com.sap.bi.et.Communication.CommunicationFactory.Logon(IO.Path.Combine(lFolder.FullName, "stubs/Communication/data"))
-  End Sub
-
   ''' <summary>
   ''' Appends a token and its empty slot, as the editor lays them out.
   ''' </summary>
@@ -44,7 +36,7 @@ Public Class FormulaParserTests
 
   <Fact>
   Public Sub BracketsFunctionUnaryMinusAndPrioritiesBecomeFormulaLines()
-    Logon()
+    Designer.LogonToCopy()
     Dim lFunction As QDbFormulaOperator = Nothing
     For Each lOperator As QDbFormulaOperator In QDbFormula.Operators
       If lOperator.IsFunction AndAlso lOperator.ParamCount = 1 Then
@@ -88,7 +80,7 @@ Public Class FormulaParserTests
 
   <Fact>
   Public Sub AnUnbalancedBracketIsASyntaxError()
-    Logon()
+    Designer.LogonToCopy()
     Dim lFormula As New QDbCalculatedKeyfigure()
     For Each lText As String In {"(", "2", "+", "3", "*", "4"}
       Append(lFormula, lText)

@@ -14,8 +14,8 @@ Public Class CommunicationMessageTests
   End Sub
 
   Private Function LogonToCopy() As String
-    mFolder = CommunicationTests.LogonToCopy()
-    If QDbMessageManager.MainWindow Is Nothing Then QDbMessageManager.MainWindow = New QDfMain()
+    Designer.Start()
+    mFolder = Designer.LogonToCopy()
     Return mFolder
   End Function
 

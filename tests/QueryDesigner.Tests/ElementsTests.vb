@@ -10,10 +10,7 @@ Public Class ElementsTests
 
   <Fact>
   Public Sub TheSampleQueryPutsItsDrilldownInRowsAndItsStructureInColumns()
-    Dim lCopy As String = Path.Combine(Path.GetTempPath(), "QDStore_" & Guid.NewGuid().ToString("N"))
-    Microsoft.VisualBasic.FileIO.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"), lCopy)
-    CommunicationFactory.Logon(lCopy)
-    If QDbMessageManager.MainWindow Is Nothing Then QDbMessageManager.MainWindow = New QDfMain()
+    Designer.Start()
 
     Dim lQuery As QDbQuery = QDbQuery.Load("SALES01_Q001")
 
