@@ -1,4 +1,5 @@
-' Stands in for the back end's row and table types: each row is a class of String fields ("" at first),
+' Stands in for the back end's row and table types: each row is a class of String fields ("" at first,
+' but zeros for the numeric positions POSN, FLAT_POSN and MA_POSIT, as the back end sends them),
 ' each table a list of its rows (RowTable). Written from the fields the program reads and writes.
 Namespace com.sap.bi.et.Communication.RZX0
 
@@ -380,7 +381,7 @@ Namespace com.sap.bi.et.Communication.RZX0
     Public [KEYDATE] As String = ""
     Public [KEYDATEFLAG] As String = ""
     Public [LAGGR_DIR] As String = ""
-    Public [MA_POSIT] As String = ""
+    Public [MA_POSIT] As String = "0000"
     Public [MA_READ_MODE] As String = ""
     Public [MA_S_OBJ] As String = ""
     Public [NOMULTTXT] As String = ""
@@ -443,10 +444,10 @@ Namespace com.sap.bi.et.Communication.RZX0
   End Class
 
   Public Class RSZ_X_ELTXREF
-    Public [FLAT_POSN] As String = ""
+    Public [FLAT_POSN] As String = "0000000000"
     Public [LAYTP] As String = ""
     Public [OPTIONAL] As String = ""
-    Public [POSN] As String = ""
+    Public [POSN] As String = "0000000000"
     Public [SELTUID] As String = ""
     Public [TELTUID] As String = ""
   End Class

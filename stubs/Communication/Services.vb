@@ -137,21 +137,21 @@ Namespace com.sap.bi.et.Communication
   ''' <summary>What older back ends lack: the formula operators they all understand.</summary>
   Public Class BExCompatibility
 
-    ''' <summary>The basic operators in tree-content layout (TEXT_FROM = argument count, TEXT_TO = priority, TECHNAME_TO "X" = associative).</summary>
+    ''' <summary>The basic operators in tree-content layout (TEXT_FROM = argument count, TEXT_TO = priority 1 to 4, TECHNAME_TO "X" = associative).</summary>
     Public Shared ReadOnly Property OperatorTable() As RSZ_X_TREECONTENTTable
       Get
         Dim lTable As New RSZ_X_TREECONTENTTable()
         For Each lEntry As String() In New String()() {
             New String() {"", "Basic Functions", "", "", ""},
-            New String() {"+", "Plus", "2", "10", "X"},
-            New String() {"-", "Minus", "2", "10", ""},
-            New String() {"*", "Multiply", "2", "20", "X"},
-            New String() {"/", "Divide", "2", "20", ""},
-            New String() {"**", "Power", "2", "30", ""},
-            New String() {"=", "Equal", "2", "5", ""},
+            New String() {"+", "Plus", "2", "2", "X"},
+            New String() {"-", "Minus", "2", "2", ""},
+            New String() {"*", "Multiply", "2", "3", "X"},
+            New String() {"/", "Divide", "2", "3", ""},
+            New String() {"**", "Power", "2", "4", ""},
+            New String() {"=", "Equal", "2", "1", ""},
             New String() {"", "Percentage Functions", "", "", ""},
-            New String() {"%", "Percentage Deviation", "2", "40", ""},
-            New String() {"%A", "Percentage Share", "2", "40", ""}}
+            New String() {"%", "Percentage Deviation", "2", "4", ""},
+            New String() {"%A", "Percentage Share", "2", "4", ""}}
           lTable.Add(New RSZ_X_TREECONTENT With {.TECHNAME = lEntry(0), .TEXT = lEntry(1), .TEXT_FROM = lEntry(2), .TEXT_TO = lEntry(3), .TECHNAME_TO = lEntry(4)})
         Next
         Return lTable

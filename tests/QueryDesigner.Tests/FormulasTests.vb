@@ -1,0 +1,62 @@
+Imports System.IO
+Imports com.sap.bi.et.Communication
+Imports com.sap.bi.et.QueryDesigner
+Imports Xunit
+
+' Formulas and cells: the sample query's formula member is read from the back-end stand-in into its
+' structure and formula lines (jobs "Open query", "New formula"), its tokens parse back into the same
+' line (job "Formula tokens"), and a cell's type follows its coordinates (job "Cells").
+Public Class FormulasTests
+
+  Private Shared Function LoadSampleQuery() As QDbQuery
+    Dim lCopy As String = Path.Combine(Path.GetTempPath(), "QDStore_" & Guid.NewGuid().ToString("N"))
+    Microsoft.VisualBasic.FileIO.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"), lCopy)
+    CommunicationFactory.Logon(lCopy)
+    Return QDbQuery.Load("SALES01_Q001")
+  End Function
+
+  <Fact>
+  Public Sub TheSampleFormulaDividesAmountByQuantityInItsStructure()
+    Dim lStructure As QDbStructure = CType(LoadSampleQuery().Sheet.Columns.Using(0), QDbStructure)
+    Dim lFormula As QDbStructureMemberFormula = Assert.IsType(Of QDbStructureMemberFormula)(lStructure.Using(3))
+
+    Assert.Same(lStructure, lFormula.ParentStructure)
+    Assert.Equal(1, lFormula.FormulaLines.Count)
+    Dim lLine As QDbFormulaLine = lFormula.FormulaLines(0)
+    Assert.Same(lFormula, lLine.FormulaLines.Formula)
+    Assert.Equal("/", lLine.Operator.Name)
+    Assert.Same(lStructure.Using(0), lLine.Operand1)
+    Assert.Same(lStructure.Using(1), lLine.Operand2)
+  End Sub
+
+  <Fact>
+  Public Sub TheFormulaTokensParseBackIntoTheSameLine()
+    Dim lStructure As QDbStructure = CType(LoadSampleQuery().Sheet.Columns.Using(0), QDbStructure)
+    Dim lFormula As QDbStructureMemberFormula = CType(lStructure.Using(3), QDbStructureMemberFormula)
+    Dim lTokens As QDcFormulaToken = lFormula.Tokens
+
+    Assert.True(lFormula.TokensToFormulaLines())
+
+    Dim lLine As QDbFormulaLine = lFormula.FormulaLines(lFormula.FormulaLines.Count - 1)
+    Assert.Equal("/", lLine.Operator.Name)
+    Assert.Same(lStructure.Using(0), lLine.Operand1)
+    Assert.Same(lStructure.Using(1), lLine.Operand2)
+  End Sub
+
+  <Fact>
+  Public Sub ACellIsExternalUntilBothCoordinatesAreSetAndDeletedWhenHidden()
+    Dim lCell As New QDbCellSelection()
+    Assert.Equal(QDeCellType.External, lCell.CellType)
+
+    lCell.Coordinate1 = New QDbStructureMemberSelection()
+    Assert.Equal(QDeCellType.External, lCell.CellType)
+
+    lCell.Coordinate2 = New QDbStructureMemberSelection()
+    Assert.Equal(QDeCellType.Redefine, lCell.CellType)
+    Assert.True(lCell.WhereUsed.Contains(CType(lCell.Coordinate1, QDbElement)))
+
+    lCell.Hidden.Value = "X"
+    Assert.Equal(QDeCellType.Deleted, lCell.CellType)
+  End Sub
+
+End Class
