@@ -1517,13 +1517,14 @@ exit_:
     End Sub
 
     ''' <summary>
-    ''' Shows iElement again in the property selector, so the inverse formulas added to it during
-    ''' the load appear there. Nothing happens while it has no view in the selector.
+    ''' Has iElement shown again in the property selector, so the inverse formulas added to it
+    ''' during the load appear there. The view manager redisplays it on the UI thread; nothing
+    ''' happens while it has no view in the selector.
     ''' </summary>
     Private Sub ReshowSelector(ByVal iElement As QDbElement)
         Dim lView As IQDView = iElement.FindMyView(QDeAreaType.PropertySelector)
         If lView IsNot Nothing Then
-            lView.Redisplay()
+            lView.OnRedisplayNecessary(QDaChangeDetailEventArgs.AllChanged)
         End If
     End Sub
 
