@@ -5,7 +5,8 @@ Imports Xunit
 
 ' Formulas and cells: the sample query's formula member is read from the back-end stand-in into its
 ' structure and formula lines (jobs "Open query", "New formula"), its tokens parse back into the same
-' line (job "Formula tokens"), and a cell's type follows its coordinates (job "Cells").
+' line (job "Formula tokens"), it gets inverse formulas (job "Inverse formulas"), and a cell's type
+' follows its coordinates (job "Cells").
 Public Class FormulasTests
 
   Private Shared Function LoadSampleQuery() As QDbQuery
@@ -41,6 +42,25 @@ Public Class FormulasTests
     Assert.Equal("/", lLine.Operator.Name)
     Assert.Same(lStructure.Using(0), lLine.Operand1)
     Assert.Same(lStructure.Using(1), lLine.Operand2)
+  End Sub
+
+  <Fact>
+  Public Sub AnInputReadyFormulaGetsOneInverseForItsInputReadyOperand()
+    Dim lStructure As QDbStructure = CType(LoadSampleQuery().Sheet.Columns.Using(0), QDbStructure)
+    Dim lFormula As QDbStructureMemberFormula = CType(lStructure.Using(3), QDbStructureMemberFormula)
+    Dim lAmount As QDbElement = CType(lStructure.Using(0), QDbElement)
+    Assert.False(lFormula.IsInvertable())
+    lFormula.InputMode.Value = "U"
+    lAmount.InputMode.Value = "U"
+
+    lFormula.CreateInverseFormula(QDeAreaType.Column)
+    lFormula.CreateInverseFormula(QDeAreaType.Column)
+
+    Assert.Equal(1, lFormula.Group.Count)
+    Dim lInverse As IQDFormulaInverse = CType(lFormula.Group(0), IQDFormulaInverse)
+    Assert.True(lInverse.IsInverse)
+    Assert.Same(lAmount, lInverse.InversionReference)
+    Assert.Same(lInverse, lFormula.ChildMembers(0))
   End Sub
 
   <Fact>
