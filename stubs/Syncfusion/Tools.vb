@@ -414,8 +414,17 @@ Namespace Syncfusion.Windows.Forms.Tools
     ''' <summary>A column of task bar boxes.</summary>
     Public Class XPTaskBar
         Inherits Panel
+        Implements ISupportInitialize
         Public AutoPersistStates As Boolean
         Public ThemesEnabled As Boolean
+
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+            SuspendLayout()
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+            ResumeLayout(True)
+        End Sub
 
         Protected Overrides Sub OnControlAdded(ByVal e As ControlEventArgs)
             MyBase.OnControlAdded(e)
@@ -455,6 +464,7 @@ Namespace Syncfusion.Windows.Forms.Tools
 
     Public Class XPTaskPage
         Inherits WizardPage
+        Implements ISupportInitialize
         Private mBackground As Syncfusion.Drawing.BrushInfo
         Public Title As String = ""
         Public BorderColor As Color
@@ -468,11 +478,20 @@ Namespace Syncfusion.Windows.Forms.Tools
                 If Value IsNot Nothing AndAlso Not Value.BackColor.IsEmpty Then BackColor = Value.BackColor
             End Set
         End Property
+
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+            SuspendLayout()
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+            ResumeLayout(True)
+        End Sub
     End Class
 
     ''' <summary>Shows one task page at a time under a header with its title and a menu of all pages.</summary>
     Public Class XPTaskPane
         Inherits Panel
+        Implements ISupportInitialize
 
         Private mHeader As New Panel()
         Private mHeaderLabel As New Label()
@@ -503,6 +522,14 @@ Namespace Syncfusion.Windows.Forms.Tools
             Controls.Add(mUpScroll)
             Controls.Add(mDownScroll)
             Controls.Add(mHeader)
+        End Sub
+
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+            SuspendLayout()
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+            ResumeLayout(True)
         End Sub
 
         Public ReadOnly Property Header() As Panel
