@@ -1396,7 +1396,8 @@ Namespace Syncfusion.Windows.Forms.Grid
             End If
             Dim lText As String = lStyle.Text
             Dim lTextArgs As New GridDrawCellDisplayTextEventArgs(iGraphics, lText, lTextRect, lStyle)
-            OnDrawCellDisplayText(lTextArgs)
+            ' Only a cell with display text raises DrawCellDisplayText.
+            If lText <> "" Then OnDrawCellDisplayText(lTextArgs)
             If Not lTextArgs.Cancel AndAlso lText <> "" Then
                 Using lFormat As New StringFormat()
                     lFormat.Trimming = lStyle.Trimming
