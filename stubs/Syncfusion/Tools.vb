@@ -415,13 +415,16 @@ Namespace Syncfusion.Windows.Forms.Tools
     Public Class XPTaskBar
         Inherits Panel
         Implements ISupportInitialize
+        Public AutoPersistStates As Boolean
+        Public ThemesEnabled As Boolean
+
         Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+            SuspendLayout()
         End Sub
 
         Public Sub EndInit() Implements ISupportInitialize.EndInit
+            ResumeLayout(True)
         End Sub
-        Public AutoPersistStates As Boolean
-        Public ThemesEnabled As Boolean
 
         Protected Overrides Sub OnControlAdded(ByVal e As ControlEventArgs)
             MyBase.OnControlAdded(e)
@@ -454,12 +457,6 @@ Namespace Syncfusion.Windows.Forms.Tools
 
     Public Class WizardPage
         Inherits Panel
-        Implements ISupportInitialize
-        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-        End Sub
-
-        Public Sub EndInit() Implements ISupportInitialize.EndInit
-        End Sub
         Public NextPage As WizardPage
         Public PreviousPage As WizardPage
         Public LayoutName As String = ""
@@ -467,6 +464,7 @@ Namespace Syncfusion.Windows.Forms.Tools
 
     Public Class XPTaskPage
         Inherits WizardPage
+        Implements ISupportInitialize
         Private mBackground As Syncfusion.Drawing.BrushInfo
         Public Title As String = ""
         Public BorderColor As Color
@@ -480,17 +478,20 @@ Namespace Syncfusion.Windows.Forms.Tools
                 If Value IsNot Nothing AndAlso Not Value.BackColor.IsEmpty Then BackColor = Value.BackColor
             End Set
         End Property
+
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+            SuspendLayout()
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+            ResumeLayout(True)
+        End Sub
     End Class
 
     ''' <summary>Shows one task page at a time under a header with its title and a menu of all pages.</summary>
     Public Class XPTaskPane
         Inherits Panel
         Implements ISupportInitialize
-        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-        End Sub
-
-        Public Sub EndInit() Implements ISupportInitialize.EndInit
-        End Sub
 
         Private mHeader As New Panel()
         Private mHeaderLabel As New Label()
@@ -521,6 +522,14 @@ Namespace Syncfusion.Windows.Forms.Tools
             Controls.Add(mUpScroll)
             Controls.Add(mDownScroll)
             Controls.Add(mHeader)
+        End Sub
+
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+            SuspendLayout()
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+            ResumeLayout(True)
         End Sub
 
         Public ReadOnly Property Header() As Panel
