@@ -350,11 +350,11 @@ Friend Class QDbStructureMember
     End Function
 
     ''' <summary>
-    ''' Single mode always copies. Other modes copy the member only when its parent structure is
-    ''' already in the copy list, and never when there is no parent structure.
+    ''' Single mode, and the member that the copy starts from, always copy. Other modes copy the
+    ''' member only when its parent structure is already in the copy list.
     ''' </summary>
     Public Function CopyListAdd(ByVal iCopyMode As QDeMode, ByVal cCopyList As QDcElement) As Boolean Implements QDfDisplay.ICopySource.CopyListAdd
-        Dim lResult As Boolean = (iCopyMode = QDeMode.Single)
+        Dim lResult As Boolean = (iCopyMode = QDeMode.Single) OrElse cCopyList.Count = 0
         If Not lResult AndAlso Not ParentStructure Is Nothing Then
             lResult = cCopyList.Contains(ParentStructure)
         End If
@@ -373,7 +373,7 @@ Friend Class QDbStructureMember
         If iDeleteInfo.DeleteType = QDeMode.Flat OrElse _
                 iDeleteInfo.DeleteType = QDeMode.FlatWithRoot Then
             Dim lElement As QDbElement = mStructureMember
-            cDeleteList.Add(lElement)
+            cDeleteList.Add(lElement, True)
             For Each lCur As QDbElement In lElement.Using
                 Dim lContainCell As Boolean = False
                 If TypeOf lCur Is QDfDisplay.IQDCell Then
@@ -382,7 +382,7 @@ Friend Class QDbStructureMember
                     End With
                 End If
                 If lContainCell Then
-                    cDeleteList.Add(lCur)
+                    cDeleteList.Add(lCur, True)
                 End If
             Next
             lResult = True
@@ -397,14 +397,14 @@ Friend Class QDbStructureMember
         ' references do not count as external usage in DeletePrepare.
         For Each lCur As QDbElement In CType(mStructureMember, QDbElement).WhereUsed
             If TypeOf lCur Is QDbStructure Then
-                cIgnoreList.Add(lCur)
+                cIgnoreList.Add(lCur, True)
             End If
         Next
         Dim lCur2 As QDbElement
         lCur2 = CType(mStructureMember, QDbElement)
         lCur2 = lCur2.Parent(QDeElementType.Query)
         If Not lCur2 Is Nothing Then
-            cIgnoreList.Add(lCur2)
+            cIgnoreList.Add(lCur2, True)
         End If
     End Sub
 

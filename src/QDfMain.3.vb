@@ -72,6 +72,19 @@ Partial Friend Class QDfMain
     End Sub
 
     ''' <summary>
+    ''' The panes that show names take the presentation the user picked; a pane set to Nil in the
+    ''' designer keeps showing plain texts.
+    ''' </summary>
+    Protected Overrides Sub TechnicalNamePresentationHandler(ByVal iNewValue As QDeTechnicalNamePresentation)
+        For Each lControl As Control In mViewControlList
+            Dim lNamed As IQDControl = TryCast(lControl, IQDControl)
+            If lNamed IsNot Nothing AndAlso lNamed.TechnicalNamePresentation <> QDeTechnicalNamePresentation.Nil Then
+                lNamed.TechnicalNamePresentation = iNewValue
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
     ''' The view command whose pane shows the area, or Nothing.
     ''' </summary>
     Private Function ViewCommand(ByVal iAreaType As QDeAreaType) As QDbCommandViewBase
