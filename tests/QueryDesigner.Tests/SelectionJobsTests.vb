@@ -6,21 +6,13 @@ Imports Xunit
 ' through the main command manager, on an InfoProvider of the back-end stand-in.
 Public Class SelectionJobsTests
 
-  Private Shared msApplication As QDbApplicationData
-
-  ''' <summary>One designer for the class: each QDbApplicationData registers its commands in a shared list.</summary>
   Private Shared Function Start() As QDbApplicationData
-    Dim lFolder As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-    Do Until lFolder Is Nothing OrElse IO.Directory.Exists(IO.Path.Combine(lFolder.FullName, "stubs/Communication/data"))
-      lFolder = lFolder.Parent
-    Loop
-    com.sap.bi.et.Communication.CommunicationFactory.Logon(IO.Path.Combine(lFolder.FullName, "stubs/Communication/data"))
-    If msApplication Is Nothing Then
-      msApplication = New QDbApplicationData()
-      msApplication.Init()
-      msApplication.SyncLoadInfoProvider("SALES01")
+    Dim lApplication As QDbApplicationData = Designer.Start()
+    ' A second load on the shared designer waits (as in SelectorTests), so SALES01 is loaded once.
+    If lApplication.Query.InfoProvider Is Nothing OrElse lApplication.Query.InfoProvider.Name.Value <> "SALES01" Then
+      lApplication.SyncLoadInfoProvider("SALES01")
     End If
-    Return msApplication
+    Return lApplication
   End Function
 
   Private Shared Function FirstCharacteristic(ByVal iApplication As QDbApplicationData) As QDbCharacteristic
