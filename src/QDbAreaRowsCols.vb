@@ -8,6 +8,7 @@ Friend Class QDbAreaRowsCols
     Inherits QDbArea
 
 #Region " Members"
+    Private mParentSheet As QDbSheet
     Private mDisplayAsHierarchy As New QDpBoolean(Me, "DisplayAsHierarchy")
     ''' <summary>
     ''' Field initializers run in declaration order, so mDisplayAsHierarchy must stay declared above
@@ -280,7 +281,7 @@ Friend Class QDbAreaRowsCols
     ''' <remarks>
     ''' documented in QDbApplicationData.(RepairStart,InfoProviderLoadFinish,RepairFinish
     ''' </remarks>
-    Friend Sub FromTable(ByVal isEltProp As Communication.RZX0.RSZ_X_ELTPROP)
+    Friend Overloads Sub FromTable(ByVal isEltProp As Communication.RZX0.RSZ_X_ELTPROP)
         ' Only Column and Row areas map to the table. Any other area type leaves both properties
         ' unchanged.
         If Me.AreaType = QDeAreaType.Column Then

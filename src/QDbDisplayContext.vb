@@ -10,6 +10,7 @@ Partial Friend Class QDbDisplayContext
   Private gSkipNodeOnly As QDcElement
   Private gSkipWithChildren As QDcElement
 
+  Private mColumnStructure As QDbStructure
   Private mParentCharacteristic As QDbCharacteristic
   Private mRedisplayDetails As QDaChangeDetailEventArgs
   Private mViewKeyExtension As String
@@ -85,7 +86,7 @@ Partial Friend Class QDbDisplayContext
   End Property
 
   Public Sub SkipElementAdd(ByVal iElement As QDbElement, _
-                            ByVal iNodeOnly As Boolean)
+                            Optional ByVal iNodeOnly As Boolean = True)
 
     Dim lSkipElements As QDcElement
 

@@ -36,16 +36,9 @@ Public Class OpenSaveServicesTests
     End Try
   End Sub
 
-  Private Shared Function StartDesigner() As QDbApplicationData
-    CommunicationFactory.Logon(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"))
-    Dim lApplicationData As New QDbApplicationData()
-    lApplicationData.Init()
-    Return lApplicationData
-  End Function
-
   <Fact>
   Public Sub OpenQueryLoadsTheQueryChosenInTheOpenDialog()
-    Dim lApplicationData As QDbApplicationData = StartDesigner()
+    Dim lApplicationData As QDbApplicationData = Designer.Start()
     Dim lListed As New List(Of String)
     WithOpenDialog(
       Sub(iDialog)
@@ -63,7 +56,7 @@ Public Class OpenSaveServicesTests
 
   <Fact>
   Public Sub CancelInTheOpenDialogLoadsNothing()
-    Dim lApplicationData As QDbApplicationData = StartDesigner()
+    Dim lApplicationData As QDbApplicationData = Designer.Start()
     Dim lQuery As QDbQuery = lApplicationData.Query
     WithOpenDialog(Sub(iDialog) iDialog.btnCancel.PerformClick(),
       Sub() lApplicationData.MainCommandManager.DoExecuteCommand(lApplicationData.MainCommandManager.CommandGet("OpenQuery")))
