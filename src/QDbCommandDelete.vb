@@ -60,7 +60,7 @@ Friend Class QDbCommandDelete
     Const cFileName As String = "QDbCommandDelete.vb"
 
     'get the list
-    lList = CType(CurrentCommandContext.Views.Clone, ArrayList)
+    lList = New ArrayList(CurrentCommandContext.Views)
 
     'Delete called with empty list -> not allowed
     com.sap.bi.et.common.appl.Log.Debug.AssertShouldNotHappen(lList.Count <> 0, cFileName, "QDbCommandDelete.ExecuteCommand")

@@ -217,7 +217,16 @@ Class QDbLateBinding
     ''' </summary>
     Private Shared Function LaunchWebBrowser(ByVal iUrl As String) As Boolean
         ' ShellExecute returns a value above 32 on success; show command 1 is SW_SHOWNORMAL.
-        Return ShellExecute(0, "open", iUrl, "", "", 1) > 32
+        Try
+            Return ShellExecute(0, "open", iUrl, "", "", 1) > 32
+        Catch lNoShell As DllNotFoundException
+            ' Without Windows' shell32 (Mono) the system's own URL handler opens it; False when there is none.
+            Try
+                Return Process.Start(iUrl) IsNot Nothing
+            Catch
+                Return False
+            End Try
+        End Try
     End Function
 #End Region
 
