@@ -1,0 +1,95 @@
+Imports System.Windows.Forms
+Imports Syncfusion.Windows.Forms.Tools
+Imports com.sap.bi.et.QueryDesigner
+Imports Xunit
+
+' Jobs 28-37 as the user runs them in the main window: a node is selected in a pane, the command
+' is clicked in the context menu, a modal edit dialog is played by a timer.
+Public Class EditingTests
+
+  ''' <summary>Loads the sample query into the started designer.</summary>
+  Private Shared Function LoadSample() As QDbApplicationData
+    Dim lData As QDbApplicationData = Designer.Start()
+    lData.SyncLoadQuery("SALES01_Q001")
+    Return lData
+  End Function
+
+  ''' <summary>The node of the tree that shows iModel (depth first), or Nothing.</summary>
+  Private Shared Function FindNode(ByVal iNodes As TreeNodeAdvCollection, ByVal iModel As Object) As QDbViewNode
+    For Each lNode As TreeNodeAdv In iNodes
+      Dim lView As QDbViewNode = TryCast(lNode, QDbViewNode)
+      If lView IsNot Nothing AndAlso lView.ModelObject Is iModel Then Return lView
+      Dim lFound As QDbViewNode = FindNode(lNode.Nodes, iModel)
+      If lFound IsNot Nothing Then Return lFound
+    Next
+    Return Nothing
+  End Function
+
+  ''' <summary>Selects iModel's node in iTree as a click does, then clicks iName in the context menu.</summary>
+  Private Shared Sub RunOn(ByVal iData As QDbApplicationData, ByVal iTree As QDuHeaderTree, ByVal iModel As Object, ByVal iName As String)
+    Dim lNode As QDbViewNode = FindNode(iTree.Nodes, iModel)
+    Assert.NotNull(lNode)
+    iTree.SelectedNode = lNode
+    Click(iData.MainWindow.PopupMenu.ParentBarItem, iName)
+  End Sub
+
+  ''' <summary>Clicks the enabled, visible item iName of a menu.</summary>
+  Private Shared Sub Click(ByVal iMenu As XPMenus.ParentBarItem, ByVal iName As String)
+    For Each lItem As XPMenus.BarItem In iMenu.Items
+      If lItem.ID = iName AndAlso lItem.Enabled AndAlso lItem.Visible Then
+        lItem.PerformClick()
+        Return
+      End If
+    Next
+    Assert.Fail(iName & " is not in the menu")
+  End Sub
+
+  ''' <summary>Runs iUser on the first visible form of type T that iAction opens.</summary>
+  Private Shared Sub WithDialog(Of T As Form)(ByVal iUser As Action(Of T), ByVal iAction As Action)
+    Dim lTimer As New Timer()
+    lTimer.Interval = 50
+    AddHandler lTimer.Tick,
+      Sub()
+        For Each lForm As Form In System.Windows.Forms.Application.OpenForms
+          Dim lDialog As T = TryCast(lForm, T)
+          If lDialog IsNot Nothing AndAlso lDialog.Visible Then
+            lTimer.Stop()
+            iUser(lDialog)
+            Return
+          End If
+        Next
+      End Sub
+    lTimer.Start()
+    Try
+      iAction()
+    Finally
+      lTimer.Dispose()
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub NewRestrictedAddsAKeyfigureToTheInfoProviderTree()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lRKFs As QDcElementMetaHierarchy = lData.InfoProvider.RestrictedKeyfigures
+
+    RunOn(lData, lData.MainWindow.oInfoProvider, lRKFs, "NewRestricted")
+
+    Dim lNew As QDbRestrictedKeyfigure = NewElement(Of QDbRestrictedKeyfigure)(lRKFs)
+    Assert.Same(lData.InfoProvider, lNew.InfoProvider)
+    Assert.NotNull(FindNode(lData.MainWindow.oInfoProvider.Nodes, lNew))
+  End Sub
+
+  ''' <summary>The one element of iElements that is changed (the new one).</summary>
+  Private Shared Function NewElement(Of T As QDbElement)(ByVal iElements As IEnumerable) As T
+    Dim lNew As T = Nothing
+    For Each lElement As Object In iElements
+      If TypeOf lElement Is T AndAlso CType(lElement, QDbElement).Changed(False) Then
+        Assert.Null(lNew)
+        lNew = CType(lElement, T)
+      End If
+    Next
+    Assert.NotNull(lNew)
+    Return lNew
+  End Function
+
+End Class
