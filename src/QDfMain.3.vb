@@ -54,7 +54,6 @@ Partial Friend Class QDfMain
     Public Sub DoViewCommand(ByVal iControl As Control, ByVal iOpen As Boolean)
         If iControl Is Nothing Then Exit Sub
         oDockingManager.SetDockVisibility(iControl, iOpen)
-        If iOpen Then oDockingManager.ActivateControl(iControl)
         UpdateViewCommands()
     End Sub
 

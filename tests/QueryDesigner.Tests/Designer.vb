@@ -23,13 +23,17 @@ Friend Module Designer
     Return lCopy
   End Function
 
-  ''' <summary>Logs on to a fresh copy of the sample data and returns the started designer.</summary>
+  ''' <summary>
+  ''' Logs on to a fresh copy of the sample data and returns the started designer. What an earlier
+  ''' test changed in the open query is dropped, so that the next load does not ask to save it.
+  ''' </summary>
   Friend Function Start() As QDbApplicationData
     LogonToCopy()
     If msApplicationData Is Nothing Then
       msApplicationData = New QDbApplicationData()
       msApplicationData.Init()
     End If
+    msApplicationData.Query.Changed = False
     Return msApplicationData
   End Function
 

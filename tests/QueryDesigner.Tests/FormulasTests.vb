@@ -1,5 +1,3 @@
-Imports System.IO
-Imports com.sap.bi.et.Communication
 Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
@@ -9,11 +7,11 @@ Imports Xunit
 ' follows its coordinates (job "Cells").
 Public Class FormulasTests
 
+  ''' <summary>The sample query, loaded as the program loads it (the query open before is removed).</summary>
   Private Shared Function LoadSampleQuery() As QDbQuery
-    Dim lCopy As String = Path.Combine(Path.GetTempPath(), "QDStore_" & Guid.NewGuid().ToString("N"))
-    Microsoft.VisualBasic.FileIO.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"), lCopy)
-    CommunicationFactory.Logon(lCopy)
-    Return QDbQuery.Load("SALES01_Q001")
+    Dim lData As QDbApplicationData = Designer.Start()
+    lData.SyncLoadQuery("SALES01_Q001")
+    Return lData.Query
   End Function
 
   <Fact>

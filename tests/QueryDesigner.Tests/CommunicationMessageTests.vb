@@ -8,15 +8,22 @@ Public Class CommunicationMessageTests
   Implements IDisposable
 
   Private mFolder As String
+  Private mData As QDbApplicationData
 
   Public Sub Dispose() Implements IDisposable.Dispose
     If mFolder IsNot Nothing AndAlso Directory.Exists(mFolder) Then Directory.Delete(mFolder, True)
   End Sub
 
   Private Function LogonToCopy() As String
-    Designer.Start()
+    mData = Designer.Start()
     mFolder = Designer.LogonToCopy()
     Return mFolder
+  End Function
+
+  ''' <summary>The sample query, loaded as the program loads it (the query open before is removed).</summary>
+  Private Function LoadSampleQuery() As QDbQuery
+    mData.SyncLoadQuery("SALES01_Q001")
+    Return mData.Query
   End Function
 
   ''' <summary>Element type and text of everything the query reaches, sorted.</summary>
@@ -39,7 +46,7 @@ Public Class CommunicationMessageTests
   <Fact>
   Public Sub QuerySavedUnderANewNameLoadsBackWithTheSameElements()
     Dim lFolder As String = LogonToCopy()
-    Dim lQuery As QDbQuery = QDbQuery.Load("SALES01_Q001")
+    Dim lQuery As QDbQuery = LoadSampleQuery()
     Assert.NotNull(lQuery)
     Dim lOriginal As List(Of String) = Describe(lQuery)
     Assert.Contains(lOriginal, Function(s) s.EndsWith(" Average Price"))
@@ -75,7 +82,7 @@ Public Class CommunicationMessageTests
   <Fact>
   Public Sub ServerCheckOfABrokenQueryBringsTheStandInsMessage()
     LogonToCopy()
-    Dim lQuery As QDbQuery = QDbQuery.Load("SALES01_Q001")
+    Dim lQuery As QDbQuery = LoadSampleQuery()
     Assert.True(lQuery.Check())
     lQuery.InfoProvider = QDbInfoProvider.Create("NOSUCH")
     Assert.False(lQuery.Check())
