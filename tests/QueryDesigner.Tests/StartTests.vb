@@ -32,7 +32,10 @@ Public Class StartTests
     Assert.Same(lQuery.InfoProvider, lWindow.oInfoProvider.Root.ModelObject)
     Dim lRow As QDbDrilldown = Assert.IsType(Of QDbDrilldown)(Assert.Single(Shown(lWindow.oQueryView.oRows.Root)))
     Assert.Equal("REGION", lRow.Characteristic.Name.Value)
-    Assert.IsType(Of QDbStructure)(Assert.Single(Shown(lWindow.oQueryView.oColumns.Root)))
+    Dim lStructure As QDbStructure = Assert.IsType(Of QDbStructure)(Assert.Single(Shown(lWindow.oQueryView.oColumns.Root)))
+    ' The key figure of a member is a value of the back end's key-figure characteristic, not a local one.
+    Dim lAmount As QDbSelection = CType(lStructure.Using(0), QDbSelection)
+    Assert.False(lAmount.SelectionLinesSpace(0).Characteristic.IsLocal)
     Dim lTexts As New List(Of String)
     For Each lNode As QDbViewNode In lWindow.oQueryView.oColumns.Root.Nodes(0).Nodes
       lTexts.Add(lNode.Text)
