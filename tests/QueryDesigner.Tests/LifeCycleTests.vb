@@ -1,0 +1,304 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports com.sap.bi.et.BExOpenSaveServices
+Imports com.sap.bi.et.common.BExObjects
+Imports com.sap.bi.et.Communication
+Imports com.sap.bi.et.QueryDesigner
+Imports Xunit
+
+' The query's life cycle (new, check, save, save as, save all, delete, preview, publish,
+' properties, exit, quit), where-used, messages, documents, options, help, about, tables to HTML
+' and IP output, each run as its menu item runs it; a timer plays the user in the dialogs.
+Public Class LifeCycleTests
+
+  Private Const cQuery As String = "SALES01_Q001"
+  ''' <summary>Where the stand-in's System.xml puts this machine's pages.</summary>
+  Private Const cDocs As String = "http://localhost:8000/docs/"
+
+  ''' <summary>Runs iAction and hands every modal dialog that opens meanwhile once to iUser.</summary>
+  Private Shared Sub Answering(ByVal iUser As Action(Of Form), ByVal iAction As Action)
+    Dim lSeen As New List(Of Form)
+    Dim lTimer As New Timer()
+    lTimer.Interval = 50
+    AddHandler lTimer.Tick,
+      Sub()
+        lSeen.RemoveAll(Function(iForm) Not iForm.Visible)
+        For Each lForm As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray()
+          If lForm.Visible AndAlso lForm.Modal AndAlso Not lSeen.Contains(lForm) Then
+            lSeen.Add(lForm)
+            iUser(lForm)
+          End If
+        Next
+      End Sub
+    lTimer.Start()
+    Try
+      iAction()
+    Finally
+      lTimer.Dispose()
+    End Try
+  End Sub
+
+  ''' <summary>Clicks the button of a message box that gives iResult.</summary>
+  Private Shared Sub Press(ByVal iForm As Form, ByVal iResult As DialogResult)
+    For Each lButton As Button In iForm.Controls.OfType(Of Button)()
+      If lButton.Visible AndAlso lButton.DialogResult = iResult Then lButton.PerformClick() : Return
+    Next
+  End Sub
+
+  ''' <summary>Runs the registered command on the current selection, as a click on its menu item does.</summary>
+  Private Shared Sub Execute(ByVal iData As QDbApplicationData, ByVal iCommand As String)
+    iData.MainCommandManager.DoExecuteCommand(QDbApplicationData.Commands()(iCommand))
+  End Sub
+
+  ''' <summary>Changes the query's description, as its property page does.</summary>
+  Private Shared Sub Describe(ByVal iData As QDbApplicationData, ByVal iText As String)
+    iData.Query.Text.Value = iText
+    iData.Query.Changed = True
+  End Sub
+
+  ''' <summary>Opens the sample query (discarding what is loaded) with the query selected.</summary>
+  Private Shared Function Open() As QDbApplicationData
+    Dim lData As QDbApplicationData = Designer.Start()
+    Answering(Sub(iForm) Press(iForm, DialogResult.No), Sub() lData.SyncLoadQuery(cQuery))
+    lData.MainCommandManager.CalculateContext(lData.Query)
+    Return lData
+  End Function
+
+  Private Shared Function StoreFile(ByVal iName As String) As String
+    Return Path.Combine(Path.Combine(CType(CommunicationFactory.RZX0, RZX0file).DefaultPath, "Components"), iName & ".xml")
+  End Function
+
+  ' Job 1
+  <Fact>
+  Public Sub NewQueryReplacesTheOpenQueryByANewOneOnTheChosenInfoProvider()
+    Dim lData As QDbApplicationData = Open()
+    Answering(
+      Sub(iForm)
+        Dim lDialog As OSOpenDialog = TryCast(iForm, OSOpenDialog)
+        If lDialog Is Nothing Then Press(iForm, DialogResult.No) : Return
+        lDialog.lvObjects.Items.Cast(Of ListViewItem).First(Function(iItem) iItem.Text = "SALES01").Selected = True
+        lDialog.btnOk.PerformClick()
+      End Sub,
+      Sub() Execute(lData, "NewQuery"))
+
+    Assert.True(lData.Query.IsNew)
+    Assert.Equal("SALES01", lData.Query.InfoProvider.Name.Value)
+  End Sub
+
+  ' Job 3
+  <Fact>
+  Public Sub CheckOpensTheMessagesAndFindsNoErrorInTheSampleQuery()
+    Dim lData As QDbApplicationData = Open()
+    lData.MainCommandManager.DoViewCommand(QDeAreaType.Message, QDeViewOpenMode.Close)
+    Execute(lData, "Check")
+
+    Assert.True(lData.MainWindow.ViewControlClosable(lData.MainWindow.oMessageList))
+    Assert.DoesNotContain(QDbMessageManager.MessageList.Cast(Of QDbMessage), Function(iMessage) iMessage.MessageType = QDeMessageType.Error)
+  End Sub
+
+  ' Job 4
+  <Fact>
+  Public Sub SaveQueryWritesTheChangedQueryToTheServer()
+    Dim lData As QDbApplicationData = Open()
+    Describe(lData, "Sales by region, saved")
+    Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "SaveQuery"))
+
+    Assert.Contains("Sales by region, saved", File.ReadAllText(StoreFile(cQuery)))
+    Assert.False(lData.Query.Changed)
+  End Sub
+
+  ' Job 5, and the rule that names starting with 2C are refused and asked for again
+  <Fact>
+  Public Sub SaveAsCopiesTheQueryUnderTheNewNameAndRefusesNamesStartingWith2C()
+    Dim lData As QDbApplicationData = Open()
+    Dim lNames As New Queue(Of String)({"2CSALES", "SALES01_Q002"})
+    Answering(
+      Sub(iForm)
+        Dim lDialog As OSSaveAsDialog = TryCast(iForm, OSSaveAsDialog)
+        If lDialog Is Nothing Then Press(iForm, DialogResult.OK) : Press(iForm, DialogResult.Yes) : Return
+        lDialog.txtTechName.Text = lNames.Dequeue()
+        lDialog.btnOk.PerformClick()
+      End Sub,
+      Sub() Execute(lData, "SaveAsQuery"))
+
+    Assert.Empty(lNames)
+    Assert.Equal("SALES01_Q002", lData.Query.Name.Value)
+    Assert.True(File.Exists(StoreFile("SALES01_Q002")))
+    Assert.True(File.Exists(StoreFile(cQuery)))
+    Assert.False(File.Exists(StoreFile("2CSALES")))
+  End Sub
+
+  ' Job 6
+  <Fact>
+  Public Sub SaveAllSavesTheChangedQuery()
+    Dim lData As QDbApplicationData = Open()
+    Describe(lData, "Sales by region, all saved")
+    Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "SaveAll"))
+
+    Assert.Contains("Sales by region, all saved", File.ReadAllText(StoreFile(cQuery)))
+  End Sub
+
+  ' Job 7, and No in the confirmation keeps the query
+  <Fact>
+  Public Sub DeleteQueryRemovesTheQueryFromTheServerOnlyWhenConfirmed()
+    Dim lData As QDbApplicationData = Open()
+    Answering(Sub(iForm) Press(iForm, DialogResult.No), Sub() Execute(lData, "DeleteQuery"))
+    Assert.True(File.Exists(StoreFile(cQuery)))
+    Assert.Equal(cQuery, lData.Query.Name.Value)
+
+    Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "DeleteQuery"))
+    Assert.False(File.Exists(StoreFile(cQuery)))
+    Assert.True(lData.Query.IsEmptyQuery())
+  End Sub
+
+  ' Job 8: a changed query is saved first; the browser call does not fail without a browser
+  <Fact>
+  Public Sub PreviewSavesTheChangedQueryFirstOnYes()
+    Dim lData As QDbApplicationData = Open()
+    Describe(lData, "Sales by region, previewed")
+    Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "Preview"))
+
+    Assert.Contains("Sales by region, previewed", File.ReadAllText(StoreFile(cQuery)))
+  End Sub
+
+  ' Job 9
+  <Fact>
+  Public Sub PublishInRolePutsTheSavedQueryIntoTheRoleFolder()
+    Dim lData As QDbApplicationData = Open()
+    For Each lName As String In {"PublishInRole", "PublishInPortal", "PublishInBroadcaster"}
+      Execute(lData, lName)
+    Next
+
+    Dim lProvider As IOSServicesProvider = OSServicesFactory.GetOpenSaveServicesProvider(OSDataProvType.BW)
+    Assert.False(lProvider.CreateObjectRefInFolder(BExObjectType.RELERUNDocument, lData.Query.GenUniId, "", OSFolderView.View_Role, Nothing).ReferenceCreated)
+  End Sub
+
+  ' Job 10
+  <Fact>
+  Public Sub PropertiesQuerySelectsTheQueryAndShowsTheProperties()
+    Dim lData As QDbApplicationData = Open()
+    lData.MainCommandManager.CalculateContext(New QDcView(""), QDeAreaType.Nil)
+    lData.MainCommandManager.DoViewCommand("ViewProperties", QDeViewOpenMode.Close)
+    Execute(lData, "PropertiesQuery")
+
+    Assert.Same(lData.Query, lData.MainCommandManager.CurrentCommandContext.View.ModelObject)
+    Assert.True(lData.MainWindow.ViewControlClosable(lData.MainWindow.oHostProperties))
+  End Sub
+
+  ' Jobs 13 and 12 (in this order: Quit does nothing once Exit went through)
+  <Fact>
+  Public Sub QuitDiscardsTheChangesAndExitSavesThemOnYes()
+    Dim lData As QDbApplicationData = Open()
+    Try
+      Describe(lData, "Sales by region, quit")
+      Answering(Sub(iForm) Press(iForm, DialogResult.No), Sub() Execute(lData, "Quit"))
+      Assert.False(lData.MainWindow.Visible)
+      Assert.DoesNotContain("Sales by region, quit", File.ReadAllText(StoreFile(cQuery)))
+
+      lData.MainWindow.Show()
+      lData = Open()
+      Describe(lData, "Sales by region, exit")
+      Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "Exit"))
+      Assert.False(lData.MainWindow.Visible)
+      Assert.Contains("Sales by region, exit", File.ReadAllText(StoreFile(cQuery)))
+      Assert.Equal(cQuery, lData.LoadInfo.QueryName)
+    Finally
+      lData.MainWindow.Show()
+    End Try
+  End Sub
+
+  ' Job 49
+  <Fact>
+  Public Sub WhereUsedQueryListsTheElementsTheQueryUses()
+    Dim lData As QDbApplicationData = Open()
+    Execute(lData, "WhereUsedQuery")
+
+    Assert.True(lData.MainWindow.ViewControlClosable(lData.MainWindow.oWhereUsed))
+    Assert.NotEqual(0, QDbWhereUsedManager.InternalReferences.Children().Count)
+  End Sub
+
+  ' Job 51
+  <Fact>
+  Public Sub DocumentQueryShowsTheQuerysPageFromThisMachine()
+    Dim lData As QDbApplicationData = Open()
+    Execute(lData, "DocumentQuery")
+
+    Assert.Equal(cDocs & cQuery & ".html", lData.MainWindow.DocumentUrl)
+    Assert.True(lData.MainWindow.ViewControlClosable(lData.MainWindow.oDocuments))
+  End Sub
+
+  ' Job 53
+  <Fact>
+  Public Sub HelpShowsTheHelpPageInTheDocuments()
+    Dim lData As QDbApplicationData = Designer.Start()
+    Execute(lData, "Help")
+
+    Assert.Equal(cDocs & "QueryDesigner.html", lData.MainWindow.DocumentUrl)
+  End Sub
+
+  ' Job 52: OK applies the technical-name display the user picked
+  <Fact>
+  Public Sub OptionsAppliesTheChosenTechnicalNameDisplay()
+    Dim lData As QDbApplicationData = Designer.Start()
+    Dim lBefore As QDeTechnicalNamePresentation = lData.TechnicalNamePresentation
+    Dim lIndex As Integer
+    Try
+      Answering(
+        Sub(iForm)
+          Dim lOptions As QDfOptions = CType(iForm, QDfOptions)
+          lIndex = lOptions.oCmbTechnicalNamePresentation.SelectedIndex
+          lOptions.oCmbTechnicalNamePresentation.SelectedIndex = (lIndex + 1) Mod 4
+          lOptions.oOK.PerformClick()
+        End Sub,
+        Sub() Execute(lData, "Options"))
+      Assert.NotEqual(lBefore, lData.TechnicalNamePresentation)
+    Finally
+      Answering(
+        Sub(iForm)
+          CType(iForm, QDfOptions).oCmbTechnicalNamePresentation.SelectedIndex = lIndex
+          CType(iForm, QDfOptions).oOK.PerformClick()
+        End Sub,
+        Sub() Execute(lData, "Options"))
+    End Try
+    Assert.Equal(lBefore, lData.TechnicalNamePresentation)
+  End Sub
+
+  ' Job 54
+  <Fact>
+  Public Sub AboutShowsTheVersion()
+    Dim lData As QDbApplicationData = Designer.Start()
+    Dim lText As String = ""
+    Answering(
+      Sub(iForm)
+        lText = String.Join(" ", iForm.Controls.Cast(Of Control).Select(Function(iControl) iControl.Text))
+        iForm.Close()
+      End Sub,
+      Sub() Execute(lData, "About"))
+
+    Assert.Contains("Version", lText)
+  End Sub
+
+  ' Job 55
+  <Fact>
+  Public Sub Table2HtmlWritesTheQuerysTables()
+    Dim lData As QDbApplicationData = Open()
+    Dim lStart As DateTime = DateTime.Now.AddSeconds(-1)
+    Execute(lData, "Table2HTML")
+
+    Dim lWritten As FileInfo = New DirectoryInfo(Path.GetTempPath()).GetFiles("Tables_*.html").Where(Function(iFile) iFile.LastWriteTime >= lStart).Single()
+    Assert.Contains(cQuery, File.ReadAllText(lWritten.FullName))
+  End Sub
+
+  ' Job 56
+  <Fact>
+  Public Sub IpOutputWritesTheDebugOutput()
+    Dim lData As QDbApplicationData = Open()
+    Dim lFile As String = Path.Combine(Path.Combine(Path.GetTempPath(), "bw"), "DebugOutput.txt")
+    Directory.CreateDirectory(Path.GetDirectoryName(lFile))
+    File.Delete(lFile)
+    Execute(lData, "IpOutput")
+
+    Assert.NotEqual(0, New FileInfo(lFile).Length)
+  End Sub
+
+End Class
