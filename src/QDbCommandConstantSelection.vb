@@ -66,7 +66,7 @@ Friend Class QDbCommandConstantSelection
                 TryCast(lForEnum, IDisposable).Dispose()
             End If
         End Try
-
+        Return True
     End Function
 
     Public Overrides Sub UpdateVisibleState(ByVal iCommandContext As QDbCommandContext)

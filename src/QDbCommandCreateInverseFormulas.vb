@@ -39,6 +39,7 @@ Class QDbCommandCreateInverseFormulas
         ' happens and False is returned.
         If CurrentCommandContext.ViewsCount = 1 Then
             CType(CurrentCommandContext.FirstView.ModelObject, QDbFormula).CreateInverseFormula(CurrentCommandContext.AreaType)
+            Return True
         End If
 
     End Function

@@ -14,6 +14,8 @@ Public Class SelectorTests
   <Fact>
   Public Sub TwoValuesPickedInTheSelectorBecomeTheFilterRestriction()
     Dim lApplication As QDbApplicationData = Designer.Start()
+    BuildingTests.Discard(lApplication)
+    lApplication.SyncLoadQuery("SALES01_Q001")
     lApplication.SyncLoadInfoProvider("SALES01")
 
     Dim lCharacteristic As QDbCharacteristic = Nothing
@@ -73,5 +75,6 @@ Public Class SelectorTests
     Assert.Equal(QDeSign.Include, lLine.Ranges(0).Sign)
     Assert.Equal(QDeOpt.Equal, lLine.Ranges(1).Operator)
     Assert.Null(lLine.Ranges(0).High)
+    BuildingTests.Discard(lApplication)
   End Sub
 End Class
