@@ -713,7 +713,7 @@ Friend Class QDbApplicationData
         If Me.mQuery IsNot QDbQuery.Empty Then
             Dim lChangedReusables As New QDcElement(QDgGlobal.DisplayClassAndMethod() & "- changed reusables")
             Me.InfoProvider.GetElementsDeep(lAllElements)
-            lAllElements.AddRange(Me.mQuery.UsingDeep)
+            lAllElements.AddRange(Me.mQuery.UsingDeep, True)
             Me.FindChangedReusables(lAllElements, lChangedReusables)
             If lChangedReusables.Count > 0 Then
                 Dim lText As New StringWriter()

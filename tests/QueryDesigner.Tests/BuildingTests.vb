@@ -188,4 +188,75 @@ Public Class BuildingTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub AKeyFigureLoadedInTheInfoProviderAndUsedInTheQueryIsDroppedOnce()
+    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lTree As QDuHeaderTree = lApplication.MainWindow.oInfoProvider
+    Run(lApplication, "Expand", lTree, Find(lTree.Root, "Restricted key figures"))
+    Dim lNode As QDbViewNode = Nothing
+    For lWait As Integer = 1 To 50
+      Application.DoEvents()
+      lNode = Find(lTree.Root, "Sales Amount Europe")
+      If lNode IsNot Nothing Then Exit For
+      Threading.Thread.Sleep(100)
+    Next
+    Assert.Same(lNode.ModelObject, Find(lApplication.MainWindow.oQueryView.oColumns.Root, "Sales Amount Europe").ModelObject)
+    Run(lApplication, "ChangeEditDisplay", lTree, lNode)
+
+    Discard(lApplication)
+    Assert.Same(QDbQuery.Empty, lApplication.Query)
+  End Sub
+
+  ''' <summary>Save As on the columns' structure, the user typing iName into the save dialog.</summary>
+  Private Shared Function SaveStructureAs(ByVal iApplication As QDbApplicationData, ByVal iName As String) As QDbCommandBase
+    Dim lColumns As QDuHeaderTree = iApplication.MainWindow.oQueryView.oColumns
+    Dim lTimer As New Timer With {.Interval = 50}
+    AddHandler lTimer.Tick,
+      Sub()
+        For Each lForm As Form In Application.OpenForms
+          If TypeOf lForm Is QDfSave AndAlso lForm.Visible Then
+            lTimer.Stop()
+            lForm.Controls.Find("oTextBoxName", True)(0).Text = iName
+            CType(lForm.Controls.Find("oButtonOk", True)(0), Button).PerformClick()
+            Return
+          End If
+        Next
+      End Sub
+    lTimer.Start()
+    Try
+      Return Run(iApplication, "SaveAsElement", lColumns, Find(lColumns.Root, "Key Figures"))
+    Finally
+      lTimer.Dispose()
+    End Try
+  End Function
+
+  <Fact>
+  Public Sub SaveAsMakesTheStructureAReusableElementUnderTheNameGiven()
+    Dim lApplication As QDbApplicationData = SampleQuery()
+    Try
+      Assert.True(SaveStructureAs(lApplication, "SALES01_KF").ExecutionResult)
+      Dim lStructure As QDbStructure = CType(lApplication.Query.Sheet.Columns.Using(0), QDbStructure)
+      Assert.Equal("SALES01_KF", lStructure.Name.Value)
+      Assert.True(lStructure.Reusable)
+      Assert.False(lStructure.IsNew)
+    Finally
+      Discard(lApplication)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub RemoveReferenceMakesTheReusableStructureALocalOne()
+    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lColumns As QDuHeaderTree = lApplication.MainWindow.oQueryView.oColumns
+    Try
+      SaveStructureAs(lApplication, "SALES01_KF")
+      Assert.True(Run(lApplication, "Dereference", lColumns, Find(lColumns.Root, "Key Figures")).ExecutionResult)
+      Dim lStructure As QDbStructure = CType(lApplication.Query.Sheet.Columns.Using(0), QDbStructure)
+      Assert.False(lStructure.Reusable)
+      Assert.Equal(4, lStructure.Using.Count)
+    Finally
+      Discard(lApplication)
+    End Try
+  End Sub
+
 End Class
