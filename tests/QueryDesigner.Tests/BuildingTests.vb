@@ -259,4 +259,56 @@ Public Class BuildingTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub PresentationHierarchyChosenInTheSelectorIsSetOnTheDrilldown()
+    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lRows As QDuHeaderTree = lApplication.MainWindow.oQueryView.oRows
+    Dim lDrilldown As QDbDrilldown = CType(Find(lRows.Root, "Region").ModelObject, QDbDrilldown)
+    Dim lTimer As New Timer With {.Interval = 50}
+    AddHandler lTimer.Tick,
+      Sub()
+        For Each lForm As Form In Application.OpenForms
+          If lForm.Name = "SelUIHierarchySelector" AndAlso lForm.Visible Then
+            lTimer.Stop()
+            lForm.Controls.Find("txtHierarchy", True)(0).Text = "REGIONS"
+            CType(lForm.Controls.Find("btnOK", True)(0), Button).PerformClick()
+            Return
+          End If
+        Next
+      End Sub
+    lTimer.Start()
+    Try
+      Assert.True(Run(lApplication, "SelectHierarchy", lRows, Find(lRows.Root, "Region")).ExecutionResult)
+      Assert.Equal("REGIONS", QDgGlobal.GetValue(lDrilldown.PresentationHierarchy.Name))
+      Assert.True(CBool(lDrilldown.HierarchyActive.Value))
+    Finally
+      lTimer.Dispose()
+      Discard(lApplication)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub PropertyChangeFromThePropertiesPaneSetsTheDescription()
+    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lColumns As QDuHeaderTree = lApplication.MainWindow.oQueryView.oColumns
+    Dim lNode As QDbViewNode = Find(lColumns.Root, "Quantity")
+    Dim lMember As QDbElement = CType(lNode.ModelObject, QDbElement)
+    Try
+      ' As a property item hands its edited value over.
+      Dim lText As New QDpPropertyMulti(lMember.Text)
+      lText.Reset("Units sold", CheckState.Unchecked, False)
+      Dim lCommand As QDbCommandPropertyChange = CType(lApplication.MainCommandManager.CommandGet("PropertyChange", New QDbCommandContext(lColumns.DisplayContext.AreaType, Views(lNode))), QDbCommandPropertyChange)
+      lCommand.Properties = New Object() {lText}
+      lCommand.Messages = New Object() {}
+      lApplication.MainCommandManager.DoExecuteCommand(lCommand)
+
+      Assert.True(lCommand.ExecutionResult)
+      Assert.Equal("Units sold", lMember.Text.Value)
+      Assert.True(lMember.Changed)
+      Assert.NotNull(Find(lColumns.Root, "Units sold"))
+    Finally
+      Discard(lApplication)
+    End Try
+  End Sub
+
 End Class
