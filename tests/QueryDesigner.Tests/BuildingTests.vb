@@ -147,8 +147,15 @@ Public Class BuildingTests
     Try
       lFormula.InputMode.Value = "U"
       CType(lFormula.FormulaLines(0).Operand1, QDbElement).InputMode.Value = "U"
+      CType(lFormula.FormulaLines(0).Operand2, QDbElement).InputMode.Value = "U"
       Assert.True(Run(lApplication, "CreateInverseFormulas", lColumns, Find(lColumns.Root, "Average Price")).ExecutionResult)
-      Assert.Equal(1, lFormula.Group.Count)
+      Assert.Equal(2, lFormula.Group.Count)
+
+      ' The Up button of the member's property page moves the second inverse first.
+      Dim lSecond As QDbElement = lFormula.Group(1)
+      Dim lUp As QDbCommandBase = lApplication.MainCommandManager.CommandGet("InverseFormulaUp", New QDbCommandContext(QDeAreaType.FormulaGroup, Views(lSecond.ToDisplay(QDeAreaType.FormulaGroup))))
+      lApplication.MainCommandManager.DoExecuteCommand(lUp)
+      Assert.Same(lSecond, lFormula.Group(0))
     Finally
       Discard(lApplication)
     End Try
@@ -306,6 +313,43 @@ Public Class BuildingTests
       Assert.Equal("Units sold", lMember.Text.Value)
       Assert.True(lMember.Changed)
       Assert.NotNull(Find(lColumns.Root, "Units sold"))
+    Finally
+      Discard(lApplication)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub SaveWritesAChangedReusableKeyFigureToTheServer()
+    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lColumns As QDuHeaderTree = lApplication.MainWindow.oQueryView.oColumns
+    Dim lNode As QDbViewNode = Find(lColumns.Root, "Sales Amount Europe")
+    Dim lKeyFigure As QDbElement = CType(lNode.ModelObject, QDbElement)
+    Try
+      Run(lApplication, "ChangeEditDisplay", lColumns, lNode)
+      lKeyFigure.Text.Value = "Sales EU"
+      Assert.True(Run(lApplication, "SaveElement", lColumns, lNode).ExecutionResult)
+      Assert.False(lKeyFigure.Changed)
+
+      Dim lStore As String = CType(com.sap.bi.et.Communication.CommunicationFactory.RZX0, com.sap.bi.et.Communication.RZX0file).DefaultPath
+      Assert.Contains("Sales EU", IO.File.ReadAllText(IO.Path.Combine(lStore, "Components", "SALES01_AMOUNT_EU.xml")))
+    Finally
+      Discard(lApplication)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub RenameInPlaceIsRefusedForTheQuerysElements()
+    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lColumns As QDuHeaderTree = lApplication.MainWindow.oQueryView.oColumns
+    Dim lNode As QDbViewNode = Find(lColumns.Root, "Quantity")
+    Try
+      ' The model base disables EditText for every model object, so the label editor never opens.
+      lApplication.MainCommandManager.UpdateAllCommandStates(New QDbCommandContext(lColumns.DisplayContext.AreaType, Views(lNode)))
+      Dim lEdit As New QDaItemEditEventArgs()
+      lEdit.Init(False, lNode)
+      GetType(QDuHeaderTree).GetMethod("OnItemBeforeEdit", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lColumns, New Object() {lEdit})
+      Assert.True(lEdit.Cancel)
+      Assert.False(QDbCommandBase.DisableAllCommands)
     Finally
       Discard(lApplication)
     End Try
