@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Windows.Forms
 Imports com.sap.bi.et.Communication
 Imports com.sap.bi.et.QueryDesigner
 
@@ -13,6 +14,23 @@ Imports com.sap.bi.et.QueryDesigner
 Friend Module Designer
 
   Private msApplicationData As QDbApplicationData
+  Private msWatchdog As Threading.Timer
+  Private ReadOnly msOpenSince As New Dictionary(Of Form, Integer)
+
+  ''' <summary>
+  ''' A dialog that no test answers would wait for ever: after 30 s it is cancelled, so that the test
+  ''' fails instead of hanging the run.
+  ''' </summary>
+  Private Sub CancelForgottenDialogs(ByVal iState As Object)
+    For Each lForm As Form In New ArrayList(System.Windows.Forms.Application.OpenForms)
+      If lForm.Modal AndAlso lForm.IsHandleCreated Then
+        If Not msOpenSince.ContainsKey(lForm) Then msOpenSince(lForm) = Environment.TickCount
+        If Environment.TickCount - msOpenSince(lForm) > 30000 Then
+          lForm.BeginInvoke(New MethodInvoker(Sub() lForm.DialogResult = DialogResult.Cancel))
+        End If
+      End If
+    Next
+  End Sub
 
   ''' <summary>Logs on to a fresh copy of the sample data, so that writes stay in a temp folder; returns the copy.</summary>
   Friend Function LogonToCopy() As String
@@ -25,15 +43,25 @@ Friend Module Designer
 
   ''' <summary>
   ''' Logs on to a fresh copy of the sample data and returns the started designer. What an earlier
-  ''' test changed in the open query is dropped, so that the next load does not ask to save it.
+  ''' test changed in the open query or its InfoProvider is dropped, so that the next load does not ask to save it.
   ''' </summary>
   Friend Function Start() As QDbApplicationData
     LogonToCopy()
     If msApplicationData Is Nothing Then
+      msWatchdog = New Threading.Timer(AddressOf CancelForgottenDialogs, Nothing, 5000, 5000)
       msApplicationData = New QDbApplicationData()
       msApplicationData.Init()
     End If
-    msApplicationData.Query.Changed = False
+    If msApplicationData.Query IsNot QDbQuery.Empty Then
+      ' The elements that QDbApplicationData.PreventDataLoss looks at.
+      Dim lElements As New QDcElement("Designer")
+      msApplicationData.InfoProvider.GetElementsDeep(lElements)
+      lElements.AddRange(msApplicationData.Query.UsingDeep, True)
+      lElements.Add(msApplicationData.Query, True)
+      For Each lElement As QDbElement In lElements
+        lElement.Changed = False
+      Next
+    End If
     Return msApplicationData
   End Function
 
