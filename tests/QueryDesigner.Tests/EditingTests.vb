@@ -6,13 +6,22 @@ Imports Xunit
 ' Jobs 28-37 as the user runs them in the main window: a node is selected in a pane, the command
 ' is clicked in the context menu, a modal edit dialog is played by a timer.
 Public Class EditingTests
+  Implements IDisposable
+
+  Private mData As QDbApplicationData
 
   ''' <summary>Loads the sample query into the started designer.</summary>
-  Private Shared Function LoadSample() As QDbApplicationData
-    Dim lData As QDbApplicationData = Designer.Start()
-    lData.SyncLoadQuery("SALES01_Q001")
-    Return lData
+  Private Function LoadSample() As QDbApplicationData
+    mData = Designer.Start()
+    mData.SyncLoadQuery("SALES01_Q001")
+    Return mData
   End Function
+
+  ''' <summary>Leaves no unsaved element behind for the next test: loads the sample again, answering No.</summary>
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If mData Is Nothing Then Return
+    WithDialog(Of QDfMessageBox)(Sub(iBox) iBox.DialogResult = DialogResult.No, Sub() mData.SyncLoadQuery("SALES01_Q001"))
+  End Sub
 
   ''' <summary>The node of the tree that shows iModel (depth first), or Nothing.</summary>
   Private Shared Function FindNode(ByVal iNodes As TreeNodeAdvCollection, ByVal iModel As Object) As QDbViewNode
@@ -77,6 +86,42 @@ Public Class EditingTests
     Dim lNew As QDbRestrictedKeyfigure = NewElement(Of QDbRestrictedKeyfigure)(lRKFs)
     Assert.Same(lData.InfoProvider, lNew.InfoProvider)
     Assert.NotNull(FindNode(lData.MainWindow.oInfoProvider.Nodes, lNew))
+  End Sub
+
+  <Fact>
+  Public Sub NewCalculatedAddsAKeyfigureToTheInfoProviderTree()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lCKFs As QDcElementMetaHierarchy = lData.InfoProvider.CalculatedKeyfigures
+
+    Dim lKeyfigures As QDbViewNode = CType(FindNode(lData.MainWindow.oInfoProvider.Nodes, lData.InfoProvider.RestrictedKeyfigures).Parent, QDbViewNode)
+    RunOn(lData, lData.MainWindow.oInfoProvider, lKeyfigures.ModelObject, "NewCalculated")
+
+    Dim lNew As QDbCalculatedKeyfigure = NewElement(Of QDbCalculatedKeyfigure)(lCKFs)
+    Assert.Same(lData.InfoProvider, lNew.InfoProvider)
+    Assert.NotNull(FindNode(lData.MainWindow.oInfoProvider.Nodes, lNew))
+  End Sub
+
+  <Fact>
+  Public Sub EditElementShowsTheKeyfigureInTheDetailTreeAndCancelUndoesTheEdit()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lRKFs As QDcElementMetaHierarchy = lData.InfoProvider.RestrictedKeyfigures
+    RunOn(lData, lData.MainWindow.oInfoProvider, lRKFs, "NewRestricted")
+    Dim lRKF As QDbRestrictedKeyfigure = NewElement(Of QDbRestrictedKeyfigure)(lRKFs)
+    Dim lText As String = lRKF.Text.Value
+    Dim lDetail As Object = Nothing
+
+    WithDialog(Of QDfEditElement)(
+      Sub(iDialog)
+        lDetail = CType(iDialog.DetailEditor, QDuDoubleTree).RightTree.Root.ModelObject
+        Assert.Same(iDialog.CommandManager, lData.CurrentCommandManager)
+        lRKF.Text.Value = "Changed in the dialog"
+        iDialog.oCancel1.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oInfoProvider, lRKF, "EditElement"))
+
+    Assert.Same(lRKF, lDetail)
+    Assert.Equal(lText, lRKF.Text.Value)
+    Assert.Same(lData.MainCommandManager, lData.CurrentCommandManager)
   End Sub
 
   ''' <summary>The one element of iElements that is changed (the new one).</summary>
