@@ -36,7 +36,7 @@ Public Class EditingTests
 
   ''' <summary>Selects iModel's node in iTree as a click does, then clicks iName in the context menu.</summary>
   Private Shared Sub RunOn(ByVal iData As QDbApplicationData, ByVal iTree As QDuHeaderTree, ByVal iModel As Object, ByVal iName As String)
-    Dim lNode As QDbViewNode = FindNode(iTree.Nodes, iModel)
+    Dim lNode As QDbViewNode = If(iTree.Root.ModelObject Is iModel, iTree.Root, FindNode(iTree.Nodes, iModel))
     Assert.NotNull(lNode)
     iTree.SelectedNode = lNode
     Click(iData.MainWindow.PopupMenu.ParentBarItem, iName)
@@ -122,6 +122,32 @@ Public Class EditingTests
     Assert.Same(lRKF, lDetail)
     Assert.Equal(lText, lRKF.Text.Value)
     Assert.Same(lData.MainCommandManager, lData.CurrentCommandManager)
+  End Sub
+
+  <Fact>
+  Public Sub NewConditionOpensInItsEditDialogWhereNewStartsALine()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainCommandManager.DoViewCommand("ViewConditions", QDeViewOpenMode.Open)
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oConditions
+    Dim lCount As Integer = lData.Query.Conditions.Using.Count
+    RunOn(lData, lTree, lTree.Root.ModelObject, "NewCondition")
+    Assert.Equal(lCount + 1, lData.Query.Conditions.Using.Count)
+    Dim lCondition As QDbCondition = CType(lData.Query.Conditions.Using(lCount), QDbCondition)
+    Dim lLine As QDbConditionLine = lCondition.EditedConditionLine
+    Dim lNewLine As QDbConditionLine = Nothing
+
+    WithDialog(Of QDfEditCondition)(
+      Sub(iDialog)
+        Dim lEditor As QDuCondition = CType(iDialog.DetailEditor, QDuCondition)
+        lEditor.oNew.PerformClick()
+        lNewLine = lCondition.EditedConditionLine
+        iDialog.oCancel.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lTree, lCondition, "EditElement"))
+
+    Assert.NotNull(lNewLine)
+    Assert.NotSame(lLine, lNewLine)
+    Assert.Equal(0, lCondition.ConditionLines.Count)
   End Sub
 
   ''' <summary>The one element of iElements that is changed (the new one).</summary>
