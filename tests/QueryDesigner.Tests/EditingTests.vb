@@ -150,6 +150,31 @@ Public Class EditingTests
     Assert.Equal(0, lCondition.ConditionLines.Count)
   End Sub
 
+  <Fact>
+  Public Sub NewExceptionOpensInItsEditDialogWhereNewStartsAValue()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainCommandManager.DoViewCommand("ViewExceptions", QDeViewOpenMode.Open)
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oExceptions
+    Dim lCount As Integer = lData.Query.Exceptions.Using.Count
+    RunOn(lData, lTree, lTree.Root.ModelObject, "NewException")
+    Assert.Equal(lCount + 1, lData.Query.Exceptions.Using.Count)
+    Dim lException As QDbException = CType(lData.Query.Exceptions.Using(lCount), QDbException)
+    Dim lValue As QDbExceptionValue = lException.EditedExceptionValue
+    Dim lNewValue As QDbExceptionValue = Nothing
+
+    WithDialog(Of QDfEditException)(
+      Sub(iDialog)
+        CType(iDialog.DetailEditor, QDuExceptionValue).oNew.PerformClick()
+        lNewValue = lException.EditedExceptionValue
+        iDialog.oCancel.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lTree, lException, "EditElement"))
+
+    Assert.NotNull(lNewValue)
+    Assert.NotSame(lValue, lNewValue)
+    Assert.Equal(0, lException.ExceptionValues.Count)
+  End Sub
+
   ''' <summary>The one element of iElements that is changed (the new one).</summary>
   Private Shared Function NewElement(Of T As QDbElement)(ByVal iElements As IEnumerable) As T
     Dim lNew As T = Nothing
