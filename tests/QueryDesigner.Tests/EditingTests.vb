@@ -175,6 +175,35 @@ Public Class EditingTests
     Assert.Equal(0, lException.ExceptionValues.Count)
   End Sub
 
+  <Fact>
+  Public Sub NewVariableAddsAVariableToTheCharacteristicsVariablesFolder()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lFolder As QDbViewNode = ExpandToVariables(lData.MainWindow.oInfoProvider.Nodes)
+    Assert.NotNull(lFolder)
+    Dim lVariables As QDcVariable = CType(lFolder.ModelObject, QDcVariable)
+    Dim lCount As Integer = lVariables.Count
+
+    RunOn(lData, lData.MainWindow.oInfoProvider, lVariables, "NewVariable")
+
+    Assert.Equal(lCount + 1, lVariables.Count)
+    Dim lNew As QDbVariable = CType(lVariables(0), QDbVariable)
+    Assert.Same(lVariables.CollectionParent, lNew.Characteristic)
+  End Sub
+
+  ''' <summary>Expands the tree as the user does until a variables folder shows.</summary>
+  Private Shared Function ExpandToVariables(ByVal iNodes As TreeNodeAdvCollection) As QDbViewNode
+    For Each lNode As TreeNodeAdv In iNodes
+      Dim lView As QDbViewNode = TryCast(lNode, QDbViewNode)
+      If lView IsNot Nothing AndAlso TypeOf lView.ModelObject Is QDcVariable Then Return lView
+    Next
+    For Each lNode As TreeNodeAdv In iNodes
+      lNode.Expanded = True
+      Dim lFound As QDbViewNode = ExpandToVariables(lNode.Nodes)
+      If lFound IsNot Nothing Then Return lFound
+    Next
+    Return Nothing
+  End Function
+
   ''' <summary>The one element of iElements that is changed (the new one).</summary>
   Private Shared Function NewElement(Of T As QDbElement)(ByVal iElements As IEnumerable) As T
     Dim lNew As T = Nothing
