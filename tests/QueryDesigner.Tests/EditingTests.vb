@@ -204,6 +204,55 @@ Public Class EditingTests
     Return Nothing
   End Function
 
+  <Fact>
+  Public Sub InsertTokenPutsTheSelectedOperandIntoTheFormulaAndDeleteTokenTakesItOut()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lKeyfigures As QDbViewNode = CType(FindNode(lData.MainWindow.oInfoProvider.Nodes, lData.InfoProvider.RestrictedKeyfigures).Parent, QDbViewNode)
+    RunOn(lData, lData.MainWindow.oInfoProvider, lKeyfigures.ModelObject, "NewCalculated")
+    Dim lCKF As QDbCalculatedKeyfigure = NewElement(Of QDbCalculatedKeyfigure)(lData.InfoProvider.CalculatedKeyfigures)
+    Dim lInserted As Boolean
+    Dim lDeleted As Boolean
+
+    WithDialog(Of QDfEditElement)(
+      Sub(iDialog)
+        Dim lEditor As QDuFormula = CType(iDialog.DetailEditor, QDuFormula)
+        Dim lQuantity As QDbViewNode = ExpandToText(lEditor.LeftTree.Nodes, "Quantity")
+        Assert.NotNull(lQuantity)
+        lEditor.LeftTree.SelectedNode = lQuantity
+        Click(iDialog.PopupMenu.ParentBarItem, "InsertToken")
+        lInserted = HasOperand(lCKF, lQuantity.ModelObject)
+        ' Backspace in the formula's edit line, as the keyboard delivers it
+        GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lEditor.EditControl, {New KeyEventArgs(Keys.Back)})
+        lDeleted = Not HasOperand(lCKF, lQuantity.ModelObject)
+        iDialog.oCancel1.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oInfoProvider, lCKF, "EditElement"))
+
+    Assert.True(lInserted)
+    Assert.True(lDeleted)
+  End Sub
+
+  ''' <summary>True when a token of iFormula stands for iOperand.</summary>
+  Private Shared Function HasOperand(ByVal iFormula As QDbFormula, ByVal iOperand As Object) As Boolean
+    For Each lToken As QDbFormulaToken In iFormula.Tokens
+      If lToken.ModelObject Is iOperand Then Return True
+    Next
+    Return False
+  End Function
+
+  ''' <summary>Expands the tree as the user does until a node with text iText shows.</summary>
+  Private Shared Function ExpandToText(ByVal iNodes As TreeNodeAdvCollection, ByVal iText As String) As QDbViewNode
+    For Each lNode As TreeNodeAdv In iNodes
+      If lNode.Text = iText Then Return TryCast(lNode, QDbViewNode)
+    Next
+    For Each lNode As TreeNodeAdv In iNodes
+      lNode.Expanded = True
+      Dim lFound As QDbViewNode = ExpandToText(lNode.Nodes, iText)
+      If lFound IsNot Nothing Then Return lFound
+    Next
+    Return Nothing
+  End Function
+
   ''' <summary>The one element of iElements that is changed (the new one).</summary>
   Private Shared Function NewElement(Of T As QDbElement)(ByVal iElements As IEnumerable) As T
     Dim lNew As T = Nothing
