@@ -178,7 +178,7 @@ Public Class EditingTests
   <Fact>
   Public Sub NewVariableAddsAVariableToTheCharacteristicsVariablesFolder()
     Dim lData As QDbApplicationData = LoadSample()
-    Dim lFolder As QDbViewNode = ExpandToVariables(lData.MainWindow.oInfoProvider.Nodes)
+    Dim lFolder As QDbViewNode = ExpandTo(Of QDcVariable)(lData.MainWindow.oInfoProvider.Nodes)
     Assert.NotNull(lFolder)
     Dim lVariables As QDcVariable = CType(lFolder.ModelObject, QDcVariable)
     Dim lCount As Integer = lVariables.Count
@@ -190,15 +190,15 @@ Public Class EditingTests
     Assert.Same(lVariables.CollectionParent, lNew.Characteristic)
   End Sub
 
-  ''' <summary>Expands the tree as the user does until a variables folder shows.</summary>
-  Private Shared Function ExpandToVariables(ByVal iNodes As TreeNodeAdvCollection) As QDbViewNode
+  ''' <summary>Expands the tree as the user does until a node of a T shows.</summary>
+  Private Shared Function ExpandTo(Of T)(ByVal iNodes As TreeNodeAdvCollection) As QDbViewNode
     For Each lNode As TreeNodeAdv In iNodes
       Dim lView As QDbViewNode = TryCast(lNode, QDbViewNode)
-      If lView IsNot Nothing AndAlso TypeOf lView.ModelObject Is QDcVariable Then Return lView
+      If lView IsNot Nothing AndAlso TypeOf lView.ModelObject Is T Then Return lView
     Next
     For Each lNode As TreeNodeAdv In iNodes
       lNode.Expanded = True
-      Dim lFound As QDbViewNode = ExpandToVariables(lNode.Nodes)
+      Dim lFound As QDbViewNode = ExpandTo(Of T)(lNode.Nodes)
       If lFound IsNot Nothing Then Return lFound
     Next
     Return Nothing
