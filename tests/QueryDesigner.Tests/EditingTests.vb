@@ -6,13 +6,22 @@ Imports Xunit
 ' Jobs 28-37 as the user runs them in the main window: a node is selected in a pane, the command
 ' is clicked in the context menu, a modal edit dialog is played by a timer.
 Public Class EditingTests
+  Implements IDisposable
+
+  Private mData As QDbApplicationData
 
   ''' <summary>Loads the sample query into the started designer.</summary>
-  Private Shared Function LoadSample() As QDbApplicationData
-    Dim lData As QDbApplicationData = Designer.Start()
-    lData.SyncLoadQuery("SALES01_Q001")
-    Return lData
+  Private Function LoadSample() As QDbApplicationData
+    mData = Designer.Start()
+    mData.SyncLoadQuery("SALES01_Q001")
+    Return mData
   End Function
+
+  ''' <summary>Leaves no unsaved element behind for the next test: loads the sample again, answering No.</summary>
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If mData Is Nothing Then Return
+    WithDialog(Of QDfMessageBox)(Sub(iBox) iBox.DialogResult = DialogResult.No, Sub() mData.SyncLoadQuery("SALES01_Q001"))
+  End Sub
 
   ''' <summary>The node of the tree that shows iModel (depth first), or Nothing.</summary>
   Private Shared Function FindNode(ByVal iNodes As TreeNodeAdvCollection, ByVal iModel As Object) As QDbViewNode
@@ -27,7 +36,7 @@ Public Class EditingTests
 
   ''' <summary>Selects iModel's node in iTree as a click does, then clicks iName in the context menu.</summary>
   Private Shared Sub RunOn(ByVal iData As QDbApplicationData, ByVal iTree As QDuHeaderTree, ByVal iModel As Object, ByVal iName As String)
-    Dim lNode As QDbViewNode = FindNode(iTree.Nodes, iModel)
+    Dim lNode As QDbViewNode = If(iTree.Root.ModelObject Is iModel, iTree.Root, FindNode(iTree.Nodes, iModel))
     Assert.NotNull(lNode)
     iTree.SelectedNode = lNode
     Click(iData.MainWindow.PopupMenu.ParentBarItem, iName)
@@ -78,6 +87,171 @@ Public Class EditingTests
     Assert.Same(lData.InfoProvider, lNew.InfoProvider)
     Assert.NotNull(FindNode(lData.MainWindow.oInfoProvider.Nodes, lNew))
   End Sub
+
+  <Fact>
+  Public Sub NewCalculatedAddsAKeyfigureToTheInfoProviderTree()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lCKFs As QDcElementMetaHierarchy = lData.InfoProvider.CalculatedKeyfigures
+
+    Dim lKeyfigures As QDbViewNode = CType(FindNode(lData.MainWindow.oInfoProvider.Nodes, lData.InfoProvider.RestrictedKeyfigures).Parent, QDbViewNode)
+    RunOn(lData, lData.MainWindow.oInfoProvider, lKeyfigures.ModelObject, "NewCalculated")
+
+    Dim lNew As QDbCalculatedKeyfigure = NewElement(Of QDbCalculatedKeyfigure)(lCKFs)
+    Assert.Same(lData.InfoProvider, lNew.InfoProvider)
+    Assert.NotNull(FindNode(lData.MainWindow.oInfoProvider.Nodes, lNew))
+  End Sub
+
+  <Fact>
+  Public Sub EditElementShowsTheKeyfigureInTheDetailTreeAndCancelUndoesTheEdit()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lRKFs As QDcElementMetaHierarchy = lData.InfoProvider.RestrictedKeyfigures
+    RunOn(lData, lData.MainWindow.oInfoProvider, lRKFs, "NewRestricted")
+    Dim lRKF As QDbRestrictedKeyfigure = NewElement(Of QDbRestrictedKeyfigure)(lRKFs)
+    Dim lText As String = lRKF.Text.Value
+    Dim lDetail As Object = Nothing
+
+    WithDialog(Of QDfEditElement)(
+      Sub(iDialog)
+        lDetail = CType(iDialog.DetailEditor, QDuDoubleTree).RightTree.Root.ModelObject
+        Assert.Same(iDialog.CommandManager, lData.CurrentCommandManager)
+        lRKF.Text.Value = "Changed in the dialog"
+        iDialog.oCancel1.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oInfoProvider, lRKF, "EditElement"))
+
+    Assert.Same(lRKF, lDetail)
+    Assert.Equal(lText, lRKF.Text.Value)
+    Assert.Same(lData.MainCommandManager, lData.CurrentCommandManager)
+  End Sub
+
+  <Fact>
+  Public Sub NewConditionOpensInItsEditDialogWhereNewStartsALine()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainCommandManager.DoViewCommand("ViewConditions", QDeViewOpenMode.Open)
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oConditions
+    Dim lCount As Integer = lData.Query.Conditions.Using.Count
+    RunOn(lData, lTree, lTree.Root.ModelObject, "NewCondition")
+    Assert.Equal(lCount + 1, lData.Query.Conditions.Using.Count)
+    Dim lCondition As QDbCondition = CType(lData.Query.Conditions.Using(lCount), QDbCondition)
+    Dim lLine As QDbConditionLine = lCondition.EditedConditionLine
+    Dim lNewLine As QDbConditionLine = Nothing
+
+    WithDialog(Of QDfEditCondition)(
+      Sub(iDialog)
+        Dim lEditor As QDuCondition = CType(iDialog.DetailEditor, QDuCondition)
+        lEditor.oNew.PerformClick()
+        lNewLine = lCondition.EditedConditionLine
+        iDialog.oCancel.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lTree, lCondition, "EditElement"))
+
+    Assert.NotNull(lNewLine)
+    Assert.NotSame(lLine, lNewLine)
+    Assert.Equal(0, lCondition.ConditionLines.Count)
+  End Sub
+
+  <Fact>
+  Public Sub NewExceptionOpensInItsEditDialogWhereNewStartsAValue()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainCommandManager.DoViewCommand("ViewExceptions", QDeViewOpenMode.Open)
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oExceptions
+    Dim lCount As Integer = lData.Query.Exceptions.Using.Count
+    RunOn(lData, lTree, lTree.Root.ModelObject, "NewException")
+    Assert.Equal(lCount + 1, lData.Query.Exceptions.Using.Count)
+    Dim lException As QDbException = CType(lData.Query.Exceptions.Using(lCount), QDbException)
+    Dim lValue As QDbExceptionValue = lException.EditedExceptionValue
+    Dim lNewValue As QDbExceptionValue = Nothing
+
+    WithDialog(Of QDfEditException)(
+      Sub(iDialog)
+        CType(iDialog.DetailEditor, QDuExceptionValue).oNew.PerformClick()
+        lNewValue = lException.EditedExceptionValue
+        iDialog.oCancel.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lTree, lException, "EditElement"))
+
+    Assert.NotNull(lNewValue)
+    Assert.NotSame(lValue, lNewValue)
+    Assert.Equal(0, lException.ExceptionValues.Count)
+  End Sub
+
+  <Fact>
+  Public Sub NewVariableAddsAVariableToTheCharacteristicsVariablesFolder()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lFolder As QDbViewNode = ExpandTo(Of QDcVariable)(lData.MainWindow.oInfoProvider.Nodes)
+    Assert.NotNull(lFolder)
+    Dim lVariables As QDcVariable = CType(lFolder.ModelObject, QDcVariable)
+    Dim lCount As Integer = lVariables.Count
+
+    RunOn(lData, lData.MainWindow.oInfoProvider, lVariables, "NewVariable")
+
+    Assert.Equal(lCount + 1, lVariables.Count)
+    Dim lNew As QDbVariable = CType(lVariables(0), QDbVariable)
+    Assert.Same(lVariables.CollectionParent, lNew.Characteristic)
+  End Sub
+
+  ''' <summary>Expands the tree as the user does until a node of a T shows.</summary>
+  Private Shared Function ExpandTo(Of T)(ByVal iNodes As TreeNodeAdvCollection) As QDbViewNode
+    For Each lNode As TreeNodeAdv In iNodes
+      Dim lView As QDbViewNode = TryCast(lNode, QDbViewNode)
+      If lView IsNot Nothing AndAlso TypeOf lView.ModelObject Is T Then Return lView
+    Next
+    For Each lNode As TreeNodeAdv In iNodes
+      lNode.Expanded = True
+      Dim lFound As QDbViewNode = ExpandTo(Of T)(lNode.Nodes)
+      If lFound IsNot Nothing Then Return lFound
+    Next
+    Return Nothing
+  End Function
+
+  <Fact>
+  Public Sub InsertTokenPutsTheSelectedOperandIntoTheFormulaAndDeleteTokenTakesItOut()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lKeyfigures As QDbViewNode = CType(FindNode(lData.MainWindow.oInfoProvider.Nodes, lData.InfoProvider.RestrictedKeyfigures).Parent, QDbViewNode)
+    RunOn(lData, lData.MainWindow.oInfoProvider, lKeyfigures.ModelObject, "NewCalculated")
+    Dim lCKF As QDbCalculatedKeyfigure = NewElement(Of QDbCalculatedKeyfigure)(lData.InfoProvider.CalculatedKeyfigures)
+    Dim lInserted As Boolean
+    Dim lDeleted As Boolean
+
+    WithDialog(Of QDfEditElement)(
+      Sub(iDialog)
+        Dim lEditor As QDuFormula = CType(iDialog.DetailEditor, QDuFormula)
+        Dim lQuantity As QDbViewNode = ExpandToText(lEditor.LeftTree.Nodes, "Quantity")
+        Assert.NotNull(lQuantity)
+        lEditor.LeftTree.SelectedNode = lQuantity
+        Click(iDialog.PopupMenu.ParentBarItem, "InsertToken")
+        lInserted = HasOperand(lCKF, lQuantity.ModelObject)
+        ' Backspace in the formula's edit line, as the keyboard delivers it
+        GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lEditor.EditControl, {New KeyEventArgs(Keys.Back)})
+        lDeleted = Not HasOperand(lCKF, lQuantity.ModelObject)
+        iDialog.oCancel1.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oInfoProvider, lCKF, "EditElement"))
+
+    Assert.True(lInserted)
+    Assert.True(lDeleted)
+  End Sub
+
+  ''' <summary>True when a token of iFormula stands for iOperand.</summary>
+  Private Shared Function HasOperand(ByVal iFormula As QDbFormula, ByVal iOperand As Object) As Boolean
+    For Each lToken As QDbFormulaToken In iFormula.Tokens
+      If lToken.ModelObject Is iOperand Then Return True
+    Next
+    Return False
+  End Function
+
+  ''' <summary>Expands the tree as the user does until a node with text iText shows.</summary>
+  Private Shared Function ExpandToText(ByVal iNodes As TreeNodeAdvCollection, ByVal iText As String) As QDbViewNode
+    For Each lNode As TreeNodeAdv In iNodes
+      If lNode.Text = iText Then Return TryCast(lNode, QDbViewNode)
+    Next
+    For Each lNode As TreeNodeAdv In iNodes
+      lNode.Expanded = True
+      Dim lFound As QDbViewNode = ExpandToText(lNode.Nodes, iText)
+      If lFound IsNot Nothing Then Return lFound
+    Next
+    Return Nothing
+  End Function
 
   ''' <summary>The one element of iElements that is changed (the new one).</summary>
   Private Shared Function NewElement(Of T As QDbElement)(ByVal iElements As IEnumerable) As T
