@@ -838,16 +838,6 @@ Partial Friend MustInherit Class QDbElement
     End Set
   End Property
 
-  ''' <summary>
-  ''' Set after a property of the element (or of one of its sub items) was changed; marks the
-  ''' element itself changed.
-  ''' </summary>
-  Public WriteOnly Property ChangedOrSubItemChanged() As Boolean
-    Set(ByVal Value As Boolean)
-      Changed = Value
-    End Set
-  End Property
-
 #End Region
 
 #Region "Property Uid"

@@ -397,14 +397,14 @@ Friend Class QDbStructureMember
         ' references do not count as external usage in DeletePrepare.
         For Each lCur As QDbElement In CType(mStructureMember, QDbElement).WhereUsed
             If TypeOf lCur Is QDbStructure Then
-                cIgnoreList.Add(lCur)
+                cIgnoreList.Add(lCur, True)
             End If
         Next
         Dim lCur2 As QDbElement
         lCur2 = CType(mStructureMember, QDbElement)
         lCur2 = lCur2.Parent(QDeElementType.Query)
         If Not lCur2 Is Nothing Then
-            cIgnoreList.Add(lCur2)
+            cIgnoreList.Add(lCur2, True)
         End If
     End Sub
 

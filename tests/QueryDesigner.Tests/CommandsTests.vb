@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Windows.Forms
-Imports com.sap.bi.et.Communication
 Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
@@ -8,25 +6,14 @@ Imports Xunit
 ' stand-in's InfoProvider SALES01 (a fresh copy of stubs/Communication/data for each test).
 Public Class CommandsTests
 
-  ''' <summary>
-  ''' The program keeps its commands in one shared registry, so a process holds one application.
-  ''' </summary>
-  Private Shared msData As QDbApplicationData
-
   Private Shared Function StartOnInfoProvider() As QDbApplicationData
-    Dim lCopy As String = Path.Combine(Path.GetTempPath(), "QDStore_" & Guid.NewGuid().ToString("N"))
-    Microsoft.VisualBasic.FileIO.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"), lCopy)
-    CommunicationFactory.Logon(lCopy)
-    If msData Is Nothing Then
-      msData = New QDbApplicationData()
-      msData.Init()
-      ' The window's handle exists as it does once the window shows: commands post to it.
-      Assert.NotEqual(IntPtr.Zero, msData.MainWindow.Handle)
-    End If
+    Dim lData As QDbApplicationData = Designer.Start()
+    ' The window's handle exists as it does once the window shows: commands post to it.
+    Assert.NotEqual(IntPtr.Zero, lData.MainWindow.Handle)
     ' A query of an earlier test is new and so unsaved: the program asks to save it first; No.
     WhileDialogShows(Of QDfMessageBox)(Sub(iBox) iBox.DialogResult = DialogResult.No,
-                                       Sub() msData.SyncLoadInfoProvider("SALES01"))
-    Return msData
+                                       Sub() lData.SyncLoadInfoProvider("SALES01"))
+    Return lData
   End Function
 
   ''' <summary>A context on one view of the element, in the given area.</summary>
