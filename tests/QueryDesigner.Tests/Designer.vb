@@ -65,4 +65,30 @@ Friend Module Designer
     Return msApplicationData
   End Function
 
+  ''' <summary>
+  ''' Runs iUser on the first visible form of type T that iAction opens (the dialog is modal, so a
+  ''' timer on the dialog's message loop plays the user).
+  ''' </summary>
+  Friend Sub WithDialog(Of T As Form)(ByVal iUser As Action(Of T), ByVal iAction As Action)
+    Dim lTimer As New System.Windows.Forms.Timer()
+    lTimer.Interval = 50
+    AddHandler lTimer.Tick,
+      Sub()
+        For Each lForm As Form In System.Windows.Forms.Application.OpenForms
+          Dim lDialog As T = TryCast(lForm, T)
+          If lDialog IsNot Nothing AndAlso lDialog.Visible Then
+            lTimer.Stop()
+            iUser(lDialog)
+            Return
+          End If
+        Next
+      End Sub
+    lTimer.Start()
+    Try
+      iAction()
+    Finally
+      lTimer.Dispose()
+    End Try
+  End Sub
+
 End Module

@@ -53,29 +53,6 @@ Public Class EditingTests
     Assert.Fail(iName & " is not in the menu")
   End Sub
 
-  ''' <summary>Runs iUser on the first visible form of type T that iAction opens.</summary>
-  Private Shared Sub WithDialog(Of T As Form)(ByVal iUser As Action(Of T), ByVal iAction As Action)
-    Dim lTimer As New Timer()
-    lTimer.Interval = 50
-    AddHandler lTimer.Tick,
-      Sub()
-        For Each lForm As Form In System.Windows.Forms.Application.OpenForms
-          Dim lDialog As T = TryCast(lForm, T)
-          If lDialog IsNot Nothing AndAlso lDialog.Visible Then
-            lTimer.Stop()
-            iUser(lDialog)
-            Return
-          End If
-        Next
-      End Sub
-    lTimer.Start()
-    Try
-      iAction()
-    Finally
-      lTimer.Dispose()
-    End Try
-  End Sub
-
   <Fact>
   Public Sub NewRestrictedAddsAKeyfigureToTheInfoProviderTree()
     Dim lData As QDbApplicationData = LoadSample()

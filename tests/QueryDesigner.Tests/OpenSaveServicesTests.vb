@@ -10,37 +10,11 @@ Public Class OpenSaveServicesTests
 
   Private Const cSampleQuery As String = "SALES01_Q001"
 
-  ''' <summary>
-  ''' Runs iUser on the first open dialog that shows up while iAction runs (the dialog is modal, so
-  ''' a timer on the dialog's message loop plays the user).
-  ''' </summary>
-  Private Shared Sub WithOpenDialog(ByVal iUser As Action(Of OSOpenDialog), ByVal iAction As Action)
-    Dim lTimer As New Timer()
-    lTimer.Interval = 50
-    AddHandler lTimer.Tick,
-      Sub()
-        For Each lForm As Form In System.Windows.Forms.Application.OpenForms
-          Dim lDialog As OSOpenDialog = TryCast(lForm, OSOpenDialog)
-          If lDialog IsNot Nothing AndAlso lDialog.Visible Then
-            lTimer.Stop()
-            iUser(lDialog)
-            Return
-          End If
-        Next
-      End Sub
-    lTimer.Start()
-    Try
-      iAction()
-    Finally
-      lTimer.Dispose()
-    End Try
-  End Sub
-
   <Fact>
   Public Sub OpenQueryLoadsTheQueryChosenInTheOpenDialog()
     Dim lApplicationData As QDbApplicationData = Designer.Start()
     Dim lListed As New List(Of String)
-    WithOpenDialog(
+    WithDialog(Of OSOpenDialog)(
       Sub(iDialog)
         For Each lItem As ListViewItem In iDialog.lvObjects.Items
           lListed.Add(lItem.Text)
@@ -58,7 +32,7 @@ Public Class OpenSaveServicesTests
   Public Sub CancelInTheOpenDialogLoadsNothing()
     Dim lApplicationData As QDbApplicationData = Designer.Start()
     Dim lQuery As QDbQuery = lApplicationData.Query
-    WithOpenDialog(Sub(iDialog) iDialog.btnCancel.PerformClick(),
+    WithDialog(Of OSOpenDialog)(Sub(iDialog) iDialog.btnCancel.PerformClick(),
       Sub() lApplicationData.MainCommandManager.DoExecuteCommand(lApplicationData.MainCommandManager.CommandGet("OpenQuery")))
 
     Assert.Same(lQuery, lApplicationData.Query)
