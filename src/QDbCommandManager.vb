@@ -872,7 +872,7 @@ Friend Class QDbCommandManager
           Else
             lHighlighted.IsHighlighted = False
           End If
-          lSomethingVisible = lHighlighted.Command.Visible
+          lSomethingVisible = lSomethingVisible OrElse lHighlighted.Command.Visible
         End If
       Next
     End If

@@ -355,4 +355,15 @@ Public Class BuildingTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub TheFilterDrilldownsContextMenuOffersRestrict()
+    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lFilter As QDuHeaderTree = lApplication.MainWindow.oFilter.LeftTree
+    lApplication.MainCommandManager.UpdateAllCommandStates(New QDbCommandContext(lFilter.DisplayContext.AreaType, Views(Find(lFilter.Root, "Calendar Year/Month"))))
+
+    Dim lMenu As Syncfusion.Windows.Forms.Tools.XPMenus.ParentBarItem = lApplication.MainWindow.PopupMenu.ParentBarItem
+    Assert.True(lMenu.Visible)
+    Assert.Contains(lMenu.Items.OfType(Of IQDBarItem)(), Function(iItem) iItem.Command.Name = "SelectValues" AndAlso iItem.Command.Visible)
+  End Sub
+
 End Class
