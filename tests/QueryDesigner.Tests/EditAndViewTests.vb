@@ -82,13 +82,15 @@ Public Class EditAndViewTests
     Dim lWindow As QDfMain = lData.MainWindow
     Dim lStructure As QDbStructure = Columns(lData)
     lData.MainCommandManager.CalculateContext(CType(lStructure.Using(3), QDbElement))
+    ' The shared designer keeps the undo steps of earlier tests (20 at most).
+    Dim lUndoSteps As Integer = lWindow.barUndoList.ChildCaptions.Count
     lWindow.barRemove.PerformClick()
     Assert.Equal("Sales Amount|Quantity|Sales Amount Europe", Texts(lStructure))
 
     ' The viewer shows Undo and Redo to debug users only (QDgDebug.IsDebugUser); shown as for them.
     lWindow.barUndo.Visible = True
     lWindow.barRedo.Visible = True
-    Assert.Equal(1, lWindow.barUndoList.ChildCaptions.Count)
+    Assert.Equal(Math.Min(lUndoSteps + 1, 20), lWindow.barUndoList.ChildCaptions.Count)
     lWindow.barUndo.PerformClick()
     Assert.Equal("Sales Amount|Quantity|Sales Amount Europe|Average Price", Texts(lStructure))
     Assert.Equal(1, lWindow.barRedoList.ChildCaptions.Count)
