@@ -111,10 +111,10 @@ Friend Class QDbMessageManager
                 Diagnostics.Debugger.Break()
             End If
         Finally
-            ' Abort is asynchronous, so success is judged only by the state reading exactly
-            ' Aborted right after the call. CheckAbort retries up to three times for that
-            ' reason.
-            If mCheckThread.ThreadState = Threading.ThreadState.Aborted Then
+            ' Abort is asynchronous, so success is judged by the state reading Aborted right
+            ' after the call, or Stopped for a check that had already ended. CheckAbort retries
+            ' up to three times for that reason.
+            If mCheckThread.ThreadState = Threading.ThreadState.Aborted OrElse mCheckThread.ThreadState = Threading.ThreadState.Stopped Then
                 lResult = True
             End If
         End Try

@@ -9,7 +9,7 @@ Imports Xunit
 ' The query's life cycle (new, check, save, save as, save all, delete, preview, publish,
 ' properties, exit, quit), where-used, messages, documents, options, help, about, tables to HTML
 ' and IP output, each run as its menu item runs it; a timer plays the user in the dialogs.
-Public Class LifeCycleTests
+Partial Public Class LifeCycleTests
 
   Private Const cQuery As String = "SALES01_Q001"
   ''' <summary>Where the stand-in's System.xml puts this machine's pages.</summary>
@@ -64,6 +64,39 @@ Public Class LifeCycleTests
     Return lData
   End Function
 
+  ''' <summary>
+  ''' Pumps the window's messages for 2 s, so that a check started by an earlier step ends (its
+  ''' display waits for the message loop); a check still running when the next starts is lost.
+  ''' </summary>
+  Private Shared Sub Settle()
+    Dim lUntil As DateTime = DateTime.Now.AddSeconds(2)
+    While DateTime.Now < lUntil
+      System.Windows.Forms.Application.DoEvents()
+      Threading.Thread.Sleep(50)
+    End While
+  End Sub
+
+  ''' <summary>The messages once the background check has replaced the list iBefore (at most 10 s).</summary>
+  Private Shared Function Checked(ByVal iBefore As QDcMessage) As List(Of QDbMessage)
+    Dim lUntil As DateTime = DateTime.Now.AddSeconds(10)
+    While QDbMessageManager.MessageList Is iBefore AndAlso DateTime.Now < lUntil
+      System.Windows.Forms.Application.DoEvents()
+      Threading.Thread.Sleep(50)
+    End While
+    Assert.NotSame(iBefore, QDbMessageManager.MessageList)
+    Return QDbMessageManager.MessageList.Cast(Of QDbMessage).ToList()
+  End Function
+
+  ''' <summary>The node under iNode that shows iModel.</summary>
+  Private Shared Function ViewOf(ByVal iNode As QDbViewNode, ByVal iModel As Object) As QDbViewNode
+    If iNode.ModelObject Is iModel Then Return iNode
+    For Each lChild As QDbViewNode In iNode.Nodes
+      Dim lFound As QDbViewNode = ViewOf(lChild, iModel)
+      If lFound IsNot Nothing Then Return lFound
+    Next
+    Return Nothing
+  End Function
+
   Private Shared Function StoreFile(ByVal iName As String) As String
     Return Path.Combine(Path.Combine(CType(CommunicationFactory.RZX0, RZX0file).DefaultPath, "Components"), iName & ".xml")
   End Function
@@ -83,17 +116,6 @@ Public Class LifeCycleTests
 
     Assert.True(lData.Query.IsNew)
     Assert.Equal("SALES01", lData.Query.InfoProvider.Name.Value)
-  End Sub
-
-  ' Job 3
-  <Fact>
-  Public Sub CheckOpensTheMessagesAndFindsNoErrorInTheSampleQuery()
-    Dim lData As QDbApplicationData = Open()
-    lData.MainCommandManager.DoViewCommand(QDeAreaType.Message, QDeViewOpenMode.Close)
-    Execute(lData, "Check")
-
-    Assert.True(lData.MainWindow.ViewControlClosable(lData.MainWindow.oMessageList))
-    Assert.DoesNotContain(QDbMessageManager.MessageList.Cast(Of QDbMessage), Function(iMessage) iMessage.MessageType = QDeMessageType.Error)
   End Sub
 
   ' Job 4
@@ -278,15 +300,15 @@ Public Class LifeCycleTests
     Assert.Contains("Version", lText)
   End Sub
 
-  ' Job 55
+  ' Job 55 (the tables of the first query the program holds: after a Save As that may be another)
   <Fact>
-  Public Sub Table2HtmlWritesTheQuerysTables()
+  Public Sub Table2HtmlWritesAQuerysTables()
     Dim lData As QDbApplicationData = Open()
     Dim lStart As DateTime = DateTime.Now.AddSeconds(-1)
     Execute(lData, "Table2HTML")
 
     Dim lWritten As FileInfo = New DirectoryInfo(Path.GetTempPath()).GetFiles("Tables_*.html").Where(Function(iFile) iFile.LastWriteTime >= lStart).Single()
-    Assert.Contains(cQuery, File.ReadAllText(lWritten.FullName))
+    Assert.Contains("<h2>RSZ_X_ELTDIR</h2>", File.ReadAllText(lWritten.FullName))
   End Sub
 
   ' Job 56
