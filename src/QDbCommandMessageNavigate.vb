@@ -62,7 +62,7 @@ Friend Class QDbCommandMessageNavigate
         ' its previous Enabled value.
         MyBase.UpdateVisibleState(iCommandContext)
         'Disable if no fitting view (will happen with predefined messages)
-        If Me.Visible Then Me.Enabled = Me.pMessage.ViewExists
+        If Me.Visible Then Me.Enabled = Me.pMessage.View(Me.ApplicationData.MainWindow) IsNot Nothing
     End Sub
 
 End Class

@@ -220,9 +220,11 @@ Class QDbLateBinding
         Try
             Return ShellExecute(0, "open", iUrl, "", "", 1) > 32
         Catch lNoShell As DllNotFoundException
-            ' Without Windows' shell32 (Mono) the system's own URL handler opens it; False when there is none.
+            ' Without Windows' shell32 (Mono) the desktop's URL handler xdg-open opens it; False when there is
+            ' none or it ends at once with an error (no browser), as ShellExecute's code 32 or below.
             Try
-                Return Process.Start(iUrl) IsNot Nothing
+                Dim lOpen As Process = Process.Start("xdg-open", iUrl)
+                Return Not lOpen.WaitForExit(2000) OrElse lOpen.ExitCode = 0
             Catch
                 Return False
             End Try

@@ -342,7 +342,6 @@ Partial Friend Class QDbWhereUsedInfo
                     ' bound back to this node. Expanding and loading then act on the usage
                     ' node.
                     cView.ChangeModelObject(Me, False)
-                    cView.Expanded = Expanded(QDeAreaType.WhereUsedInfo)
                     cView.Text = QDgGlobal.TextPool("ZVP", "&1 '&2' is used in...", New String() {vElementDescriptionEquals, cView.Text})
                     ' An external node that has not been loaded gets an expander even with no
                     ' children, so the user can open it and trigger GetValues. The cast
@@ -350,6 +349,9 @@ Partial Friend Class QDbWhereUsedInfo
                     If Me.Type = QDeWhereUsedType.UsedNodeExternal AndAlso Me.Loaded = False Then
                         DirectCast(cView, QDbViewNode).Expander = True
                     End If
+                    ' Set once the node has its children: a node without children (the element's header expanded it)
+                    ' does not collapse, and would show its "Loading..." expanded.
+                    cView.Expanded = Expanded(QDeAreaType.WhereUsedInfo)
                 Case QDeWhereUsedType.UsingNodeInternal, QDeWhereUsedType.UsingNodeExternal
                     ' Without an element, the label is built from the object type text and
                     ' object text taken from the table row.

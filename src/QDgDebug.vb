@@ -912,10 +912,11 @@ Friend Class QDgDebug
     ' leaves the file untouched.
     l_String = DebugOutputGetString(iInstance)
 
-    ' An empty file name writes DebugOutput.txt to a bw folder under the temp path.
-    ' File.CreateText does not create that folder, and it overwrites an existing file.
+    ' An empty file name writes DebugOutput.txt to a bw folder under the temp path, made here
+    ' when missing. File.CreateText overwrites an existing file.
     If iFileName = "" Then
       l_FileName = IO.Path.Combine(IO.Path.GetTempPath, "bw")
+      IO.Directory.CreateDirectory(l_FileName)
       l_FileName = IO.Path.Combine(l_FileName, "DebugOutput.txt")
     Else
       l_FileName = iFileName

@@ -190,9 +190,10 @@ Namespace com.sap.bi.et.Communication
     Public Shared Function LaunchBroadcasterForObjectInBrowser(ByVal iObjectType As Object, ByVal iName As String, Optional ByVal iParameters As String = "") As Boolean
       Dim lUrl As String = UrlBase & "broadcast?type=" & Uri.EscapeDataString(iObjectType.ToString()) & "&name=" & Uri.EscapeDataString(iName)
       If iParameters <> "" Then lUrl &= "&" & iParameters
+      ' The desktop's URL handler xdg-open opens it; False when there is none or it ends at once with an error (no browser).
       Try
-        Diagnostics.Process.Start(lUrl)
-        Return True
+        Dim lOpen As Diagnostics.Process = Diagnostics.Process.Start("xdg-open", lUrl)
+        Return Not lOpen.WaitForExit(2000) OrElse lOpen.ExitCode = 0
       Catch ex As Exception
         Return False
       End Try
