@@ -202,7 +202,8 @@ Partial Friend Class QDiTree
     If Me.mDeferExpandingTimerStarted Then
       e.Cancel = True
     Else
-      Me.StartDeferCollapsingTimer()
+      ' A collapse while the tree is updated (Clear on a reload) is no click and starts no timer.
+      If Not MyBase.Updating Then Me.StartDeferCollapsingTimer()
       Me.OnBeforeExpandCollapse(e.Node)
       MyBase.OnBeforeCollapse(e)
     End If

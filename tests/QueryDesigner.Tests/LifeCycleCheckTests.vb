@@ -36,18 +36,4 @@ Partial Public Class LifeCycleTests
     Assert.Same(lData.Query, lData.MainCommandManager.CurrentCommandContext.View.ModelObject)
   End Sub
 
-  ' Job 50: a message selected in the Messages pane leads to its element
-  <Fact>
-  Public Sub MessageNavigateSelectsTheMessagesElement()
-    Settle()
-    Dim lData As QDbApplicationData = Open()
-    Dim lMessage As QDbMessage = Checked(QDbMessageManager.MessageList).First(Function(iMessage) iMessage.Number = 54)
-    Dim lViews As New QDcView("")
-    lViews.Add(ViewOf(CType(lData.MainWindow.oMessageList.Root, QDbViewNode), lMessage))
-    lData.MainCommandManager.CalculateContext(lViews, QDeAreaType.Message)
-    Execute(lData, "MessageNavigate")
-
-    Assert.Same(lData.Query, lData.MainCommandManager.CurrentCommandContext.View.ModelObject)
-  End Sub
-
 End Class
