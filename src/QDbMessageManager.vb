@@ -111,10 +111,10 @@ Friend Class QDbMessageManager
                 Diagnostics.Debugger.Break()
             End If
         Finally
-            ' Abort is asynchronous, so success is judged by the state reading Aborted right
-            ' after the call, or Stopped for a check that had already ended. CheckAbort retries
-            ' up to three times for that reason.
-            If mCheckThread.ThreadState = Threading.ThreadState.Aborted OrElse mCheckThread.ThreadState = Threading.ThreadState.Stopped Then
+            ' Abort is asynchronous, so success is judged by the thread ending within a moment (a
+            ' check resets the abort and ends, or had already ended). CheckAbort retries up to
+            ' three times for that reason.
+            If mCheckThread.Join(100) Then
                 lResult = True
             End If
         End Try
