@@ -41,10 +41,7 @@ Public Class BuildingTests
 
   ''' <summary>The started designer with the sample query freshly loaded.</summary>
   Private Shared Function SampleQuery() As QDbApplicationData
-    Dim lApplication As QDbApplicationData = Designer.Start()
-    Discard(lApplication)
-    lApplication.SyncLoadQuery(cSampleQuery)
-    Return lApplication
+    Return Designer.Start()
   End Function
 
   Private Shared Function Find(ByVal iNode As QDbViewNode, ByVal iText As String, Optional ByVal iType As Type = Nothing) As QDbViewNode

@@ -42,16 +42,22 @@ Friend Module Designer
   End Function
 
   ''' <summary>
-  ''' Logs on to a fresh copy of the sample data and returns the started designer. What an earlier
-  ''' test changed in the open query or its InfoProvider is dropped, so that the next load does not ask to save it.
+  ''' Returns the started designer in the state the program has after its own start: the sample
+  ''' query loaded from a fresh copy of the sample data, no check running. What an earlier test
+  ''' left (a check still running, a changed or another query) is dropped without asking.
   ''' </summary>
   Friend Function Start() As QDbApplicationData
-    LogonToCopy()
     If msApplicationData Is Nothing Then
       msWatchdog = New Threading.Timer(AddressOf CancelForgottenDialogs, Nothing, 5000, 5000)
       msApplicationData = New QDbApplicationData()
       msApplicationData.Init()
     End If
+    ' Run installs the program's exception handlers (without, Mono ends the application on an
+    ' exception in a window's message loop); Quit and Exit remove them.
+    For Each lName As String In {"RemoveExceptionHandler", "AddExceptionHandler"}
+      GetType(QDbApplicationData).GetMethod(lName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
+    Next
+    QDbMessageManager.CheckAbort()
     If msApplicationData.Query IsNot QDbQuery.Empty Then
       ' The elements that QDbApplicationData.PreventDataLoss looks at.
       Dim lElements As New QDcElement("Designer")
@@ -61,7 +67,11 @@ Friend Module Designer
       For Each lElement As QDbElement In lElements
         lElement.Changed = False
       Next
+      msApplicationData.PreventDataLoss()
     End If
+    LogonToCopy()
+    msApplicationData.SyncLoadQuery("SALES01_Q001")
+    QDbMessageManager.CheckAbort()
     Return msApplicationData
   End Function
 

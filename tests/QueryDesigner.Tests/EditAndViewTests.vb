@@ -9,9 +9,7 @@ Public Class EditAndViewTests
 
   ''' <summary>Loads the sample query; a query changed by an earlier test is dropped unsaved.</summary>
   Friend Shared Function Load() As QDbApplicationData
-    Dim lData As QDbApplicationData = Designer.Start()
-    Answer(DialogResult.No, Sub() lData.SyncLoadQuery("SALES01_Q001"))
-    Return lData
+    Return Designer.Start()
   End Function
 
   Private Shared Function Columns(ByVal iData As QDbApplicationData) As QDbStructure
@@ -25,28 +23,6 @@ Public Class EditAndViewTests
     Next
     Return String.Join("|", lTexts.ToArray())
   End Function
-
-  ''' <summary>Answers the first message box that shows up while iAction runs.</summary>
-  Private Shared Sub Answer(ByVal iResult As DialogResult, ByVal iAction As Action)
-    Dim lTimer As New Timer()
-    lTimer.Interval = 50
-    AddHandler lTimer.Tick,
-      Sub()
-        For Each lForm As Form In System.Windows.Forms.Application.OpenForms
-          If TypeOf lForm Is QDfMessageBox AndAlso lForm.Visible Then
-            lTimer.Stop()
-            lForm.DialogResult = iResult
-            Return
-          End If
-        Next
-      End Sub
-    lTimer.Start()
-    Try
-      iAction()
-    Finally
-      lTimer.Dispose()
-    End Try
-  End Sub
 
   Friend Shared Function FindNode(ByVal iNodes As TreeNodeAdvCollection, ByVal iMatch As Func(Of QDbViewNode, Boolean)) As QDbViewNode
     For Each lNode As TreeNodeAdv In iNodes

@@ -6,22 +6,10 @@ Imports Xunit
 ' Jobs 28-37 as the user runs them in the main window: a node is selected in a pane, the command
 ' is clicked in the context menu, a modal edit dialog is played by a timer.
 Public Class EditingTests
-  Implements IDisposable
 
-  Private mData As QDbApplicationData
-
-  ''' <summary>Loads the sample query into the started designer.</summary>
-  Private Function LoadSample() As QDbApplicationData
-    mData = Designer.Start()
-    mData.SyncLoadQuery("SALES01_Q001")
-    Return mData
+  Private Shared Function LoadSample() As QDbApplicationData
+    Return Designer.Start()
   End Function
-
-  ''' <summary>Leaves no unsaved element behind for the next test: loads the sample again, answering No.</summary>
-  Public Sub Dispose() Implements IDisposable.Dispose
-    If mData Is Nothing Then Return
-    WithDialog(Of QDfMessageBox)(Sub(iBox) iBox.DialogResult = DialogResult.No, Sub() mData.SyncLoadQuery("SALES01_Q001"))
-  End Sub
 
   ''' <summary>The node of the tree that shows iModel (depth first), or Nothing.</summary>
   Private Shared Function FindNode(ByVal iNodes As TreeNodeAdvCollection, ByVal iModel As Object) As QDbViewNode

@@ -9,9 +9,7 @@ Public Class FormulasTests
 
   ''' <summary>The sample query, loaded as the program loads it (the query open before is removed).</summary>
   Private Shared Function LoadSampleQuery() As QDbQuery
-    Dim lData As QDbApplicationData = Designer.Start()
-    lData.SyncLoadQuery("SALES01_Q001")
-    Return lData.Query
+    Return Designer.Start().Query
   End Function
 
   <Fact>

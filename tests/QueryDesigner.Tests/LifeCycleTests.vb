@@ -56,30 +56,17 @@ Partial Public Class LifeCycleTests
     iData.Query.Changed = True
   End Sub
 
-  ''' <summary>Opens the sample query (discarding what is loaded) with the query selected.</summary>
+  ''' <summary>The started designer (the sample query loaded) with the query selected.</summary>
   Private Shared Function Open() As QDbApplicationData
     Dim lData As QDbApplicationData = Designer.Start()
-    Answering(Sub(iForm) Press(iForm, DialogResult.No), Sub() lData.SyncLoadQuery(cQuery))
     lData.MainCommandManager.CalculateContext(lData.Query)
     Return lData
   End Function
 
-  ''' <summary>
-  ''' Pumps the window's messages for 2 s, so that a check started by an earlier step ends (its
-  ''' display waits for the message loop); a check still running when the next starts is lost.
-  ''' </summary>
-  Private Shared Sub Settle()
-    Dim lUntil As DateTime = DateTime.Now.AddSeconds(2)
-    While DateTime.Now < lUntil
-      System.Windows.Forms.Application.DoEvents()
-      Threading.Thread.Sleep(50)
-    End While
-  End Sub
-
-  ''' <summary>The messages once the background check has replaced the list iBefore (at most 10 s).</summary>
-  Private Shared Function Checked(ByVal iBefore As QDcMessage) As List(Of QDbMessage)
+  ''' <summary>The messages once the background check has replaced the list iBefore and the Messages pane shows them (at most 10 s).</summary>
+  Private Shared Function Checked(ByVal iData As QDbApplicationData, ByVal iBefore As QDcMessage) As List(Of QDbMessage)
     Dim lUntil As DateTime = DateTime.Now.AddSeconds(10)
-    While QDbMessageManager.MessageList Is iBefore AndAlso DateTime.Now < lUntil
+    While (QDbMessageManager.MessageList Is iBefore OrElse CType(iData.MainWindow.oMessageList.Root, QDbViewNode).ModelObject IsNot QDbMessageManager.MessageList) AndAlso DateTime.Now < lUntil
       System.Windows.Forms.Application.DoEvents()
       Threading.Thread.Sleep(50)
     End While

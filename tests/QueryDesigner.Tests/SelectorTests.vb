@@ -14,8 +14,6 @@ Public Class SelectorTests
   <Fact>
   Public Sub TwoValuesPickedInTheSelectorBecomeTheFilterRestriction()
     Dim lApplication As QDbApplicationData = Designer.Start()
-    BuildingTests.Discard(lApplication)
-    lApplication.SyncLoadQuery("SALES01_Q001")
     lApplication.SyncLoadInfoProvider("SALES01")
 
     Dim lCharacteristic As QDbCharacteristic = Nothing
