@@ -16,6 +16,8 @@ Friend Module Designer
   Private msApplicationData As QDbApplicationData
   Private msWatchdog As Threading.Timer
   Private ReadOnly msOpenSince As New Dictionary(Of Form, Integer)
+  ''' <summary>Where the xdg-open that the tests put first on PATH writes what it gets, one argument a line.</summary>
+  Private ReadOnly msHanded As String = Path.Combine(Path.GetTempPath(), "handover_" & Guid.NewGuid().ToString("N"))
 
   ''' <summary>
   ''' A dialog that no test answers would wait for ever: after 30 s it is cancelled, so that the test
@@ -49,6 +51,11 @@ Friend Module Designer
   Friend Function Start() As QDbApplicationData
     If msApplicationData Is Nothing Then
       msWatchdog = New Threading.Timer(AddressOf CancelForgottenDialogs, Nothing, 5000, 5000)
+      ' The desktop's URL handler, as the program calls it, records instead of opening a browser.
+      Directory.CreateDirectory(msHanded)
+      File.WriteAllText(Path.Combine(msHanded, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & Path.Combine(msHanded, "handed.txt") & """" & vbLf)
+      Diagnostics.Process.Start("chmod", "+x " & Path.Combine(msHanded, "xdg-open")).WaitForExit()
+      Environment.SetEnvironmentVariable("PATH", msHanded & ":" & Environment.GetEnvironmentVariable("PATH"))
       msApplicationData = New QDbApplicationData()
       msApplicationData.Init()
     End If
@@ -73,6 +80,14 @@ Friend Module Designer
     msApplicationData.SyncLoadQuery("SALES01_Q001")
     QDbMessageManager.CheckAbort()
     Return msApplicationData
+  End Function
+
+  ''' <summary>What iAction hands to the desktop's URL handler, one argument a line.</summary>
+  Friend Function Handed(ByVal iAction As Action) As String
+    Dim lHanded As String = Path.Combine(msHanded, "handed.txt")
+    File.Delete(lHanded)
+    iAction()
+    Return If(File.Exists(lHanded), File.ReadAllText(lHanded), "")
   End Function
 
   ''' <summary>

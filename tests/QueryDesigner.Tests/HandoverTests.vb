@@ -4,14 +4,13 @@ Imports Syncfusion.Windows.Forms.Tools
 Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
-' Jobs 8, 9 and 56 hand a URL or a file to the desktop's URL handler (xdg-open, here a script on PATH
+' Jobs 9 and 56 hand a URL or a file to the desktop's URL handler (xdg-open, here a script on PATH
 ' that records what it gets); job 50 navigates from a message; job 49 shows the where-used list.
 Public Class HandoverTests
 
-  ''' <summary>The sample query loaded into the started designer.</summary>
+  ''' <summary>The started designer with its sample query selected.</summary>
   Private Shared Function Open() As QDbApplicationData
     Dim lData As QDbApplicationData = Designer.Start()
-    lData.SyncLoadQuery("SALES01_Q001")
     lData.MainCommandManager.CalculateContext(lData.Query)
     Return lData
   End Function
@@ -20,23 +19,6 @@ Public Class HandoverTests
   Private Shared Sub Execute(ByVal iData As QDbApplicationData, ByVal iCommand As String)
     iData.MainCommandManager.DoExecuteCommand(QDbApplicationData.Commands()(iCommand))
   End Sub
-
-  ''' <summary>What iAction hands to xdg-open, one argument a line (an xdg-open on PATH records it).</summary>
-  Private Shared Function Handed(ByVal iAction As Action) As String
-    Dim lBin As String = Path.Combine(Path.GetTempPath(), "handover_" & Guid.NewGuid().ToString("N"))
-    Dim lPath As String = Environment.GetEnvironmentVariable("PATH")
-    Directory.CreateDirectory(lBin)
-    File.WriteAllText(Path.Combine(lBin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & Path.Combine(lBin, "handed.txt") & """" & vbLf)
-    Diagnostics.Process.Start("chmod", "+x " & Path.Combine(lBin, "xdg-open")).WaitForExit()
-    Environment.SetEnvironmentVariable("PATH", lBin & ":" & lPath)
-    Try
-      iAction()
-    Finally
-      Environment.SetEnvironmentVariable("PATH", lPath)
-    End Try
-    Dim lHanded As String = Path.Combine(lBin, "handed.txt")
-    Return If(File.Exists(lHanded), File.ReadAllText(lHanded), "")
-  End Function
 
   ''' <summary>The node of the tree whose model object fits iFits (depth first), or Nothing.</summary>
   Private Shared Function FindNode(ByVal iNodes As TreeNodeAdvCollection, ByVal iFits As Func(Of Object, Boolean)) As QDbViewNode
@@ -49,20 +31,12 @@ Public Class HandoverTests
     Return Nothing
   End Function
 
-  ' Job 8
-  <Fact>
-  Public Sub ExecuteHandsTheQuerysStartUrlToTheUrlHandler()
-    Dim lData As QDbApplicationData = Open()
-
-    Assert.Contains("/run?type=Query&name=SALES01_Q001&VARIABLE_SCREEN=X&DUMMY=", Handed(Sub() Execute(lData, "Preview")))
-  End Sub
-
   ' Job 9
   <Fact>
   Public Sub PublishInBroadcasterHandsTheBroadcasterUrlToTheUrlHandler()
     Dim lData As QDbApplicationData = Open()
 
-    Assert.Contains("/broadcast?type=RELERUNDocument&name=SALES01_Q001", Handed(Sub() Execute(lData, "PublishInBroadcaster")))
+    Assert.Contains("/broadcast?type=RELERUNDocument&name=SALES01_Q001", Designer.Handed(Sub() Execute(lData, "PublishInBroadcaster")))
   End Sub
 
   ' Job 56: the bw folder under the temp path need not exist
@@ -72,7 +46,7 @@ Public Class HandoverTests
     Dim lFolder As String = Path.Combine(Path.GetTempPath(), "bw")
     If Directory.Exists(lFolder) Then Directory.Delete(lFolder, True)
 
-    Dim lHanded As String = Handed(Sub() Execute(lData, "IpOutput"))
+    Dim lHanded As String = Designer.Handed(Sub() Execute(lData, "IpOutput"))
 
     Dim lFile As String = Path.Combine(lFolder, "DebugOutput.txt")
     Assert.Contains("InfoProvider: SALES01", File.ReadAllText(lFile))
@@ -84,7 +58,8 @@ Public Class HandoverTests
   Public Sub MessageNavigateSelectsTheMessagesElement()
     Dim lData As QDbApplicationData = Open()
     Dim lMessageList As QDuHeaderTree = lData.MainWindow.oMessageList
-    ' The background check puts its messages into the list, then the window shows them.
+    ' The check puts its messages into the list, then the window shows them.
+    Execute(lData, "Check")
     Dim lUntil As DateTime = DateTime.Now.AddSeconds(10)
     While Not QDbMessageManager.MessageList.Cast(Of QDbMessage).Any(Function(iMessage) iMessage.ModelObject Is lData.Query) AndAlso DateTime.Now < lUntil
       Application.DoEvents()

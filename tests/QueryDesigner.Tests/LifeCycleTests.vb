@@ -7,8 +7,8 @@ Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
 ' The query's life cycle (new, check, save, save as, save all, delete, preview, publish,
-' properties, exit, quit), where-used, messages, documents, options, help, about, tables to HTML
-' and IP output, each run as its menu item runs it; a timer plays the user in the dialogs.
+' properties, exit, quit), where-used, documents, options, help, about and tables to HTML,
+' each run as its menu item runs it; a timer plays the user in the dialogs.
 Partial Public Class LifeCycleTests
 
   Private Const cQuery As String = "SALES01_Q001"
@@ -72,16 +72,6 @@ Partial Public Class LifeCycleTests
     End While
     Assert.NotSame(iBefore, QDbMessageManager.MessageList)
     Return QDbMessageManager.MessageList.Cast(Of QDbMessage).ToList()
-  End Function
-
-  ''' <summary>The node under iNode that shows iModel.</summary>
-  Private Shared Function ViewOf(ByVal iNode As QDbViewNode, ByVal iModel As Object) As QDbViewNode
-    If iNode.ModelObject Is iModel Then Return iNode
-    For Each lChild As QDbViewNode In iNode.Nodes
-      Dim lFound As QDbViewNode = ViewOf(lChild, iModel)
-      If lFound IsNot Nothing Then Return lFound
-    Next
-    Return Nothing
   End Function
 
   Private Shared Function StoreFile(ByVal iName As String) As String
@@ -160,14 +150,15 @@ Partial Public Class LifeCycleTests
     Assert.True(lData.Query.IsEmptyQuery())
   End Sub
 
-  ' Job 8: a changed query is saved first; the browser call does not fail without a browser
+  ' Job 8: a changed query is saved first on Yes, then its start URL goes to the desktop's URL handler
   <Fact>
-  Public Sub PreviewSavesTheChangedQueryFirstOnYes()
+  Public Sub PreviewSavesTheChangedQueryFirstOnYesAndHandsItsUrlOver()
     Dim lData As QDbApplicationData = Open()
     Describe(lData, "Sales by region, previewed")
-    Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "Preview"))
+    Dim lHanded As String = Designer.Handed(Sub() Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "Preview")))
 
     Assert.Contains("Sales by region, previewed", File.ReadAllText(StoreFile(cQuery)))
+    Assert.Contains("/run?type=Query&name=SALES01_Q001&VARIABLE_SCREEN=X&DUMMY=", lHanded)
   End Sub
 
   ' Job 9
@@ -296,18 +287,6 @@ Partial Public Class LifeCycleTests
 
     Dim lWritten As FileInfo = New DirectoryInfo(Path.GetTempPath()).GetFiles("Tables_*.html").Where(Function(iFile) iFile.LastWriteTime >= lStart).Single()
     Assert.Contains("<h2>RSZ_X_ELTDIR</h2>", File.ReadAllText(lWritten.FullName))
-  End Sub
-
-  ' Job 56
-  <Fact>
-  Public Sub IpOutputWritesTheDebugOutput()
-    Dim lData As QDbApplicationData = Open()
-    Dim lFile As String = Path.Combine(Path.Combine(Path.GetTempPath(), "bw"), "DebugOutput.txt")
-    Directory.CreateDirectory(Path.GetDirectoryName(lFile))
-    File.Delete(lFile)
-    Execute(lData, "IpOutput")
-
-    Assert.NotEqual(0, New FileInfo(lFile).Length)
   End Sub
 
 End Class
