@@ -1164,11 +1164,8 @@ Namespace Syncfusion.Windows.Forms.Grid
             If lHit.Cancel Then Return
             mWasCurrent = lRow = mCurrentCell.mRow AndAlso lCol = mCurrentCell.mCol
             If (e.Button And SelectCellsMouseButtonsMask) = 0 Then Return
+            If e.Clicks > 1 Then Return
             Dim lClick As New GridCellClickEventArgs(lRow, lCol, e)
-            If e.Clicks > 1 Then
-                OnCellDoubleClick(lClick)
-                Return
-            End If
             OnCellClick(lClick)
             If lClick.Cancel Then Return
             Dim lCell As GridRangeInfo = GridRangeInfo.Cell(lRow, lCol)
@@ -1179,6 +1176,14 @@ Namespace Syncfusion.Windows.Forms.Grid
                 ChangeSelection(lCell, GridSelectionReason.MouseDown, (ModifierKeys And Keys.Control) <> Keys.Control)
             End If
             SetCurrentCell(lRow, lCol, True)
+        End Sub
+
+        ''' <summary>The cell double-click comes with the double-click itself (after the second press), so that an
+        ''' editor it opens does not take the press's release away from the grid.</summary>
+        Protected Overrides Sub OnMouseDoubleClick(ByVal e As MouseEventArgs)
+            MyBase.OnMouseDoubleClick(e)
+            Dim lRow, lCol As Integer
+            If (e.Button And SelectCellsMouseButtonsMask) <> 0 AndAlso PointToRowCol(e.Location, lRow, lCol) Then OnCellDoubleClick(New GridCellClickEventArgs(lRow, lCol, e))
         End Sub
 
         Protected Overrides Sub OnMouseUp(ByVal e As MouseEventArgs)

@@ -1056,6 +1056,23 @@ Namespace Syncfusion.Windows.Forms.Tools
             MyBase.OnKeyDown(e)
         End Sub
 
+        ''' <summary>Over a node the drag carries the real key state (Mono gives 0): left button 1, Shift 4, Ctrl 8, Alt 32.
+        ''' Scroll alone (the answer where a drop removes the dragged items) travels with the drag's allowed
+        ''' effects: Mono completes only a drop whose effect the drag allowed.</summary>
+        Protected Overrides Sub OnDragOver(ByVal e As DragEventArgs)
+            Dim lState As Integer = If((MouseButtons And MouseButtons.Left) <> 0, 1, 0) Or If((ModifierKeys And Keys.Shift) <> 0, 4, 0) Or _
+                If((ModifierKeys And Keys.Control) <> 0, 8, 0) Or If((ModifierKeys And Keys.Alt) <> 0, 32, 0)
+            Dim lArgs As New DragEventArgs(e.Data, lState, e.X, e.Y, e.AllowedEffect, e.Effect)
+            MyBase.OnDragOver(lArgs)
+            e.Effect = lArgs.Effect
+            If e.Effect = DragDropEffects.Scroll Then e.Effect = DragDropEffects.Scroll Or e.AllowedEffect
+        End Sub
+
+        Protected Overrides Sub OnDragDrop(ByVal e As DragEventArgs)
+            If (e.Effect And DragDropEffects.Scroll) <> 0 Then e.Effect = DragDropEffects.Scroll
+            MyBase.OnDragDrop(e)
+        End Sub
+
         ''' <summary>Drags the selected nodes (or the dragged one) as an array of nodes.</summary>
         Protected Overrides Sub OnItemDrag(ByVal e As ItemDragEventArgs)
             If TypeOf e.Item Is TreeNodeAdv() Then

@@ -407,7 +407,7 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             If Manager Is Nothing Then Manager = iManager
             Dim lView As ToolStripDropDownItem
             If iInMenu Then
-                lView = New ToolStripMenuItem(Text)
+                lView = New ParentMenuItem(Text)
                 If CustomTextFont IsNot Nothing Then lView.Font = CustomTextFont
             Else
                 lView = New ToolStripSplitButton()
@@ -459,6 +459,30 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         Private Sub SplitClickHandler(ByVal sender As Object, ByVal e As EventArgs)
             If Visible AndAlso Enabled Then OnItemClicked(e)
         End Sub
+    End Class
+
+    ''' <summary>The menu entry of a parent item: its shortcut runs the item's click as other shortcuts do
+    ''' (WinForms only opens the submenu of an entry that has one), on the keys of the entry's own window.</summary>
+    Friend Class ParentMenuItem
+        Inherits ToolStripMenuItem
+
+        Public Sub New(ByVal iText As String)
+            MyBase.New(iText)
+        End Sub
+
+        Protected Overrides Function ProcessCmdKey(ByRef m As Message, ByVal keyData As Keys) As Boolean
+            Dim lTop As ToolStripItem = Me
+            While lTop.OwnerItem IsNot Nothing
+                lTop = lTop.OwnerItem
+            End While
+            Dim lSource As Control = Control.FromHandle(m.HWnd)
+            If Enabled AndAlso keyData <> Keys.None AndAlso keyData = ShortcutKeys AndAlso lSource IsNot Nothing AndAlso lTop.Owner IsNot Nothing _
+                AndAlso lSource.TopLevelControl Is lTop.Owner.TopLevelControl Then
+                If CType(Tag, BarItem).Visible Then CType(Tag, BarItem).PerformClick()
+                Return True
+            End If
+            Return MyBase.ProcessCmdKey(m, keyData)
+        End Function
     End Class
 
     ''' <summary>A bar item that shows one menu entry per caption; a click tells the index.</summary>
