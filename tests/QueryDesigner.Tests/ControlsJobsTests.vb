@@ -35,17 +35,18 @@ Public Class ControlsJobsTests
   End Sub
 
   ''' <summary>
-  ''' A drag of iNode from its tree over iTarget's tree to a drop there, as Mono brings it: the drag
+  ''' A drag of iNode from its tree onto the node iOnto of iTarget's tree to a drop there, as Mono brings it: the drag
   ''' starts with the effects the program allows, the drag events carry key state 0 (Mono's), and
   ''' the drop comes only when the answer over the target is one of the allowed effects.
   ''' </summary>
-  Private Shared Sub Drag(ByVal iSource As QDuHeaderTree, ByVal iNode As QDbViewNode, ByVal iTarget As QDuHeaderTree)
+  Private Shared Sub Drag(ByVal iSource As QDuHeaderTree, ByVal iNode As QDbViewNode, ByVal iTarget As QDuHeaderTree, ByVal iOnto As QDbViewNode)
     Dim lViews As New QDcView("ControlsJobsTests")
     lViews.Add(iNode, False)
     Dim lStart As New QDaDragDropEventArgs(lViews, MouseButtons.Left)
     GetType(QDuHeaderTree).GetMethod("OnItemDrag", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(iSource, New Object() {lStart})
     Dim lData As New DataObject(New TreeNodeAdv() {iNode})
-    Dim lPoint As Drawing.Point = iTarget.trvTree.PointToScreen(New Drawing.Point(20, iTarget.trvTree.ClientSize.Height - 5))
+    Dim lBounds As Drawing.Rectangle = CType(iOnto, TreeNodeAdv).TextBounds
+    Dim lPoint As Drawing.Point = iTarget.trvTree.PointToScreen(New Drawing.Point(lBounds.X + 5, lBounds.Y + lBounds.Height \ 2))
     Dim lOver As New DragEventArgs(lData, 0, lPoint.X, lPoint.Y, lStart.AllowedDragDropEffects, DragDropEffects.None)
     GetType(Control).GetMethod("OnDragOver", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(iTarget.trvTree, New Object() {lOver})
     If (lOver.Effect And lOver.AllowedEffect) = DragDropEffects.None Then Return
@@ -54,20 +55,19 @@ Public Class ControlsJobsTests
   End Sub
 
   <Fact>
-  Public Sub CtrlDragFromTheRowsCopiesIntoTheFilter()
+  Public Sub CtrlDragInTheColumnsCopiesTheMember()
     Dim lApplication As QDbApplicationData = SampleQuery()
-    Dim lMain As QDfMain = lApplication.MainWindow
-    Dim lRows As QDuHeaderTree = lMain.oQueryView.oRows
-    Dim lStatic As QDuHeaderTree = lMain.oFilter.LeftTree
+    Dim lColumns As QDuHeaderTree = lApplication.MainWindow.oQueryView.oColumns
+    Dim lPrice As QDbViewNode = Find(lColumns.Root, "Average Price")
     Try
       HoldCtrl(True)
-      Drag(lRows, Find(lRows.Root, "Region"), lStatic)
+      Drag(lColumns, Find(lColumns.Root, "Quantity"), lColumns, lPrice)
     Finally
       HoldCtrl(False)
     End Try
     Try
-      Assert.NotNull(Find(lStatic.Root, "Region", GetType(QDbDrilldown)))
-      Assert.NotNull(Find(lRows.Root, "Region"))
+      Assert.NotNull(Find(lPrice, "Quantity"))
+      Assert.Contains("Quantity", Find(lColumns.Root, "Key Figures").Nodes.Cast(Of QDbViewNode)().Select(Function(n) n.Text))
     Finally
       BuildingTests.Discard(lApplication)
     End Try
@@ -79,7 +79,7 @@ Public Class ControlsJobsTests
     Dim lMain As QDfMain = lApplication.MainWindow
     Dim lRows As QDuHeaderTree = lMain.oQueryView.oRows
     Try
-      Drag(lRows, Find(lRows.Root, "Region"), lMain.oInfoProvider)
+      Drag(lRows, Find(lRows.Root, "Region"), lMain.oInfoProvider, Find(lMain.oInfoProvider.Root, "Quantity"))
       Assert.Null(Find(lRows.Root, "Region"))
     Finally
       BuildingTests.Discard(lApplication)
