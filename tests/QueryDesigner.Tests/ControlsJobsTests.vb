@@ -101,4 +101,61 @@ Public Class ControlsJobsTests
       lMain.barTechnicalNameText.PerformClick()
     End Try
   End Sub
+  ''' <summary>Runs the command on one view as its context menu does.</summary>
+  Private Shared Sub Run(ByVal iApplication As QDbApplicationData, ByVal iName As String, ByVal iControl As IQDViewControl, ByVal iView As IQDView)
+    Dim lViews As New QDcView("ControlsJobsTests")
+    lViews.Add(iView, False)
+    iApplication.MainCommandManager.DoExecuteCommand(iApplication.MainCommandManager.CommandGet(iName, New QDbCommandContext(iControl.DisplayContext.AreaType, lViews)))
+  End Sub
+
+  ''' <summary>A mouse message to the grid inside a cell, as the window system brings it.</summary>
+  Private Shared Sub Mouse(ByVal iGrid As QDiGrid, ByVal iMessage As Integer, ByVal iRow As Integer, ByVal iCol As Integer)
+    Dim lRow, lCol As Integer
+    For lY As Integer = 1 To iGrid.ClientSize.Height Step 3
+      For lX As Integer = 1 To iGrid.ClientSize.Width Step 3
+        If iGrid.PointToRowCol(New Drawing.Point(lX, lY), lRow, lCol) AndAlso lRow = iRow AndAlso lCol = iCol Then
+          Dim lMessage As Message = Message.Create(iGrid.Handle, iMessage, New IntPtr(If(iMessage = &H202, 0, 1)), New IntPtr((lY + 4) << 16 Or (lX + 4)))
+          GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(iGrid, New Object() {lMessage})
+          Return
+        End If
+      Next
+    Next
+    Throw New ArgumentException("no cell " & iRow & "," & iCol)
+  End Sub
+
+  <Fact>
+  Public Sub AfterADoubleClickOnAFormulaCellASingleClickOpensNoEditor()
+    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lMain As QDfMain = lApplication.MainWindow
+    Dim lRows As QDuHeaderTree = lMain.oQueryView.oRows
+    Dim lGrid As QDiGrid = lMain.oCell
+    Dim lEditors As Integer = 0
+    Dim lCancel As Action(Of QDfEditElement) = Sub(iDialog)
+                                                  lEditors += 1
+                                                  iDialog.oCancel1.PerformClick()
+                                                End Sub
+    Try
+      Run(lApplication, "NewStructure", lRows, lRows.Root)
+      Run(lApplication, "NewFormula", lRows, Find(lRows.Root, "Structure"))
+      lMain.barViewCells.PerformClick()
+      Mouse(lGrid, &H201, 2, 2)
+      Mouse(lGrid, &H202, 2, 2)
+      Run(lApplication, "NewFormula", lGrid, CType(lGrid.SelectedViewNodes(False)(0), IQDView))
+
+      ' the double-click: press, release, second press, release (in the editor when it is already open)
+      Mouse(lGrid, &H201, 2, 2)
+      Mouse(lGrid, &H202, 2, 2)
+      WithDialog(lCancel, Sub() Mouse(lGrid, &H203, 2, 2))
+      If lEditors = 0 Then WithDialog(lCancel, Sub() Mouse(lGrid, &H202, 2, 2))
+      Assert.Equal(1, lEditors)
+
+      WithDialog(lCancel, Sub()
+                            Mouse(lGrid, &H201, 2, 3)
+                            Mouse(lGrid, &H202, 2, 3)
+                          End Sub)
+      Assert.Equal(1, lEditors)
+    Finally
+      BuildingTests.Discard(lApplication)
+    End Try
+  End Sub
 End Class
