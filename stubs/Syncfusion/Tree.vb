@@ -618,6 +618,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         Private mEditor As TextBox
         Private mEditNode As TreeNodeAdv
         Private mRMouseDownNode As TreeNodeAdv
+        Private mPressedNode As TreeNodeAdv
         Private mBackground As Syncfusion.Drawing.BrushInfo
         Private mStateImageList As ImageList
         Private mLabelEdit As Boolean
@@ -1005,6 +1006,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
             Dim lNode As TreeNodeAdv = GetNodeAtPoint(e.X, e.Y)
             mEditTimer.Stop()
+            mPressedNode = lNode
             If e.Button = MouseButtons.Right Then mRMouseDownNode = lNode
             If e.Button = MouseButtons.Left AndAlso mLabelEdit AndAlso lNode IsNot Nothing AndAlso e.Clicks = 1 AndAlso _
                 lNode Is SelectedNode AndAlso mSelected.Count = 1 AndAlso lNode.TextBounds.Contains(e.X, e.Y) Then
@@ -1073,13 +1075,14 @@ Namespace Syncfusion.Windows.Forms.Tools
             MyBase.OnDragDrop(e)
         End Sub
 
-        ''' <summary>Drags the selected nodes (or the dragged one) as an array of nodes.</summary>
+        ''' <summary>Drags the selected nodes (or the pressed one) as an array of nodes. The drag starts from the
+        ''' node pressed, not from the one the pointer has reached by then (which Mono names).</summary>
         Protected Overrides Sub OnItemDrag(ByVal e As ItemDragEventArgs)
             If TypeOf e.Item Is TreeNodeAdv() Then
                 MyBase.OnItemDrag(e)
                 Return
             End If
-            Dim lNode As TreeNodeAdv = TryCast(e.Item, TreeNodeAdv)
+            Dim lNode As TreeNodeAdv = If(mPressedNode, TryCast(e.Item, TreeNodeAdv))
             Dim lNodes() As TreeNodeAdv
             If lNode IsNot Nothing AndAlso Not mSelected.Contains(lNode) Then
                 lNodes = New TreeNodeAdv() {lNode}
