@@ -618,6 +618,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         Private mEditor As TextBox
         Private mEditNode As TreeNodeAdv
         Private mRMouseDownNode As TreeNodeAdv
+        Private mPressedNode As TreeNodeAdv
         Private mBackground As Syncfusion.Drawing.BrushInfo
         Private mStateImageList As ImageList
         Private mLabelEdit As Boolean
@@ -1005,6 +1006,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
             Dim lNode As TreeNodeAdv = GetNodeAtPoint(e.X, e.Y)
             mEditTimer.Stop()
+            mPressedNode = lNode
             If e.Button = MouseButtons.Right Then mRMouseDownNode = lNode
             If e.Button = MouseButtons.Left AndAlso mLabelEdit AndAlso lNode IsNot Nothing AndAlso e.Clicks = 1 AndAlso _
                 lNode Is SelectedNode AndAlso mSelected.Count = 1 AndAlso lNode.TextBounds.Contains(e.X, e.Y) Then
@@ -1056,13 +1058,31 @@ Namespace Syncfusion.Windows.Forms.Tools
             MyBase.OnKeyDown(e)
         End Sub
 
-        ''' <summary>Drags the selected nodes (or the dragged one) as an array of nodes.</summary>
+        ''' <summary>Over a node the drag carries the real key state (Mono gives 0): left button 1, Shift 4, Ctrl 8, Alt 32.
+        ''' Scroll alone (the answer where a drop removes the dragged items) travels with the drag's allowed
+        ''' effects: Mono completes only a drop whose effect the drag allowed.</summary>
+        Protected Overrides Sub OnDragOver(ByVal e As DragEventArgs)
+            Dim lState As Integer = If((MouseButtons And MouseButtons.Left) <> 0, 1, 0) Or If((ModifierKeys And Keys.Shift) <> 0, 4, 0) Or _
+                If((ModifierKeys And Keys.Control) <> 0, 8, 0) Or If((ModifierKeys And Keys.Alt) <> 0, 32, 0)
+            Dim lArgs As New DragEventArgs(e.Data, lState, e.X, e.Y, e.AllowedEffect, e.Effect)
+            MyBase.OnDragOver(lArgs)
+            e.Effect = lArgs.Effect
+            If e.Effect = DragDropEffects.Scroll Then e.Effect = DragDropEffects.Scroll Or e.AllowedEffect
+        End Sub
+
+        Protected Overrides Sub OnDragDrop(ByVal e As DragEventArgs)
+            If (e.Effect And DragDropEffects.Scroll) <> 0 Then e.Effect = DragDropEffects.Scroll
+            MyBase.OnDragDrop(e)
+        End Sub
+
+        ''' <summary>Drags the selected nodes (or the pressed one) as an array of nodes. The drag starts from the
+        ''' node pressed, not from the one the pointer has reached by then (which Mono names).</summary>
         Protected Overrides Sub OnItemDrag(ByVal e As ItemDragEventArgs)
             If TypeOf e.Item Is TreeNodeAdv() Then
                 MyBase.OnItemDrag(e)
                 Return
             End If
-            Dim lNode As TreeNodeAdv = TryCast(e.Item, TreeNodeAdv)
+            Dim lNode As TreeNodeAdv = If(mPressedNode, TryCast(e.Item, TreeNodeAdv))
             Dim lNodes() As TreeNodeAdv
             If lNode IsNot Nothing AndAlso Not mSelected.Contains(lNode) Then
                 lNodes = New TreeNodeAdv() {lNode}
