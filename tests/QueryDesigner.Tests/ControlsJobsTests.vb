@@ -18,14 +18,6 @@ Public Class ControlsJobsTests
     Return Nothing
   End Function
 
-  ''' <summary>The sample query, freshly loaded.</summary>
-  Private Shared Function SampleQuery() As QDbApplicationData
-    Dim lApplication As QDbApplicationData = Designer.Start()
-    BuildingTests.Discard(lApplication)
-    lApplication.SyncLoadQuery("SALES01_Q001")
-    Return lApplication
-  End Function
-
   ''' <summary>Holds (or lets go of) Ctrl as the X keyboard state of the windows knows it.</summary>
   Private Shared Sub HoldCtrl(ByVal iDown As Boolean)
     Dim lDriver As Type = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUIX11")
@@ -56,7 +48,7 @@ Public Class ControlsJobsTests
 
   <Fact>
   Public Sub CtrlDragInTheColumnsCopiesTheMember()
-    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lApplication As QDbApplicationData = Designer.Start()
     Dim lColumns As QDuHeaderTree = lApplication.MainWindow.oQueryView.oColumns
     Dim lPrice As QDbViewNode = Find(lColumns.Root, "Average Price")
     Try
@@ -75,7 +67,7 @@ Public Class ControlsJobsTests
 
   <Fact>
   Public Sub DropOnTheInfoProviderRemovesTheElement()
-    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lApplication As QDbApplicationData = Designer.Start()
     Dim lMain As QDfMain = lApplication.MainWindow
     Dim lRows As QDuHeaderTree = lMain.oQueryView.oRows
     Try
@@ -88,7 +80,7 @@ Public Class ControlsJobsTests
 
   <Fact>
   Public Sub F12InTheMainWindowTogglesTheTechnicalNames()
-    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lApplication As QDbApplicationData = Designer.Start()
     Dim lMain As QDfMain = lApplication.MainWindow
     lMain.barTechnicalNameText.PerformClick()
     Dim lTree As Control = lMain.oInfoProvider.trvTree
@@ -101,6 +93,7 @@ Public Class ControlsJobsTests
       lMain.barTechnicalNameText.PerformClick()
     End Try
   End Sub
+
   ''' <summary>Runs the command on one view as its context menu does.</summary>
   Private Shared Sub Run(ByVal iApplication As QDbApplicationData, ByVal iName As String, ByVal iControl As IQDViewControl, ByVal iView As IQDView)
     Dim lViews As New QDcView("ControlsJobsTests")
@@ -125,7 +118,7 @@ Public Class ControlsJobsTests
 
   <Fact>
   Public Sub AfterADoubleClickOnAFormulaCellASingleClickOpensNoEditor()
-    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lApplication As QDbApplicationData = Designer.Start()
     Dim lMain As QDfMain = lApplication.MainWindow
     Dim lRows As QDuHeaderTree = lMain.oQueryView.oRows
     Dim lGrid As QDiGrid = lMain.oCell
