@@ -817,7 +817,13 @@ Namespace com.sap.bi.et.Communication
       eRc = 0
     End Sub
 
-    ''' <summary>Checks members: "1VALUE" must be a number (written back in invariant form), others a stored value (written back as stored).</summary>
+    ''' <summary>The external forms a date may be typed in: internal, dotted, ISO and slashed.</summary>
+    Private Shared ReadOnly DateFormats As String() = {"yyyyMMdd", "d.M.yyyy", "yyyy-M-d", "M/d/yyyy"}
+
+    ''' <summary>
+    ''' Checks members: "1VALUE" must be a number (written back in invariant form), a date InfoObject (root
+    ''' attribute DATATP="DATS") a valid date (written back as yyyyMMdd), others a stored value (written back as stored).
+    ''' </summary>
     Public Overrides Sub rszxMultiMemberTextGet(ByVal iReserved1 As Object, ByVal iReserved2 As Object, ByVal cMembers As RSZX_MEMBERTable,
                                       ByVal iReserved3 As Object, ByRef eRc As Integer)
       eRc = 0
@@ -830,6 +836,16 @@ Namespace com.sap.bi.et.Communication
           Dim lNumber As Decimal
           If Decimal.TryParse(lMember.MEMBER_EXT, Globalization.NumberStyles.Number, lFormat, lNumber) Then
             lMember.MEMBER_EXT = lNumber.ToString(Globalization.CultureInfo.InvariantCulture)
+          Else
+            Queue(11, lMember.MEMBER_EXT, lMember.IOBJNM)
+          End If
+          Continue For
+        End If
+        Dim lFile As String = Path.Combine(Path.Combine(Folder, "InfoObjects"), lMember.IOBJNM & ".xml")
+        If File.Exists(lFile) AndAlso TableXml.RootAttribute(lFile, "DATATP") = "DATS" Then
+          Dim lDate As DateTime
+          If DateTime.TryParseExact(lMember.MEMBER_EXT, DateFormats, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, lDate) Then
+            lMember.MEMBER_EXT = lDate.ToString("yyyyMMdd")
           Else
             Queue(11, lMember.MEMBER_EXT, lMember.IOBJNM)
           End If
@@ -895,6 +911,11 @@ Namespace com.sap.bi.et.Communication
         End If
       Next
     End Sub
+
+    ''' <summary>The hierarchies of a characteristic: the RSZ_X_HIER_INFO rows of its InfoObject file.</summary>
+    Public Function Hierarchies(ByVal iIobjnm As String) As RSZ_X_HIER_INFOTable
+      Return CType(TableOf(InfoObjectTables(iIobjnm), "RSZ_X_HIER_INFO"), RSZ_X_HIER_INFOTable)
+    End Function
 
     ''' <summary>The formula operators of Operators.xml.</summary>
     Public Overrides Sub rszxQueryDesignerInit(ByRef eOperators As RSZ_X_OPERATORTable, ByRef eRc As Integer)

@@ -24,10 +24,13 @@ Namespace com.sap.bi.et.Communication
       Return Fill(iDefault, iArguments)
     End Function
 
-    ''' <summary>A message's short text: the store's own messages from its message class, others from the default.</summary>
+    ''' <summary>
+    ''' A message's short text: the store's own messages from its message class, others from the
+    ''' default; eDocuExists when the store holds its long text.
+    ''' </summary>
     Public Shared Function BWMessage(ByVal iMessageClass As String, ByVal iNumber As Integer, ByVal iDefault As String,
                                      ByRef eDocuExists As Boolean, ByVal ParamArray iArguments() As String) As String
-      eDocuExists = False
+      eDocuExists = File.Exists(LongTextFile(EnumMessageType.Message, iMessageClass, CStr(iNumber)))
       Dim lText As String = Nothing
       If iMessageClass = RZX0file.MessageClass AndAlso RZX0file.MessageTexts.TryGetValue(iNumber, lText) Then
         Return Fill(lText, iArguments)
@@ -35,9 +38,20 @@ Namespace com.sap.bi.et.Communication
       Return Fill(iDefault, iArguments)
     End Function
 
+    ''' <summary>The long text (HTML) from the store's LongTexts folder, else the default; &amp;1..&amp;n replaced by the arguments.</summary>
     Public Shared Function BWTextLong(ByVal iType As EnumMessageType, ByVal iMessageClass As String, ByVal iKey As String,
                                       ByVal iDefault As String, ByVal ParamArray iArguments() As String) As String
+      Dim lFile As String = LongTextFile(iType, iMessageClass, iKey)
+      If File.Exists(lFile) Then Return Fill(File.ReadAllText(lFile), iArguments)
       Return Fill(iDefault, iArguments)
+    End Function
+
+    ''' <summary>LongTexts/&lt;class&gt;/&lt;key&gt;.html in the store; a message's key is its number with three digits.</summary>
+    Private Shared Function LongTextFile(ByVal iType As EnumMessageType, ByVal iMessageClass As String, ByVal iKey As String) As String
+      Dim lStore As RZX0file = TryCast(CommunicationFactory.RZX0, RZX0file)
+      If lStore Is Nothing OrElse iMessageClass = "" OrElse iKey = "" Then Return ""
+      If iType = EnumMessageType.Message Then iKey = CInt(Val(iKey)).ToString("000")
+      Return Path.Combine(Path.Combine(Path.Combine(lStore.Folder, "LongTexts"), iMessageClass), iKey & ".html")
     End Function
 
     Private Shared Function Fill(ByVal iText As String, ByVal iArguments() As String) As String
@@ -63,7 +77,7 @@ Namespace com.sap.bi.et.Communication
       Next
     End Sub
 
-    ''' <summary>Writes the tables as an HTML file in the temp folder and returns its path.</summary>
+    ''' <summary>Writes the tables as an HTML file in the temp folder and returns its path; the header is the caller's HTML.</summary>
     Public Shared Function Table2HTML(ByVal iTables As Hashtable, ByVal iHeader As String) As String
       Dim lHtml As New StringBuilder()
       For Each lTable As IList In TableXml.QueryTables(iTables)
@@ -100,7 +114,7 @@ Namespace com.sap.bi.et.Communication
     Private Shared Function WriteHtml(ByVal iBody As StringBuilder, ByVal iHeader As String) As String
       Try
         Dim lFile As String = Path.Combine(Path.GetTempPath(), "Tables_" & Guid.NewGuid().ToString("N") & ".html")
-        File.WriteAllText(lFile, "<html><body><h1>" & Net.WebUtility.HtmlEncode(iHeader) & "</h1>" & iBody.ToString() & "</body></html>")
+        File.WriteAllText(lFile, "<html><body><h1>" & iHeader & "</h1>" & iBody.ToString() & "</body></html>")
         Return lFile
       Catch ex As IOException
         Return ""

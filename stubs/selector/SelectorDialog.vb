@@ -4,6 +4,8 @@
 ' selector commands: they set Selections and SelectorContext, call ShowSelector and, when it
 ' returns True, read the chosen entries back from Selections.
 Imports System.Windows.Forms
+Imports com.sap.bi.et.Communication
+Imports com.sap.bi.et.Communication.RZX0
 Imports com.sap.bi.et.selector.api
 
 Namespace com.sap.bi.et.selector.BExSelectorDialog
@@ -33,7 +35,8 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
     End Class
 
     ''' <summary>
-    ''' The hierarchy selector: the user keeps, types or clears the hierarchy.
+    ''' The hierarchy selector: the user keeps, picks or clears the hierarchy among the
+    ''' characteristic's hierarchies, which the back end reads from its InfoObject's data.
     ''' </summary>
     Public Class SelUIHierarchySelector
         Public Property Selections() As ISelFullSelectedValues
@@ -43,7 +46,8 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
             If Selections Is Nothing Then Selections = New SelFullSelectedValues
             Dim lCurrent As ISelFullSelectedValue = Nothing
             If Selections.Count > 0 Then lCurrent = Selections(0)
-            Using lForm As New SelUIHierarchyForm(If(lCurrent Is Nothing, "", lCurrent.HierName))
+            Dim lStore As RZX0file = CType(CommunicationFactory.RZX0, RZX0file)
+            Using lForm As New SelUIHierarchyForm(If(lCurrent Is Nothing, "", lCurrent.HierName), lStore.Hierarchies(SelectorContext.SelectionObject.TechName))
                 If lForm.ShowDialog() <> DialogResult.OK Then Return False
                 Dim lName As String = lForm.HierarchyName
                 Selections.Clear()
@@ -55,7 +59,7 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
                     Dim lValue As ISelFullSelectedValue = Selections.CreateSelectedValue
                     lValue.InfoObjectName = SelectorContext.SelectionObject.TechName
                     lValue.HierName = lName
-                    lValue.HierText = lName
+                    lValue.HierText = lForm.HierarchyText
                     lValue.HierNameFlag = CInt(SELTLowHighFlag.SingleValue).ToString
                     Selections.Add(lValue)
                 End If
@@ -357,17 +361,19 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
     End Class
 
     ''' <summary>
-    ''' The hierarchy selector's window: the hierarchy's technical name, or none.
+    ''' The hierarchy selector's window: the characteristic's hierarchies to pick one from, or none.
     ''' </summary>
     Friend Class SelUIHierarchyForm
         Inherits Form
 
-        Private txtHierarchy As New TextBox
+        Private WithEvents txtHierarchy As New ComboBox
+        Private lblText As New Label
+        Private mHierarchies As RSZ_X_HIER_INFOTable
         Private WithEvents btnNone As New Button
         Private btnOK As New Button
         Private btnCancel As New Button
 
-        Public Sub New(ByVal iHierarchyName As String)
+        Public Sub New(ByVal iHierarchyName As String, ByVal iHierarchies As RSZ_X_HIER_INFOTable)
             Name = "SelUIHierarchySelector"
             Text = "Select Hierarchy"
             FormBorderStyle = FormBorderStyle.FixedDialog
@@ -375,39 +381,59 @@ Namespace com.sap.bi.et.selector.BExSelectorDialog
             MinimizeBox = False
             MaximizeBox = False
             ShowInTaskbar = False
-            ClientSize = New System.Drawing.Size(360, 110)
+            ClientSize = New System.Drawing.Size(360, 130)
             Controls.Add(New Label With {.Text = "Hierarchy", .Location = New System.Drawing.Point(10, 14), .AutoSize = True})
             txtHierarchy.Name = "txtHierarchy"
             txtHierarchy.Location = New System.Drawing.Point(90, 10)
             txtHierarchy.Size = New System.Drawing.Size(260, 22)
-            txtHierarchy.Text = iHierarchyName
+            txtHierarchy.DropDownStyle = ComboBoxStyle.DropDownList
+            mHierarchies = iHierarchies
+            For Each lHierarchy As RSZ_X_HIER_INFO In iHierarchies
+                txtHierarchy.Items.Add(lHierarchy.HIENM)
+            Next
+            txtHierarchy.SelectedIndex = txtHierarchy.Items.IndexOf(iHierarchyName)
+            lblText.Name = "lblText"
+            lblText.Location = New System.Drawing.Point(90, 38)
+            lblText.Size = New System.Drawing.Size(260, 20)
+            lblText.Text = HierarchyText
             btnNone.Name = "btnNone"
             btnNone.Text = "No hierarchy"
-            btnNone.Location = New System.Drawing.Point(90, 40)
+            btnNone.Location = New System.Drawing.Point(90, 62)
             btnNone.Size = New System.Drawing.Size(120, 26)
             btnOK.Name = "btnOK"
             btnOK.Text = "OK"
             btnOK.DialogResult = DialogResult.OK
-            btnOK.Location = New System.Drawing.Point(170, 76)
+            btnOK.Location = New System.Drawing.Point(170, 96)
             btnOK.Size = New System.Drawing.Size(85, 26)
             btnCancel.Name = "btnCancel"
             btnCancel.Text = "Cancel"
             btnCancel.DialogResult = DialogResult.Cancel
-            btnCancel.Location = New System.Drawing.Point(265, 76)
+            btnCancel.Location = New System.Drawing.Point(265, 96)
             btnCancel.Size = New System.Drawing.Size(85, 26)
-            Controls.AddRange(New Control() {txtHierarchy, btnNone, btnOK, btnCancel})
+            Controls.AddRange(New Control() {txtHierarchy, lblText, btnNone, btnOK, btnCancel})
             AcceptButton = btnOK
             CancelButton = btnCancel
         End Sub
 
         Public ReadOnly Property HierarchyName() As String
             Get
-                Return txtHierarchy.Text.Trim()
+                Return If(txtHierarchy.SelectedIndex < 0, "", mHierarchies(txtHierarchy.SelectedIndex).HIENM)
             End Get
         End Property
 
+        ''' <summary>The picked hierarchy's long text.</summary>
+        Public ReadOnly Property HierarchyText() As String
+            Get
+                Return If(txtHierarchy.SelectedIndex < 0, "", mHierarchies(txtHierarchy.SelectedIndex).HIETXTLG)
+            End Get
+        End Property
+
+        Private Sub txtHierarchy_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtHierarchy.SelectedIndexChanged
+            lblText.Text = HierarchyText
+        End Sub
+
         Private Sub btnNone_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnNone.Click
-            txtHierarchy.Text = ""
+            txtHierarchy.SelectedIndex = -1
         End Sub
     End Class
 
