@@ -32,8 +32,20 @@ Namespace com.sap.bi.et.BExOpenSaveServices
                 Throw New OSServerErrorException("The list of " & iObjectType.ToString() & " objects cannot be read: " & lException.Message, lException)
             End Try
 
+            Dim lResult As List(Of OSObjectInfo) = ToObjects(iObjectType, lRows)
+            lResult.Sort(Function(iFirst, iSecond) String.CompareOrdinal(iFirst.ObjTechName, iSecond.ObjTechName))
+            Return lResult
+        End Function
+
+        ''' <summary>The objects in the user's role (none for InfoProviders), in the order they were put there.</summary>
+        Friend Shared Function GetRoleObjects(ByVal iObjectType As BExObjectType) As List(Of OSObjectInfo)
+            If iObjectType = BExObjectType.InfoProvider Then Return New List(Of OSObjectInfo)
+            Return ToObjects(iObjectType, CType(CommunicationFactory.RZX0, RZX0file).RoleEntries())
+        End Function
+
+        Private Shared Function ToObjects(ByVal iObjectType As BExObjectType, ByVal iRows As RSZ_X_WHERE_USED_INFOTable) As List(Of OSObjectInfo)
             Dim lResult As New List(Of OSObjectInfo)
-            For Each lRow As RSZ_X_WHERE_USED_INFO In lRows
+            For Each lRow As RSZ_X_WHERE_USED_INFO In iRows
                 Dim lObject As New OSObjectInfo
                 lObject.ObjType = iObjectType
                 lObject.ObjTechName = lRow.TECHNAME
@@ -41,7 +53,6 @@ Namespace com.sap.bi.et.BExOpenSaveServices
                 lObject.ObjKey = If(lRow.GUID = "", lRow.TECHNAME, lRow.GUID)
                 lResult.Add(lObject)
             Next
-            lResult.Sort(Function(iFirst, iSecond) String.CompareOrdinal(iFirst.ObjTechName, iSecond.ObjTechName))
             Return lResult
         End Function
 

@@ -1,5 +1,5 @@
 ' Stands in for the maker's open dialog (com.sap.bi.et.BExOpenSaveServices): a plain WinForms list of
-' the server objects of one type.
+' the server objects of one type, those in the user's role in a group of their own.
 Imports System.Collections.Generic
 Imports System.Drawing
 Imports System.Windows.Forms
@@ -17,7 +17,7 @@ Namespace com.sap.bi.et.BExOpenSaveServices
         Public ReadOnly btnOk As New Button
         Public ReadOnly btnCancel As New Button
 
-        Public Sub New(ByVal iTitle As String, ByVal iObjects As List(Of OSObjectInfo))
+        Public Sub New(ByVal iTitle As String, ByVal iObjects As List(Of OSObjectInfo), Optional ByVal iRoleObjects As List(Of OSObjectInfo) = Nothing)
             Text = iTitle
             FormBorderStyle = FormBorderStyle.Sizable
             MinimizeBox = False
@@ -34,10 +34,16 @@ Namespace com.sap.bi.et.BExOpenSaveServices
             lvObjects.Columns.Add("Description", 290)
             lvObjects.SetBounds(12, 12, 456, 301)
             lvObjects.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
+            ' The role folder first, then every object.
+            Dim lRole As New ListViewGroup("Role", "Role")
+            Dim lAll As New ListViewGroup("All", "All")
+            lvObjects.Groups.Add(lRole)
+            lvObjects.Groups.Add(lAll)
+            For Each lObject As OSObjectInfo In If(iRoleObjects, New List(Of OSObjectInfo))
+                lvObjects.Items.Add(New ListViewItem(New String() {lObject.ObjTechName, lObject.ObjText}, lRole) With {.Tag = lObject})
+            Next
             For Each lObject As OSObjectInfo In iObjects
-                Dim lItem As New ListViewItem(New String() {lObject.ObjTechName, lObject.ObjText})
-                lItem.Tag = lObject
-                lvObjects.Items.Add(lItem)
+                lvObjects.Items.Add(New ListViewItem(New String() {lObject.ObjTechName, lObject.ObjText}, lAll) With {.Tag = lObject})
             Next
 
             btnOk.Name = "btnOk"

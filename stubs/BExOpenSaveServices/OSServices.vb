@@ -1,5 +1,5 @@
 ' Stands in for the maker's open and save services (com.sap.bi.et.BExOpenSaveServices): the provider
-' that shows the open and save-as dialogs, its results, and the history and role-folder entries.
+' that shows the open and save-as dialogs, its results, the history, and the role-folder entries (kept by the back end).
 Imports System.Collections.Generic
 Imports System.Windows.Forms
 Imports com.sap.bi.et.common.BExObjects
@@ -79,16 +79,13 @@ Namespace com.sap.bi.et.BExOpenSaveServices
 
     ''' <summary>
     ''' The provider: lists the objects through the Communication library (OSObjectList), shows the
-    ''' dialogs and keeps the history and role-folder entries for the session.
+    ''' dialogs and keeps the history for the session; role-folder entries go to the back end.
     ''' </summary>
     Friend Class OSServicesProvider
         Implements IOSServicesProvider
 
         ''' <summary>Keys of the objects last opened or saved, newest first, per object type.</summary>
         Private Shared ReadOnly msHistory As New Dictionary(Of BExObjectType, List(Of String))
-        ''' <summary>Object references put into a folder view: "view|type|key".</summary>
-        Private Shared ReadOnly msFolderEntries As New List(Of String)
-
         Private ReadOnly mType As OSDataProvType
 
         Public Sub New(ByVal iType As OSDataProvType)
@@ -103,7 +100,7 @@ Namespace com.sap.bi.et.BExOpenSaveServices
         ''' </summary>
         Public Function OpenObject(ByVal iObjectType As BExObjectType, ByVal iInitialObject As Object, ByVal iFilter As Object, ByVal iTitle As String, ByVal iOwner As Object) As OSOpenResult Implements IOSServicesProvider.OpenObject
             Dim lObjects As List(Of OSObjectInfo) = OSObjectList.GetObjects(iObjectType)
-            Using lDialog As New OSOpenDialog(iTitle, lObjects)
+            Using lDialog As New OSOpenDialog(iTitle, lObjects, OSObjectList.GetRoleObjects(iObjectType))
                 If lDialog.ShowDialog(TryCast(iOwner, IWin32Window)) <> DialogResult.OK Then
                     Return Nothing
                 End If
@@ -146,16 +143,10 @@ Namespace com.sap.bi.et.BExOpenSaveServices
             Return AddHistory(iObjectType, iObjKey)
         End Function
 
-        ''' <summary>Puts a reference to the object into the folder view; False when it is there already.</summary>
+        ''' <summary>Puts a reference to the object into the user's role on the server; False when it is there already.</summary>
         Public Function CreateObjectRefInFolder(ByVal iObjectType As BExObjectType, ByVal iObjKey As String, ByVal iText As String, ByVal iFolderView As OSFolderView, ByVal iOwner As Object) As OSCreateObjectRefResult Implements IOSServicesProvider.CreateObjectRefInFolder
             Dim lResult As New OSCreateObjectRefResult
-            Dim lEntry As String = iFolderView.ToString() & "|" & iObjectType.ToString() & "|" & iObjKey
-            SyncLock msFolderEntries
-                If iObjKey <> "" AndAlso Not msFolderEntries.Contains(lEntry) Then
-                    msFolderEntries.Add(lEntry)
-                    lResult.ReferenceCreated = True
-                End If
-            End SyncLock
+            If iObjKey <> "" Then lResult.ReferenceCreated = CType(Communication.CommunicationFactory.RZX0, Communication.RZX0file).RoleEntryAdd(iObjectType.ToString(), iObjKey, iText)
             Return lResult
         End Function
 

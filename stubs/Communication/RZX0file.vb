@@ -5,10 +5,13 @@
 '   Components/<COMPID>.xml         one saved component each: its tables (see TableXml)
 '   InfoProviders/<NAME>.xml        RSZ_X_COBPRO, RSZ_X_IOBJ_CMP, RSZ_X_DIMET, RSZ_X_IOBJ_HIE,
 '                                   RSZ_X_INFOPROV_CAPABILITIES; root attribute TXTLG
-'   InfoObjects/<IOBJNM>.xml        RSZX_CHAVLKEYTEXT (values, texts), RSZ_X_ATTRIBUTES, RSZ_X_HIER_INFO
+'   InfoObjects/<IOBJNM>.xml        RSZX_CHAVLKEYTEXT (values, texts), RSZ_X_ATTRIBUTES, RSZ_X_HIER_INFO;
+'                                   root attribute DATATP="DATS" for a date (any valid date is a value)
 '   ConversionTypes/<method>/<key>.xml  RSRDEP rows: the targets of a conversion type
 '   Locks/<COMPUID>.lock            written while a component is locked
 '   Docs/<name>.html                documentation pages, served under the UrlBase setting (optional)
+'   LongTexts/<class>/<key>.html    long texts of messages (key: the number with three digits)
+'   Roles.xml                       the user's role: Entry Type, Key (GENUNIID), Text (written by RoleEntryAdd)
 ' Every answer is read from these files and the input; a failing call queues its messages
 ' (message class MessageClass) for rszxMessagesGet.
 Imports System.IO
@@ -415,6 +418,7 @@ Namespace com.sap.bi.et.Communication
       Dim lComponents As New List(Of String)
       For Each lCompDir As RSZ_X_COMPDIR In lRows(QueryTableName.RSZ_X_COMPDIR)
         lComponents.Add(lCompDir.COMPUID)
+        If lCompDir.NOT_CHANGED = "X" Then Continue For
         If lCompDir.CREATEDDAT = "" Then
           lCompDir.CREATEDDAT = lStamp.Substring(0, 8)
           lCompDir.CREATEDTIM = lStamp.Substring(8)
@@ -427,7 +431,9 @@ Namespace com.sap.bi.et.Communication
       Next
       Dim lStore As List(Of Stored) = LoadAll()
       For Each lCompIc As RSZ_X_COMPIC In lRows(QueryTableName.RSZ_X_COMPIC)
-        ' A GENUNIID is new, or it stays with the component that has it.
+        ' A GENUNIID is new, or it stays with the component that has it; a stored component keeps its own.
+        Dim lSelf As Stored = Find(lStore, "", lCompIc.COMPUID, "", "")
+        If lCompIc.GENUNIID = "" AndAlso lSelf IsNot Nothing AndAlso lSelf.RootRow(QueryTableName.RSZ_X_COMPIC) IsNot Nothing Then lCompIc.GENUNIID = CType(lSelf.RootRow(QueryTableName.RSZ_X_COMPIC), RSZ_X_COMPIC).GENUNIID
         Dim lHolder As Stored = If(lCompIc.GENUNIID = "", Nothing, Find(lStore, "", "", lCompIc.GENUNIID, ""))
         If lCompIc.GENUNIID = "" OrElse (lHolder IsNot Nothing AndAlso lHolder.CompDir.COMPUID <> lCompIc.COMPUID) Then lCompIc.GENUNIID = NewUid()
         If lCompIc.COMPUID = lRoot Then eTransaction = lCompIc.GENUNIID
@@ -463,6 +469,8 @@ Namespace com.sap.bi.et.Communication
       End If
       For Each lPair As KeyValuePair(Of String, HashSet(Of String)) In lOwned
         Dim lOld As Stored = Find(lStore, "", lPair.Key, "", "")
+        ' A stored component that the caller sends as unchanged stays as it is stored.
+        If lOld IsNot Nothing AndAlso lRows(QueryTableName.RSZ_X_COMPDIR).Exists(Function(iRow) KeyOf(QueryTableName.RSZ_X_COMPDIR, iRow) = lPair.Key AndAlso CType(iRow, RSZ_X_COMPDIR).NOT_CHANGED = "X") Then Continue For
         If lOld IsNot Nothing Then File.Delete(lOld.File)
         Dim lTables As New List(Of IList)
         Dim lCompId As String = ""
@@ -728,6 +736,38 @@ Namespace com.sap.bi.et.Communication
       If Not Directory.Exists(lFolder) Then Return lResult
       For Each lFile As String In Directory.GetFiles(lFolder, "*.xml")
         lResult.Add(New RSZ_X_WHERE_USED_INFO With {.TECHNAME = Path.GetFileNameWithoutExtension(lFile), .TEXT = TableXml.RootAttribute(lFile, "TXTLG")})
+      Next
+      Return lResult
+    End Function
+
+    Private ReadOnly Property RoleFile() As String
+      Get
+        Return Path.Combine(Folder, "Roles.xml")
+      End Get
+    End Property
+
+    ''' <summary>Puts a reference (type, key, text) into the user's role (Roles.xml); False when it is there already.</summary>
+    Public Function RoleEntryAdd(ByVal iType As String, ByVal iKey As String, ByVal iText As String) As Boolean
+      Dim lDocument As Xml.Linq.XDocument = If(File.Exists(RoleFile), Xml.Linq.XDocument.Load(RoleFile), New Xml.Linq.XDocument(New Xml.Linq.XElement("Roles")))
+      For Each lEntry As Xml.Linq.XElement In lDocument.Root.Elements("Entry")
+        If CStr(lEntry.Attribute("Type")) = iType AndAlso CStr(lEntry.Attribute("Key")) = iKey Then Return False
+      Next
+      lDocument.Root.Add(New Xml.Linq.XElement("Entry", New Xml.Linq.XAttribute("Type", iType), New Xml.Linq.XAttribute("Key", iKey), New Xml.Linq.XAttribute("Text", If(iText, ""))))
+      lDocument.Save(RoleFile)
+      Return True
+    End Function
+
+    ''' <summary>The stored components the role's entries name by GENUNIID: GUID, TYPE, TECHNAME and the entry's TEXT.</summary>
+    Public Function RoleEntries() As RSZ_X_WHERE_USED_INFOTable
+      Dim lResult As New RSZ_X_WHERE_USED_INFOTable()
+      If Not File.Exists(RoleFile) Then Return lResult
+      Dim lStore As List(Of Stored) = LoadAll()
+      For Each lEntry As Xml.Linq.XElement In Xml.Linq.XDocument.Load(RoleFile).Root.Elements("Entry")
+        Dim lFound As Stored = Find(lStore, "", "", CStr(lEntry.Attribute("Key")), "")
+        If lFound Is Nothing Then Continue For
+        Dim lEltDir As RSZ_X_ELTDIR = CType(lFound.RootRow(QueryTableName.RSZ_X_ELTDIR), RSZ_X_ELTDIR)
+        lResult.Add(New RSZ_X_WHERE_USED_INFO With {.GUID = lFound.CompDir.COMPUID, .TYPE = If(lEltDir Is Nothing, "", lEltDir.DEFTP),
+                                                   .TECHNAME = lFound.CompDir.COMPID, .TEXT = CStr(lEntry.Attribute("Text"))})
       Next
       Return lResult
     End Function
