@@ -1,0 +1,196 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports com.sap.bi.et.BExOpenSaveServices
+Imports com.sap.bi.et.Communication
+Imports com.sap.bi.et.QueryDesigner
+Imports Xunit
+
+' What the back-end stand-in answers from its data folder, as the jobs that rest on it meet it:
+' the typed key date, unchanged components on save, message long texts, inverse formulas, the role
+' entry, the Table2HTML header and the hierarchies of a characteristic.
+Public Class BackEndTests
+
+  Private Const cQuery As String = "SALES01_Q001"
+
+  ''' <summary>Runs iAction and hands every modal dialog that opens meanwhile once to iUser.</summary>
+  Private Shared Sub Answering(ByVal iUser As Action(Of Form), ByVal iAction As Action)
+    Dim lSeen As New List(Of Form)
+    Dim lTimer As New Timer With {.Interval = 50}
+    AddHandler lTimer.Tick,
+      Sub()
+        lSeen.RemoveAll(Function(iForm) Not iForm.Visible)
+        For Each lForm As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray()
+          If lForm.Visible AndAlso lForm.Modal AndAlso Not lSeen.Contains(lForm) Then
+            lSeen.Add(lForm)
+            iUser(lForm)
+          End If
+        Next
+      End Sub
+    lTimer.Start()
+    Try
+      iAction()
+    Finally
+      lTimer.Dispose()
+    End Try
+  End Sub
+
+  Private Shared Sub Press(ByVal iForm As Form, ByVal iResult As DialogResult)
+    For Each lButton As Button In iForm.Controls.OfType(Of Button)()
+      If lButton.Visible AndAlso lButton.DialogResult = iResult Then lButton.PerformClick() : Return
+    Next
+  End Sub
+
+  Private Shared Sub Execute(ByVal iData As QDbApplicationData, ByVal iCommand As String)
+    iData.MainCommandManager.DoExecuteCommand(QDbApplicationData.Commands()(iCommand))
+  End Sub
+
+  ''' <summary>The sample query freshly loaded, selected.</summary>
+  Private Shared Function Open() As QDbApplicationData
+    Dim lData As QDbApplicationData = Designer.Start()
+    BuildingTests.Discard(lData)
+    lData.SyncLoadQuery(cQuery)
+    lData.MainCommandManager.CalculateContext(lData.Query)
+    Return lData
+  End Function
+
+  Private Shared Function StoreFile(ByVal iName As String) As String
+    Return Path.Combine(Path.Combine(CType(CommunicationFactory.RZX0, RZX0file).DefaultPath, "Components"), iName & ".xml")
+  End Function
+
+  Private Shared Function ViewOf(ByVal iNode As QDbViewNode, ByVal iModel As Object) As QDbViewNode
+    If iNode.ModelObject Is iModel Then Return iNode
+    For Each lChild As QDbViewNode In iNode.Nodes
+      Dim lFound As QDbViewNode = ViewOf(lChild, iModel)
+      If lFound IsNot Nothing Then Return lFound
+    Next
+    Return Nothing
+  End Function
+
+  ''' <summary>Types iText into a Key date field of the Query page and leaves it, as a user does.</summary>
+  Private Shared Function TypeKeyDate(ByVal iData As QDbApplicationData, ByVal iText As String) As QDuPropItemTextBoxNamedObject
+    ' The field as the Query page sets it up (QDuPropPageQuery.ToDialog).
+    Dim lField As New QDuPropItemTextBoxNamedObject()
+    lField.Characteristic = QDmMetaBase.MetaDate
+    lField.FromPropertyMulti(New QDpPropertyMulti(iData.Query.KeyDate))
+    lField.EditText = iText
+    lField.GetType().GetMethod("TextValidating", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lField, Nothing)
+    Return lField
+  End Function
+
+  ' Job 10: a typed key date is taken in the back end's form; no date is refused.
+  <Fact>
+  Public Sub TypedKeyDateIsTakenAsTheInternalDate()
+    Dim lData As QDbApplicationData = Open()
+    Try
+      Dim lField As QDuPropItemTextBoxNamedObject = TypeKeyDate(lData, "15.03.2024")
+      Assert.Equal("20240315", QDgGlobal.GetValue(lField.Value))
+      Assert.Empty(lField.Property.Messages)
+    Finally
+      BuildingTests.Discard(lData)
+    End Try
+  End Sub
+
+  ' Job 4: the untouched variable and restricted key figure stay as stored when the query is saved.
+  <Fact>
+  Public Sub SavingTheQueryLeavesUnchangedComponentsAsStored()
+    Dim lData As QDbApplicationData = Open()
+    Dim lVariable As String = File.ReadAllText(StoreFile("CALMONTH_INT"))
+    Dim lRestricted As String = File.ReadAllText(StoreFile("SALES01_AMOUNT_EU"))
+    lData.Query.Text.Value = "Sales by region, saved"
+    lData.Query.Changed = True
+    Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "SaveQuery"))
+
+    Assert.Contains("Sales by region, saved", File.ReadAllText(StoreFile(cQuery)))
+    Assert.Equal(lVariable, File.ReadAllText(StoreFile("CALMONTH_INT")))
+    Assert.Equal(lRestricted, File.ReadAllText(StoreFile("SALES01_AMOUNT_EU")))
+  End Sub
+
+  ' Job 50: Explain shows the message's long text from the back end in the Documents pane.
+  <Fact>
+  Public Sub ExplainShowsTheLongTextOfTheMessage()
+    Dim lBefore As QDcMessage = QDbMessageManager.MessageList
+    Dim lData As QDbApplicationData = Open()
+    Dim lUntil As DateTime = DateTime.Now.AddSeconds(10)
+    Dim lMessage As QDbMessage = Nothing
+    While lMessage Is Nothing AndAlso DateTime.Now < lUntil
+      System.Windows.Forms.Application.DoEvents()
+      Threading.Thread.Sleep(50)
+      lMessage = QDbMessageManager.MessageList.Cast(Of QDbMessage).FirstOrDefault(Function(iMessage) iMessage.Number = 54)
+    End While
+    Assert.NotNull(lMessage)
+    Dim lText As String = lMessage.Text
+    Dim lViews As New QDcView("BackEndTests")
+    lViews.Add(ViewOf(CType(lData.MainWindow.oMessageList.Root, QDbViewNode), lMessage), False)
+    lData.MainCommandManager.CalculateContext(lViews, QDeAreaType.Message)
+    Execute(lData, "MessageExplain")
+
+    Assert.Contains("Back up the component", lData.MainWindow.DocumentHTML)
+  End Sub
+
+  ' Job 9: Portal is offered, and the role entry is kept by the back end and listed in the open dialog's role folder.
+  <Fact>
+  Public Sub PublishInRoleIsListedInTheOpenDialogsRoleFolder()
+    Dim lData As QDbApplicationData = Open()
+    Assert.True(QDbApplicationData.Commands()("PublishInPortal").Visible)
+    Execute(lData, "PublishInRole")
+
+    Dim lRole As List(Of String) = Nothing
+    Answering(
+      Sub(iForm)
+        Dim lDialog As OSOpenDialog = TryCast(iForm, OSOpenDialog)
+        If lDialog IsNot Nothing Then
+          lRole = lDialog.lvObjects.Groups("Role").Items.Cast(Of ListViewItem).Select(Function(iItem) iItem.Text).ToList()
+        End If
+        Press(iForm, DialogResult.Cancel)
+      End Sub,
+      Sub() Execute(lData, "OpenQuery"))
+
+    Assert.Equal({cQuery}, lRole)
+  End Sub
+
+  ' Job 55: the program's header is HTML (its <br> stays a line break); the values are escaped.
+  <Fact>
+  Public Sub Table2HtmlWritesTheHeaderAsHtml()
+    Dim lData As QDbApplicationData = Open()
+    Dim lStart As DateTime = DateTime.Now.AddSeconds(-1)
+    Execute(lData, "Table2HTML")
+
+    Dim lWritten As String = File.ReadAllText(New DirectoryInfo(Path.GetTempPath()).GetFiles("Tables_*.html").Where(Function(iFile) iFile.LastWriteTime >= lStart).Single().FullName)
+    Assert.Contains("<br>QueryDesigner Version", lWritten)
+    Assert.DoesNotContain("&lt;br&gt;", lWritten)
+  End Sub
+
+  ' Job 22: the hierarchy selector lists the characteristic's hierarchies; the user picks the second.
+  <Fact>
+  Public Sub HierarchyPickedFromTheListIsSetOnTheDrilldown()
+    Dim lData As QDbApplicationData = Open()
+    Dim lRows As QDuHeaderTree = lData.MainWindow.oQueryView.oRows
+    Dim lNode As QDbViewNode = Nothing
+    For Each lChild As QDbViewNode In lRows.Root.Nodes
+      If lChild.Text = "Region" Then lNode = lChild
+    Next
+    Dim lDrilldown As QDbDrilldown = CType(lNode.ModelObject, QDbDrilldown)
+    Dim lListed As String() = Nothing
+    Try
+      Answering(
+        Sub(iForm)
+          Dim lList As ComboBox = CType(iForm.Controls.Find("txtHierarchy", True)(0), ComboBox)
+          lListed = lList.Items.Cast(Of String).ToArray()
+          lList.SelectedIndex = 1
+          Press(iForm, DialogResult.OK)
+        End Sub,
+        Sub()
+          Dim lViews As New QDcView("BackEndTests")
+          lViews.Add(lNode, False)
+          lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("SelectHierarchy", New QDbCommandContext(lRows.DisplayContext.AreaType, lViews)))
+        End Sub)
+
+      Assert.Equal({"REGIONS", "SALESAREAS"}, lListed)
+      Assert.Equal("SALESAREAS", QDgGlobal.GetValue(lDrilldown.PresentationHierarchy.Name))
+    Finally
+      BuildingTests.Discard(lData)
+    End Try
+  End Sub
+
+End Class
