@@ -31,7 +31,8 @@ Namespace com.sap.bi.et.BExOpenSaveServices
             lvObjects.MultiSelect = False
             lvObjects.HideSelection = False
             lvObjects.Columns.Add("Technical Name", 160)
-            lvObjects.Columns.Add("Description", 290)
+            lvObjects.Columns.Add("Description", 230)
+            lvObjects.Columns.Add("Folder", 60)
             lvObjects.SetBounds(12, 12, 456, 301)
             lvObjects.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
             ' The role folder first, then every object.
@@ -40,7 +41,7 @@ Namespace com.sap.bi.et.BExOpenSaveServices
             lvObjects.Groups.Add(lRole)
             lvObjects.Groups.Add(lAll)
             For Each lObject As OSObjectInfo In If(iRoleObjects, New List(Of OSObjectInfo))
-                lvObjects.Items.Add(New ListViewItem(New String() {lObject.ObjTechName, lObject.ObjText}, lRole) With {.Tag = lObject})
+                lvObjects.Items.Add(New ListViewItem(New String() {lObject.ObjTechName, lObject.ObjText, lRole.Header}, lRole) With {.Tag = lObject})
             Next
             For Each lObject As OSObjectInfo In iObjects
                 lvObjects.Items.Add(New ListViewItem(New String() {lObject.ObjTechName, lObject.ObjText}, lAll) With {.Tag = lObject})
