@@ -695,8 +695,8 @@ Friend Class QDbCommandSaveAsElement
                         'bring message for successful copy of hierarchies to display
                         QDgGlobal.DoEvents()
 
-                        ' lpCopyInfo is set only for structures, so only structures get their
-                        ' dependencies moved to the new element.
+                        ' Copy fills lpCopyInfo (ByRef) for every copied reusable element, whose
+                        ' dependencies then move to the new element.
                         If Not lpCopyInfo Is Nothing Then
                             'copy dependancies to saveas element
                             SaveElement.Exchange(SaveAsElement, lpCopyInfo)
@@ -714,8 +714,9 @@ Friend Class QDbCommandSaveAsElement
                         Else
                             ' On a failed save the copy info is inverted and exchanged back,
                             ' so the dependencies point to the original element again before
-                            ' its name is restored.
-                            If Not lpCopyInfo Is Nothing Then
+                            ' its name is restored. A query's copy is left alone: its areas are
+                            ' new and not in the copy info, so they would move to the original's elements.
+                            If Not lpCopyInfo Is Nothing AndAlso Not TypeOf SaveAsElement Is QDbQuery Then
                                 lpCopyInfoOut = lpCopyInfo.Invert()
                                 SaveAsElement.Exchange(SaveElement, lpCopyInfoOut)
                             End If

@@ -193,4 +193,29 @@ Public Class BackEndTests
     End Try
   End Sub
 
+  ' Job 5: a Save As that the server refuses ("LC COPY!") leaves the next copy its own characteristics.
+  <Fact>
+  Public Sub SaveAsAfterARefusedSaveAsCopiesTheQuerysOwnElements()
+    Dim lData As QDbApplicationData = Open()
+    Dim lNames As New Queue(Of String)({"LC COPY!", "LC_COPY1"})
+    Dim lSaveAs As Action(Of Form) =
+      Sub(iForm)
+        Dim lDialog As OSSaveAsDialog = TryCast(iForm, OSSaveAsDialog)
+        If lDialog Is Nothing Then Press(iForm, DialogResult.OK) : Press(iForm, DialogResult.Yes) : Return
+        lDialog.txtTechName.Text = lNames.Dequeue()
+        lDialog.btnOk.PerformClick()
+      End Sub
+    Answering(lSaveAs, Sub() Execute(lData, "SaveAsQuery"))
+    Assert.False(File.Exists(StoreFile("LC COPY!")))
+    lData.MainCommandManager.CalculateContext(lData.Query)
+    Answering(lSaveAs, Sub() Execute(lData, "SaveAsQuery"))
+    Assert.Equal("LC_COPY1", lData.Query.Name.Value)
+
+    BuildingTests.Discard(lData)
+    lData.SyncLoadQuery(cQuery)
+    Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "DeleteQuery"))
+    Answering(Sub(iForm) Press(iForm, DialogResult.No), Sub() lData.SyncLoadQuery("LC_COPY1"))
+    Assert.Equal({"Region"}, lData.MainWindow.oQueryView.oRows.Root.Nodes.Cast(Of QDbViewNode).Select(Function(iNode) iNode.Text))
+  End Sub
+
 End Class
