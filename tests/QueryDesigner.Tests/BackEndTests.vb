@@ -78,7 +78,7 @@ Public Class BackEndTests
     Return lField
   End Function
 
-  ' Job 10: a typed key date is taken in the back end's form; no date is refused.
+  ' Job 10: a typed key date is taken in the back end's form; a date that does not exist stays refused.
   <Fact>
   Public Sub TypedKeyDateIsTakenAsTheInternalDate()
     Dim lData As QDbApplicationData = Open()
@@ -86,6 +86,7 @@ Public Class BackEndTests
       Dim lField As QDuPropItemTextBoxNamedObject = TypeKeyDate(lData, "15.03.2024")
       Assert.Equal("20240315", QDgGlobal.GetValue(lField.Value))
       Assert.Empty(lField.Property.Messages)
+      Assert.NotEmpty(TypeKeyDate(lData, "31.02.2024").Property.Messages)
     Finally
       BuildingTests.Discard(lData)
     End Try
@@ -216,6 +217,28 @@ Public Class BackEndTests
     Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "DeleteQuery"))
     Answering(Sub(iForm) Press(iForm, DialogResult.No), Sub() lData.SyncLoadQuery("LC_COPY1"))
     Assert.Equal({"Region"}, lData.MainWindow.oQueryView.oRows.Root.Nodes.Cast(Of QDbViewNode).Select(Function(iNode) iNode.Text))
+  End Sub
+
+  ' Job 18: the sample offers Create inverse formulas: the InfoProvider takes input (the Data change
+  ' setting is open) and the system has inverse formulas; "Average Price" with "Sales Amount" input-ready gets it.
+  <Fact>
+  Public Sub CreateInverseFormulasIsOfferedForTheInputReadyFormula()
+    Dim lData As QDbApplicationData = Open()
+    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+    Dim lMembers As List(Of QDbViewNode) = CType(lColumns.Root.Nodes(0), QDbViewNode).Nodes.Cast(Of QDbViewNode).ToList()
+    Dim lPrice As QDbViewNode = lMembers.First(Function(iNode) iNode.Text = "Average Price")
+    Try
+      Assert.True(lData.InfoProvider.InputAllowed)
+      CType(lMembers.First(Function(iNode) iNode.Text = "Sales Amount").ModelObject, QDbElement).InputMode.Value = "U"
+      CType(lPrice.ModelObject, QDbElement).InputMode.Value = "U"
+      Dim lViews As New QDcView("BackEndTests")
+      lViews.Add(lPrice, False)
+      lData.MainCommandManager.CalculateContext(lViews, lColumns.DisplayContext.AreaType)
+      Dim lCommand As QDbCommandBase = QDbApplicationData.Commands()("CreateInverseFormulas")
+      Assert.True(lCommand.Visible AndAlso lCommand.Enabled)
+    Finally
+      BuildingTests.Discard(lData)
+    End Try
   End Sub
 
 End Class
