@@ -234,7 +234,8 @@ Friend Class QDbSheet
     End Sub
 
     ''' <summary>
-    ''' Every member of the first structure is added to Flat. Nothing happens when there is no
+    ''' Every structure member of the first structure is added to Flat; a reusable key figure in it
+    ''' is no member and stays out, as in SubElementAddHandler. Nothing happens when there is no
     ''' first structure.
     ''' </summary>
     Private Sub AddStructureMembers()
@@ -242,7 +243,7 @@ Friend Class QDbSheet
 
         If mFirstStructure IsNot Nothing Then
             For Each lUsingElement In mFirstStructure.Using
-                mFlat.UsingAdd(lUsingElement)
+                If TypeOf lUsingElement Is IQDStructureMember Then mFlat.UsingAdd(lUsingElement)
             Next
         End If
     End Sub

@@ -241,4 +241,27 @@ Public Class BackEndTests
     End Try
   End Sub
 
+  ' Job 5: in a fresh session the copy keeps the Key Figures structure as it was, with no extra column.
+  <Fact>
+  Public Sub SaveAsCopyKeepsTheStructuresMembersInOrder()
+    Dim lData As QDbApplicationData = Open()
+    Answering(
+      Sub(iForm)
+        Dim lDialog As OSSaveAsDialog = TryCast(iForm, OSSaveAsDialog)
+        If lDialog Is Nothing Then Press(iForm, DialogResult.OK) : Press(iForm, DialogResult.Yes) : Return
+        lDialog.txtTechName.Text = "LC_COPY2"
+        lDialog.btnOk.PerformClick()
+      End Sub,
+      Sub() Execute(lData, "SaveAsQuery"))
+    Try
+      BuildingTests.Discard(lData)
+      lData.SyncLoadQuery("LC_COPY2")
+      Dim lColumns As QDbViewNode() = lData.MainWindow.oQueryView.oColumns.Root.Nodes.Cast(Of QDbViewNode).ToArray()
+      Assert.Equal({"Key Figures"}, lColumns.Select(Function(iNode) iNode.Text))
+      Assert.Equal({"Sales Amount", "Quantity", "Sales Amount Europe", "Average Price"}, lColumns(0).Nodes.Cast(Of QDbViewNode).Select(Function(iNode) iNode.Text))
+    Finally
+      BuildingTests.Discard(lData)
+    End Try
+  End Sub
+
 End Class
