@@ -40,8 +40,9 @@ Friend Class QDiRadioButton
     'Must be done this way to avoid side effects in Syncfusion Labels
     Private Sub DoResize()
         ' Runs on every text change even when AutoHeight is False. Height is the wrapped text
-        ' height at the width less 8 px, plus 4, e.g. 26 px text gives 30.
-        Dim g As Graphics = Me.CreateGraphics()
+        ' height at the width less 8 px, plus 4, e.g. 26 px text gives 30. Without a window yet it
+        ' measures on the screen, so no window is made before the button has its parent.
+        Dim g As Graphics = If(Me.IsHandleCreated, Me.CreateGraphics(), Graphics.FromHwnd(IntPtr.Zero))
         Dim s As Size = g.MeasureString(Me.Text, Me.Font, Me.Width - 8).ToSize()
         g.Dispose()
         If Me.Height <> s.Height + 4 Then
