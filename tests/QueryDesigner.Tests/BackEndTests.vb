@@ -264,33 +264,27 @@ Public Class BackEndTests
     End Try
   End Sub
 
-  ' Job 18: after a formula, a key figure's Planning page shows all three Data change options; the
-  ' third ("by user entry") is a window of its options panel, so it is drawn.
+  ' Job 18: the Planning page's Data change item, shown for a formula (two options) and then for a
+  ' key figure (three), draws the third option ("by user entry") in its options panel.
   <Fact>
   Public Sub DataChangeOffersUserEntryAfterAFormulaWasShown()
-    Dim lData As QDbApplicationData = Open()
-    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
-    Dim lMembers As List(Of QDbViewNode) = CType(lColumns.Root.Nodes(0), QDbViewNode).Nodes.Cast(Of QDbViewNode).ToList()
-    Dim lPage As QDuPropPageStructureMember = lData.MainWindow.oProperties.oPropStructureMember
-    Try
-      lData.MainWindow.Show()
-      For Each lName As String In {"Average Price", "Sales Amount"}
-        Dim lViews As New QDcView("BackEndTests")
-        lViews.Add(lMembers.First(Function(iNode) iNode.Text = lName), False)
-        lData.MainCommandManager.CalculateContext(lViews, lColumns.DisplayContext.AreaType)
-        Dim lTabs As TabControl = CType(lPage.Controls.Find("oTabControl", True)(0), TabControl)
-        lTabs.SelectedTab = CType(lTabs.Controls.Find("oPagePlanning", False)(0), TabPage)
-        System.Windows.Forms.Application.DoEvents()
-      Next
-      Dim lPanel As Control = lPage.oInputMode.Controls.Find("oClientPanel", True)(0)
-      Dim lUserEntry As Control = lPanel.Controls.Cast(Of Control).Where(Function(iButton) iButton.Visible).Last()
+    Designer.Start()
+    Dim lItem As New QDuPropItemRadioButtonKeyed()
+    Using lForm As New Form()
+      lForm.Controls.Add(lItem)
+      lItem.DataProvider = QDmMetaBase.MetaInputModeFormula
+      lForm.Show()
+      System.Windows.Forms.Application.DoEvents()
+      lItem.DataProvider = QDmMetaBase.MetaInputMode
+      System.Windows.Forms.Application.DoEvents()
+
+      Dim lPanel As Control = lItem.Controls.Find("oClientPanel", True)(0)
+      Dim lUserEntry As Control = lPanel.Controls(2)
+      Assert.True(lUserEntry.Visible)
       Assert.StartsWith("Allow data change by user entry", lUserEntry.Text)
       Dim lGetParent As MethodInfo = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("GetParent", BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public, Nothing, {GetType(IntPtr), GetType(Boolean)}, Nothing)
       Assert.Equal(lPanel.Handle, CType(lGetParent.Invoke(Nothing, {lUserEntry.Handle, False}), IntPtr))
-    Finally
-      lData.MainWindow.Hide()
-      BuildingTests.Discard(lData)
-    End Try
+    End Using
   End Sub
 
 End Class
