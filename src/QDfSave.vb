@@ -93,7 +93,7 @@ Friend Class QDfSave
         Me.Text = iTitle
         oTextBoxText.Text = cText
         Me.TechnicalName = cName
-        ' OK only hides the form, so mOk must be reset before each showing. Otherwise a reused
+        ' OK only ends the dialog, so mOk must be reset before each showing. Otherwise a reused
         ' instance would report OK from an earlier call.
         mOk = False
         oTextBoxName.CharacterCasing = CharacterCasing.Upper
@@ -348,8 +348,9 @@ Friend Class QDfSave
         If lOk Then lOk = CheckName(TechnicalName, True)
         If lOk Then
             mOk = True
-            ' Hide ends ShowDialog but keeps the controls, so Save can still read both text boxes.
-            Me.Hide()
+            ' The DialogResult ends ShowDialog (Hide leaves the owner disabled under Mono) and keeps
+            ' the controls, so Save can still read both text boxes.
+            Me.DialogResult = DialogResult.OK
         End If
     End Sub
 #End Region

@@ -1,0 +1,80 @@
+Imports System.Windows.Forms
+Imports Syncfusion.Windows.Forms.Tools
+Imports com.sap.bi.et.QueryDesigner
+Imports Xunit
+
+' The program's dialogs and property pages as the user meets them in the main window (issue 12):
+' a node is selected in a pane, the command is clicked in its context menu, a modal dialog is played
+' by a timer.
+Public Class DialogsTests
+  Implements IDisposable
+
+  Private mData As QDbApplicationData
+
+  ''' <summary>Loads the sample query into the started designer.</summary>
+  Private Function LoadSample() As QDbApplicationData
+    mData = Designer.Start()
+    mData.SyncLoadQuery("SALES01_Q001")
+    Return mData
+  End Function
+
+  ''' <summary>Leaves no unsaved element behind for the next test: loads the sample again, answering No.</summary>
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If mData Is Nothing Then Return
+    WithDialog(Of QDfMessageBox)(Sub(iBox) iBox.DialogResult = DialogResult.No, Sub() mData.SyncLoadQuery("SALES01_Q001"))
+  End Sub
+
+  ''' <summary>The node of the tree that shows iText (depth first), or Nothing.</summary>
+  Private Shared Function FindNode(ByVal iNodes As TreeNodeAdvCollection, ByVal iText As String) As QDbViewNode
+    For Each lNode As TreeNodeAdv In iNodes
+      If lNode.Text = iText Then Return TryCast(lNode, QDbViewNode)
+      Dim lFound As QDbViewNode = FindNode(lNode.Nodes, iText)
+      If lFound IsNot Nothing Then Return lFound
+    Next
+    Return Nothing
+  End Function
+
+  ''' <summary>Selects the node iText in iTree as a click does, then clicks iName in the context menu.</summary>
+  Private Shared Sub RunOn(ByVal iData As QDbApplicationData, ByVal iTree As QDuHeaderTree, ByVal iText As String, ByVal iName As String)
+    Dim lNode As QDbViewNode = If(iTree.Root.Text = iText, iTree.Root, FindNode(iTree.Nodes, iText))
+    Assert.NotNull(lNode)
+    iTree.SelectedNode = lNode
+    For Each lItem As XPMenus.BarItem In iData.MainWindow.PopupMenu.ParentBarItem.Items
+      If lItem.ID = iName AndAlso lItem.Enabled AndAlso lItem.Visible Then
+        lItem.PerformClick()
+        Return
+      End If
+    Next
+    Assert.Fail(iName & " is not in the menu")
+  End Sub
+
+  ''' <summary>Save As on the columns' structure, the user typing iName into the name dialog and clicking OK.</summary>
+  Private Shared Sub SaveStructureAs(ByVal iData As QDbApplicationData, ByVal iName As String)
+    WithDialog(Of QDfSave)(
+      Sub(iDialog)
+        iDialog.Controls.Find("oTextBoxName", True)(0).Text = iName
+        CType(iDialog.Controls.Find("oButtonOk", True)(0), Button).PerformClick()
+      End Sub,
+      Sub() RunOn(iData, iData.MainWindow.oQueryView.oColumns, "Key Figures", "SaveAsElement"))
+  End Sub
+
+  ''' <summary>Whether the window takes input: Mono's modal loop disables its owner in the window system, not in Enabled.</summary>
+  Private Shared Function TakesInput(ByVal iWindow As Form) As Boolean
+    Dim lXplatUI As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI")
+    Return CBool(lXplatUI.GetMethod("IsEnabled", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, {iWindow.Handle}))
+  End Function
+
+  <Fact>
+  Public Sub SaveAsEndsTheNameDialogSoTheMainWindowTakesInputAgain()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainWindow.Show()
+    Try
+      SaveStructureAs(lData, "SALES01_KF")
+      Assert.True(CType(lData.Query.Sheet.Columns.Using(0), QDbStructure).Reusable)
+      Assert.True(TakesInput(lData.MainWindow))
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+  End Sub
+
+End Class
