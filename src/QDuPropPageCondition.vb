@@ -223,7 +223,9 @@ Friend Class QDuPropPageCondition
         lvCommand.Characteristic = lvChar
         lvCommand.Checked = e.NewValue
 
-        lvManager.DoExecuteCommand(lvCommand)
+        ' Runs after the event: the command refills the list, and Mono still sets the checked
+        ' item when ItemCheck returns.
+        BeginInvoke(New MethodInvoker(Sub() lvManager.DoExecuteCommand(lvCommand)))
     End Sub
 
     'members

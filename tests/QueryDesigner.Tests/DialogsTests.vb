@@ -24,10 +24,10 @@ Public Class DialogsTests
     WithDialog(Of QDfMessageBox)(Sub(iBox) iBox.DialogResult = DialogResult.No, Sub() mData.SyncLoadQuery("SALES01_Q001"))
   End Sub
 
-  ''' <summary>The node of the tree that shows iText (depth first), or Nothing.</summary>
-  Private Shared Function FindNode(ByVal iNodes As TreeNodeAdvCollection, ByVal iText As String) As QDbViewNode
+  ''' <summary>The node of the tree that shows iText or the model object iText (depth first), or Nothing.</summary>
+  Private Shared Function FindNode(ByVal iNodes As TreeNodeAdvCollection, ByVal iText As Object) As QDbViewNode
     For Each lNode As TreeNodeAdv In iNodes
-      If lNode.Text = iText Then Return TryCast(lNode, QDbViewNode)
+      If lNode.Text.Equals(iText) OrElse TypeOf lNode Is QDbViewNode AndAlso CType(lNode, QDbViewNode).ModelObject Is iText Then Return CType(lNode, QDbViewNode)
       Dim lFound As QDbViewNode = FindNode(lNode.Nodes, iText)
       If lFound IsNot Nothing Then Return lFound
     Next
@@ -75,6 +75,43 @@ Public Class DialogsTests
     Finally
       lData.MainWindow.Hide()
     End Try
+  End Sub
+
+  ''' <summary>Lets the window's queued work (context updates, posted commands) run.</summary>
+  Private Shared Sub Pump()
+    For lRound As Integer = 1 To 5
+      Application.DoEvents()
+      Threading.Thread.Sleep(20)
+    Next
+  End Sub
+
+  <Fact>
+  Public Sub TickingACharacteristicOnTheConditionPageAssignsItWithoutAnError()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainWindow.Show()
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oConditions
+    Dim lCondition As QDbCondition
+    Try
+      lData.MainCommandManager.DoViewCommand("ViewConditions", QDeViewOpenMode.Open)
+      RunOn(lData, lTree, lTree.Root.Text, "NewCondition")
+      lCondition = CType(lData.Query.Conditions.Using(0), QDbCondition)
+      lTree.SelectedNode = FindNode(lTree.Nodes, lCondition)
+      Pump()
+      Dim lPage As QDuPropPageCondition = lData.MainWindow.oProperties.oPropCondition
+      lPage.oCharacteristicAssignment.Value = "CHARACTERISTIC_COMBINATION"
+      Pump()
+
+      ' As a click on the item's check box sets it.
+      For Each lItem As ListViewItem In lPage.oCharacteristics.Items
+        If lItem.Text = "Region" Then lItem.Checked = True
+      Next
+      Pump()
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+
+    Assert.Equal(1, lCondition.Characteristics.Count)
+    Assert.Equal("Region", lCondition.Characteristics(0).Text.Value)
   End Sub
 
 End Class
