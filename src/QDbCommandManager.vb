@@ -225,9 +225,9 @@ Friend Class QDbCommandManager
     CommandExecute(iCommand)
     If lSync Then mExecutingCommand = False
 
-    ' Postprocessing runs whether or not execution succeeded. Only successful, undoable commands
-    ' reach the undo history.
-    CommandPostprocessing(iCommand)
+    ' Postprocessing runs whether or not execution succeeded, but not once the command (Quit) has
+    ' closed the window. Only successful, undoable commands reach the undo history.
+    If Not mWindow.IsDisposed Then CommandPostprocessing(iCommand)
 
     If iCommand.ExecutionResult AndAlso iCommand.IsUndoable Then
       UndoAdd(iCommand, False)
