@@ -25,6 +25,8 @@ Friend Class QDbCommandVariableOrderDown
 	Protected Overrides Sub Init(ByVal iName As String, ByVal iIconId As Integer, ByVal iTextKey As String, ByVal iDefaultText As String)
 
 		MyBase.Init(iName, iIconId, iTextKey, iDefaultText)
+		' The moved variable stays selected, so the buttons are set again for its new place.
+		pContextChangedForce = True
 
 	End Sub
 
@@ -100,6 +102,7 @@ Friend Class QDbCommandVariableOrderDown
 
 		End If
 
+		Return lOrderChanged
 	End Function
 
 	''' <summary>

@@ -114,4 +114,18 @@ Public Class DialogsTests
     Assert.Equal("Region", lCondition.Characteristics(0).Text.Value)
   End Sub
 
+  ''' <summary>Expands the tree as the user does until a node of a T shows.</summary>
+  Private Shared Function ExpandTo(Of T)(ByVal iNodes As TreeNodeAdvCollection) As QDbViewNode
+    For Each lNode As TreeNodeAdv In iNodes
+      Dim lView As QDbViewNode = TryCast(lNode, QDbViewNode)
+      If lView IsNot Nothing AndAlso TypeOf lView.ModelObject Is T Then Return lView
+    Next
+    For Each lNode As TreeNodeAdv In iNodes
+      lNode.Expanded = True
+      Dim lFound As QDbViewNode = ExpandTo(Of T)(lNode.Nodes)
+      If lFound IsNot Nothing Then Return lFound
+    Next
+    Return Nothing
+  End Function
+
 End Class
