@@ -759,6 +759,9 @@ Friend Class QDbStructure
                 If lStructureMember.ParentMember Is Nothing Then
                     lStructureMember.ChildMembersDeep(lSortedUsing)
                 End If
+            Else
+                ' A reusable key figure is no structure member, but keeps its place among them.
+                lSortedUsing.Add(lElement)
             End If
         Next
 

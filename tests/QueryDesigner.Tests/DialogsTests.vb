@@ -114,6 +114,21 @@ Public Class DialogsTests
     Assert.Equal("Region", lCondition.Characteristics(0).Text.Value)
   End Sub
 
+  <Fact>
+  Public Sub NewFormulaLeavesTheReusableKeyFigureInItsPlaceInTheStructure()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+
+    RunOn(lData, lColumns, "Key Figures", "NewFormula")
+
+    Dim lTexts As New List(Of String)
+    For Each lNode As TreeNodeAdv In FindNode(lColumns.Nodes, "Key Figures").Nodes
+      lTexts.Add(lNode.Text)
+    Next
+    Assert.Equal(5, lTexts.Count)
+    Assert.Equal(lTexts.IndexOf("Quantity") + 1, lTexts.IndexOf("Sales Amount Europe"))
+  End Sub
+
   ''' <summary>Expands the tree as the user does until a node of a T shows.</summary>
   Private Shared Function ExpandTo(Of T)(ByVal iNodes As TreeNodeAdvCollection) As QDbViewNode
     For Each lNode As TreeNodeAdv In iNodes
