@@ -47,6 +47,8 @@ Friend Class QDuPropPageVariable
         ' mRoot starts as an empty root, so ToDialog can clear and detach it before any variable
         ' is shown.
         mDisplayContext = New QDbDisplayContext(QDeAreaType.Variable)
+        ' Each page (Properties pane, edit dialog) keeps its own views of the variable's default values.
+        mDisplayContext.ViewKeyExtension = Me.GetHashCode.ToString
         mRoot = QDbViewNode.Create(mDisplayContext, "")
         'buttons
         oButtonChangeDefaultValues.InheritVisible = False 'Probleme mit SF (wird immer wieder sichtbar

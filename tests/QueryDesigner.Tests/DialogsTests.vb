@@ -129,15 +129,42 @@ Public Class DialogsTests
     Assert.Equal(lTexts.IndexOf("Quantity") + 1, lTexts.IndexOf("Sales Amount Europe"))
   End Sub
 
-  ''' <summary>Expands the tree as the user does until a node of a T shows.</summary>
-  Private Shared Function ExpandTo(Of T)(ByVal iNodes As TreeNodeAdvCollection) As QDbViewNode
+  <Fact>
+  Public Sub EditDialogOfAVariableLeavesTheDefaultValuesInThePropertiesPane()
+    Dim lData As QDbApplicationData = LoadSample()
+    ' The variables folder loads on its first expansion.
+    Dim lVariable As QDbViewNode = Nothing
+    For lWait As Integer = 1 To 50
+      lVariable = ExpandToText(lData.MainWindow.oInfoProvider.Nodes, "Calendar Month (Interval)")
+      If lVariable IsNot Nothing Then Exit For
+      Pump()
+    Next
+    Dim lTree As QDiTree = lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.trvTree
+    lData.MainWindow.Show()
+    Try
+      lData.MainWindow.oInfoProvider.SelectedNode = lVariable
+      Pump()
+      Assert.Same(lTree, lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.Root.TreeView)
+
+      WithDialog(Of QDfEditVariable)(Sub(iDialog) iDialog.oCancel.PerformClick(),
+                                     Sub() RunOn(lData, lData.MainWindow.oInfoProvider, "Calendar Month (Interval)", "EditElement"))
+      Pump()
+
+      ' The pane's list of default values is still drawn in the pane, not in the dialog's tree.
+      Assert.Same(lTree, lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.Root.TreeView)
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+  End Sub
+
+  ''' <summary>Expands the tree as the user does until a node with text iText shows.</summary>
+  Private Shared Function ExpandToText(ByVal iNodes As TreeNodeAdvCollection, ByVal iText As String) As QDbViewNode
     For Each lNode As TreeNodeAdv In iNodes
-      Dim lView As QDbViewNode = TryCast(lNode, QDbViewNode)
-      If lView IsNot Nothing AndAlso TypeOf lView.ModelObject Is T Then Return lView
+      If lNode.Text = iText Then Return TryCast(lNode, QDbViewNode)
     Next
     For Each lNode As TreeNodeAdv In iNodes
       lNode.Expanded = True
-      Dim lFound As QDbViewNode = ExpandTo(Of T)(lNode.Nodes)
+      Dim lFound As QDbViewNode = ExpandToText(lNode.Nodes, iText)
       If lFound IsNot Nothing Then Return lFound
     Next
     Return Nothing
