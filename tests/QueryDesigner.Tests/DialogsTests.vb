@@ -132,13 +132,7 @@ Public Class DialogsTests
   <Fact>
   Public Sub EditDialogOfAVariableLeavesTheDefaultValuesInThePropertiesPane()
     Dim lData As QDbApplicationData = LoadSample()
-    ' The variables folder loads on its first expansion.
-    Dim lVariable As QDbViewNode = Nothing
-    For lWait As Integer = 1 To 50
-      lVariable = ExpandToText(lData.MainWindow.oInfoProvider.Nodes, "Calendar Month (Interval)")
-      If lVariable IsNot Nothing Then Exit For
-      Pump()
-    Next
+    Dim lVariable As QDbViewNode = ExpandPath(lData.MainWindow.oInfoProvider, "Time", "Calendar Year/Month", "Variables", "Calendar Month (Interval)")
     Dim lTree As QDiTree = lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.trvTree
     lData.MainWindow.Show()
     Try
@@ -157,17 +151,24 @@ Public Class DialogsTests
     End Try
   End Sub
 
-  ''' <summary>Expands the tree as the user does until a node with text iText shows.</summary>
-  Private Shared Function ExpandToText(ByVal iNodes As TreeNodeAdvCollection, ByVal iText As String) As QDbViewNode
-    For Each lNode As TreeNodeAdv In iNodes
-      If lNode.Text = iText Then Return TryCast(lNode, QDbViewNode)
-    Next
-    For Each lNode As TreeNodeAdv In iNodes
+  ''' <summary>Opens the nodes iPath names one below the other as the user does (folders load on their first expansion); returns the last.</summary>
+  Private Shared Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
+    Dim lNode As QDbViewNode = Nothing
+    Dim lNodes As TreeNodeAdvCollection = iTree.Nodes
+    For Each lText As String In iPath
+      lNode = Nothing
+      For lWait As Integer = 1 To 50
+        lNode = FindNode(lNodes, lText)
+        If lNode IsNot Nothing Then Exit For
+        Pump()
+      Next
+      Assert.True(lNode IsNot Nothing, lText & " does not show")
+      lNode.Expanded = False
       lNode.Expanded = True
-      Dim lFound As QDbViewNode = ExpandToText(lNode.Nodes, iText)
-      If lFound IsNot Nothing Then Return lFound
+      Pump()
+      lNodes = lNode.Nodes
     Next
-    Return Nothing
+    Return lNode
   End Function
 
 End Class
