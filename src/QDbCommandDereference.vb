@@ -25,6 +25,8 @@ Friend Class QDbCommandDereference
 		MyBase.Init(iName, iIconId, iTextKey, iDefaultText)
 
 		pIsContextDependent = True
+		' The selection now shows the local copy, so the panes are set again for it.
+		pContextChangedForce = True
 
 	End Sub
 
@@ -88,6 +90,7 @@ Friend Class QDbCommandDereference
 							lUsingElement.MapName.Value = ""
 						Next
 						lReturnValue = lStructure.Exchange(lStructureCopy, lCopyInfo)
+						pNewContextModel = lStructureCopy
 					End If
 
 				ElseIf lSendChangedMessage = TypeOf lCellView.ModelObject Is QDbFilter Then

@@ -151,6 +151,27 @@ Public Class DialogsTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub RemoveReferenceShowsTheLocalCopyInThePropertiesPane()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+    lData.MainWindow.Show()
+    Try
+      SaveStructureAs(lData, "SALES01_KF")
+      lColumns.SelectedNode = FindNode(lColumns.Nodes, "Key Figures")
+      Pump()
+
+      RunOn(lData, lColumns, "Key Figures", "Dereference")
+      Pump()
+
+      Dim lShown As QDbStructure = CType(lData.MainWindow.oProperties.oPropStructure.CommandContext.FirstView.ModelObject, QDbStructure)
+      Assert.False(lShown.Reusable)
+      Assert.Same(lData.Query.Sheet.Columns.Using(0), lShown)
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+  End Sub
+
   ''' <summary>Opens the nodes iPath names one below the other as the user does (folders load on their first expansion); returns the last.</summary>
   Private Shared Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
     Dim lNode As QDbViewNode = Nothing
