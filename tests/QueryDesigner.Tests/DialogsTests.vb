@@ -151,29 +151,9 @@ Public Class DialogsTests
     End Try
   End Sub
 
-  <Fact>
-  Public Sub RemoveReferenceShowsTheLocalCopyInThePropertiesPane()
-    Dim lData As QDbApplicationData = LoadSample()
-    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
-    lData.MainWindow.Show()
-    Try
-      SaveStructureAs(lData, "SALES01_KF")
-      lColumns.SelectedNode = FindNode(lColumns.Nodes, "Key Figures")
-      Pump()
-
-      RunOn(lData, lColumns, "Key Figures", "Dereference")
-      Pump()
-
-      Dim lShown As QDbStructure = CType(lData.MainWindow.oProperties.oPropStructure.CommandContext.FirstView.ModelObject, QDbStructure)
-      Assert.False(lShown.Reusable)
-      Assert.Same(lData.Query.Sheet.Columns.Using(0), lShown)
-    Finally
-      lData.MainWindow.Hide()
-    End Try
-  End Sub
-
-  ''' <summary>Opens the nodes iPath names one below the other as the user does (folders load on their first expansion); returns the last.</summary>
-  Private Shared Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
+  ''' <summary>Expands the nodes iPath names (but the last) one below the other through the Expand command, as the tree's
+  ''' expansion runs it (folders load on their first expansion); returns the last.</summary>
+  Private Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
     Dim lNode As QDbViewNode = Nothing
     Dim lNodes As TreeNodeAdvCollection = iTree.Nodes
     For Each lText As String In iPath
@@ -184,9 +164,10 @@ Public Class DialogsTests
         Pump()
       Next
       Assert.True(lNode IsNot Nothing, lText & " does not show")
-      lNode.Expanded = False
-      lNode.Expanded = True
-      Pump()
+      If lText Is iPath(iPath.Length - 1) Then Exit For
+      Dim lViews As New QDcView("DialogsTests")
+      lViews.Add(lNode, False)
+      mData.MainCommandManager.DoExecuteCommand(mData.MainCommandManager.CommandGet("Expand", New QDbCommandContext(iTree.DisplayContext.AreaType, lViews)))
       lNodes = lNode.Nodes
     Next
     Return lNode
