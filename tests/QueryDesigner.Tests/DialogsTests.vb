@@ -1,0 +1,176 @@
+Imports System.Windows.Forms
+Imports Syncfusion.Windows.Forms.Tools
+Imports com.sap.bi.et.QueryDesigner
+Imports Xunit
+
+' The program's dialogs and property pages as the user meets them in the main window (issue 12):
+' a node is selected in a pane, the command is clicked in its context menu, a modal dialog is played
+' by a timer.
+Public Class DialogsTests
+  Implements IDisposable
+
+  Private mData As QDbApplicationData
+
+  ''' <summary>Loads the sample query into the started designer.</summary>
+  Private Function LoadSample() As QDbApplicationData
+    mData = Designer.Start()
+    mData.SyncLoadQuery("SALES01_Q001")
+    Return mData
+  End Function
+
+  ''' <summary>Leaves no unsaved element behind for the next test: loads the sample again, answering No.</summary>
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If mData Is Nothing Then Return
+    WithDialog(Of QDfMessageBox)(Sub(iBox) iBox.DialogResult = DialogResult.No, Sub() mData.SyncLoadQuery("SALES01_Q001"))
+  End Sub
+
+  ''' <summary>The node of the tree that shows iText or the model object iText (depth first), or Nothing.</summary>
+  Private Shared Function FindNode(ByVal iNodes As TreeNodeAdvCollection, ByVal iText As Object) As QDbViewNode
+    For Each lNode As TreeNodeAdv In iNodes
+      If lNode.Text.Equals(iText) OrElse TypeOf lNode Is QDbViewNode AndAlso CType(lNode, QDbViewNode).ModelObject Is iText Then Return CType(lNode, QDbViewNode)
+      Dim lFound As QDbViewNode = FindNode(lNode.Nodes, iText)
+      If lFound IsNot Nothing Then Return lFound
+    Next
+    Return Nothing
+  End Function
+
+  ''' <summary>Selects the node iText in iTree as a click does, then clicks iName in the context menu.</summary>
+  Private Shared Sub RunOn(ByVal iData As QDbApplicationData, ByVal iTree As QDuHeaderTree, ByVal iText As String, ByVal iName As String)
+    Dim lNode As QDbViewNode = If(iTree.Root.Text = iText, iTree.Root, FindNode(iTree.Nodes, iText))
+    Assert.NotNull(lNode)
+    iTree.SelectedNode = lNode
+    For Each lItem As XPMenus.BarItem In iData.MainWindow.PopupMenu.ParentBarItem.Items
+      If lItem.ID = iName AndAlso lItem.Enabled AndAlso lItem.Visible Then
+        lItem.PerformClick()
+        Return
+      End If
+    Next
+    Assert.Fail(iName & " is not in the menu")
+  End Sub
+
+  ''' <summary>Save As on the columns' structure, the user typing iName into the name dialog and clicking OK.</summary>
+  Private Shared Sub SaveStructureAs(ByVal iData As QDbApplicationData, ByVal iName As String)
+    WithDialog(Of QDfSave)(
+      Sub(iDialog)
+        iDialog.Controls.Find("oTextBoxName", True)(0).Text = iName
+        CType(iDialog.Controls.Find("oButtonOk", True)(0), Button).PerformClick()
+      End Sub,
+      Sub() RunOn(iData, iData.MainWindow.oQueryView.oColumns, "Key Figures", "SaveAsElement"))
+  End Sub
+
+  ''' <summary>Whether the window takes input: Mono's modal loop disables its owner in the window system, not in Enabled.</summary>
+  Private Shared Function TakesInput(ByVal iWindow As Form) As Boolean
+    Dim lXplatUI As Type = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUI")
+    Return CBool(lXplatUI.GetMethod("IsEnabled", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).Invoke(Nothing, {iWindow.Handle}))
+  End Function
+
+  <Fact>
+  Public Sub SaveAsEndsTheNameDialogSoTheMainWindowTakesInputAgain()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainWindow.Show()
+    Try
+      SaveStructureAs(lData, "SALES01_KF")
+      Assert.True(CType(lData.Query.Sheet.Columns.Using(0), QDbStructure).Reusable)
+      Assert.True(TakesInput(lData.MainWindow))
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+  End Sub
+
+  ''' <summary>Lets the window's queued work (context updates, posted commands) run.</summary>
+  Private Shared Sub Pump()
+    For lRound As Integer = 1 To 5
+      Application.DoEvents()
+      Threading.Thread.Sleep(20)
+    Next
+  End Sub
+
+  <Fact>
+  Public Sub TickingACharacteristicOnTheConditionPageAssignsItWithoutAnError()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainWindow.Show()
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oConditions
+    Dim lCondition As QDbCondition
+    Try
+      lData.MainCommandManager.DoViewCommand("ViewConditions", QDeViewOpenMode.Open)
+      RunOn(lData, lTree, lTree.Root.Text, "NewCondition")
+      lCondition = CType(lData.Query.Conditions.Using(0), QDbCondition)
+      lTree.SelectedNode = FindNode(lTree.Nodes, lCondition)
+      Pump()
+      Dim lPage As QDuPropPageCondition = lData.MainWindow.oProperties.oPropCondition
+      lPage.oCharacteristicAssignment.Value = "CHARACTERISTIC_COMBINATION"
+      Pump()
+
+      ' As a click on the item's check box sets it.
+      For Each lItem As ListViewItem In lPage.oCharacteristics.Items
+        If lItem.Text = "Region" Then lItem.Checked = True
+      Next
+      Pump()
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+
+    Assert.Equal(1, lCondition.Characteristics.Count)
+    Assert.Equal("Region", lCondition.Characteristics(0).Text.Value)
+  End Sub
+
+  <Fact>
+  Public Sub NewFormulaLeavesTheReusableKeyFigureInItsPlaceInTheStructure()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+
+    RunOn(lData, lColumns, "Key Figures", "NewFormula")
+
+    Dim lTexts As New List(Of String)
+    For Each lNode As TreeNodeAdv In FindNode(lColumns.Nodes, "Key Figures").Nodes
+      lTexts.Add(lNode.Text)
+    Next
+    Assert.Equal(5, lTexts.Count)
+    Assert.Equal(lTexts.IndexOf("Quantity") + 1, lTexts.IndexOf("Sales Amount Europe"))
+  End Sub
+
+  <Fact>
+  Public Sub EditDialogOfAVariableLeavesTheDefaultValuesInThePropertiesPane()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lVariable As QDbViewNode = ExpandPath(lData.MainWindow.oInfoProvider, "Time", "Calendar Year/Month", "Variables", "Calendar Month (Interval)")
+    Dim lTree As QDiTree = lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.trvTree
+    lData.MainWindow.Show()
+    Try
+      lData.MainWindow.oInfoProvider.SelectedNode = lVariable
+      Pump()
+      Assert.Same(lTree, lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.Root.TreeView)
+
+      WithDialog(Of QDfEditVariable)(Sub(iDialog) iDialog.oCancel.PerformClick(),
+                                     Sub() RunOn(lData, lData.MainWindow.oInfoProvider, "Calendar Month (Interval)", "EditElement"))
+      Pump()
+
+      ' The pane's list of default values is still drawn in the pane, not in the dialog's tree.
+      Assert.Same(lTree, lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.Root.TreeView)
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+  End Sub
+
+  ''' <summary>Expands the nodes iPath names (but the last) one below the other through the Expand command, as the tree's
+  ''' expansion runs it (folders load on their first expansion); returns the last.</summary>
+  Private Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
+    Dim lNode As QDbViewNode = Nothing
+    Dim lNodes As TreeNodeAdvCollection = iTree.Nodes
+    For Each lText As String In iPath
+      lNode = Nothing
+      For lWait As Integer = 1 To 50
+        lNode = FindNode(lNodes, lText)
+        If lNode IsNot Nothing Then Exit For
+        Pump()
+      Next
+      Assert.True(lNode IsNot Nothing, lText & " does not show")
+      If lText Is iPath(iPath.Length - 1) Then Exit For
+      Dim lViews As New QDcView("DialogsTests")
+      lViews.Add(lNode, False)
+      mData.MainCommandManager.DoExecuteCommand(mData.MainCommandManager.CommandGet("Expand", New QDbCommandContext(iTree.DisplayContext.AreaType, lViews)))
+      lNodes = lNode.Nodes
+    Next
+    Return lNode
+  End Function
+
+End Class
