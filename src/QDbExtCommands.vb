@@ -520,7 +520,7 @@ Friend Class QDbCommandSaveAll
         Else
             'Find all elements to save in context of allelements
             ApplicationData.InfoProvider.GetElementsDeep(AllElements)
-            AllElements.AddRange(CurrentQuery.UsingDeep)
+            AllElements.AddRange(CurrentQuery.UsingDeep, True)
             'Filter all changed reusable elements in this list
             Me.FindChangedReusables(AllElements, AllChangedReusableElements)
             ' With no changed reusables, the base save is not called and the result is False.

@@ -45,11 +45,9 @@ Public Class BackEndTests
     iData.MainCommandManager.DoExecuteCommand(QDbApplicationData.Commands()(iCommand))
   End Sub
 
-  ''' <summary>The sample query freshly loaded, selected.</summary>
+  ''' <summary>The started designer with its sample query selected.</summary>
   Private Shared Function Open() As QDbApplicationData
     Dim lData As QDbApplicationData = Designer.Start()
-    BuildingTests.Discard(lData)
-    lData.SyncLoadQuery(cQuery)
     lData.MainCommandManager.CalculateContext(lData.Query)
     Return lData
   End Function
@@ -110,19 +108,20 @@ Public Class BackEndTests
   ' Job 50: Explain shows the message's long text from the back end in the Documents pane.
   <Fact>
   Public Sub ExplainShowsTheLongTextOfTheMessage()
-    Dim lBefore As QDcMessage = QDbMessageManager.MessageList
     Dim lData As QDbApplicationData = Open()
+    Execute(lData, "Check")
+    ' The check puts its messages into the list, then the Messages pane shows them.
     Dim lUntil As DateTime = DateTime.Now.AddSeconds(10)
-    Dim lMessage As QDbMessage = Nothing
-    While lMessage Is Nothing AndAlso DateTime.Now < lUntil
+    Dim lNode As QDbViewNode = Nothing
+    While lNode Is Nothing AndAlso DateTime.Now < lUntil
       System.Windows.Forms.Application.DoEvents()
       Threading.Thread.Sleep(50)
-      lMessage = QDbMessageManager.MessageList.Cast(Of QDbMessage).FirstOrDefault(Function(iMessage) iMessage.Number = 54)
+      Dim lMessage As QDbMessage = QDbMessageManager.MessageList.Cast(Of QDbMessage).FirstOrDefault(Function(iMessage) iMessage.Number = 54)
+      If lMessage IsNot Nothing Then lNode = ViewOf(CType(lData.MainWindow.oMessageList.Root, QDbViewNode), lMessage)
     End While
-    Assert.NotNull(lMessage)
-    Dim lText As String = lMessage.Text
+    Assert.NotNull(lNode)
     Dim lViews As New QDcView("BackEndTests")
-    lViews.Add(ViewOf(CType(lData.MainWindow.oMessageList.Root, QDbViewNode), lMessage), False)
+    lViews.Add(lNode, False)
     lData.MainCommandManager.CalculateContext(lViews, QDeAreaType.Message)
     Execute(lData, "MessageExplain")
 
