@@ -1,28 +1,22 @@
 Imports System.IO
+Imports com.sap.bi.et.Communication
 Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
 ' The program against the back-end stand-in, on paths that show the stand-in's messages in the main
 ' window (QDbMessageManager.MainWindow) or save a variable (QDpInteger.AbapValue(n)).
 Public Class CommunicationMessageTests
-  Implements IDisposable
 
-  Private mFolder As String
   Private mData As QDbApplicationData
 
-  Public Sub Dispose() Implements IDisposable.Dispose
-    If mFolder IsNot Nothing AndAlso Directory.Exists(mFolder) Then Directory.Delete(mFolder, True)
-  End Sub
-
+  ''' <summary>Starts the designer (logged on to a fresh copy of the data); returns the copy.</summary>
   Private Function LogonToCopy() As String
     mData = Designer.Start()
-    mFolder = Designer.LogonToCopy()
-    Return mFolder
+    Return CType(CommunicationFactory.RZX0, RZX0file).DefaultPath
   End Function
 
-  ''' <summary>The sample query, loaded as the program loads it (the query open before is removed).</summary>
+  ''' <summary>The sample query as the start loaded it (the query open before was removed).</summary>
   Private Function LoadSampleQuery() As QDbQuery
-    mData.SyncLoadQuery("SALES01_Q001")
     Return mData.Query
   End Function
 

@@ -46,7 +46,7 @@ Friend Module Designer
   ''' <summary>
   ''' Returns the started designer in the state the program has after its own start: the sample
   ''' query loaded from a fresh copy of the sample data, no check running. What an earlier test
-  ''' left (a check still running, a changed or another query) is dropped without asking.
+  ''' left (a check still running, a changed or another query, a new variable) is dropped without asking.
   ''' </summary>
   Friend Function Start() As QDbApplicationData
     If msApplicationData Is Nothing Then
@@ -76,6 +76,11 @@ Friend Module Designer
       Next
       msApplicationData.PreventDataLoss()
     End If
+    ' A variable that an earlier test made stays new in its characteristic, which the program
+    ' keeps for the next load (Save All would offer it); after a start there is none.
+    For Each lElement As QDbElement In QDgGlobal.Elements.ToArray()
+      If TypeOf lElement Is QDbVariable AndAlso lElement.IsNew AndAlso lElement IsNot QDbVariable.Empty Then lElement.Dispose()
+    Next
     LogonToCopy()
     msApplicationData.SyncLoadQuery("SALES01_Q001")
     QDbMessageManager.CheckAbort()

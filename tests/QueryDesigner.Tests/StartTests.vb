@@ -20,7 +20,6 @@ Public Class StartTests
   <Fact>
   Public Sub TheSampleQueryOpensIntoThePanesOfTheMainWindow()
     Dim lData As QDbApplicationData = Designer.Start()
-    lData.SyncLoadQuery(cSampleQuery)
 
     Dim lWindow As QDfMain = lData.MainWindow
     Assert.Same(lWindow, lData.MainCommandManager.Window)
@@ -49,7 +48,6 @@ Public Class StartTests
   <Fact>
   Public Sub LoadingAgainRemovesTheOpenQueryWithItsStructureFirst()
     Dim lData As QDbApplicationData = Designer.Start()
-    lData.SyncLoadQuery(cSampleQuery)
     Dim lFirst As QDbElement = CType(lData.Query.Sheet.Columns.Using(0), QDbElement)
 
     lData.SyncLoadQuery(cSampleQuery)
