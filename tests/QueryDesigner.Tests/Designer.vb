@@ -84,6 +84,12 @@ Friend Module Designer
     LogonToCopy()
     msApplicationData.SyncLoadQuery("SALES01_Q001")
     QDbMessageManager.CheckAbort()
+    ' After a start the undo and redo lists are empty.
+    For Each lName As String In {"mUndoStack", "mRedoStack"}
+      GetType(QDbCommandManager).GetField(lName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(msApplicationData.MainCommandManager).Clear()
+    Next
+    msApplicationData.MainWindow.UndoRedoViewer.UndoClear()
+    msApplicationData.MainWindow.UndoRedoViewer.RedoClear()
     Return msApplicationData
   End Function
 
