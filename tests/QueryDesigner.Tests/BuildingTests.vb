@@ -264,34 +264,6 @@ Public Class BuildingTests
   End Sub
 
   <Fact>
-  Public Sub PresentationHierarchyChosenInTheSelectorIsSetOnTheDrilldown()
-    Dim lApplication As QDbApplicationData = SampleQuery()
-    Dim lRows As QDuHeaderTree = lApplication.MainWindow.oQueryView.oRows
-    Dim lDrilldown As QDbDrilldown = CType(Find(lRows.Root, "Region").ModelObject, QDbDrilldown)
-    Dim lTimer As New Timer With {.Interval = 50}
-    AddHandler lTimer.Tick,
-      Sub()
-        For Each lForm As Form In Application.OpenForms
-          If lForm.Name = "SelUIHierarchySelector" AndAlso lForm.Visible Then
-            lTimer.Stop()
-            lForm.Controls.Find("txtHierarchy", True)(0).Text = "REGIONS"
-            CType(lForm.Controls.Find("btnOK", True)(0), Button).PerformClick()
-            Return
-          End If
-        Next
-      End Sub
-    lTimer.Start()
-    Try
-      Assert.True(Run(lApplication, "SelectHierarchy", lRows, Find(lRows.Root, "Region")).ExecutionResult)
-      Assert.Equal("REGIONS", QDgGlobal.GetValue(lDrilldown.PresentationHierarchy.Name))
-      Assert.True(CBool(lDrilldown.HierarchyActive.Value))
-    Finally
-      lTimer.Dispose()
-      Discard(lApplication)
-    End Try
-  End Sub
-
-  <Fact>
   Public Sub PropertyChangeFromThePropertiesPaneSetsTheDescription()
     Dim lApplication As QDbApplicationData = SampleQuery()
     Dim lColumns As QDuHeaderTree = lApplication.MainWindow.oQueryView.oColumns

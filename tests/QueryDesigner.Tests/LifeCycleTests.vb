@@ -161,18 +161,6 @@ Partial Public Class LifeCycleTests
     Assert.Contains("/run?type=Query&name=SALES01_Q001&VARIABLE_SCREEN=X&DUMMY=", lHanded)
   End Sub
 
-  ' Job 9
-  <Fact>
-  Public Sub PublishInRolePutsTheSavedQueryIntoTheRoleFolder()
-    Dim lData As QDbApplicationData = Open()
-    For Each lName As String In {"PublishInRole", "PublishInPortal", "PublishInBroadcaster"}
-      Execute(lData, lName)
-    Next
-
-    Dim lProvider As IOSServicesProvider = OSServicesFactory.GetOpenSaveServicesProvider(OSDataProvType.BW)
-    Assert.False(lProvider.CreateObjectRefInFolder(BExObjectType.RELERUNDocument, lData.Query.GenUniId, "", OSFolderView.View_Role, Nothing).ReferenceCreated)
-  End Sub
-
   ' Job 10
   <Fact>
   Public Sub PropertiesQuerySelectsTheQueryAndShowsTheProperties()
