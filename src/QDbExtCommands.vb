@@ -570,6 +570,8 @@ Friend Class QDbCommandSaveAsElement
     Public Sub New(ByVal iApplicationData As QDbApplicationData)
         MyBase.New(iApplicationData)
         pContextChangedForce = True
+        ' Afterwards the context is the saved copy, or after a refused save the element itself.
+        pForceOldCommandContext = False
     End Sub
 
     Public Sub New(ByVal iCommand As QDbCommandBase)
@@ -755,11 +757,7 @@ Friend Class QDbCommandSaveAsElement
             If ReturnValue Then
                 Select Case True
                     Case TypeOf iSaveElement Is QDbQuery
-                        ' For a renamed copy of a query, the original is marked as changed and
-                        ' the saved query is loaded again by its new name.
-                        If Not iSaveElement Is iOriginalElement Then
-                            iOriginalElement.Changed = True
-                        End If
+                        ' The saved query is loaded again by its (new) name.
                         ApplicationData.SyncLoadQuery(iSaveElement.Name.Value)
                     Case TypeOf iSaveElement Is QDbStructure
                         If iOriginalElement.Reusable Then

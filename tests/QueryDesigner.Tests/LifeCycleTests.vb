@@ -127,6 +127,45 @@ Partial Public Class LifeCycleTests
     Assert.False(File.Exists(StoreFile("2CSALES")))
   End Sub
 
+  ' Job 5: loading the saved copy does not ask to save the original, which nobody changed
+  <Fact>
+  Public Sub SaveAsLoadsTheCopyWithoutAskingToSaveTheUnchangedOriginal()
+    Dim lData As QDbApplicationData = Open()
+    Dim lAsked As New List(Of String)
+    Answering(
+      Sub(iForm)
+        Dim lDialog As OSSaveAsDialog = TryCast(iForm, OSSaveAsDialog)
+        If lDialog Is Nothing Then lAsked.Add(iForm.Text) : Press(iForm, DialogResult.No) : Press(iForm, DialogResult.OK) : Return
+        lDialog.txtTechName.Text = "LC_COPY2"
+        lDialog.btnOk.PerformClick()
+      End Sub,
+      Sub() Execute(lData, "SaveAsQuery"))
+
+    Assert.Equal("LC_COPY2", lData.Query.Name.Value)
+    Assert.DoesNotContain("Prevent data loss", lAsked)
+  End Sub
+
+  ' Job 5: after a name the server refuses, Save As asks for a name again
+  <Fact>
+  Public Sub SaveAsAsksAgainAfterTheServerRefusedTheName()
+    Dim lData As QDbApplicationData = Open()
+    Dim lNames As New Queue(Of String)({"LC COPY!", "LC_COPY3"})
+    Dim lUser As Action(Of Form) =
+      Sub(iForm)
+        Dim lDialog As OSSaveAsDialog = TryCast(iForm, OSSaveAsDialog)
+        If lDialog Is Nothing Then Press(iForm, DialogResult.No) : Press(iForm, DialogResult.OK) : Return
+        lDialog.txtTechName.Text = lNames.Dequeue()
+        lDialog.btnOk.PerformClick()
+      End Sub
+    Answering(lUser, Sub() Execute(lData, "SaveAsQuery"))
+    Assert.Equal(cQuery, lData.Query.Name.Value)
+    Assert.Same(lData.Query, lData.MainCommandManager.CurrentCommandContext.FirstView.ModelObject)
+    Answering(lUser, Sub() Execute(lData, "SaveAsQuery"))
+
+    Assert.Empty(lNames)
+    Assert.Equal("LC_COPY3", lData.Query.Name.Value)
+  End Sub
+
   ' Job 6
   <Fact>
   Public Sub SaveAllSavesTheChangedQuery()
