@@ -757,7 +757,11 @@ Friend Class QDbCommandSaveAsElement
             If ReturnValue Then
                 Select Case True
                     Case TypeOf iSaveElement Is QDbQuery
-                        ' The saved query is loaded again by its (new) name.
+                        ' For a renamed copy of a query, the original is marked as changed and
+                        ' the saved query is loaded again by its new name.
+                        If Not iSaveElement Is iOriginalElement Then
+                            iOriginalElement.Changed = True
+                        End If
                         ApplicationData.SyncLoadQuery(iSaveElement.Name.Value)
                     Case TypeOf iSaveElement Is QDbStructure
                         If iOriginalElement.Reusable Then

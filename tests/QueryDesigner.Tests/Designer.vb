@@ -84,6 +84,9 @@ Friend Module Designer
     LogonToCopy()
     msApplicationData.SyncLoadQuery("SALES01_Q001")
     QDbMessageManager.CheckAbort()
+    ' The start's check, had it run to its end, would have merged server messages an earlier test
+    ' fetched and reset the flag, so that the next check replaces the list.
+    QDbMessageManager.ServerErrorsFetched = False
     ' After a start the undo and redo lists are empty.
     For Each lName As String In {"mUndoStack", "mRedoStack"}
       GetType(QDbCommandManager).GetField(lName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(msApplicationData.MainCommandManager).Clear()

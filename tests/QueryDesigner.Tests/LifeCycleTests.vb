@@ -127,24 +127,6 @@ Partial Public Class LifeCycleTests
     Assert.False(File.Exists(StoreFile("2CSALES")))
   End Sub
 
-  ' Job 5: loading the saved copy does not ask to save the original, which nobody changed
-  <Fact>
-  Public Sub SaveAsLoadsTheCopyWithoutAskingToSaveTheUnchangedOriginal()
-    Dim lData As QDbApplicationData = Open()
-    Dim lAsked As New List(Of String)
-    Answering(
-      Sub(iForm)
-        Dim lDialog As OSSaveAsDialog = TryCast(iForm, OSSaveAsDialog)
-        If lDialog Is Nothing Then lAsked.Add(iForm.Text) : Press(iForm, DialogResult.No) : Press(iForm, DialogResult.OK) : Return
-        lDialog.txtTechName.Text = "LC_COPY2"
-        lDialog.btnOk.PerformClick()
-      End Sub,
-      Sub() Execute(lData, "SaveAsQuery"))
-
-    Assert.Equal("LC_COPY2", lData.Query.Name.Value)
-    Assert.DoesNotContain("Prevent data loss", lAsked)
-  End Sub
-
   ' Job 5: after a name the server refuses, Save As asks for a name again
   <Fact>
   Public Sub SaveAsAsksAgainAfterTheServerRefusedTheName()
