@@ -187,9 +187,6 @@ Friend Class QDuHeaderTree
 		' The event is shared, so a disposed instance stays referenced by it and keeps receiving
 		' it until the handler is removed.
 		RemoveHandler UpdateFocus, AddressOf UpdateFocusHandler
-		If (Not trvTree.Font Is Nothing) Then
-			trvTree.Font.Dispose()
-        End If
         mDragHighlight = Nothing
 
 		If (mPopupMenuViewer IsNot Nothing) Then

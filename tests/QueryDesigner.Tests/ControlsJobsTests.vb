@@ -46,6 +46,30 @@ Public Class ControlsJobsTests
     GetType(Control).GetMethod("OnDragDrop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(iTarget.trvTree, New Object() {lDrop})
   End Sub
 
+  ' Job 14 on a new query: the drag carries the node pressed, though Mono names the node under the pointer.
+  <Fact>
+  Public Sub OnANewQueryADragCarriesTheCharacteristicPressedEvenWhenThePointerLeavesItFast()
+    Dim lApplication As QDbApplicationData = Designer.Start()
+    BuildingTests.Discard(lApplication)
+    lApplication.SyncLoadInfoProvider("SALES01")
+    Dim lTree As Control = lApplication.MainWindow.oInfoProvider.trvTree
+    Dim lRegion As QDbViewNode = Find(lApplication.MainWindow.oInfoProvider.Root, "Region", GetType(QDbCharacteristic))
+    lRegion.Parent.Expanded = True
+    Dim lBounds As Drawing.Rectangle = CType(lRegion, TreeNodeAdv).TextBounds
+    Dim lWndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
+    ' press on the characteristic, then the first move reported is already a row further down
+    lWndProc.Invoke(lTree, New Object() {Message.Create(lTree.Handle, &H201, New IntPtr(1), New IntPtr((lBounds.Y + 4) << 16 Or (lBounds.X + 4)))})
+    ' Esc waits in the queue: a drag that starts ends there
+    Dim lForms As Reflection.Assembly = GetType(Control).Assembly
+    Dim lMsg As Type = lForms.GetType("System.Windows.Forms.Msg")
+    lForms.GetType("System.Windows.Forms.XplatUI").GetMethod("PostMessage", BindingFlags.NonPublic Or BindingFlags.Static, Nothing,
+      New Type() {GetType(IntPtr), lMsg, GetType(IntPtr), GetType(IntPtr)}, Nothing).Invoke(Nothing,
+      New Object() {lTree.Handle, [Enum].ToObject(lMsg, &H100), New IntPtr(27), IntPtr.Zero})
+    lWndProc.Invoke(lTree, New Object() {Message.Create(lTree.Handle, &H200, New IntPtr(1), New IntPtr((lBounds.Bottom + 6) << 16 Or (lBounds.X + 4)))})
+    lWndProc.Invoke(lTree, New Object() {Message.Create(lTree.Handle, &H202, IntPtr.Zero, New IntPtr((lBounds.Bottom + 6) << 16 Or (lBounds.X + 4)))})
+    Assert.Same(lRegion, lApplication.MainCommandManager.Dragboard.FirstView)
+  End Sub
+
   <Fact>
   Public Sub CtrlDragInTheColumnsCopiesTheMember()
     Dim lApplication As QDbApplicationData = Designer.Start()

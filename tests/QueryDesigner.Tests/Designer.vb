@@ -59,6 +59,8 @@ Friend Module Designer
       msApplicationData = New QDbApplicationData()
       msApplicationData.Init()
     End If
+    ' After its start the program shows the main window (Quit and Exit hide it).
+    msApplicationData.MainWindow.Show()
     ' Run installs the program's exception handlers (without, Mono ends the application on an
     ' exception in a window's message loop); Quit and Exit remove them.
     For Each lName As String In {"RemoveExceptionHandler", "AddExceptionHandler"}

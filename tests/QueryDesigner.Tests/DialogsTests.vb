@@ -67,14 +67,9 @@ Public Class DialogsTests
   <Fact>
   Public Sub SaveAsEndsTheNameDialogSoTheMainWindowTakesInputAgain()
     Dim lData As QDbApplicationData = LoadSample()
-    lData.MainWindow.Show()
-    Try
-      SaveStructureAs(lData, "SALES01_KF")
-      Assert.True(CType(lData.Query.Sheet.Columns.Using(0), QDbStructure).Reusable)
-      Assert.True(TakesInput(lData.MainWindow))
-    Finally
-      lData.MainWindow.Hide()
-    End Try
+    SaveStructureAs(lData, "SALES01_KF")
+    Assert.True(CType(lData.Query.Sheet.Columns.Using(0), QDbStructure).Reusable)
+    Assert.True(TakesInput(lData.MainWindow))
   End Sub
 
   ''' <summary>Lets the window's queued work (context updates, posted commands) run.</summary>
@@ -88,27 +83,22 @@ Public Class DialogsTests
   <Fact>
   Public Sub TickingACharacteristicOnTheConditionPageAssignsItWithoutAnError()
     Dim lData As QDbApplicationData = LoadSample()
-    lData.MainWindow.Show()
     Dim lTree As QDuHeaderTree = lData.MainWindow.oConditions
     Dim lCondition As QDbCondition
-    Try
-      lData.MainCommandManager.DoViewCommand("ViewConditions", QDeViewOpenMode.Open)
-      RunOn(lData, lTree, lTree.Root.Text, "NewCondition")
-      lCondition = CType(lData.Query.Conditions.Using(0), QDbCondition)
-      lTree.SelectedNode = FindNode(lTree.Nodes, lCondition)
-      Pump()
-      Dim lPage As QDuPropPageCondition = lData.MainWindow.oProperties.oPropCondition
-      lPage.oCharacteristicAssignment.Value = "CHARACTERISTIC_COMBINATION"
-      Pump()
+    lData.MainCommandManager.DoViewCommand("ViewConditions", QDeViewOpenMode.Open)
+    RunOn(lData, lTree, lTree.Root.Text, "NewCondition")
+    lCondition = CType(lData.Query.Conditions.Using(0), QDbCondition)
+    lTree.SelectedNode = FindNode(lTree.Nodes, lCondition)
+    Pump()
+    Dim lPage As QDuPropPageCondition = lData.MainWindow.oProperties.oPropCondition
+    lPage.oCharacteristicAssignment.Value = "CHARACTERISTIC_COMBINATION"
+    Pump()
 
-      ' As a click on the item's check box sets it.
-      For Each lItem As ListViewItem In lPage.oCharacteristics.Items
-        If lItem.Text = "Region" Then lItem.Checked = True
-      Next
-      Pump()
-    Finally
-      lData.MainWindow.Hide()
-    End Try
+    ' As a click on the item's check box sets it.
+    For Each lItem As ListViewItem In lPage.oCharacteristics.Items
+      If lItem.Text = "Region" Then lItem.Checked = True
+    Next
+    Pump()
 
     Assert.Equal(1, lCondition.Characteristics.Count)
     Assert.Equal("Region", lCondition.Characteristics(0).Text.Value)
@@ -134,21 +124,46 @@ Public Class DialogsTests
     Dim lData As QDbApplicationData = LoadSample()
     Dim lVariable As QDbViewNode = ExpandPath(lData.MainWindow.oInfoProvider, "Time", "Calendar Year/Month", "Variables", "Calendar Month (Interval)")
     Dim lTree As QDiTree = lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.trvTree
-    lData.MainWindow.Show()
-    Try
-      lData.MainWindow.oInfoProvider.SelectedNode = lVariable
-      Pump()
-      Assert.Same(lTree, lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.Root.TreeView)
+    lData.MainWindow.oInfoProvider.SelectedNode = lVariable
+    Pump()
+    Assert.Same(lTree, lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.Root.TreeView)
 
-      WithDialog(Of QDfEditVariable)(Sub(iDialog) iDialog.oCancel.PerformClick(),
-                                     Sub() RunOn(lData, lData.MainWindow.oInfoProvider, "Calendar Month (Interval)", "EditElement"))
-      Pump()
+    WithDialog(Of QDfEditVariable)(Sub(iDialog) iDialog.oCancel.PerformClick(),
+                                   Sub() RunOn(lData, lData.MainWindow.oInfoProvider, "Calendar Month (Interval)", "EditElement"))
+    Pump()
 
-      ' The pane's list of default values is still drawn in the pane, not in the dialog's tree.
-      Assert.Same(lTree, lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.Root.TreeView)
-    Finally
-      lData.MainWindow.Hide()
-    End Try
+    ' The pane's list of default values is still drawn in the pane, not in the dialog's tree.
+    Assert.Same(lTree, lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.Root.TreeView)
+  End Sub
+
+  ' Job 23: Remove reference puts the local copy into the Properties pane at once.
+  <Fact>
+  Public Sub RemoveReferenceShowsTheLocalCopyInThePropertiesPane()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+    SaveStructureAs(lData, "SALES01_KF")
+    lColumns.SelectedNode = FindNode(lColumns.Nodes, "Key Figures")
+    Pump()
+
+    RunOn(lData, lColumns, "Key Figures", "Dereference")
+    Pump()
+
+    Dim lShown As QDbStructure = CType(lData.MainWindow.oProperties.oPropStructure.CommandContext.FirstView.ModelObject, QDbStructure)
+    Assert.False(lShown.Reusable)
+    Assert.Same(lData.Query.Sheet.Columns.Using(0), lShown)
+  End Sub
+
+  ' A window with a tree pane (here the double tree of the selection dialogs) that is closed and disposed
+  ' leaves the shared default font, which the trees inherit, usable for the main window's trees.
+  <Fact>
+  Public Sub AClosedWindowWithATreeLeavesTheFontTheMainWindowDrawsWith()
+    Dim lData As QDbApplicationData = Designer.Start()
+    Using lForm As New Form()
+      lForm.Controls.Add(New QDuDoubleTree())
+      lForm.Show()
+    End Using
+
+    Assert.True(lData.MainWindow.oInfoProvider.trvTree.Font.GetHeight() > 0)
   End Sub
 
   ''' <summary>Expands the nodes iPath names (but the last) one below the other through the Expand command, as the tree's

@@ -177,22 +177,17 @@ Partial Public Class LifeCycleTests
   <Fact>
   Public Sub QuitDiscardsTheChangesAndExitSavesThemOnYes()
     Dim lData As QDbApplicationData = Open()
-    Try
-      Describe(lData, "Sales by region, quit")
-      Answering(Sub(iForm) Press(iForm, DialogResult.No), Sub() Execute(lData, "Quit"))
-      Assert.False(lData.MainWindow.Visible)
-      Assert.DoesNotContain("Sales by region, quit", File.ReadAllText(StoreFile(cQuery)))
+    Describe(lData, "Sales by region, quit")
+    Answering(Sub(iForm) Press(iForm, DialogResult.No), Sub() Execute(lData, "Quit"))
+    Assert.False(lData.MainWindow.Visible)
+    Assert.DoesNotContain("Sales by region, quit", File.ReadAllText(StoreFile(cQuery)))
 
-      lData.MainWindow.Show()
-      lData = Open()
-      Describe(lData, "Sales by region, exit")
-      Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "Exit"))
-      Assert.False(lData.MainWindow.Visible)
-      Assert.Contains("Sales by region, exit", File.ReadAllText(StoreFile(cQuery)))
-      Assert.Equal(cQuery, lData.LoadInfo.QueryName)
-    Finally
-      lData.MainWindow.Show()
-    End Try
+    lData = Open()
+    Describe(lData, "Sales by region, exit")
+    Answering(Sub(iForm) Press(iForm, DialogResult.Yes), Sub() Execute(lData, "Exit"))
+    Assert.False(lData.MainWindow.Visible)
+    Assert.Contains("Sales by region, exit", File.ReadAllText(StoreFile(cQuery)))
+    Assert.Equal(cQuery, lData.LoadInfo.QueryName)
   End Sub
 
   ' Job 49
