@@ -13,34 +13,6 @@ Public Class BackEndTests
 
   Private Const cQuery As String = "SALES01_Q001"
 
-  ''' <summary>Runs iAction and hands every modal dialog that opens meanwhile once to iUser.</summary>
-  Private Shared Sub Answering(ByVal iUser As Action(Of Form), ByVal iAction As Action)
-    Dim lSeen As New List(Of Form)
-    Dim lTimer As New Timer With {.Interval = 50}
-    AddHandler lTimer.Tick,
-      Sub()
-        lSeen.RemoveAll(Function(iForm) Not iForm.Visible)
-        For Each lForm As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray()
-          If lForm.Visible AndAlso lForm.Modal AndAlso Not lSeen.Contains(lForm) Then
-            lSeen.Add(lForm)
-            iUser(lForm)
-          End If
-        Next
-      End Sub
-    lTimer.Start()
-    Try
-      iAction()
-    Finally
-      lTimer.Dispose()
-    End Try
-  End Sub
-
-  Private Shared Sub Press(ByVal iForm As Form, ByVal iResult As DialogResult)
-    For Each lButton As Button In iForm.Controls.OfType(Of Button)()
-      If lButton.Visible AndAlso lButton.DialogResult = iResult Then lButton.PerformClick() : Return
-    Next
-  End Sub
-
   Private Shared Sub Execute(ByVal iData As QDbApplicationData, ByVal iCommand As String)
     iData.MainCommandManager.DoExecuteCommand(QDbApplicationData.Commands()(iCommand))
   End Sub

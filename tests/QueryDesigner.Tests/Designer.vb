@@ -132,4 +132,34 @@ Friend Module Designer
     End Try
   End Sub
 
+  ''' <summary>Runs iAction and hands every modal dialog that opens meanwhile once to iUser.</summary>
+  Friend Sub Answering(ByVal iUser As Action(Of Form), ByVal iAction As Action)
+    Dim lSeen As New List(Of Form)
+    Dim lTimer As New System.Windows.Forms.Timer()
+    lTimer.Interval = 50
+    AddHandler lTimer.Tick,
+      Sub()
+        lSeen.RemoveAll(Function(iForm) Not iForm.Visible)
+        For Each lForm As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray()
+          If lForm.Visible AndAlso lForm.Modal AndAlso Not lSeen.Contains(lForm) Then
+            lSeen.Add(lForm)
+            iUser(lForm)
+          End If
+        Next
+      End Sub
+    lTimer.Start()
+    Try
+      iAction()
+    Finally
+      lTimer.Dispose()
+    End Try
+  End Sub
+
+  ''' <summary>Clicks the button of a message box that gives iResult.</summary>
+  Friend Sub Press(ByVal iForm As Form, ByVal iResult As DialogResult)
+    For Each lButton As Button In iForm.Controls.OfType(Of Button)()
+      If lButton.Visible AndAlso lButton.DialogResult = iResult Then lButton.PerformClick() : Return
+    Next
+  End Sub
+
 End Module

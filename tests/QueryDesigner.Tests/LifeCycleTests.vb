@@ -15,36 +15,6 @@ Partial Public Class LifeCycleTests
   ''' <summary>Where the stand-in's System.xml puts this machine's pages.</summary>
   Private Const cDocs As String = "http://localhost:8000/docs/"
 
-  ''' <summary>Runs iAction and hands every modal dialog that opens meanwhile once to iUser.</summary>
-  Private Shared Sub Answering(ByVal iUser As Action(Of Form), ByVal iAction As Action)
-    Dim lSeen As New List(Of Form)
-    Dim lTimer As New Timer()
-    lTimer.Interval = 50
-    AddHandler lTimer.Tick,
-      Sub()
-        lSeen.RemoveAll(Function(iForm) Not iForm.Visible)
-        For Each lForm As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray()
-          If lForm.Visible AndAlso lForm.Modal AndAlso Not lSeen.Contains(lForm) Then
-            lSeen.Add(lForm)
-            iUser(lForm)
-          End If
-        Next
-      End Sub
-    lTimer.Start()
-    Try
-      iAction()
-    Finally
-      lTimer.Dispose()
-    End Try
-  End Sub
-
-  ''' <summary>Clicks the button of a message box that gives iResult.</summary>
-  Private Shared Sub Press(ByVal iForm As Form, ByVal iResult As DialogResult)
-    For Each lButton As Button In iForm.Controls.OfType(Of Button)()
-      If lButton.Visible AndAlso lButton.DialogResult = iResult Then lButton.PerformClick() : Return
-    Next
-  End Sub
-
   ''' <summary>Runs the registered command on the current selection, as a click on its menu item does.</summary>
   Private Shared Sub Execute(ByVal iData As QDbApplicationData, ByVal iCommand As String)
     iData.MainCommandManager.DoExecuteCommand(QDbApplicationData.Commands()(iCommand))
