@@ -151,6 +151,41 @@ Public Class DialogsTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub VariableOrderDownIsEnabledAtOnceAfterUp()
+    Dim lData As QDbApplicationData = LoadSample()
+    ExpandPath(lData.MainWindow.oInfoProvider, "Region", "Region", "Variables")
+    RunOn(lData, lData.MainWindow.oInfoProvider, "Variables", "NewVariable")
+    ' Restrict on Region in the dynamic filter: the user picks the new variable in the selector, Add, OK.
+    WithDialog(Of Form)(
+      Sub(iSelector)
+        CType(iSelector.Controls.Find("lstVariables", True)(0), ListBox).SetSelected(0, True)
+        CType(iSelector.Controls.Find("btnAdd", True)(0), Button).PerformClick()
+        CType(iSelector.Controls.Find("btnOK", True)(0), Button).PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oFilter.RightTree, "Region", "SelectValues"))
+    Dim lPage As QDuPropPageQuery = lData.MainWindow.oProperties.oPropQuery
+    lData.MainWindow.Show()
+    Try
+      lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("PropertiesQuery"))
+      Pump()
+      Assert.Equal(2, lPage.oTreeVariableOrder.Root.Nodes.Count)
+      Dim lMoved As Object = CType(lPage.oTreeVariableOrder.Root.Nodes(1), QDbViewNode).ModelObject
+      ' The line selected in the page's tree, then Up, as the page's button runs it.
+      Dim lViews As New QDcView("DialogsTests")
+      lViews.Add(CType(lPage.oTreeVariableOrder.Root.Nodes(1), QDbViewNode), False)
+      lData.MainCommandManager.CalculateContext(lViews, QDeAreaType.QueryVariable)
+      Assert.False(QDbApplicationData.Commands.Item("VariableOrderDown").Enabled)
+      lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("VariableOrderUp", New QDbCommandContext(QDeAreaType.QueryVariable, lViews)))
+      Pump()
+      Assert.Same(lMoved, lData.Query.VariableOrder.Using(0))
+      ' The moved variable, still selected, can go down again without being selected anew.
+      Assert.True(QDbApplicationData.Commands.Item("VariableOrderDown").Enabled)
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+  End Sub
+
   ''' <summary>Expands the nodes iPath names (but the last) one below the other through the Expand command, as the tree's
   ''' expansion runs it (folders load on their first expansion); returns the last.</summary>
   Private Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
