@@ -157,13 +157,22 @@ Public Class DialogsTests
     ExpandPath(lData.MainWindow.oInfoProvider, "Region", "Region", "Variables")
     RunOn(lData, lData.MainWindow.oInfoProvider, "Variables", "NewVariable")
     ' Restrict on Region in the dynamic filter: the user picks the new variable in the selector, Add, OK.
-    WithDialog(Of Form)(
-      Sub(iSelector)
-        CType(iSelector.Controls.Find("lstVariables", True)(0), ListBox).SetSelected(0, True)
-        CType(iSelector.Controls.Find("btnAdd", True)(0), Button).PerformClick()
-        CType(iSelector.Controls.Find("btnOK", True)(0), Button).PerformClick()
-      End Sub,
-      Sub() RunOn(lData, lData.MainWindow.oFilter.RightTree, "Region", "SelectValues"))
+    Dim lTimer As New Timer With {.Interval = 50}
+    AddHandler lTimer.Tick,
+      Sub()
+        For Each lSelector As Form In Application.OpenForms
+          If lSelector.Name = "SelUIDialog" AndAlso lSelector.Visible Then
+            lTimer.Stop()
+            CType(lSelector.Controls.Find("lstVariables", True)(0), ListBox).SetSelected(0, True)
+            CType(lSelector.Controls.Find("btnAdd", True)(0), Button).PerformClick()
+            CType(lSelector.Controls.Find("btnOK", True)(0), Button).PerformClick()
+            Return
+          End If
+        Next
+      End Sub
+    lTimer.Start()
+    RunOn(lData, lData.MainWindow.oFilter.RightTree, "Region", "SelectValues")
+    lTimer.Dispose()
     Dim lPage As QDuPropPageQuery = lData.MainWindow.oProperties.oPropQuery
     lData.MainWindow.Show()
     Try
