@@ -12,6 +12,8 @@ Class QDbCommandInverseFormulaDown
 
     Protected Overloads Overrides Sub Init(ByVal iName As String, ByVal iIconId As Integer, ByVal iTextKey As String, ByVal iDefaultText As String)
         MyBase.Init(iName, iIconId, iTextKey, iDefaultText)
+        ' The moved formula stays selected, so the buttons are set again for its new place.
+        pContextChangedForce = True
     End Sub
 
     '-------------------------------------------------------------------------------
@@ -79,7 +81,7 @@ Class QDbCommandInverseFormulaDown
             End If
         End If
         'End of Note 1108936
-        Return False
+        Return lElementAtAndNeedMasterChange
 
     End Function
 
