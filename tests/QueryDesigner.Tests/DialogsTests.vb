@@ -195,6 +195,30 @@ Public Class DialogsTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub InverseFormulaDownMovesBackAtOnceAfterUp()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+    Dim lFormula As QDbStructureMemberFormula = CType(FindNode(lColumns.Nodes, "Average Price").ModelObject, QDbStructureMemberFormula)
+    lFormula.InputMode.Value = "U"
+    CType(lFormula.FormulaLines(0).Operand1, QDbElement).InputMode.Value = "U"
+    CType(lFormula.FormulaLines(0).Operand2, QDbElement).InputMode.Value = "U"
+    RunOn(lData, lColumns, "Average Price", "CreateInverseFormulas")
+    Dim lFirst As QDbElement = lFormula.Group(0)
+    Dim lSecond As QDbElement = lFormula.Group(1)
+
+    ' The second line selected on the member's property page, then Up, then Down as the page's buttons run them.
+    Dim lViews As New QDcView("DialogsTests")
+    lViews.Add(CType(lSecond.ToDisplay(QDeAreaType.FormulaGroup), QDbViewNode), False)
+    lData.MainCommandManager.CalculateContext(lViews, QDeAreaType.FormulaGroup)
+    lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("InverseFormulaUp", New QDbCommandContext(QDeAreaType.FormulaGroup, lViews)))
+    Assert.Same(lSecond, lFormula.Group(0))
+    Dim lDown As QDbCommandBase = QDbApplicationData.Commands.Item("InverseFormulaDown")
+    Assert.True(lDown.Enabled)
+    lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("InverseFormulaDown", lData.MainCommandManager.CurrentCommandContext))
+    Assert.Same(lFirst, lFormula.Group(0))
+  End Sub
+
   ''' <summary>Expands the nodes iPath names (but the last) one below the other through the Expand command, as the tree's
   ''' expansion runs it (folders load on their first expansion); returns the last.</summary>
   Private Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
