@@ -166,6 +166,74 @@ Public Class DialogsTests
     Assert.True(lData.MainWindow.oInfoProvider.trvTree.Font.GetHeight() > 0)
   End Sub
 
+  <Fact>
+  Public Sub VariableOrderDownIsEnabledAtOnceAfterUp()
+    Dim lData As QDbApplicationData = LoadSample()
+    ExpandPath(lData.MainWindow.oInfoProvider, "Region", "Region", "Variables")
+    RunOn(lData, lData.MainWindow.oInfoProvider, "Variables", "NewVariable")
+    ' Restrict on Region in the dynamic filter: the user picks the new variable in the selector, Add, OK.
+    Dim lTimer As New Timer With {.Interval = 50}
+    AddHandler lTimer.Tick,
+      Sub()
+        For Each lSelector As Form In Application.OpenForms
+          If lSelector.Name = "SelUIDialog" AndAlso lSelector.Visible Then
+            lTimer.Stop()
+            CType(lSelector.Controls.Find("lstVariables", True)(0), ListBox).SetSelected(0, True)
+            CType(lSelector.Controls.Find("btnAdd", True)(0), Button).PerformClick()
+            CType(lSelector.Controls.Find("btnOK", True)(0), Button).PerformClick()
+            Return
+          End If
+        Next
+      End Sub
+    lTimer.Start()
+    RunOn(lData, lData.MainWindow.oFilter.RightTree, "Region", "SelectValues")
+    lTimer.Dispose()
+    Dim lPage As QDuPropPageQuery = lData.MainWindow.oProperties.oPropQuery
+    lData.MainWindow.Show()
+    Try
+      lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("PropertiesQuery"))
+      Pump()
+      Assert.Equal(2, lPage.oTreeVariableOrder.Root.Nodes.Count)
+      Dim lMoved As Object = CType(lPage.oTreeVariableOrder.Root.Nodes(1), QDbViewNode).ModelObject
+      ' The line selected in the page's tree, then Up, as the page's button runs it.
+      Dim lViews As New QDcView("DialogsTests")
+      lViews.Add(CType(lPage.oTreeVariableOrder.Root.Nodes(1), QDbViewNode), False)
+      lData.MainCommandManager.CalculateContext(lViews, QDeAreaType.QueryVariable)
+      Assert.False(QDbApplicationData.Commands.Item("VariableOrderDown").Enabled)
+      lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("VariableOrderUp", New QDbCommandContext(QDeAreaType.QueryVariable, lViews)))
+      Pump()
+      Assert.Same(lMoved, lData.Query.VariableOrder.Using(0))
+      ' The moved variable, still selected, can go down again without being selected anew.
+      Assert.True(QDbApplicationData.Commands.Item("VariableOrderDown").Enabled)
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub InverseFormulaDownMovesBackAtOnceAfterUp()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+    Dim lFormula As QDbStructureMemberFormula = CType(FindNode(lColumns.Nodes, "Average Price").ModelObject, QDbStructureMemberFormula)
+    lFormula.InputMode.Value = "U"
+    CType(lFormula.FormulaLines(0).Operand1, QDbElement).InputMode.Value = "U"
+    CType(lFormula.FormulaLines(0).Operand2, QDbElement).InputMode.Value = "U"
+    RunOn(lData, lColumns, "Average Price", "CreateInverseFormulas")
+    Dim lFirst As QDbElement = lFormula.Group(0)
+    Dim lSecond As QDbElement = lFormula.Group(1)
+
+    ' The second line selected on the member's property page, then Up, then Down as the page's buttons run them.
+    Dim lViews As New QDcView("DialogsTests")
+    lViews.Add(CType(lSecond.ToDisplay(QDeAreaType.FormulaGroup), QDbViewNode), False)
+    lData.MainCommandManager.CalculateContext(lViews, QDeAreaType.FormulaGroup)
+    lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("InverseFormulaUp", New QDbCommandContext(QDeAreaType.FormulaGroup, lViews)))
+    Assert.Same(lSecond, lFormula.Group(0))
+    Dim lDown As QDbCommandBase = QDbApplicationData.Commands.Item("InverseFormulaDown")
+    Assert.True(lDown.Enabled)
+    lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("InverseFormulaDown", lData.MainCommandManager.CurrentCommandContext))
+    Assert.Same(lFirst, lFormula.Group(0))
+  End Sub
+
   ''' <summary>Expands the nodes iPath names (but the last) one below the other through the Expand command, as the tree's
   ''' expansion runs it (folders load on their first expansion); returns the last.</summary>
   Private Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
