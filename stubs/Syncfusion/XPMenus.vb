@@ -374,23 +374,28 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             End Get
         End Property
 
-        ''' <summary>Appends the items of another parent that are not here yet, after a separator
-        ''' where both have items, keeping the source's separators; Items.Clear forgets them again.</summary>
+        ''' <summary>Merges in the items of another parent that are not here yet, ordered by their MergeOrder
+        ''' (equal orders keep the order of merging), with a separator before the first of them where both have
+        ''' items, before those the source separates and before an item they are put in front of; a separator
+        ''' stays with the item it stands before. Items.Clear forgets them again.</summary>
         Public Sub MergeItems(ByVal iSource As ParentBarItem)
             If iSource Is Nothing Then Return
-            Dim lNew As New ArrayList()
+            Dim lFirst As Boolean = True
             For lIndex As Integer = 0 To iSource.Items.Count - 1
-                Dim lItem As Object = iSource.Items(lIndex)
-                If mItems.Contains(lItem) OrElse lNew.Contains(lItem) Then Continue For
-                If (lNew.Count = 0 AndAlso mItems.Count > 0) OrElse (lNew.Count > 0 AndAlso iSource.SeparatorIndices.Contains(lIndex)) Then
-                    mMergedSeparators.Add(mItems.Count + lNew.Count)
-                End If
-                lNew.Add(lItem)
+                Dim lItem As BarItem = CType(iSource.Items(lIndex), BarItem)
+                If mItems.Contains(lItem) Then Continue For
+                If (lFirst AndAlso mItems.Count > 0) OrElse (Not lFirst AndAlso iSource.SeparatorIndices.Contains(lIndex)) Then mMergedSeparators.Add(lItem)
+                Dim lAt As Integer = mItems.Count
+                While lAt > 0 AndAlso CType(mItems(lAt - 1), BarItem).MergeOrder > lItem.MergeOrder
+                    lAt -= 1
+                End While
+                If lAt < mItems.Count AndAlso Not mMergedSeparators.Contains(CType(mItems(lAt), BarItem)) Then mMergedSeparators.Add(CType(mItems(lAt), BarItem))
+                mItems.Insert(lAt, lItem)
+                lFirst = False
             Next
-            mItems.AddRange(lNew)
         End Sub
 
-        Friend ReadOnly mMergedSeparators As New List(Of Integer)
+        Friend ReadOnly mMergedSeparators As New List(Of BarItem)
 
         Public Overridable Sub OnPopupClosed(ByVal args As EventArgs)
             RaiseEvent PopupClosed(Me, args)
@@ -425,8 +430,8 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
         Friend Sub FillDropDown(ByVal iTarget As ToolStripItemCollection, ByVal iManager As BarManager)
             BarItem.ForgetViews(iTarget)
             For lIndex As Integer = 0 To mItems.Count - 1
-                If lIndex > 0 AndAlso (SeparatorIndices.Contains(lIndex) OrElse mMergedSeparators.Contains(lIndex)) Then iTarget.Add(New ToolStripSeparator())
                 Dim lItem As BarItem = CType(mItems(lIndex), BarItem)
+                If lIndex > 0 AndAlso (SeparatorIndices.Contains(lIndex) OrElse mMergedSeparators.Contains(lItem)) Then iTarget.Add(New ToolStripSeparator())
                 If TypeOf lItem Is ListBarItem Then
                     For Each lView As ToolStripItem In CType(lItem, ListBarItem).CreateViews(iManager)
                         iTarget.Add(lView)

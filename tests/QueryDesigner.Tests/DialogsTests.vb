@@ -151,6 +151,42 @@ Public Class DialogsTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub DoubleClickOnAnEditableOperandInsertsItIntoTheFormula()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lTokens As Integer = -1
+    Dim lOtherEditors As Integer = 0
+    Dim lOther As New Timer()
+    lOther.Interval = 50
+    WithDialog(Of QDfEditElement)(
+      Sub(iDialog)
+        ' A second editor (the operand's own) is counted and cancelled.
+        AddHandler lOther.Tick, Sub()
+                                  For Each lForm As Form In Application.OpenForms
+                                    If TypeOf lForm Is QDfEditElement AndAlso lForm IsNot iDialog AndAlso lForm.Visible Then
+                                      lOtherEditors += 1
+                                      CType(lForm, QDfEditElement).oCancel1.PerformClick()
+                                    End If
+                                  Next
+                                End Sub
+        lOther.Start()
+        Dim lFormula As QDuFormula = CType(iDialog.DetailEditor, QDuFormula)
+        Dim lCount As Integer = lFormula.Tokens.Count
+        ' The user double-clicks the operand Sales Amount (a selection, which has an editor).
+        lFormula.LeftTree.SelectedNode = FindNode(lFormula.LeftTree.Nodes, "Sales Amount")
+        Pump()
+        GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lFormula.LeftTree.trvTree, {EventArgs.Empty})
+        Pump()
+        lTokens = lFormula.Tokens.Count - lCount
+        iDialog.oCancel1.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oQueryView.oColumns, "Average Price", "EditElement"))
+    lOther.Dispose()
+
+    Assert.Equal(0, lOtherEditors)
+    Assert.NotEqual(0, lTokens)
+  End Sub
+
   ''' <summary>Expands the nodes iPath names (but the last) one below the other through the Expand command, as the tree's
   ''' expansion runs it (folders load on their first expansion); returns the last.</summary>
   Private Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
