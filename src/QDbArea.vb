@@ -140,12 +140,7 @@ Friend Class QDbArea
     End Property
 
     Public Overrides Function ToDisplayHeader(ByVal cView As IQDView, ByVal iDisplayContext As QDbDisplayContext) As QDeToDisplayResult
-        Select Case iDisplayContext.AreaType
-            Case QDeAreaType.WhereUsedInfo
-                ToDisplayHeader = QDeToDisplayResult.Suppress
-            Case Else
-                ToDisplayHeader = MyBase.ToDisplayHeader(cView, iDisplayContext)
-        End Select
+        ToDisplayHeader = MyBase.ToDisplayHeader(cView, iDisplayContext)
         ' The name is cleared in every display context, after the base call, so any name the
         ' base set is dropped.
         cView.Name = ""

@@ -187,6 +187,47 @@ Public Class DialogsTests
     Assert.NotEqual(0, lTokens)
   End Sub
 
+  <Fact>
+  Public Sub RefusedDeleteOfAReusableStructureShowsItsColumnsAsTheReference()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainWindow.Show()
+    Dim lTexts As New List(Of String)
+    Try
+      SaveStructureAs(lData, "SALES01_KF")
+      ExpandPath(lData.MainWindow.oInfoProvider, "Structures", "With key figures", "Key Figures")
+      ' The user answers Yes to "... will be deleted ... Continue?", then to "... still in use! Do you want to see details?".
+      Dim lAnswered As New List(Of Form)
+      Using lTimer As New Timer()
+        lTimer.Interval = 50
+        AddHandler lTimer.Tick, Sub()
+                                  For Each lForm As Form In New List(Of Form)(Application.OpenForms.Cast(Of Form)())
+                                    If TypeOf lForm Is QDfMessageBox AndAlso lForm.Visible AndAlso Not lAnswered.Contains(lForm) Then
+                                      lAnswered.Add(lForm)
+                                      lForm.DialogResult = DialogResult.Yes
+                                    End If
+                                  Next
+                                End Sub
+        lTimer.Start()
+        RunOn(lData, lData.MainWindow.oInfoProvider, "Key Figures", "Delete")
+      End Using
+      Assert.Equal(2, lAnswered.Count)
+      Pump()
+      CollectTexts(lData.MainWindow.oWhereUsed.Nodes, lTexts)
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+
+    Assert.Contains("Structure 'Key Figures' is used in...", lTexts)
+    Assert.DoesNotContain("Found no references within this query!", lTexts)
+  End Sub
+
+  Private Shared Sub CollectTexts(ByVal iNodes As TreeNodeAdvCollection, ByVal cTexts As List(Of String))
+    For Each lNode As TreeNodeAdv In iNodes
+      cTexts.Add(lNode.Text)
+      CollectTexts(lNode.Nodes, cTexts)
+    Next
+  End Sub
+
   ''' <summary>Expands the nodes iPath names (but the last) one below the other through the Expand command, as the tree's
   ''' expansion runs it (folders load on their first expansion); returns the last.</summary>
   Private Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
