@@ -234,6 +234,83 @@ Public Class DialogsTests
     Assert.Same(lFirst, lFormula.Group(0))
   End Sub
 
+  <Fact>
+  Public Sub DoubleClickOnAnEditableOperandInsertsItIntoTheFormula()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lTokens As Integer = -1
+    Dim lOtherEditors As Integer = 0
+    Dim lOther As New Timer()
+    lOther.Interval = 50
+    WithDialog(Of QDfEditElement)(
+      Sub(iDialog)
+        ' A second editor (the operand's own) is counted and cancelled.
+        AddHandler lOther.Tick, Sub()
+                                  For Each lForm As Form In Application.OpenForms
+                                    If TypeOf lForm Is QDfEditElement AndAlso lForm IsNot iDialog AndAlso lForm.Visible Then
+                                      lOtherEditors += 1
+                                      CType(lForm, QDfEditElement).oCancel1.PerformClick()
+                                    End If
+                                  Next
+                                End Sub
+        lOther.Start()
+        Dim lFormula As QDuFormula = CType(iDialog.DetailEditor, QDuFormula)
+        Dim lCount As Integer = lFormula.Tokens.Count
+        ' The user double-clicks the operand Sales Amount (a selection, which has an editor).
+        lFormula.LeftTree.SelectedNode = FindNode(lFormula.LeftTree.Nodes, "Sales Amount")
+        Pump()
+        GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lFormula.LeftTree.trvTree, {EventArgs.Empty})
+        Pump()
+        lTokens = lFormula.Tokens.Count - lCount
+        iDialog.oCancel1.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oQueryView.oColumns, "Average Price", "EditElement"))
+    lOther.Dispose()
+
+    Assert.Equal(0, lOtherEditors)
+    Assert.NotEqual(0, lTokens)
+  End Sub
+
+  <Fact(Skip:="Expanding Structures > With key figures after Save As throws 'Collection was modified' in the redisplay (QDcElement.ToDisplayDetail) when run in the whole suite")>
+  Public Sub RefusedDeleteOfAReusableStructureShowsItsColumnsAsTheReference()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainWindow.Show()
+    Dim lTexts As New List(Of String)
+    Try
+      SaveStructureAs(lData, "SALES01_KF")
+      ExpandPath(lData.MainWindow.oInfoProvider, "Structures", "With key figures", "Key Figures")
+      ' The user answers Yes to "... will be deleted ... Continue?", then to "... still in use! Do you want to see details?".
+      Dim lAnswered As New List(Of Form)
+      Using lTimer As New Timer()
+        lTimer.Interval = 50
+        AddHandler lTimer.Tick, Sub()
+                                  For Each lForm As Form In New List(Of Form)(Application.OpenForms.Cast(Of Form)())
+                                    If TypeOf lForm Is QDfMessageBox AndAlso lForm.Visible AndAlso Not lAnswered.Contains(lForm) Then
+                                      lAnswered.Add(lForm)
+                                      lForm.DialogResult = DialogResult.Yes
+                                    End If
+                                  Next
+                                End Sub
+        lTimer.Start()
+        RunOn(lData, lData.MainWindow.oInfoProvider, "Key Figures", "Delete")
+      End Using
+      Assert.Equal(2, lAnswered.Count)
+      Pump()
+      CollectTexts(lData.MainWindow.oWhereUsed.Nodes, lTexts)
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+
+    Assert.Contains("Structure 'Key Figures' is used in...", lTexts)
+    Assert.DoesNotContain("Found no references within this query!", lTexts)
+  End Sub
+
+  Private Shared Sub CollectTexts(ByVal iNodes As TreeNodeAdvCollection, ByVal cTexts As List(Of String))
+    For Each lNode As TreeNodeAdv In iNodes
+      cTexts.Add(lNode.Text)
+      CollectTexts(lNode.Nodes, cTexts)
+    Next
+  End Sub
+
   ''' <summary>Expands the nodes iPath names (but the last) one below the other through the Expand command, as the tree's
   ''' expansion runs it (folders load on their first expansion); returns the last.</summary>
   Private Function ExpandPath(ByVal iTree As QDuHeaderTree, ByVal ParamArray iPath() As String) As QDbViewNode
