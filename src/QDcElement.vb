@@ -204,7 +204,7 @@ Friend Class QDcElement : Inherits QDcCollectionBase
 		' An empty collection skips BeginInit and EndInit entirely.
 		If Me.Count > 0 Then
 			cView.BeginInit()
-			For Each cDisplayElement In Me
+			For Each cDisplayElement In Me.ToArray()
 				cDisplay = True
 				If iDisplayContext.SkipElements(True).Contains(cDisplayElement) Then			 ' check if element itself should be skipped
 					cDisplayElement.ToDisplayDetail(cView, iDisplayContext)						 ' element itself should be displayed but not its children

@@ -270,7 +270,7 @@ Public Class DialogsTests
     Assert.NotEqual(0, lTokens)
   End Sub
 
-  <Fact(Skip:="Expanding Structures > With key figures after Save As throws 'Collection was modified' in the redisplay (QDcElement.ToDisplayDetail) when run in the whole suite")>
+  <Fact>
   Public Sub RefusedDeleteOfAReusableStructureShowsItsColumnsAsTheReference()
     Dim lData As QDbApplicationData = LoadSample()
     lData.MainWindow.Show()
