@@ -119,6 +119,18 @@ Public Class DialogsTests
     Assert.Equal(lTexts.IndexOf("Quantity") + 1, lTexts.IndexOf("Sales Amount Europe"))
   End Sub
 
+  ' Job 6: the query's variable, once loaded in the InfoProvider too, is saved with the changed query
+  <Fact>
+  Public Sub SaveAllSavesTheQueryWhenItsVariableIsLoadedInTheInfoProvider()
+    Dim lData As QDbApplicationData = LoadSample()
+    ExpandPath(lData.MainWindow.oInfoProvider, "Time", "Calendar Year/Month", "Variables", "Calendar Month (Interval)")
+    lData.Query.Text.Value = "Sales by region, all saved"
+    lData.Query.Changed = True
+    lData.MainCommandManager.DoExecuteCommand(QDbApplicationData.Commands()("SaveAll"))
+
+    Assert.False(lData.Query.Changed)
+  End Sub
+
   <Fact>
   Public Sub EditDialogOfAVariableLeavesTheDefaultValuesInThePropertiesPane()
     Dim lData As QDbApplicationData = LoadSample()
