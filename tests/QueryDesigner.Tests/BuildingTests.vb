@@ -44,7 +44,7 @@ Public Class BuildingTests
     Return Designer.Start()
   End Function
 
-  Private Shared Function Find(ByVal iNode As QDbViewNode, ByVal iText As String, Optional ByVal iType As Type = Nothing) As QDbViewNode
+  Friend Shared Function Find(ByVal iNode As QDbViewNode, ByVal iText As String, Optional ByVal iType As Type = Nothing) As QDbViewNode
     If iNode.Text = iText AndAlso (iType Is Nothing OrElse iType.IsInstanceOfType(iNode.ModelObject)) Then Return iNode
     For Each lChild As QDbViewNode In iNode.Nodes
       Dim lFound As QDbViewNode = Find(lChild, iText, iType)

@@ -9,15 +9,6 @@ Imports Xunit
 ' double-click on the cells grid.
 Public Class ControlsJobsTests
 
-  Private Shared Function Find(ByVal iNode As QDbViewNode, ByVal iText As String, Optional ByVal iType As Type = Nothing) As QDbViewNode
-    If iNode.Text = iText AndAlso (iType Is Nothing OrElse iType.IsInstanceOfType(iNode.ModelObject)) Then Return iNode
-    For Each lChild As QDbViewNode In iNode.Nodes
-      Dim lFound As QDbViewNode = Find(lChild, iText, iType)
-      If lFound IsNot Nothing Then Return lFound
-    Next
-    Return Nothing
-  End Function
-
   ''' <summary>Holds (or lets go of) Ctrl as the X keyboard state of the windows knows it.</summary>
   Private Shared Sub HoldCtrl(ByVal iDown As Boolean)
     Dim lDriver As Type = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUIX11")
@@ -53,7 +44,7 @@ Public Class ControlsJobsTests
     BuildingTests.Discard(lApplication)
     lApplication.SyncLoadInfoProvider("SALES01")
     Dim lTree As Control = lApplication.MainWindow.oInfoProvider.trvTree
-    Dim lRegion As QDbViewNode = Find(lApplication.MainWindow.oInfoProvider.Root, "Region", GetType(QDbCharacteristic))
+    Dim lRegion As QDbViewNode = BuildingTests.Find(lApplication.MainWindow.oInfoProvider.Root, "Region", GetType(QDbCharacteristic))
     lRegion.Parent.Expanded = True
     Dim lBounds As Drawing.Rectangle = CType(lRegion, TreeNodeAdv).TextBounds
     Dim lWndProc As MethodInfo = GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance)
@@ -74,16 +65,16 @@ Public Class ControlsJobsTests
   Public Sub CtrlDragInTheColumnsCopiesTheMember()
     Dim lApplication As QDbApplicationData = Designer.Start()
     Dim lColumns As QDuHeaderTree = lApplication.MainWindow.oQueryView.oColumns
-    Dim lPrice As QDbViewNode = Find(lColumns.Root, "Average Price")
+    Dim lPrice As QDbViewNode = BuildingTests.Find(lColumns.Root, "Average Price")
     Try
       HoldCtrl(True)
-      Drag(lColumns, Find(lColumns.Root, "Quantity"), lColumns, lPrice)
+      Drag(lColumns, BuildingTests.Find(lColumns.Root, "Quantity"), lColumns, lPrice)
     Finally
       HoldCtrl(False)
     End Try
     Try
-      Assert.NotNull(Find(lPrice, "Quantity"))
-      Assert.Contains("Quantity", Find(lColumns.Root, "Key Figures").Nodes.Cast(Of QDbViewNode)().Select(Function(n) n.Text))
+      Assert.NotNull(BuildingTests.Find(lPrice, "Quantity"))
+      Assert.Contains("Quantity", BuildingTests.Find(lColumns.Root, "Key Figures").Nodes.Cast(Of QDbViewNode)().Select(Function(n) n.Text))
     Finally
       BuildingTests.Discard(lApplication)
     End Try
@@ -95,8 +86,8 @@ Public Class ControlsJobsTests
     Dim lMain As QDfMain = lApplication.MainWindow
     Dim lRows As QDuHeaderTree = lMain.oQueryView.oRows
     Try
-      Drag(lRows, Find(lRows.Root, "Region"), lMain.oInfoProvider, Find(lMain.oInfoProvider.Root, "Quantity"))
-      Assert.Null(Find(lRows.Root, "Region"))
+      Drag(lRows, BuildingTests.Find(lRows.Root, "Region"), lMain.oInfoProvider, BuildingTests.Find(lMain.oInfoProvider.Root, "Quantity"))
+      Assert.Null(BuildingTests.Find(lRows.Root, "Region"))
     Finally
       BuildingTests.Discard(lApplication)
     End Try
@@ -153,7 +144,7 @@ Public Class ControlsJobsTests
                                                 End Sub
     Try
       Run(lApplication, "NewStructure", lRows, lRows.Root)
-      Run(lApplication, "NewFormula", lRows, Find(lRows.Root, "Structure"))
+      Run(lApplication, "NewFormula", lRows, BuildingTests.Find(lRows.Root, "Structure"))
       lMain.barViewCells.PerformClick()
       Mouse(lGrid, &H201, 2, 2)
       Mouse(lGrid, &H202, 2, 2)
