@@ -93,6 +93,9 @@ Friend Class QDbQuery
          QDgConstants.IconId.Exceptions, QDeAreaType.Exception)
         mConditions = New QDbArea(QDgGlobal.TextPool("008", "Conditions"), _
          QDgConstants.IconId.Conditions, QDeAreaType.Condition)
+        ' When Init runs again through Create, the old variable order is disposed, so it no
+        ' longer stands in its variables' where-used lists.
+        If mVariableOrder IsNot Nothing Then mVariableOrder.Dispose()
         mVariableOrder = New QDbAreaQueryVariable( _
            QDgGlobal.TextPool("274", "Variable order"), _
            QDgConstants.IconId.Variable, QDeAreaType.QueryVariable, Me)

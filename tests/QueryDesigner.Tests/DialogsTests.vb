@@ -1,5 +1,6 @@
 Imports System.Windows.Forms
 Imports Syncfusion.Windows.Forms.Tools
+Imports com.sap.bi.et.BExOpenSaveServices
 Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
@@ -314,6 +315,40 @@ Public Class DialogsTests
 
     Assert.Contains("Structure 'Key Figures' is used in...", lTexts)
     Assert.DoesNotContain("Found no references within this query!", lTexts)
+  End Sub
+
+  ' Job 49: after the query's Save As, its variable's where-used list names the variable order as often as
+  ' before (once; an earlier test's query copy that the server refused stays a user of the variable)
+  <Fact>
+  Public Sub WhereUsedAfterSaveAsQueryListsTheVariableOrderNoMoreOften()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lAreas As Func(Of Integer) =
+      Function()
+        ExpandPath(lData.MainWindow.oInfoProvider, "Time", "Calendar Year/Month", "Variables", "Calendar Month (Interval)")
+        RunOn(lData, lData.MainWindow.oInfoProvider, "Calendar Month (Interval)", "WhereUsed")
+        Pump()
+        Dim lTexts As New List(Of String)
+        CollectTexts(lData.MainWindow.oWhereUsed.Nodes, lTexts)
+        Return lTexts.FindAll(Function(iText) iText = "Area 'Variable order'").Count
+      End Function
+    Dim lBefore, lAfter As Integer
+    lData.MainWindow.Show()
+    Try
+      lBefore = lAreas()
+      Answering(
+        Sub(iForm)
+          Dim lDialog As OSSaveAsDialog = TryCast(iForm, OSSaveAsDialog)
+          If lDialog Is Nothing Then iForm.DialogResult = DialogResult.No : Return
+          lDialog.txtTechName.Text = "SALES01_Q002"
+          lDialog.btnOk.PerformClick()
+        End Sub,
+        Sub() lData.MainCommandManager.DoExecuteCommand(QDbApplicationData.Commands()("SaveAsQuery")))
+      lAfter = lAreas()
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+
+    Assert.Equal(lBefore, lAfter)
   End Sub
 
   Private Shared Sub CollectTexts(ByVal iNodes As TreeNodeAdvCollection, ByVal cTexts As List(Of String))
