@@ -1654,7 +1654,21 @@ Partial Friend MustInherit Class QDbElement
     If QDbMessageManager.GetServerError(lReturnCode, lEx, 1) Then
 
       QDgDebug.WriteTime()
+      ' An element of the list that is changed in memory stays as it is: the list is read into a
+      ' new element in its place, which is dropped again.
+      Dim lChanged As New QDcElement(QDgGlobal.DisplayClassAndMethod())
+      For Each lEltDirLine As RSZ_X_ELTDIR In CType(lTables(QueryTableName.RSZ_X_ELTDIR), RSZ_X_ELTDIRTable)
+        If QDgGlobal.Elements(lEltDirLine.ELTUID) IsNot Nothing AndAlso QDgGlobal.Elements(lEltDirLine.ELTUID).Changed Then
+          lChanged.Add(QDgGlobal.Elements(lEltDirLine.ELTUID))
+          QDgGlobal.Elements.Remove(QDgGlobal.Elements(lEltDirLine.ELTUID))
+        End If
+      Next
       lAvailableElements = CreateElements(lTables)
+      For Each lElement As QDbElement In lChanged
+        lAvailableElements(lElement.Uid).Dispose()
+        QDgGlobal.Elements.Add(lElement)
+        lAvailableElements.Add(lElement)
+      Next
 
     End If
 

@@ -21,4 +21,33 @@ Public Class EditAndViewExpandTests
     Assert.NotNull(EditAndViewTests.FindNode(lFolder.Nodes, Function(n) n.Text.Contains("Europe")))
   End Sub
 
+  ' Issue 20: the reusable key figure of the columns, switched to edit mode and described anew but not saved,
+  ' keeps its new description through the folder's load
+  <Fact>
+  Public Sub ExpandingTheRestrictedKeyFigureFolderKeepsAnUnsavedChangeOfItsKeyFigure()
+    Dim lData As QDbApplicationData = Designer.Start()
+    Dim lWindow As QDfMain = lData.MainWindow
+    Dim lColumns As QDuHeaderTree = lWindow.oQueryView.oColumns
+    Dim lNode As QDbViewNode = BuildingTests.Find(lColumns.Root, "Sales Amount Europe")
+    Dim lKeyFigure As QDbElement = CType(lNode.ModelObject, QDbElement)
+    Dim lViews As New QDcView("EditAndViewExpandTests")
+    lViews.Add(lNode, False)
+    Try
+      lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("ChangeEditDisplay", New QDbCommandContext(lColumns.DisplayContext.AreaType, lViews)))
+      ' As the Properties pane's change command does.
+      lKeyFigure.Text.Value = "Sales Europe changed"
+      lKeyFigure.Changed = True
+      EditAndViewTests.FindNode(lWindow.oInfoProvider.Nodes, Function(n) n.ModelObject Is lData.Query.InfoProvider.RestrictedKeyfigures).Expanded = True
+      Dim lEnd As Date = Now.AddSeconds(10)
+      While Not lData.Query.InfoProvider.RestrictedKeyfigures.Loaded AndAlso Now < lEnd
+        System.Windows.Forms.Application.DoEvents()
+      End While
+
+      Assert.True(lData.Query.InfoProvider.RestrictedKeyfigures.Loaded)
+      Assert.Equal("Sales Europe changed", lKeyFigure.Text.Value)
+    Finally
+      BuildingTests.Discard(lData)
+    End Try
+  End Sub
+
 End Class
