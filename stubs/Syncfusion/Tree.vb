@@ -268,6 +268,8 @@ Namespace Syncfusion.Windows.Forms.Tools
         End Property
 
         Public Overrides Function Add(ByVal value As Object) As Integer
+            ' A node that sits under another parent moves here (the base tree would keep it in both).
+            CType(value, TreeNode).Remove()
             Add = Physical.Add(CType(value, TreeNode))
             Changed(CollectionChangeAction.Add, value)
         End Function
@@ -280,6 +282,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         End Sub
 
         Public Overrides Sub Insert(ByVal index As Integer, ByVal value As Object)
+            CType(value, TreeNode).Remove()
             Physical.Insert(index, CType(value, TreeNode))
             Changed(CollectionChangeAction.Add, value)
         End Sub

@@ -1,8 +1,8 @@
 Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
-' Job 3, the check and its messages; a part of LifeCycleTests, whose helpers (Open, Execute,
-' Checked) it uses.
+' Job 3, the check and its messages (issue 19 item 1: after a refused name); a part of
+' LifeCycleTests, whose helpers (Open, Execute, Checked) it uses.
 Partial Public Class LifeCycleTests
 
   ' Job 3
@@ -16,6 +16,33 @@ Partial Public Class LifeCycleTests
 
     Assert.True(lData.MainWindow.ViewControlClosable(lData.MainWindow.oMessageList))
     Assert.DoesNotContain(lMessages, Function(iMessage) iMessage.MessageType = QDeMessageType.Error)
+  End Sub
+
+  ' Issue 19 item 1: the check after a change lists a refused technical name's message anew; its
+  ' pooled node moves into the new list's tree (it stayed under the disposed one, and Mono's paint failed).
+  <Fact>
+  Public Sub TheCheckAfterARefusedNameShowsItsMessageInTheMessagesPane()
+    Dim lData As QDbApplicationData = Open()
+    BuildingTests.Discard(lData)
+    lData.SyncLoadInfoProvider("SALES01")
+    Execute(lData, "PropertiesQuery")
+    ' The user types the name into the Query page and leaves the field with Tab.
+    Dim lName As QDuPropItemTextBoxEdit = lData.MainWindow.oProperties.oPropQuery.oTextBoxTechnicalName
+    lName.EditText = "LC BAD!"
+    lName.GetType().GetMethod("_OnLeave", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lName, {EventArgs.Empty})
+    ' The check after the page's change merges the refusal into the list.
+    Dim lUntil As DateTime = DateTime.Now.AddSeconds(10)
+    While QDbMessageManager.ServerErrorsFetched AndAlso DateTime.Now < lUntil
+      System.Windows.Forms.Application.DoEvents()
+    End While
+    Dim lBefore As QDcMessage = QDbMessageManager.MessageList
+    ' The check that follows a changing command, such as a drop into Columns.
+    QDbMessageManager.CheckQuery(lData.Query, lData.MainWindow, False, False)
+    Checked(lData, lBefore)
+
+    Dim lNode As QDbViewNode = BuildingTests.Find(lData.MainWindow.oMessageList.Root, "Error: Technical name LC BAD! is not valid", GetType(QDbMessage))
+    Assert.NotNull(lNode)
+    Assert.Same(lData.MainWindow.oMessageList.trvTree, lNode.TreeView)
   End Sub
 
 End Class
