@@ -49,8 +49,9 @@ Friend Class QDiLabel
     'Must be done this way to avoid side effects in Syncfusion Labels
     Private Sub DoResize()
         ' Runs on every text change even when AutoHeight is False. Height becomes the wrapped
-        ' text height at the current width.
-        Dim g As Graphics = Me.CreateGraphics()
+        ' text height at the current width. Without a window yet it measures on the screen, so no
+        ' window is made before the label has its parent (as in QDiRadioButton).
+        Dim g As Graphics = If(Me.IsHandleCreated, Me.CreateGraphics(), Graphics.FromHwnd(IntPtr.Zero))
         Dim s As Size = g.MeasureString(Me.Text, Me.Font, Me.Width).ToSize()
         g.Dispose()
         If Me.Height <> s.Height Then

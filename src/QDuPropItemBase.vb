@@ -1080,7 +1080,9 @@ Partial Friend Class QDuPropItemBase
 
 #Region "VisibleApplyMethod"
     Private Sub VisibleApplyMethod()
-        If Not IsHandleCreated Then
+        ' The window is made here only under a parent that has one: Mono parks it otherwise, and a
+        ' parked window that is hidden when its parent is shown (Formula group) never moves back.
+        If Not IsHandleCreated AndAlso (Parent Is Nothing OrElse Parent.IsHandleCreated) Then
             CreateHandle()
         End If
 

@@ -222,15 +222,21 @@ Public Class DialogsTests
     End Try
   End Sub
 
-  <Fact>
-  Public Sub InverseFormulaDownMovesBackAtOnceAfterUp()
-    Dim lData As QDbApplicationData = LoadSample()
-    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+  ''' <summary>Average Price and its operands set to user entry, then its inverse formulas created from its context menu; returns the formula.</summary>
+  Private Shared Function WithInverseFormulas(ByVal iData As QDbApplicationData) As QDbStructureMemberFormula
+    Dim lColumns As QDuHeaderTree = iData.MainWindow.oQueryView.oColumns
     Dim lFormula As QDbStructureMemberFormula = CType(FindNode(lColumns.Nodes, "Average Price").ModelObject, QDbStructureMemberFormula)
     lFormula.InputMode.Value = "U"
     CType(lFormula.FormulaLines(0).Operand1, QDbElement).InputMode.Value = "U"
     CType(lFormula.FormulaLines(0).Operand2, QDbElement).InputMode.Value = "U"
-    RunOn(lData, lColumns, "Average Price", "CreateInverseFormulas")
+    RunOn(iData, lColumns, "Average Price", "CreateInverseFormulas")
+    Return lFormula
+  End Function
+
+  <Fact>
+  Public Sub InverseFormulaDownMovesBackAtOnceAfterUp()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lFormula As QDbStructureMemberFormula = WithInverseFormulas(lData)
     Dim lFirst As QDbElement = lFormula.Group(0)
     Dim lSecond As QDbElement = lFormula.Group(1)
 
@@ -244,6 +250,32 @@ Public Class DialogsTests
     Assert.True(lDown.Enabled)
     lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("InverseFormulaDown", lData.MainCommandManager.CurrentCommandContext))
     Assert.Same(lFirst, lFormula.Group(0))
+  End Sub
+
+  ' Issue 19 item 2: the pooled Properties page first shows the Planning page of a key figure, then of
+  ' the formula; the Formula group and its header sit in their parents' windows, with both inverse formulas.
+  <Fact>
+  Public Sub TheFormulaGroupIsShownOnTheFormulasPlanningPageAfterAKeyFigures()
+    Dim lData As QDbApplicationData = LoadSample()
+    WithInverseFormulas(lData)
+    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+    Dim lPage As QDuPropPageStructureMember = lData.MainWindow.oProperties.oPropStructureMember
+    lData.MainWindow.Show()
+    Try
+      For Each lName As String In {"Sales Amount", "Average Price"}
+        lColumns.SelectedNode = FindNode(lColumns.Nodes, lName)
+        Pump()
+        CType(lPage.oPagePlanning.Parent, TabControl).SelectedTab = lPage.oPagePlanning
+        Pump()
+      Next
+      Dim lGroup As Control = lPage.oDefaultGroupFormulaGroup
+      Dim lGetParent As Reflection.MethodInfo = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("GetParent", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic, Nothing, {GetType(IntPtr), GetType(Boolean)}, Nothing)
+      Assert.Equal(lPage.oPagePlanning.Handle, CType(lGetParent.Invoke(Nothing, {lGroup.Handle, False}), IntPtr))
+      Assert.Equal(lGroup.Handle, CType(lGetParent.Invoke(Nothing, {lGroup.Controls("oLabel").Handle, False}), IntPtr))
+      Assert.Equal(2, lPage.oTreeFormulaGroup.Root.Nodes.Count)
+    Finally
+      lData.MainWindow.Hide()
+    End Try
   End Sub
 
   <Fact>
