@@ -558,8 +558,7 @@ Friend Class QDuHeaderTree
 		Set(ByVal Value As QDbViewNode)
 			If Not (Value Is mRootNode) Then
 				If (mRootNode IsNot Nothing) Then
-					' Replacing the root disposes the old root and all its children. Assigning the
-					' same reference does nothing.
+					' Replacing the root disposes the old root and all its children.
 					mRootNode.DisposeWithChildren
 				End If
 				mRootNode = Value
@@ -570,6 +569,10 @@ Friend Class QDuHeaderTree
                     appl.Log.Trace.Assert(Value.Parent Is Nothing, QDgGlobal.DisplayClassAndMethod() & "- Root node is not allowed to have a parent set!")
                     InitRoot()
                 End If
+            ElseIf Value IsNot Nothing Then
+                ' The same root displayed anew (Refresh) has its nodes brought up to date as a new
+                ' root has: a node's text set while it was out of the tree lacks the technical name.
+                InitRoot()
             End If
 		End Set
 	End Property

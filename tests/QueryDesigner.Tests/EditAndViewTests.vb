@@ -127,4 +127,21 @@ Public Class EditAndViewTests
     lWindow.barTechnicalNameText.PerformClick()
   End Sub
 
+  ' Issue 19 item 3: Refresh (F5) in each technical-name mode leaves the members' texts in Columns as they were.
+  <Fact>
+  Public Sub RefreshKeepsTheTextsOfEachTechnicalNameMode()
+    Dim lWindow As QDfMain = Load().MainWindow
+    Dim lTexts As Func(Of String) = Function() String.Join("|", lWindow.oQueryView.oColumns.Root.Nodes(0).Nodes.Cast(Of TreeNodeAdv).Select(Function(n) n.Text))
+    Try
+      For Each lMode As XPMenus.BarItem In {lWindow.barTechnicalNameKey, lWindow.barTechnicalNameKeyText, lWindow.barTechnicalNameTextKey, lWindow.barTechnicalNameText}
+        lMode.PerformClick()
+        Dim lBefore As String = lTexts()
+        lWindow.barRefresh.PerformClick()
+        Assert.Equal(lBefore, lTexts())
+      Next
+    Finally
+      lWindow.barTechnicalNameText.PerformClick()
+    End Try
+  End Sub
+
 End Class
