@@ -861,15 +861,16 @@ Namespace com.sap.bi.et.Communication
     Private Shared ReadOnly DateFormats As String() = {"yyyyMMdd", "d.M.yyyy", "yyyy-M-d", "M/d/yyyy"}
 
     ''' <summary>
-    ''' Checks members: "1VALUE" must be a number (written back in invariant form), a date InfoObject (root
-    ''' attribute DATATP="DATS") a valid date (written back as yyyyMMdd), others a stored value (written back as stored).
+    ''' Checks members: "1VALUE" and "1FORMULA" (a condition's or exception's value) must be a number (written back
+    ''' in invariant form), a date InfoObject (root attribute DATATP="DATS") a valid date (written back as yyyyMMdd),
+    ''' others a stored value (written back as stored).
     ''' </summary>
     Public Overrides Sub rszxMultiMemberTextGet(ByVal iReserved1 As Object, ByVal iReserved2 As Object, ByVal cMembers As RSZX_MEMBERTable,
                                       ByVal iReserved3 As Object, ByRef eRc As Integer)
       eRc = 0
       mMessages.Clear()
       For Each lMember As RSZX_MEMBER In cMembers
-        If lMember.IOBJNM = "1VALUE" Then
+        If lMember.IOBJNM = "1VALUE" OrElse lMember.IOBJNM = "1FORMULA" Then
           Dim lFormat As New Globalization.NumberFormatInfo With {
             .NumberDecimalSeparator = CommunicationFactory.SAPConnection.NumberDecimalSeperator,
             .NumberGroupSeparator = CommunicationFactory.SAPConnection.NumberGroupSeperator}

@@ -115,6 +115,33 @@ Public Class EditingTests
     Assert.Equal(0, lCondition.ConditionLines.Count)
   End Sub
 
+  ' Job 33: a condition's value is checked as a number; one that is no number is refused
+  <Fact>
+  Public Sub ConditionValueTakesANumberAndRefusesOneThatIsNone()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainCommandManager.DoViewCommand("ViewConditions", QDeViewOpenMode.Open)
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oConditions
+    RunOn(lData, lTree, lTree.Root.ModelObject, "NewCondition")
+    Dim lCondition As QDbCondition = CType(lData.Query.Conditions.Using(lData.Query.Conditions.Using.Count - 1), QDbCondition)
+    Dim lMessages As New List(Of Integer)
+
+    WithDialog(Of QDfEditCondition)(
+      Sub(iDialog)
+        Dim lValue As QDuPropItemTextBoxNamedObject = CType(iDialog.DetailEditor, QDuCondition).oValueFrom
+        CType(iDialog.DetailEditor, QDuCondition).oNew.PerformClick()
+        For Each lText As String In {"250", "!"}
+          lValue.EditText = lText
+          lValue.ForceChange()
+          lMessages.Add(lValue.Property.Messages.Count)
+        Next
+        iDialog.oCancel.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lTree, lCondition, "EditElement"))
+
+    Assert.Equal(0, lMessages(0))
+    Assert.Equal(1, lMessages(1))
+  End Sub
+
   <Fact>
   Public Sub NewExceptionOpensInItsEditDialogWhereNewStartsAValue()
     Dim lData As QDbApplicationData = LoadSample()
