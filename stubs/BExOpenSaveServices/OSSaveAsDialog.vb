@@ -1,11 +1,16 @@
 ' Stands in for the maker's save-as dialog (com.sap.bi.et.BExOpenSaveServices): a plain WinForms
-' dialog for the technical name and the description of a new object.
+' dialog for the technical name and the description of a new object; a name that the back end already holds
+' is refused there, through the Communication library.
 Imports System.Drawing
 Imports System.Windows.Forms
+Imports com.sap.bi.et.Communication
 
 Namespace com.sap.bi.et.BExOpenSaveServices
 
-    ''' <summary>Asks for technical name and description; OK is enabled only while the name is not empty.</summary>
+    ''' <summary>
+    ''' Asks for technical name and description; OK is enabled only while the name is not empty, and refuses a
+    ''' name that the back end already holds.
+    ''' </summary>
     Public Class OSSaveAsDialog
         Inherits Form
 
@@ -69,6 +74,22 @@ Namespace com.sap.bi.et.BExOpenSaveServices
 
         Private Sub TechNameTextChanged(ByVal sender As Object, ByVal e As EventArgs)
             btnOk.Enabled = TechName <> ""
+        End Sub
+
+        ''' <summary>
+        ''' A technical name that the back end already holds is refused, as the program's own name dialog
+        ''' refuses it, and the dialog stays open for another name.
+        ''' </summary>
+        Protected Overrides Sub OnFormClosing(ByVal e As FormClosingEventArgs)
+            MyBase.OnFormClosing(e)
+            If DialogResult <> DialogResult.OK Then Return
+            Dim lCompUid As String = "", lGenUniId As String = "", lDeftp As String = "", lInfoCube As String = "", lReserved As String = ""
+            Dim lIsNew As Boolean
+            Dim lRc As Integer
+            CommunicationFactory.RZX0.rszxComponentExist(TechName, "", True, False, False, lCompUid, lGenUniId, lIsNew, lDeftp, lInfoCube, lReserved, lRc)
+            If lIsNew Then Return
+            MessageBox.Show(Me, "Component '" & TechName & "' already exists on server, choose an other technical name", "Duplicate technical name")
+            e.Cancel = True
         End Sub
 
     End Class

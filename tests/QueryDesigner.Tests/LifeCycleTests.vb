@@ -118,6 +118,45 @@ Partial Public Class LifeCycleTests
     Assert.Equal("LC_COPY3", lData.Query.Name.Value)
   End Sub
 
+  ' Job 5: the Save As dialog refuses the name of a stored query and stays open for another name
+  <Fact>
+  Public Sub SaveAsRefusesTheNameOfAStoredQueryAndTakesAnother()
+    Dim lData As QDbApplicationData = Open()
+    Dim lStored As Byte() = File.ReadAllBytes(StoreFile(cQuery))
+    Dim lDialog As OSSaveAsDialog = Nothing
+    Dim lRefusal As Form = Nothing
+    ' The refusal's message box runs inside the click, so the click is posted and the next name waits on a
+    ' timer of its own until the refusal is closed.
+    Dim lRetype As New Timer With {.Interval = 50}
+    AddHandler lRetype.Tick,
+      Sub()
+        If lRefusal.Visible Then Return
+        lRetype.Stop()
+        lDialog.txtTechName.Text = "SALES01_Q003"
+        lDialog.btnOk.PerformClick()
+      End Sub
+    Answering(
+      Sub(iForm)
+        If iForm.Text = "Duplicate technical name" Then
+          lRefusal = iForm
+          iForm.DialogResult = DialogResult.OK
+          lRetype.Start()
+        ElseIf TypeOf iForm Is OSSaveAsDialog Then
+          lDialog = CType(iForm, OSSaveAsDialog)
+          lDialog.txtTechName.Text = cQuery
+          lDialog.BeginInvoke(New MethodInvoker(AddressOf lDialog.btnOk.PerformClick))
+        Else
+          Press(iForm, DialogResult.No) : Press(iForm, DialogResult.OK)
+        End If
+      End Sub,
+      Sub() Execute(lData, "SaveAsQuery"))
+    lRetype.Dispose()
+
+    Assert.NotNull(lRefusal)
+    Assert.Equal("SALES01_Q003", lData.Query.Name.Value)
+    Assert.Equal(lStored, File.ReadAllBytes(StoreFile(cQuery)))
+  End Sub
+
   ' Job 6
   <Fact>
   Public Sub SaveAllSavesTheChangedQuery()
