@@ -1658,9 +1658,10 @@ Partial Friend MustInherit Class QDbElement
       ' new element in its place, which is dropped again.
       Dim lChanged As New QDcElement(QDgGlobal.DisplayClassAndMethod())
       For Each lEltDirLine As RSZ_X_ELTDIR In CType(lTables(QueryTableName.RSZ_X_ELTDIR), RSZ_X_ELTDIRTable)
-        If QDgGlobal.Elements(lEltDirLine.ELTUID) IsNot Nothing AndAlso QDgGlobal.Elements(lEltDirLine.ELTUID).Changed Then
-          lChanged.Add(QDgGlobal.Elements(lEltDirLine.ELTUID))
-          QDgGlobal.Elements.Remove(QDgGlobal.Elements(lEltDirLine.ELTUID))
+        Dim lLoaded As QDbElement = QDgGlobal.Elements(lEltDirLine.ELTUID)
+        If lLoaded IsNot Nothing AndAlso lLoaded.Changed Then
+          lChanged.Add(lLoaded)
+          QDgGlobal.Elements.Remove(lLoaded)
         End If
       Next
       lAvailableElements = CreateElements(lTables)
