@@ -180,7 +180,7 @@ Friend Class QDbCommandWhereUsedQuery
             QDbWhereUsedManager.InternalReferences.AddElementInfo(dbQuery, False)
             QDbWhereUsedManager.ExternalReferences.AddElementInfo(dbQuery, True)
             QDbWhereUsedManager.Display(MainWindow)
-            CurrentCommandManager.DoViewCommand(QDeAreaType.WhereUsedInfo)
+            CurrentCommandManager.DoViewCommand(QDeAreaType.WhereUsedInfo, QDeViewOpenMode.Open)
         End If
         Return ReturnValue
     End Function

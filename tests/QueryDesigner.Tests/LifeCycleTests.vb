@@ -228,6 +228,9 @@ Partial Public Class LifeCycleTests
 
     Assert.True(lData.MainWindow.ViewControlClosable(lData.MainWindow.oWhereUsed))
     Assert.NotEqual(0, QDbWhereUsedManager.InternalReferences.Children().Count)
+    ' With the pane open, the command shows the list again and leaves the pane open.
+    Execute(lData, "WhereUsedQuery")
+    Assert.True(lData.MainWindow.ViewControlClosable(lData.MainWindow.oWhereUsed))
   End Sub
 
   ' Job 51
