@@ -1654,26 +1654,42 @@ Partial Friend MustInherit Class QDbElement
     If QDbMessageManager.GetServerError(lReturnCode, lEx, 1) Then
 
       QDgDebug.WriteTime()
-      ' An element of the list that is changed in memory stays as it is: the list is read into a
-      ' new element in its place, which is dropped again.
-      Dim lChanged As New QDcElement(QDgGlobal.DisplayClassAndMethod())
-      For Each lEltDirLine As RSZ_X_ELTDIR In CType(lTables(QueryTableName.RSZ_X_ELTDIR), RSZ_X_ELTDIRTable)
-        Dim lLoaded As QDbElement = QDgGlobal.Elements(lEltDirLine.ELTUID)
-        If lLoaded IsNot Nothing AndAlso lLoaded.Changed Then
-          lChanged.Add(lLoaded)
-          QDgGlobal.Elements.Remove(lLoaded)
-        End If
-      Next
-      lAvailableElements = CreateElements(lTables)
-      For Each lElement As QDbElement In lChanged
-        lAvailableElements(lElement.Uid).Dispose()
-        QDgGlobal.Elements.Add(lElement)
-        lAvailableElements.Add(lElement)
-      Next
+      lAvailableElements = CreateListElements(lTables)
 
     End If
 
     Return lAvailableElements
+  End Function
+
+  ''' <summary>
+  ''' CreateElements for a list of an info provider's components. An element of the list that is
+  ''' changed in memory stays as it is, together with the listed elements it uses (a structure's
+  ''' members): the list is read into new elements in their place, which are dropped again.
+  ''' </summary>
+  Protected Shared Function CreateListElements(ByVal iTables As Hashtable) As QDcElement
+    Dim lEltDir As RSZ_X_ELTDIRTable = CType(iTables(QueryTableName.RSZ_X_ELTDIR), RSZ_X_ELTDIRTable)
+    Dim lUsedByChanged As New QDcElement(QDgGlobal.DisplayClassAndMethod())
+    For Each lEltDirLine As RSZ_X_ELTDIR In lEltDir
+      Dim lLoaded As QDbElement = QDgGlobal.Elements(lEltDirLine.ELTUID)
+      If lLoaded IsNot Nothing AndAlso lLoaded.Changed Then
+        lUsedByChanged.AddRange(lLoaded.UsingDeep(), True)
+      End If
+    Next
+    Dim lChanged As New QDcElement(QDgGlobal.DisplayClassAndMethod())
+    For Each lEltDirLine As RSZ_X_ELTDIR In lEltDir
+      Dim lLoaded As QDbElement = lUsedByChanged(lEltDirLine.ELTUID)
+      If lLoaded IsNot Nothing Then
+        lChanged.Add(lLoaded, True)
+        QDgGlobal.Elements.Remove(lLoaded)
+      End If
+    Next
+    Dim lElements As QDcElement = CreateElements(iTables)
+    For Each lElement As QDbElement In lChanged
+      lElements(lElement.Uid).Dispose()
+      QDgGlobal.Elements.Add(lElement)
+      lElements.Add(lElement)
+    Next
+    Return lElements
   End Function
 
   ''' <summary>

@@ -330,7 +330,7 @@ Friend Class QDbFilter
 			QDgDebug.WriteTime()
 
 
-			cSelObject = CreateElements(aTable)
+			cSelObject = CreateListElements(aTable)
 
 			' Only filters are kept. Other element types created from the table are dropped.
 			For Each cElement As QDbElement In cSelObject

@@ -222,7 +222,7 @@ Friend Class QDbStructure
         If QDbMessageManager.GetServerError(lNumRows, ApplicationException) Then
             QDgDebug.WriteTime()
 
-            lStructures = CreateElements(lHash)
+            lStructures = CreateListElements(lHash)
             For Each lStructure In lStructures
                 ' Only structures are kept, and they are collapsed in the InfoProvider area.
                 ' The temporary collection is disposed after they were moved into Load.

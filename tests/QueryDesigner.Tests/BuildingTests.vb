@@ -212,7 +212,7 @@ Public Class BuildingTests
   End Sub
 
   ''' <summary>Save As on the columns' structure, the user typing iName into the save dialog.</summary>
-  Private Shared Function SaveStructureAs(ByVal iApplication As QDbApplicationData, ByVal iName As String) As QDbCommandBase
+  Friend Shared Function SaveStructureAs(ByVal iApplication As QDbApplicationData, ByVal iName As String) As QDbCommandBase
     Dim lColumns As QDuHeaderTree = iApplication.MainWindow.oQueryView.oColumns
     Dim lTimer As New Timer With {.Interval = 50}
     AddHandler lTimer.Tick,

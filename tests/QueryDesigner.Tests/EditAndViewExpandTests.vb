@@ -50,4 +50,36 @@ Public Class EditAndViewExpandTests
     End Try
   End Sub
 
+  ' Issue 23: the same for the columns' structure saved as a reusable one and the InfoProvider's
+  ' structure folder
+  <Fact>
+  Public Sub ExpandingTheStructureFolderKeepsAnUnsavedChangeOfItsStructure()
+    Dim lData As QDbApplicationData = Designer.Start()
+    Dim lWindow As QDfMain = lData.MainWindow
+    Dim lColumns As QDuHeaderTree = lWindow.oQueryView.oColumns
+    Try
+      BuildingTests.SaveStructureAs(lData, "ZKF_R4")
+      Dim lNode As QDbViewNode = BuildingTests.Find(lColumns.Root, "Key Figures")
+      Dim lStructure As QDbElement = CType(lNode.ModelObject, QDbElement)
+      Dim lViews As New QDcView("EditAndViewExpandTests")
+      lViews.Add(lNode, False)
+      lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("ChangeEditDisplay", New QDbCommandContext(lColumns.DisplayContext.AreaType, lViews)))
+      lStructure.Text.Value = "Key Figures changed"
+      lStructure.Changed = True
+      Dim lFolder As QDbViewNode = EditAndViewTests.FindNode(lWindow.oInfoProvider.Nodes, Function(n) n.Text = "With key figures")
+      Dim lList As QDcElementMeta = CType(lFolder.ModelObject, QDcElementMeta)
+      lFolder.Expanded = True
+      Dim lEnd As Date = Now.AddSeconds(10)
+      While Not lList.Loaded AndAlso Now < lEnd
+        System.Windows.Forms.Application.DoEvents()
+      End While
+
+      Assert.True(lList.Loaded)
+      Assert.Equal("Key Figures changed", lStructure.Text.Value)
+      Assert.Equal(4, lStructure.Using.Count)
+    Finally
+      BuildingTests.Discard(lData)
+    End Try
+  End Sub
+
 End Class
