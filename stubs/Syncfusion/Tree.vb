@@ -628,6 +628,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         Private mHelpText As New Syncfusion.Windows.Forms.ToolTipAdv()
         Private mToolTip As New Syncfusion.Windows.Forms.ToolTipAdv()
         Private mInSelect As Boolean
+        Private mInKeyDown As Boolean
         Private WithEvents mEditTimer As New Timer()
 
         Public BackgroundText As String
@@ -862,7 +863,7 @@ Namespace Syncfusion.Windows.Forms.Tools
 
         ''' <summary>Marks the further selected nodes; the leading one is marked by the tree itself.</summary>
         Private Sub ShowSelected(ByVal iNode As TreeNodeAdv, ByVal iSelected As Boolean)
-            If iNode.mRootOf IsNot Nothing OrElse iNode.TreeView Is Nothing Then Return
+            If iNode.mRootOf IsNot Nothing Then Return
             If iSelected AndAlso mSelected.Count > 1 Then
                 iNode.BackColor = SystemColors.Highlight
                 iNode.ForeColor = SystemColors.HighlightText
@@ -894,18 +895,20 @@ Namespace Syncfusion.Windows.Forms.Tools
             RaiseEvent AfterSelect(Me, e)
         End Sub
 
-        ''' <summary>A selection made by the user in the base tree: plain, with Ctrl (toggle) or Shift (range).</summary>
+        ''' <summary>A selection made in the base tree: plain, or by the user's mouse or keys with Ctrl (toggle) or Shift (range);
+        ''' one the base tree moves by itself (Mono: Unknown, e.g. off a removed node) is plain.</summary>
         Protected Overrides Sub OnAfterSelect(ByVal e As TreeViewEventArgs)
             MyBase.OnAfterSelect(e)
             If mInSelect Then Return
             Dim lNode As TreeNodeAdv = TryCast(e.Node, TreeNodeAdv)
             If lNode Is Nothing Then Return
             Dim lNodes As New ArrayList()
-            If (ModifierKeys And Keys.Control) = Keys.Control AndAlso MayJoin(lNode) Then
+            Dim lModifiers As Keys = If(e.Action = TreeViewAction.ByMouse OrElse mInKeyDown, ModifierKeys, Keys.None)
+            If (lModifiers And Keys.Control) = Keys.Control AndAlso MayJoin(lNode) Then
                 lNodes.AddRange(mSelected)
                 If lNodes.Contains(lNode) Then lNodes.Remove(lNode) Else lNodes.Insert(0, lNode)
                 If lNodes.Count = 0 Then lNodes.Add(lNode)
-            ElseIf (ModifierKeys And Keys.Shift) = Keys.Shift AndAlso mSelectionBase IsNot Nothing AndAlso MayJoin(lNode) _
+            ElseIf (lModifiers And Keys.Shift) = Keys.Shift AndAlso mSelectionBase IsNot Nothing AndAlso MayJoin(lNode) _
                 AndAlso mSelectionBase.Parent Is lNode.Parent AndAlso SelectionMode <> TreeSelectionMode.Single Then
                 Dim lFrom As Integer = Math.Min(mSelectionBase.Index, lNode.Index)
                 Dim lTo As Integer = Math.Max(mSelectionBase.Index, lNode.Index)
@@ -1058,7 +1061,9 @@ Namespace Syncfusion.Windows.Forms.Tools
                 BeginEdit(SelectedNode)
                 e.Handled = True
             End If
+            mInKeyDown = True
             MyBase.OnKeyDown(e)
+            mInKeyDown = False
         End Sub
 
         ''' <summary>Over a node the drag carries the real key state (Mono gives 0): left button 1, Shift 4, Ctrl 8, Alt 32.
