@@ -852,6 +852,10 @@ Namespace Syncfusion.Windows.Forms.Tools
                 mInSelect = False
             End If
             If iRaiseEvents Then OnAfterSelect(EventArgs.Empty)
+            ' The program's AfterSelect may drop nodes from SelectedNodes; they are painted as they now are.
+            For Each lNode As TreeNodeAdv In lNew
+                ShowSelected(lNode, mSelected.Contains(lNode))
+            Next
         End Sub
 
         Private Sub ClearSelection()
