@@ -728,8 +728,9 @@ Partial Friend Class QDuPropItemBase
 #Region "MessageChangedMethod"
     Private Sub MessageChangedMethod(ByVal iErrorText As String)
 
-        ' A window handle is needed before an error icon can be positioned on this control.
-        If Not IsHandleCreated Then
+        ' A window handle is needed before an error icon can be positioned on this control. It is
+        ' made only under a parent that has one, as in VisibleApplyMethod.
+        If Not IsHandleCreated AndAlso (Parent Is Nothing OrElse Parent.IsHandleCreated) Then
             CreateHandle()
         End If
 

@@ -149,6 +149,37 @@ Public Class DialogsTests
     Assert.Same(lTree, lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.Root.TreeView)
   End Sub
 
+  ' Job 37: a new variable set to Replacement Path in its dialog shows the Query field at full height with its F4
+  ' button, after the query check has marked the field with "No source specified".
+  <Fact>
+  Public Sub TheQueryFieldOfAReplacementPathVariableShowsWithItsF4Button()
+    Dim lData As QDbApplicationData = LoadSample()
+    ExpandPath(lData.MainWindow.oInfoProvider, "Region", "Region", "Variables")
+    RunOn(lData, lData.MainWindow.oInfoProvider, "Variables", "NewVariable")
+    Dim lHeight As Integer
+    Dim lF4Shown As Boolean
+    WithDialog(Of QDfEditVariable)(
+      Sub(iDialog)
+        Dim lPage As QDuPropPageVariable = CType(iDialog.Controls.Find("oProp", True)(0), QDuPropPageVariable)
+        lPage.oComboVariableProcessingType.Value = "1"
+        Dim lVariable As QDbVariable = CType(lPage.CommandContext.FirstView.ModelObject, QDbVariable)
+        For lWait As Integer = 1 To 50
+          Pump()
+          If lVariable.ReplaceSourceText.Message IsNot Nothing Then Exit For
+        Next
+        Pump()
+        lPage.TabControl.SelectedTab = lPage.oPageReplacementPath
+        Pump()
+        lHeight = lPage.oTextReplaceSource.Height
+        lF4Shown = lPage.oTextReplaceSource.oButtonF4.Visible
+        iDialog.oOK.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oInfoProvider, "New Variable", "EditElement"))
+
+    Assert.True(lHeight > 30, "Query field is " & lHeight & " px high")
+    Assert.True(lF4Shown)
+  End Sub
+
   ' Job 23: Remove reference puts the local copy into the Properties pane at once.
   <Fact>
   Public Sub RemoveReferenceShowsTheLocalCopyInThePropertiesPane()
