@@ -26,24 +26,10 @@ Public Class EditAndViewExpandTests
   <Fact>
   Public Sub ExpandingTheRestrictedKeyFigureFolderKeepsAnUnsavedChangeOfItsKeyFigure()
     Dim lData As QDbApplicationData = Designer.Start()
-    Dim lWindow As QDfMain = lData.MainWindow
-    Dim lColumns As QDuHeaderTree = lWindow.oQueryView.oColumns
-    Dim lNode As QDbViewNode = BuildingTests.Find(lColumns.Root, "Sales Amount Europe")
-    Dim lKeyFigure As QDbElement = CType(lNode.ModelObject, QDbElement)
-    Dim lViews As New QDcView("EditAndViewExpandTests")
-    lViews.Add(lNode, False)
     Try
-      lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("ChangeEditDisplay", New QDbCommandContext(lColumns.DisplayContext.AreaType, lViews)))
-      ' As the Properties pane's change command does.
-      lKeyFigure.Text.Value = "Sales Europe changed"
-      lKeyFigure.Changed = True
-      EditAndViewTests.FindNode(lWindow.oInfoProvider.Nodes, Function(n) n.ModelObject Is lData.Query.InfoProvider.RestrictedKeyfigures).Expanded = True
-      Dim lEnd As Date = Now.AddSeconds(10)
-      While Not lData.Query.InfoProvider.RestrictedKeyfigures.Loaded AndAlso Now < lEnd
-        System.Windows.Forms.Application.DoEvents()
-      End While
+      Dim lKeyFigure As QDbElement = DescribeAnewAndExpand(lData, "Sales Amount Europe", "Sales Europe changed",
+        Function(n) n.ModelObject Is lData.Query.InfoProvider.RestrictedKeyfigures)
 
-      Assert.True(lData.Query.InfoProvider.RestrictedKeyfigures.Loaded)
       Assert.Equal("Sales Europe changed", lKeyFigure.Text.Value)
     Finally
       BuildingTests.Discard(lData)
@@ -55,31 +41,39 @@ Public Class EditAndViewExpandTests
   <Fact>
   Public Sub ExpandingTheStructureFolderKeepsAnUnsavedChangeOfItsStructure()
     Dim lData As QDbApplicationData = Designer.Start()
-    Dim lWindow As QDfMain = lData.MainWindow
-    Dim lColumns As QDuHeaderTree = lWindow.oQueryView.oColumns
     Try
       BuildingTests.SaveStructureAs(lData, "ZKF_R4")
-      Dim lNode As QDbViewNode = BuildingTests.Find(lColumns.Root, "Key Figures")
-      Dim lStructure As QDbElement = CType(lNode.ModelObject, QDbElement)
-      Dim lViews As New QDcView("EditAndViewExpandTests")
-      lViews.Add(lNode, False)
-      lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("ChangeEditDisplay", New QDbCommandContext(lColumns.DisplayContext.AreaType, lViews)))
-      lStructure.Text.Value = "Key Figures changed"
-      lStructure.Changed = True
-      Dim lFolder As QDbViewNode = EditAndViewTests.FindNode(lWindow.oInfoProvider.Nodes, Function(n) n.Text = "With key figures")
-      Dim lList As QDcElementMeta = CType(lFolder.ModelObject, QDcElementMeta)
-      lFolder.Expanded = True
-      Dim lEnd As Date = Now.AddSeconds(10)
-      While Not lList.Loaded AndAlso Now < lEnd
-        System.Windows.Forms.Application.DoEvents()
-      End While
+      Dim lStructure As QDbElement = DescribeAnewAndExpand(lData, "Key Figures", "Key Figures changed",
+        Function(n) n.Text = "With key figures")
 
-      Assert.True(lList.Loaded)
       Assert.Equal("Key Figures changed", lStructure.Text.Value)
       Assert.Equal(4, lStructure.Using.Count)
     Finally
       BuildingTests.Discard(lData)
     End Try
   End Sub
+
+  ''' <summary>Switches the columns' element iText to edit mode and describes it as iNewText, as the Properties
+  ''' pane's change command does; then expands the InfoProvider folder that iIsFolder finds and waits for its load.</summary>
+  Private Shared Function DescribeAnewAndExpand(ByVal iData As QDbApplicationData, ByVal iText As String, ByVal iNewText As String,
+                                                ByVal iIsFolder As Func(Of QDbViewNode, Boolean)) As QDbElement
+    Dim lColumns As QDuHeaderTree = iData.MainWindow.oQueryView.oColumns
+    Dim lNode As QDbViewNode = BuildingTests.Find(lColumns.Root, iText)
+    Dim lElement As QDbElement = CType(lNode.ModelObject, QDbElement)
+    Dim lViews As New QDcView("EditAndViewExpandTests")
+    lViews.Add(lNode, False)
+    iData.MainCommandManager.DoExecuteCommand(iData.MainCommandManager.CommandGet("ChangeEditDisplay", New QDbCommandContext(lColumns.DisplayContext.AreaType, lViews)))
+    lElement.Text.Value = iNewText
+    lElement.Changed = True
+    Dim lFolder As QDbViewNode = EditAndViewTests.FindNode(iData.MainWindow.oInfoProvider.Nodes, iIsFolder)
+    Dim lList As QDcElementMeta = CType(lFolder.ModelObject, QDcElementMeta)
+    lFolder.Expanded = True
+    Dim lEnd As Date = Now.AddSeconds(10)
+    While Not lList.Loaded AndAlso Now < lEnd
+      System.Windows.Forms.Application.DoEvents()
+    End While
+    Assert.True(lList.Loaded)
+    Return lElement
+  End Function
 
 End Class
