@@ -830,13 +830,8 @@ Namespace Syncfusion.Windows.Forms.Tools
                 OnBeforeSelect(lArgs)
                 If lArgs.Cancel Then Return
             End If
-            For Each lOld As TreeNodeAdv In mSelected.ToArray(GetType(TreeNodeAdv))
-                ShowSelected(lOld, False)
-            Next
+            ClearSelection()
             mSelected.SetAll(lNew)
-            For Each lNode As TreeNodeAdv In mSelected
-                ShowSelected(lNode, True)
-            Next
             Dim lFirst As TreeNodeAdv = SelectedNode
             If lFirst IsNot Nothing AndAlso lFirst.mRootOf Is Nothing Then
                 mInSelect = True
@@ -852,7 +847,7 @@ Namespace Syncfusion.Windows.Forms.Tools
                 mInSelect = False
             End If
             If iRaiseEvents Then OnAfterSelect(EventArgs.Empty)
-            ' The program's AfterSelect may drop nodes from SelectedNodes; they are painted as they now are.
+            ' Painted after AfterSelect, which may drop nodes from SelectedNodes.
             For Each lNode As TreeNodeAdv In lNew
                 ShowSelected(lNode, mSelected.Contains(lNode))
             Next
