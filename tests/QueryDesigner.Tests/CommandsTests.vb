@@ -11,8 +11,8 @@ Public Class CommandsTests
     ' The window's handle exists as it does once the window shows: commands post to it.
     Assert.NotEqual(IntPtr.Zero, lData.MainWindow.Handle)
     ' A query of an earlier test is new and so unsaved: the program asks to save it first; No.
-    WhileDialogShows(Of QDfMessageBox)(Sub(iBox) iBox.DialogResult = DialogResult.No,
-                                       Sub() lData.SyncLoadInfoProvider("SALES01"))
+    WithDialog(Of QDfMessageBox)(Sub(iBox) iBox.DialogResult = DialogResult.No,
+                                 Sub() lData.SyncLoadInfoProvider("SALES01"))
     Return lData
   End Function
 
@@ -40,30 +40,6 @@ Public Class CommandsTests
     Assert.Equal("'Edit text' of 'Sales by region'", lData.MainWindow.barUndoList.ChildCaptions(0))
   End Sub
 
-  ''' <summary>
-  ''' Runs iAnswer on the first dialog of type T that shows while iAction runs (the dialog is
-  ''' modal, so a timer of the UI thread answers it).
-  ''' </summary>
-  Private Shared Sub WhileDialogShows(Of T As Form)(ByVal iAnswer As Action(Of T), ByVal iAction As Action)
-    Dim lTimer As New Timer()
-    lTimer.Interval = 100
-    AddHandler lTimer.Tick, Sub()
-                              For Each lForm As Form In System.Windows.Forms.Application.OpenForms
-                                If TypeOf lForm Is T AndAlso lForm.Visible Then
-                                  lTimer.Stop()
-                                  iAnswer(CType(lForm, T))
-                                  Exit For
-                                End If
-                              Next
-                            End Sub
-    lTimer.Start()
-    Try
-      iAction()
-    Finally
-      lTimer.Dispose()
-    End Try
-  End Sub
-
   <Fact>
   Public Sub OptionsSwitchTheTechnicalNameDisplayAndCancelRestoresIt()
     Dim lData As QDbApplicationData = StartOnInfoProvider()
@@ -71,7 +47,7 @@ Public Class CommandsTests
     Dim lChoices As New List(Of String)
     Dim lChosen As QDeTechnicalNamePresentation = QDeTechnicalNamePresentation.Nil
 
-    WhileDialogShows(Of QDfOptions)(
+    WithDialog(Of QDfOptions)(
       Sub(iOptions)
         For Each lItem As Object In iOptions.oCmbTechnicalNamePresentation.Items
           lChoices.Add(lItem.ToString())
