@@ -622,7 +622,7 @@ Partial Class QDuPropPageStructureMember
             Else
                 ' With several elements no common technical name is shown, and it cannot be
                 ' edited.
-                oTechnicalName.Text = ""
+                oTechnicalName.EditText = ""
                 oTechnicalName.ReadOnly = True
             End If
 

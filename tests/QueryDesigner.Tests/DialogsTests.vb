@@ -310,6 +310,24 @@ Public Class DialogsTests
     End Try
   End Sub
 
+  ' Issue 26 item 5: two key figures show no common technical name; the next single one shows its
+  ' technical name under the caption "Technical name" again.
+  <Fact>
+  Public Sub TheTechnicalNameKeepsItsCaptionAfterTwoKeyFiguresWereSelected()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+    Dim lName As QDuPropItemTextBoxEdit = lData.MainWindow.oProperties.oPropStructureMember.oTechnicalName
+    lColumns.SelectedNode = FindNode(lColumns.Nodes, "Sales Amount Europe")
+    Pump()
+    lColumns.trvTree.SetSelectedNode(New ArrayList({FindNode(lColumns.Nodes, "Sales Amount"), FindNode(lColumns.Nodes, "Quantity")}), lColumns.trvTree.SelectedNodes, TreeViewAdvAction.None, True, True)
+    Pump()
+    Assert.Equal("", lName.EditText)
+    lColumns.SelectedNode = FindNode(lColumns.Nodes, "Sales Amount Europe")
+    Pump()
+    Assert.Equal("Technical name", lName.Text)
+    Assert.Equal("SALES01_AMOUNT_EU", lName.EditText)
+  End Sub
+
   <Fact>
   Public Sub DoubleClickOnAnEditableOperandInsertsItIntoTheFormula()
     Dim lData As QDbApplicationData = LoadSample()
