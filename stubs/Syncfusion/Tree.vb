@@ -614,7 +614,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         Implements ISupportInitialize
 
         Private mRoot As TreeNodeAdv
-        Private mSelected As New SelectedNodesCollection()
+        Private mSelected As New SelectedNodesCollection() With {.mTree = Me}
         Private mSelectionBase As TreeNodeAdv
         Private mSelectionMode As TreeSelectionMode = TreeSelectionMode.Single
         Private mUpdateCount As Integer
@@ -863,7 +863,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         ''' <summary>Marks the further selected nodes; the leading one is marked by the tree itself.</summary>
         Private Sub ShowSelected(ByVal iNode As TreeNodeAdv, ByVal iSelected As Boolean)
             If iNode.mRootOf IsNot Nothing Then Return
-            If iSelected AndAlso mSelected.Count > 1 Then
+            If iSelected AndAlso mSelected.Count > 1 AndAlso iNode IsNot mSelected(0) Then
                 iNode.BackColor = SystemColors.Highlight
                 iNode.ForeColor = SystemColors.HighlightText
             Else
@@ -1044,6 +1044,16 @@ Namespace Syncfusion.Windows.Forms.Tools
             mHelpText.HidePopup()
         End Sub
 
+        ''' <summary>Mono selects nothing on a click on its own SelectedNode (the leading node); a click on its row there
+        ''' decides the multi-selection as on any other node.</summary>
+        Protected Overrides Sub OnNodeMouseClick(ByVal e As TreeNodeMouseClickEventArgs)
+            MyBase.OnNodeMouseClick(e)
+            If e.Button = MouseButtons.Left AndAlso e.Node Is MyBase.SelectedNode AndAlso mSelected.Count > 1 AndAlso e.X <= e.Node.Bounds.Right _
+                AndAlso e.X >= e.Node.Bounds.Left - If(ImageList Is Nothing, 0, ImageList.ImageSize.Width) Then
+                OnAfterSelect(New TreeViewEventArgs(e.Node, TreeViewAction.ByMouse))
+            End If
+        End Sub
+
         Protected Overrides Sub OnNodeMouseDoubleClick(ByVal e As TreeNodeMouseClickEventArgs)
             If Not AutoExpandOnDoubleClick Then
                 ' the base tree toggles the node after this; undo that by toggling once more first
@@ -1191,9 +1201,22 @@ Namespace Syncfusion.Windows.Forms.Tools
         End Sub
     End Class
 
-    ''' <summary>The selected nodes of a tree, the leading one first.</summary>
+    ''' <summary>The selected nodes of a tree, the leading one first. Nodes taken out (Remove comes through RemoveAt) go
+    ''' through the tree, which paints them as not selected and moves its own selection to the new leading node.</summary>
     Public Class SelectedNodesCollection
         Inherits ArrayList
+        Friend mTree As TreeViewAdv
+
+        Public Overrides Sub RemoveAt(ByVal iIndex As Integer)
+            Dim lNodes As New ArrayList(Me)
+            lNodes.RemoveAt(iIndex)
+            If mTree Is Nothing Then SetAll(lNodes) Else mTree.SetSelectedNode(lNodes, Me, TreeViewAdvAction.None, False, False)
+        End Sub
+
+        Public Overrides Sub Clear()
+            If mTree Is Nothing Then MyBase.Clear() Else mTree.SetSelectedNode(New ArrayList(), Me, TreeViewAdvAction.None, False, False)
+        End Sub
+
         Friend Sub SetAll(ByVal iNodes As ArrayList)
             MyBase.Clear()
             MyBase.AddRange(iNodes)
