@@ -249,6 +249,11 @@ Friend Class QDuHeaderTree
 
         If (lEditNode IsNot Nothing) Then
             mEditNode = lEditNode
+            ' Selected now, as the rename may be refused; after the expansion, because selecting a
+            ' node below a collapsed one expands that one during BeginInit, which loads nothing.
+            QDdEventDispatcher.EnableDispatchForceBegin()
+            lTreeView.SelectedNode = lEditNode
+            QDdEventDispatcher.EnableDispatchForceEnd()
             ' Waits twice the system double-click time before editing (500 ms gives 1000 ms). This
             ' lets click handling from the refresh finish first.
             mEditTimer.Interval = SystemInformation.DoubleClickTime * 2

@@ -136,6 +136,20 @@ Public Class BuildingTests
   End Sub
 
   <Fact>
+  Public Sub NewFormulaOnAStructureSelectsTheNewFormulaInTheTree()
+    Dim lApplication As QDbApplicationData = SampleQuery()
+    Dim lColumns As QDuHeaderTree = lApplication.MainWindow.oQueryView.oColumns
+    Try
+      Assert.True(Run(lApplication, "NewFormula", lColumns, Find(lColumns.Root, "Key Figures")).ExecutionResult)
+      Dim lNew As Object = lApplication.MainCommandManager.CurrentCommandContext.FirstView.ModelObject
+      Assert.IsType(Of QDbStructureMemberFormula)(lNew)
+      Assert.Same(lNew, CType(Assert.Single(lColumns.SelectedViews), QDbViewNode).ModelObject)
+    Finally
+      Discard(lApplication)
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub CreateInverseFormulasGivesAnInputReadyFormulaItsInverse()
     Dim lApplication As QDbApplicationData = SampleQuery()
     Dim lColumns As QDuHeaderTree = lApplication.MainWindow.oQueryView.oColumns
