@@ -250,7 +250,7 @@ Friend Class QDuHeaderTree
         If (lEditNode IsNot Nothing) Then
             mEditNode = lEditNode
             ' Selected now, as the rename may be refused; after the expansion, because selecting a
-            ' node below a collapsed one expands that one during BeginInit, which loads nothing.
+            ' node below a collapsed one expands it before EndInit, when its expand loads nothing.
             QDdEventDispatcher.EnableDispatchForceBegin()
             lTreeView.SelectedNode = lEditNode
             QDdEventDispatcher.EnableDispatchForceEnd()
