@@ -860,10 +860,11 @@ Namespace Syncfusion.Windows.Forms.Tools.XPMenus
             Return Strip.Items.Count > 0
         End Function
 
-        ''' <summary>Shows the menu at a point of a control, unless BeforePopup cancels it.</summary>
+        ''' <summary>Shows the menu at a point of a control, unless BeforePopup cancels it; the menu takes the mouse, so the release is no click on the control.</summary>
         Public Sub Show(ByVal iControl As Control, ByVal iLocation As Point)
             If Not Prepare() Then Return
             mPrepared = True
+            iControl.Capture = False
             Strip.Show(iControl, iLocation)
         End Sub
 
