@@ -222,6 +222,8 @@ Friend Class QDbCommandSaveElement
             If TypeOf iElement Is QDbQuery Then
                 lResult = SavePostProcess(CType(iElement, QDbQuery).GenUniId, iElement)
             Else        'Add the element to InfoProvider if it is a shared element
+                ' Adding may rebuild the list that shows the element; its view is selected again.
+                iElement.FocusOnNextRefresh = CurrentCommandContext.AreaType
                 CurrentQuery.InfoProvider.AddElement(iElement)
             End If
 

@@ -149,6 +149,25 @@ Public Class DialogsTests
     Assert.Same(lTree, lData.MainWindow.oProperties.oPropVariable.oTreeDefaultValues.Root.TreeView)
   End Sub
 
+  ' Jobs 24, 35: Save rebuilds the variable's list in the InfoProvider; the saved variable stays highlighted and shown.
+  <Fact>
+  Public Sub SaveOfAVariableLeavesItSelectedInTheInfoProvider()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oInfoProvider
+    Dim lNode As QDbViewNode = ExpandPath(lTree, "Time", "Calendar Year/Month", "Variables", "Calendar Month (Interval)")
+    Dim lVariable As QDbVariable = CType(lNode.ModelObject, QDbVariable)
+    Dim lViews As New QDcView("DialogsTests")
+    lViews.Add(lNode, False)
+    lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("ChangeEditDisplay", New QDbCommandContext(lTree.DisplayContext.AreaType, lViews)))
+    lVariable.Text.Value = "Calendar Month (Interval) saved"
+
+    RunOn(lData, lTree, "Calendar Month (Interval)", "SaveElement")
+    Pump()
+
+    Assert.Same(lVariable, CType(lTree.trvTree.SelectedNode, QDbViewNode).ModelObject)
+    Assert.Same(lVariable, lData.MainWindow.oProperties.oPropVariable.CommandContext.FirstView.ModelObject)
+  End Sub
+
   ' Job 37: a new variable set to Replacement Path in its dialog shows the Query field at full height with its F4
   ' button, after the query check has marked the field with "No source specified".
   <Fact>
