@@ -629,6 +629,7 @@ Namespace Syncfusion.Windows.Forms.Tools
         Private mToolTip As New Syncfusion.Windows.Forms.ToolTipAdv()
         Private mInSelect As Boolean
         Private mInKeyDown As Boolean
+        Private mInGotFocus As Boolean
         Private WithEvents mEditTimer As New Timer()
 
         Public BackgroundText As String
@@ -894,6 +895,18 @@ Namespace Syncfusion.Windows.Forms.Tools
             RaiseEvent AfterSelect(Me, e)
         End Sub
 
+        ''' <summary>Mono selects its top node when the tree gets the focus with nothing selected; the tree selects nothing then.</summary>
+        Protected Overrides Sub OnGotFocus(ByVal e As EventArgs)
+            mInGotFocus = True
+            MyBase.OnGotFocus(e)
+            mInGotFocus = False
+        End Sub
+
+        Protected Overrides Sub OnBeforeSelect(ByVal e As TreeViewCancelEventArgs)
+            MyBase.OnBeforeSelect(e)
+            If mInGotFocus AndAlso Not mInSelect Then e.Cancel = True
+        End Sub
+
         ''' <summary>A selection made in the base tree: plain, or by the user's mouse or keys with Ctrl (toggle) or Shift (range);
         ''' one the base tree moves by itself (Mono: Unknown, e.g. off a removed node) is plain.</summary>
         Protected Overrides Sub OnAfterSelect(ByVal e As TreeViewEventArgs)
@@ -1045,10 +1058,10 @@ Namespace Syncfusion.Windows.Forms.Tools
         End Sub
 
         ''' <summary>Mono selects nothing on a click on its own SelectedNode (the leading node); a click on its row there
-        ''' decides the multi-selection as on any other node.</summary>
+        ''' decides the multi-selection as on any other node. The release that ends a drag is no click.</summary>
         Protected Overrides Sub OnNodeMouseClick(ByVal e As TreeNodeMouseClickEventArgs)
             MyBase.OnNodeMouseClick(e)
-            If e.Button = MouseButtons.Left AndAlso e.Node Is MyBase.SelectedNode AndAlso mSelected.Count > 1 AndAlso e.X <= e.Node.Bounds.Right _
+            If e.Button = MouseButtons.Left AndAlso e.Node Is MyBase.SelectedNode AndAlso e.Node Is mPressedNode AndAlso mSelected.Count > 1 AndAlso e.X <= e.Node.Bounds.Right _
                 AndAlso e.X >= e.Node.Bounds.Left - If(ImageList Is Nothing, 0, ImageList.ImageSize.Width) Then
                 OnAfterSelect(New TreeViewEventArgs(e.Node, TreeViewAction.ByMouse))
             End If
@@ -1100,6 +1113,7 @@ Namespace Syncfusion.Windows.Forms.Tools
                 Return
             End If
             Dim lNode As TreeNodeAdv = If(mPressedNode, TryCast(e.Item, TreeNodeAdv))
+            mPressedNode = Nothing
             Dim lNodes() As TreeNodeAdv
             If lNode IsNot Nothing AndAlso Not mSelected.Contains(lNode) Then
                 lNodes = New TreeNodeAdv() {lNode}
