@@ -224,6 +224,35 @@ Public Class EditingTests
     Assert.True(lDeleted)
   End Sub
 
+  ' Job 29: in the formula editor, the formula variables' folder ▸ New variable..., then the new variable ▸ Edit...
+  ' opens the variable's page with its characteristic 1FORMULA (the InfoProvider's meta characteristic).
+  <Fact>
+  Public Sub EditOnANewFormulaVariableShowsItsPageWithItsCharacteristic()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lKeyfigures As QDbViewNode = CType(FindNode(lData.MainWindow.oInfoProvider.Nodes, lData.InfoProvider.RestrictedKeyfigures).Parent, QDbViewNode)
+    RunOn(lData, lData.MainWindow.oInfoProvider, lKeyfigures.ModelObject, "NewCalculated")
+    Dim lCKF As QDbCalculatedKeyfigure = NewElement(Of QDbCalculatedKeyfigure)(lData.InfoProvider.CalculatedKeyfigures)
+    Dim lCharacteristic As String = Nothing
+
+    WithDialog(Of QDfEditElement)(
+      Sub(iDialog)
+        Dim lEditor As QDuFormula = CType(iDialog.DetailEditor, QDuFormula)
+        lEditor.LeftTree.SelectedNode = ExpandTo(Of QDcVariable)(lEditor.LeftTree.Nodes)
+        Click(iDialog.PopupMenu.ParentBarItem, "NewVariable")
+        lEditor.LeftTree.SelectedNode = FindNode(lEditor.LeftTree.Nodes, QDmMetaBase.MetaFormula.Variables(0))
+        WithDialog(Of QDfEditVariable)(
+          Sub(iVariableDialog)
+            lCharacteristic = CType(iVariableDialog.Controls.Find("oProp", True)(0), QDuPropPageVariable).oComboVariableCharacteristic.Value
+            iVariableDialog.oCancel.PerformClick()
+          End Sub,
+          Sub() Click(iDialog.PopupMenu.ParentBarItem, "EditElement"))
+        iDialog.oCancel1.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oInfoProvider, lCKF, "EditElement"))
+
+    Assert.Equal("1FORMULA", lCharacteristic)
+  End Sub
+
   ''' <summary>True when a token of iFormula stands for iOperand.</summary>
   Private Shared Function HasOperand(ByVal iFormula As QDbFormula, ByVal iOperand As Object) As Boolean
     For Each lToken As QDbFormulaToken In iFormula.Tokens
