@@ -710,7 +710,7 @@ Partial Class QDuButtonVariable
     ''' </summary>
     Private Function SelectVariable() As Boolean
         Dim lCommandManager As QDbCommandManager = QDgGlobal.CommandManager(Me)
-		Dim lSelectVariableCommand As QDbCommandSelectVariable = DirectCast(lCommandManager.CommandGet("SelectVariable"), QDbCommandSelectVariable)
+		Dim lSelectVariableCommand As QDbCommandSelectVariable = DirectCast(lCommandManager.CommandGet("SelectVariable", lCommandManager.CurrentCommandContext), QDbCommandSelectVariable)
 		lSelectVariableCommand.IsContextDependent = False
 		lSelectVariableCommand.Characteristic = Me.VariableCharacteristic
 		Select Case True

@@ -253,6 +253,28 @@ Public Class EditingTests
     Assert.Equal("1FORMULA", lCharacteristic)
   End Sub
 
+  ' Jobs 35, 37: Query Properties, the Description's variable button ▸ Change to variable entry, Cancel in the
+  ' selector, then ▸ New variable... and OK puts the new text variable into the Description; the query stays shown.
+  <Fact>
+  Public Sub NewTextVariableAfterACancelledSelectorGoesIntoTheQuerysDescription()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("PropertiesQuery"))
+    Dim lMenu As XPMenus.ParentBarItem = lData.MainWindow.oProperties.oPropQuery.oTextBoxDescription.oButtonVariable.oParentBarContext
+    Answering(Sub(iSelector) Press(iSelector, DialogResult.Cancel), Sub() Click(lMenu, "ChangeToChecked"))
+
+    ' The check that New variable started is ended first: a user gets to OK after it has run.
+    WithDialog(Of QDfEditVariable)(
+      Sub(iDialog)
+        QDbMessageManager.CheckAbort()
+        iDialog.oOK.PerformClick()
+      End Sub,
+      Sub() Click(lMenu, "New"))
+
+    Dim lVariable As QDbVariable = CType(QDmMetaBase.MetaText.Variables(0), QDbVariable)
+    Assert.StartsWith("&" & lVariable.Name.Value & "&", lData.Query.Text.Value)
+    Assert.True(lData.MainWindow.oProperties.oPropQuery.Visible)
+  End Sub
+
   ''' <summary>True when a token of iFormula stands for iOperand.</summary>
   Private Shared Function HasOperand(ByVal iFormula As QDbFormula, ByVal iOperand As Object) As Boolean
     For Each lToken As QDbFormulaToken In iFormula.Tokens
