@@ -56,12 +56,7 @@ Public Class EditingTests
   <Fact>
   Public Sub NewCalculatedAddsAKeyfigureToTheInfoProviderTree()
     Dim lData As QDbApplicationData = LoadSample()
-    Dim lCKFs As QDcElementMetaHierarchy = lData.InfoProvider.CalculatedKeyfigures
-
-    Dim lKeyfigures As QDbViewNode = CType(FindNode(lData.MainWindow.oInfoProvider.Nodes, lData.InfoProvider.RestrictedKeyfigures).Parent, QDbViewNode)
-    RunOn(lData, lData.MainWindow.oInfoProvider, lKeyfigures.ModelObject, "NewCalculated")
-
-    Dim lNew As QDbCalculatedKeyfigure = NewElement(Of QDbCalculatedKeyfigure)(lCKFs)
+    Dim lNew As QDbCalculatedKeyfigure = NewCalculated(lData)
     Assert.Same(lData.InfoProvider, lNew.InfoProvider)
     Assert.NotNull(FindNode(lData.MainWindow.oInfoProvider.Nodes, lNew))
   End Sub
@@ -199,9 +194,7 @@ Public Class EditingTests
   <Fact>
   Public Sub InsertTokenPutsTheSelectedOperandIntoTheFormulaAndDeleteTokenTakesItOut()
     Dim lData As QDbApplicationData = LoadSample()
-    Dim lKeyfigures As QDbViewNode = CType(FindNode(lData.MainWindow.oInfoProvider.Nodes, lData.InfoProvider.RestrictedKeyfigures).Parent, QDbViewNode)
-    RunOn(lData, lData.MainWindow.oInfoProvider, lKeyfigures.ModelObject, "NewCalculated")
-    Dim lCKF As QDbCalculatedKeyfigure = NewElement(Of QDbCalculatedKeyfigure)(lData.InfoProvider.CalculatedKeyfigures)
+    Dim lCKF As QDbCalculatedKeyfigure = NewCalculated(lData)
     Dim lInserted As Boolean
     Dim lDeleted As Boolean
 
@@ -229,9 +222,7 @@ Public Class EditingTests
   <Fact>
   Public Sub EditOnANewFormulaVariableShowsItsPageWithItsCharacteristic()
     Dim lData As QDbApplicationData = LoadSample()
-    Dim lKeyfigures As QDbViewNode = CType(FindNode(lData.MainWindow.oInfoProvider.Nodes, lData.InfoProvider.RestrictedKeyfigures).Parent, QDbViewNode)
-    RunOn(lData, lData.MainWindow.oInfoProvider, lKeyfigures.ModelObject, "NewCalculated")
-    Dim lCKF As QDbCalculatedKeyfigure = NewElement(Of QDbCalculatedKeyfigure)(lData.InfoProvider.CalculatedKeyfigures)
+    Dim lCKF As QDbCalculatedKeyfigure = NewCalculated(lData)
     Dim lCharacteristic As String = Nothing
 
     WithDialog(Of QDfEditElement)(
@@ -294,6 +285,13 @@ Public Class EditingTests
       If lFound IsNot Nothing Then Return lFound
     Next
     Return Nothing
+  End Function
+
+  ''' <summary>Runs New calculated key figure on the InfoProvider tree's key figures and returns the new one.</summary>
+  Private Shared Function NewCalculated(ByVal iData As QDbApplicationData) As QDbCalculatedKeyfigure
+    Dim lKeyfigures As QDbViewNode = CType(FindNode(iData.MainWindow.oInfoProvider.Nodes, iData.InfoProvider.RestrictedKeyfigures).Parent, QDbViewNode)
+    RunOn(iData, iData.MainWindow.oInfoProvider, lKeyfigures.ModelObject, "NewCalculated")
+    Return NewElement(Of QDbCalculatedKeyfigure)(iData.InfoProvider.CalculatedKeyfigures)
   End Function
 
   ''' <summary>The one element of iElements that is changed (the new one).</summary>
