@@ -67,6 +67,7 @@ Partial Friend Class QDbRange
         mLow = Nothing
         mHigh = Nothing
         mHierarchy = QDsHierarchy.Empty
+        CalculateKey()
     End Sub
 
     ' Read-only properties
@@ -342,6 +343,7 @@ Partial Friend Class QDbRange
                 [Operator] = QDeOpt.Equal
             End If
         End If
+        CalculateKey()
     End Sub
 
     Public Function ToTable(ByVal isRange As Communication.RZX0.RSZ_X_RANGE, ByVal iToTableInfo As QDbCopyInfo) As Boolean
