@@ -442,6 +442,8 @@ Friend Class QDbApplicationData
             Dim Entry As String = CType(rk.GetValue(iValue), String)
             rk.Close()
             If Entry.Trim() <> "" Then result = True
+        ElseIf rk IsNot Nothing Then
+            rk.Close()
         End If
 
         Return result
@@ -839,7 +841,6 @@ Friend Class QDbApplicationData
             End If
             lResult = True
         Else
-            RemoveExceptionHandler()
             lResult = False
         End If
 
