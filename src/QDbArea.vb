@@ -500,7 +500,7 @@ Friend Class QDbArea
                                                     ElseIf lFilter.SubFilter.FindDrilldownInArea(lCharacteristic, QDeAreaType.FilterSpace) Is Nothing Then
                                                         ' find the characteristic in subfilter's selfspace, if not found, then paste to subfilter's selfspace
                                                         If Not lCharacteristicsAdded.Contains(lCharacteristic) Then
-                                                            CType(lFilter.FilterSpace, QDbArea).UsingAdd(lDrilldown)
+                                                            CType(lFilter.SubFilter.FilterSpace, QDbArea).UsingAdd(lDrilldown)
                                                             lCharacteristicsAdded.Add(lCharacteristic, True)
                                                             lIndexAdd += 1
                                                         End If
