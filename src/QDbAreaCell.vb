@@ -242,7 +242,7 @@ Friend MustInherit Class QDbAreaCell
 
 		' Default processing:
 		If lSuccess Then
-			MyBase.Paste(iPasteInfo, iRelativePosition, eUndoBuffer)
+			Paste = MyBase.Paste(iPasteInfo, iRelativePosition, eUndoBuffer)
 		End If
 
 	End Function
