@@ -57,9 +57,9 @@ Partial Friend Class QDbAreaCellExternal
 		If QDgGlobal.AreaChecks.AreaIsCell(iDisplayContext) Then
 
 			' Help cells are displayed only when the sheet has exactly two structures.
-			If pParentSheet.StructureCount = 2 Then
-				' Unlike the normal cell area, this area does not check the view type. The
-				' CType throws InvalidCastException if cView is not a QDbViewCellRoot.
+			If pParentSheet.StructureCount = 2 AndAlso TypeOf cView Is QDbViewCellRoot Then
+				' Like the normal cell area, this area checks the view type above, so the
+				' CType always succeeds here.
 				Dim lViewCellRoot As QDbViewCellRoot = CType(cView, QDbViewCellRoot)
 
 				' Clear old cells
