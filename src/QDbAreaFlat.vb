@@ -212,7 +212,7 @@ Friend Class QDbAreaFlat
                                     ' The characteristic comes from the attribute's display
                                     ' characteristic for the source view, so pasting an attribute
                                     ' also pulls its characteristic into the area as a drilldown.
-                                    Dim rCharacteristic As QDbCharacteristic = DirectCast(rDisplayable, IQDValueType).DisplayCharacteristic(iPasteInfo.SourceView)
+                                    Dim rCharacteristic As QDbCharacteristic = DirectCast(rDisplayable, IQDValueType).DisplayCharacteristic(rSourceView)
 
                                     If Not .Contains(rCharacteristic) Then
                                         .Add(rCharacteristic, True)
