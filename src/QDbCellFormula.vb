@@ -207,7 +207,7 @@ Partial Friend Class QDbCellFormula
                 ' parent from the ELTPROP load above. Without a parent the position is
                 ' dropped.
                 If Me.GroupParent IsNot Nothing Then
-                    Me.GroupParent(Me) = lMaPosit
+                    Me.GroupParent(Me) = lMaPosit - 1
                 End If
             Else
                 MyBase.FromTableMaPosit(isEltProp, iElements)
