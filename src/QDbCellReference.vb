@@ -121,9 +121,9 @@ Class QDbCellReference
     ''' <history>
     ''' Created 		May, 30, 2006
     ''' </history>
-    Public Shared ReadOnly Empty As QDbCellSelection
+    Public Shared ReadOnly Empty As QDbCellReference
     Shared Sub New()
-        Empty = New QDbCellSelection
+        Empty = New QDbCellReference
         Empty.Name.Value = ""
         ' Text pool key "241", with an English fallback when the pool has no entry.
         Empty.Text.Value = QDgGlobal.TextPool("241", "New cell reference")
