@@ -51,8 +51,8 @@ Friend Class QDbCommandAddConditionLine
             lCondition = CType(lView.ModelObject, QDbCondition)
 
             lCondition.AddConditionLine()
-            ' Reset after AddConditionLine, so the flag ends False for each condition.
-            lCondition.Changed = False
+            ' Set after AddConditionLine, so the flag ends True for each condition.
+            lCondition.Changed = True
         Next
 
         Return lSuccess
