@@ -31,7 +31,7 @@ Friend Class QDbCommandCollapse : Inherits QDbCommandBase
         MyBase.Init(iName, iIconId, iTextKey, iDefaultText)
 
         ' Set after MyBase.Init, which resets these flags and sets NoSelectNeeded.
-        pIsUndoable = False
+        pIsUndoable = True
         pIsChanging = False
         ' Multiselect lets the command act on all selected views, not only the first one.
         pMultiselectType = QDeMultiselect.Multiselect
@@ -92,9 +92,11 @@ Friend Class QDbCommandCollapse : Inherits QDbCommandBase
             lNode = DirectCast(View, QDbViewNode)
 
             If ViewsCount > 0 Then
-                ' lNode is reused as the loop variable, so every selected view is taken as a
-                ' node.
-                For Each lNode In Views
+                ' lNode is reused for each selected view that is a node; other views are
+                ' skipped.
+                For Each lView As IQDView In Views
+                    If Not TypeOf lView Is QDbViewNode Then Continue For
+                    lNode = DirectCast(lView, QDbViewNode)
                     lNode.Expanded = False
                     If lNode.ModelObject IsNot Nothing Then
                         ' The model keeps its expanded state per area type. Setting it here
