@@ -161,6 +161,7 @@ Friend Class QDbCommandContext
     End Function
 
     Public Function Contains(ByVal iDisplayable As IQDDisplayable) As Boolean
+        If Views Is Nothing Then Return False
         For Each lView As IQDView In Views
             ' A match is by model object, so any view showing the given object counts.
             If lView.ModelObject Is iDisplayable Then
@@ -170,6 +171,7 @@ Friend Class QDbCommandContext
     End Function
 
     Public Function Contains(ByVal iView As IQDView) As Boolean
+        If Views Is Nothing Then Return False
         For Each lView As IQDView In Views
             If lView Is iView Then
                 Contains = True
