@@ -608,7 +608,7 @@ Friend Class QDbCommandEditElement
                         lDescription = QDgGlobal.TextPool("095", "Edit...")
                     End If
                 Case QDeDescriptionType.MenuBar
-                    If (ViewsCount = 1) AndAlso (TypeOf View Is QDbVariable) Then
+                    If (ViewsCount = 1) AndAlso (TypeOf View.ModelObject Is QDbVariable) Then
                         If DisplayMode Then
                             lDescription = QDgGlobal.TextPool("587", "Display Variable...")
                         Else
@@ -618,7 +618,7 @@ Friend Class QDbCommandEditElement
                         lDescription = MyBase.Description(iDescriptionType)
                     End If
                 Case QDeDescriptionType.StatusBar
-                    If (ViewsCount = 1) AndAlso (TypeOf View Is QDbElement) Then
+                    If (ViewsCount = 1) AndAlso (TypeOf View.ModelObject Is QDbElement) Then
                         Dim lElement = CType(View.ModelObject, QDbElement)
                         Dim lElementTypeName As String = lElement.Description(QDeDescriptionType.ObjectName)
                         If DisplayMode Then
@@ -630,7 +630,6 @@ Friend Class QDbCommandEditElement
                     If lDescription = "" Then
                         lDescription = MyBase.Description(iDescriptionType)
                     End If
-                    lDescription = QDgGlobal.TextPool("ZZD", "Executing command '&1' for '&2'", Me.Description(QDeDescriptionType.Text), Me.Description(QDeDescriptionType.ViewText))
                 Case Else
                     lDescription = MyBase.Description(iDescriptionType)
             End Select
