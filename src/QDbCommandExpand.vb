@@ -93,10 +93,13 @@ Friend Class QDbCommandExpand
                 End If
 
                 If TypeOf lViewNode.ModelObject Is IQDLoadOnDemand Then
-                    ' GetValues runs on this thread, and through OutputData it updates command
-                    ' states once per load-on-demand node. The update after the loop covers every
+                    ' Values of this node's model are loaded on this thread, and OutputData updates
+                    ' command states once per load-on-demand node. The update after the loop covers every
                     ' other case.
-                    Me.GetValues()
+                    Dim lModel As IQDLoadOnDemand = DirectCast(lViewNode.ModelObject, IQDLoadOnDemand)
+                    Dim lLoadedBefore As Boolean = lModel.Loaded
+                    Me.pIsChanging = lModel.GetValues(False) AndAlso lLoadedBefore = False
+                    Me.OutputData()
                 End If
             Next lViewNode
         End If
