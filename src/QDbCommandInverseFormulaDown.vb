@@ -53,7 +53,7 @@ Class QDbCommandInverseFormulaDown
                 lFormulaInverseGroup = CType(lFormula, IQDFormulaInverse).GroupParent
                 lFormulaGroup = lFormulaInverseGroup.Group
                 lPosition = lFormulaGroup.IndexOf(lFormula)
-                If lPosition < lFormulaInverseGroup.Group.Count Then
+                If lPosition >= 0 AndAlso lPosition < lFormulaInverseGroup.Group.Count - 1 Then
                     ' The first selected formula takes over the Formula value of the element
                     ' after it.
                     lElementAt = lFormulaInverseGroup.Formula(CType(lFormulaGroup(lPosition + 1), IQDFormulaInverse))
