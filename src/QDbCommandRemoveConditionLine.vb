@@ -46,7 +46,7 @@ Friend Class QDbCommandRemoveConditionLine
             lCondition = CType(lView.ModelObject, QDbCondition)
 
             lCondition.RemoveConditionLine()
-            lCondition.Changed = False
+            lCondition.Changed = True
         Next
 
         Return lSuccess
