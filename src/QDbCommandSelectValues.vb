@@ -478,7 +478,7 @@ Friend Class QDbCommandSelectValues
             If lHierarchy.TempHierJoinType = "" Then
                 lValue.HierDateToText = lValue.HierDateToExt
             Else
-                lValue.HierDateToText = lValue.TempHierValue
+                lValue.HierDateToText = lHierarchy.TempHierJoinType
             End If
             lValue.TempHierValue = lHierarchy.TempHierJoinType
             lValue.TempHierFlag = SELTLowHighFlag.SELT_C_LOWHIGH_ELEM
