@@ -220,6 +220,7 @@ Friend Class QDbCondition
             Case Else
                 Log.Debug.Fail(QDgGlobal.DisplayClassAndMethod & "unknown characteristic assignment", "")
         End Select
+        Return True
 
     End Function
 
@@ -667,7 +668,7 @@ Friend Class QDbCondition
 
         query = CType(Parent(QDeElementType.Query), QDbQuery)
 
-        If query IsNot Nothing AndAlso query.Sheet.SecondStructure IsNot Nothing Then
+        If query IsNot Nothing AndAlso query.Sheet IsNot Nothing AndAlso query.Sheet.SecondStructure IsNot Nothing Then
             For Each conditionline In mConditionLines
                 If conditionline.StructureMember2.Value Is Nothing Then
                     valid = False
