@@ -26,8 +26,9 @@ Class QDbProtocolNode
 
     Public Sub Indent() Implements IQDProtocolOutput.Indent
         Dim lNewNode As New QDbProtocolNode
-        ' Enters the node written last at this level. With no child yet, Count - 1 is -1 and
-        ' there is nothing to enter.
+        ' Enters the node written last at this level. With no child yet, an empty node is
+        ' added and entered, so that the matching Unindent comes back to this level.
+        If DirectCast(mCurrentNode.Nodes, System.Collections.ArrayList).Count = 0 Then mCurrentNode.Nodes.Add(lNewNode)
         mCurrentNode = mCurrentNode.Nodes(DirectCast(mCurrentNode.Nodes, System.Collections.ArrayList).Count - 1)
         mIndentLevel += 1
     End Sub
@@ -329,6 +330,6 @@ Public Class QDbProtocolWriter
     End Sub
     Public Sub WriteException(ByVal e As Exception)
         ' Logged as Failed, so ContainsFailed becomes true.
-        WriteLine(QDeProtocolEntryType.Failed, e.GetType().ToString() & ": " + e.Message)
+        WriteLine(QDeProtocolEntryType.Failed, New Object() {e.GetType().ToString() & ": " + e.Message})
     End Sub
 End Class
