@@ -1653,7 +1653,7 @@ Friend Class QDbDrilldown
                 '*****KNA1.1.2008 & Powerbase 2008.1
                 'Save routine shall be modified as the above metadata is not added.
                 If CType(IsEmpty, QDpString).IsDefault = False Then
-                    lResult = Math.Max(102, 100)
+                    lResult = Math.Max(lResult, 102)
                 End If
                 If CType(F4QueryExec, QDpString).IsDefault = False Then
                     lResult = Math.Max(lResult, 102)
