@@ -3997,7 +3997,6 @@ Partial Friend MustInherit Class QDbElement
 
       'avoid corrupting inverse Formulas
       If lTarget Is Nothing AndAlso TypeOf lSource Is IQDFormulaInverse AndAlso CType(lSource, IQDFormulaInverse).IsInverse Then
-        lContinue = True
         Continue While
       ElseIf lTarget Is Nothing Then
         lContinue = False
