@@ -1225,6 +1225,15 @@ Friend Class QDbException
             If lStructureMember2 IsNot Nothing AndAlso mStructure2 Is lStructureMember2.ParentStructure Then lStructureMember2Temp = lStructureMember2
         End If
 
+        ' When the members sit in the opposite order to the sheet's structures, the stored
+        ' members are swapped so each is written under its own structure.
+        If (lStructureMember2 IsNot Nothing AndAlso lStructureMember1Temp Is lStructureMember2 AndAlso lStructureMember2Temp IsNot lStructureMember2) _
+            OrElse (lStructureMember1 IsNot Nothing AndAlso lStructureMember2Temp Is lStructureMember1 AndAlso lStructureMember1Temp IsNot lStructureMember1) Then
+            Dim lValue As String = mStructureMember1.Value
+            mStructureMember1.Value = mStructureMember2.Value
+            mStructureMember2.Value = lValue
+        End If
+
         lStructureMember1 = lStructureMember1Temp
         lStructureMember2 = lStructureMember2Temp
 
