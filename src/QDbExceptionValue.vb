@@ -156,11 +156,11 @@ Class QDbExceptionValue
         isRange.SIGN = "I"
         isRange.OPT = mOperator.Value
         isRange.LOW = r.GetValue(mLow.Value, iToTableInfo)
-        ' This reads mHigh directly rather than through HighValue, so the row gets whatever
-        ' high value is currently stored.
-        isRange.HIGH = r.GetValue(mHigh.Value, iToTableInfo)
+        ' This reads through HighValue, so the clearing rule applies before the row gets the
+        ' high value.
+        isRange.HIGH = r.GetValue(HighValue.Value, iToTableInfo)
         isRange.LOWFLAG = QDgEnum.ToAbap(r.GetValueFlag(mLow.Value))
-        isRange.HIGHFLAG = QDgEnum.ToAbap(r.GetValueFlag(mHigh.Value))
+        isRange.HIGHFLAG = QDgEnum.ToAbap(r.GetValueFlag(HighValue.Value))
         isRange.ALERTLEVEL = mAlertLevel.Value
 
         Return lOk
