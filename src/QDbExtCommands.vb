@@ -54,7 +54,7 @@ Friend Class QDbCommandSelectHierarchyForVar
                     '-------end Hierarchy ------
                     Val.HierVersion = QDgGlobal.GetValue(Range.Hierarchy.Version)
                     Val.HierVersionFlag = QDgGlobal.GetValueFlag(Range.Hierarchy.Version)
-                    If Not pHierarchy.Version Is Nothing Then
+                    If Not Range.Hierarchy.Version Is Nothing Then
                         Val.HierVersionExt = Range.Hierarchy.Version.Name
                         Val.HierVersionText = Range.Hierarchy.Version.Name
                     End If
@@ -683,6 +683,9 @@ Friend Class QDbCommandSaveAsElement
 
                         End If
 
+                        If SaveAsElement Is Nothing Then
+                            DialogOK = False
+                        Else
                         SaveAsElement.InfoProvider = ApplicationData.InfoProvider
 
                         ActualName = SaveAsElement.Name.Value
@@ -725,6 +728,7 @@ Friend Class QDbCommandSaveAsElement
 
                             SaveAsElement.Name.Value = ActualName   'if name is not set, dependancies are not linked correct
                             SaveAsElement.Text.Value = ActualText
+                        End If
                         End If
 
                     End If
@@ -792,12 +796,12 @@ Friend Class QDbCommandSaveAsElement
                 End Select
 
             End If
+            ' The flag is cleared only by the call that set it.
+            mIsSaving = False
         End If
         If ReturnValue Then
             MessageSuccessfulSave(iSaveElement)
         End If
-        ' The flag is cleared on every exit path, including a nested call that saved nothing.
-        mIsSaving = False
         Return ReturnValue
     End Function
 
