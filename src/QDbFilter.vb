@@ -883,6 +883,9 @@ Friend Class QDbFilter
 			If TypeOf aElement Is QDbDrilldown AndAlso Not TypeOf aElement Is QDbVariable Then
 				aDrilldown = CType(aElement, QDbDrilldown)
 				cDrilldown = FilterState.CreateDrilldown(aDrilldown.Characteristic, QDeAreaType.FilterState)
+				If Not FilterState.UsingContains(cDrilldown) Then
+					FilterState.UsingAdd(cDrilldown)
+				End If
 				cDrilldown.ResolveProperties(aDrilldown)
 
 				For Each aSelectionLine In aDrilldown.SelectionLinesState
