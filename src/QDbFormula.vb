@@ -441,7 +441,7 @@ Friend MustInherit Class QDbFormula
             End If
 
             If (isEltDir.REUSABLE = QDgEnum.ToAbap(True)) Then
-                eElementType0 = QDeElementType.RestrictedKeyfigure
+                eElementType0 = QDeElementType.CalculatedKeyfigure
             End If
 
             If eElementType0 = QDeElementType.Nil Then
