@@ -532,6 +532,7 @@ Friend Class QDbFormulaLine
         eTokenList.Add(eEmpty)
       End If
     End If
+    Return True
   End Function
 
   '-------------------------------------------------------------------------
