@@ -51,11 +51,13 @@ Friend MustInherit Class QDbInfoObject
                     'should be unknown for datasources and characs (only for keyfigures)
                     Debugger.Break()
                 Case Else
-                    com.sap.bi.et.common.appl.Log.Trace.Assert(True, "No iInfoObjectType")
+                    com.sap.bi.et.common.appl.Log.Trace.Assert(False, "No iInfoObjectType")
             End Select
             ' Name and type are set only on newly created objects, never on pooled ones.
-            lResult._Name = iInfoObjectName
-            lResult.pInfoObjectType = iInfoObjectType
+            If lResult IsNot Nothing Then
+                lResult._Name = iInfoObjectName
+                lResult.pInfoObjectType = iInfoObjectType
+            End If
         End If
         Return lResult
     End Function
