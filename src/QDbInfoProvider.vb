@@ -136,17 +136,20 @@ Friend Class QDbInfoProvider
         ' redrawn for each intermediate change.
         QDbViewManager.RedisplayBlock()
 
-        Dim lInfoProvider As QDbInfoProvider = QDbInfoProvider.Create(iInfoProviderName)
+        Dim lInfoProvider As QDbInfoProvider = Nothing
+        Try
+            lInfoProvider = QDbInfoProvider.Create(iInfoProviderName)
 
-        If iLoadOnDemand Then
-            ' ForceLoad reloads even an already loaded provider. Load clears the flag only after a
-            ' successful load.
-            If msForceLoad OrElse Not lInfoProvider.IsLoaded Then
-                lInfoProvider.Load()
+            If iLoadOnDemand Then
+                ' ForceLoad reloads even an already loaded provider. Load clears the flag only after a
+                ' successful load.
+                If msForceLoad OrElse Not lInfoProvider.IsLoaded Then
+                    lInfoProvider.Load()
+                End If
             End If
-        End If
-
-        QDbViewManager.RedisplayUnblock()
+        Finally
+            QDbViewManager.RedisplayUnblock()
+        End Try
 
         Return lInfoProvider
 
@@ -387,6 +390,7 @@ Friend Class QDbInfoProvider
                         lDimension = mDimensions.Item(lRecentStructure.DIMENSION)
                         If lDimension Is Nothing Then
                             lDimension = New QDbDimensionMeta(lRecentStructure.DIMENSION)
+                            mDimensions.Add(lDimension)
                         End If
                         lDimension.Characteristics.Add(CType(lInfoObjects, QDbCharacteristic))
                         mInfoObjectsInDimensions.Add(lInfoObjects, False)
