@@ -137,6 +137,11 @@ Class QDbLateBinding
         Catch e As Exception
         End Try
 
+        If mInternetExplorer Is Nothing Then
+            LaunchWebBrowser(iUrl)
+            Exit Sub
+        End If
+
         If mInternetExplorer IsNot Nothing Then
 
             Try
@@ -149,6 +154,10 @@ Class QDbLateBinding
                     ' Retries once with a new instance; a second failure is swallowed by the
                     ' outer Try.
                     StartExplorer(iTryIeFirst)
+                    If mInternetExplorer Is Nothing Then
+                        LaunchWebBrowser(iUrl)
+                        Exit Sub
+                    End If
                     WaitForIePageLoad(mInternetExplorer, 1000)
                     mInternetExplorer.Navigate(iUrl, CType(BrowserNavConstants.navNoHistory Or BrowserNavConstants.navNoReadFromCache Or BrowserNavConstants.navNoWriteToCache, System.Object))
                 End Try
@@ -205,7 +214,7 @@ Class QDbLateBinding
     Public Shared Sub EndExplorer()
         If mInternetExplorer IsNot Nothing Then
             Try
-                mInternetExplorer.Close()
+                mInternetExplorer.Quit()
             Catch ex As Exception
             End Try
             mInternetExplorer = Nothing
