@@ -322,16 +322,16 @@ Friend Class QDbMessage
                 ' The number is padded to three digits to match the dictionary keys. For example,
                 ' 2 gives "002" and 996 gives "996", while 1000 gives "1000" and finds no default.
                 Key = Number.ToString().PadLeft(3, Chr(Asc("0")))
-                If sDefaultMessage.ContainsKey(Key) Then 'search for overloaded default text
+                If [Class] = "R9E" AndAlso sDefaultMessage.ContainsKey(Key) Then 'search for overloaded default text
                     Value = sDefaultMessage(Key)
                 End If
 
                 Text = QDgGlobal.TextMessage([Class], Number, Value, mDocuExists, MsgV1, MsgV2, MsgV3, MsgV4)
                 ' Documentation is only ever raised here, never cleared. It becomes true when a
-                ' built-in long text exists for the key, which currently means number 995 only.
+                ' built-in long text exists for the key, which currently means number 995 of class R9E only.
                 ' DocuExistis reflects this only after Text has been read once.
                 If mDocuExists = False Then
-                    mDocuExists = sDefaultLongtext.ContainsKey(Key)
+                    mDocuExists = [Class] = "R9E" AndAlso sDefaultLongtext.ContainsKey(Key)
                 End If
             Else
                 Text = mText
@@ -395,7 +395,7 @@ Friend Class QDbMessage
         ' The built-in long texts are used only when TextMessageLong returns an empty string.
         If Value = "" Then 'no htmlhelp, search for default text
             Key = Number.ToString().PadLeft(3, Chr(Asc("0")))
-            If sDefaultLongtext.ContainsKey(Key) Then
+            If [Class] = "R9E" AndAlso sDefaultLongtext.ContainsKey(Key) Then
                 Value = sDefaultLongtext(Key)
             Else
                 Value = cDefaultMissing 'no info available
