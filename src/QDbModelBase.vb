@@ -128,6 +128,12 @@ Partial Friend MustInherit Class QDbModelBase
         ' Drop the copied subscribers so events raised by the clone do not reach listeners of
         ' the original.
         CType(Clone, QDbModelBase).RemoveEventHandlers()
+        ' A pending one-shot flag copied into the clone needs the clone's own reset
+        ' subscription, otherwise the flag would never be cleared.
+        Dim vClone As QDbModelBase = CType(Clone, QDbModelBase)
+        If vClone.mExpandOnNextRefresh OrElse vClone.mFocusOnNextRefresh <> QDeAreaType.Nil OrElse vClone.mEditOnNextRefresh <> QDeAreaType.Nil Then
+            AddHandler RedisplayFinished, AddressOf vClone.RedisplayFinishedHandler
+        End If
     End Function
 
     Protected Overridable Sub RemoveEventHandlers()
