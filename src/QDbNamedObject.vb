@@ -42,6 +42,7 @@ Friend Class QDbNamedObject
     KeyChangedEvent = Nothing
     IsDisposingEvent = Nothing
     RedisplayNecessaryEvent = Nothing
+    RedisplayNecessary2Event = Nothing
     ViewsGetEvent = Nothing
   End Sub
 
