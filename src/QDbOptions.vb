@@ -84,6 +84,7 @@ Friend NotInheritable Class QDbOptions
                 Me.DefaultTexts = mData.DefaultTexts
                 Me.TestLayout = mData.TestLayout
                 Me.Layout = mData.Layout
+                lSuccess = True
             Finally
                 ' The stream is closed even when deserialization throws; the exception still
                 ' leaves Load.
