@@ -37,6 +37,9 @@ Friend Class QDbPasteInfo
         If mSourceView IsNot Nothing Then
             mSource = mSourceView.ModelObject
             mSourceAreaType = iSourceContext.AreaType
+        Else
+            mSource = Nothing
+            mSourceAreaType = Nothing
         End If
 
         ' Read from the source context even when that context has no view.
@@ -46,6 +49,9 @@ Friend Class QDbPasteInfo
         If mTargetView IsNot Nothing Then
             mTarget = mTargetView.ModelObject
             mTargetAreaType = iTargetContext.AreaType
+        Else
+            mTarget = Nothing
+            mTargetAreaType = Nothing
         End If
     End Sub
 
