@@ -762,8 +762,8 @@ Friend Class QDbQuery
                 Log.Trace.Fail(QDgGlobal.DisplayClassAndMethod & "- ToTables failed")
             End If
             QDgDebug.WriteTime()
-            OnServerAccess(New QDaServerAccessEventArgs(False))
         End If
+        OnServerAccess(New QDaServerAccessEventArgs(False))
 
         Return result
     End Function
