@@ -233,9 +233,9 @@ Public Class QDbQueryDesigner
   '''   Run test dialog (only for developer purposes)
   ''' </summary>
   Public Shared Sub TestFormExecute()
-    Dim lTestForm As New QDfTest
-
-    lTestForm.ShowDialog()
+    Using lTestForm As New QDfTest
+      lTestForm.ShowDialog()
+    End Using
   End Sub
 
   ''' <summary>Handle event Initialized from QDbApplicationData</summary>
