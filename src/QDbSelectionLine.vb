@@ -364,7 +364,7 @@ Friend Class QDbSelectionLine
             ' The clone is detached and gets its own empty range collection, so it shares no
             ' ranges with the original.
             .mSelectionLines = Nothing
-            .mRanges = New QDcRange(Me, "QDbSelectionLine-Ranges", False)
+            .mRanges = New QDcRange(DirectCast(Clone, QDbSelectionLine), "QDbSelectionLine-Ranges", False)
         End With
     End Function
 
