@@ -1000,6 +1000,7 @@ Friend Class QDbSheet
             Call MyBase.ToTable(iSource, iTarget, cPosition, itEltXRef, _
                                 iToTableInfo)
         End If
+        Return lWasWritten
     End Function
 
     Protected Overrides Function ToTable(ByVal isEltProp As RSZ_X_ELTPROP, _
