@@ -297,7 +297,7 @@ Friend Class QDbStructureMember
         For Each lChildMember As QDbElement In mChildMembers
             Dim lFound As Boolean = False
             For Each lCur As RSZ_X_ELTXREF In itStrMemChildMembers
-                If lCur.SELTUID = Uid AndAlso lCur.TELTUID = lChildMember.Uid Then
+                If lCur.SELTUID = mStructureMember.Uid AndAlso lCur.TELTUID = lChildMember.Uid Then
                     lFound = True
                     Exit For
                 End If
