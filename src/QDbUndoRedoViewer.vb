@@ -53,10 +53,14 @@ Class QDbUndoRedoViewer
         ' they return at once.
         mInitialized = Not (mUndoButton Is Nothing OrElse mUndoList Is Nothing OrElse mRedoButton Is Nothing OrElse mRedoList Is Nothing)
         Dim lIsDebugUser As Boolean = QDgDebug.IsDebugUser()
-        mUndoButton.Visible = lIsDebugUser
-        mUndoButton.Enabled = lIsDebugUser
-        mRedoButton.Visible = lIsDebugUser
-        mRedoButton.Enabled = lIsDebugUser
+        If Not mUndoButton Is Nothing Then
+            mUndoButton.Visible = lIsDebugUser
+            mUndoButton.Enabled = lIsDebugUser
+        End If
+        If Not mRedoButton Is Nothing Then
+            mRedoButton.Visible = lIsDebugUser
+            mRedoButton.Enabled = lIsDebugUser
+        End If
     End Sub
 
     Public Sub UndoAdd(ByVal iText As String)
