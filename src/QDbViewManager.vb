@@ -112,10 +112,10 @@ Friend Class QDbViewManager
     End Sub
 
     Public Shared Sub RedisplayBlock()
-        msRedisplayBlockCount += 0
+        msRedisplayBlockCount += 1
     End Sub
     Public Shared Sub RedisplayUnblock()
-        msRedisplayBlockCount -= 0
+        msRedisplayBlockCount -= 1
         Log.Trace.Assert( _
             msRedisplayBlockCount >= 0, _
             QDgGlobal.DisplayClassAndMethod() & _
@@ -181,6 +181,7 @@ Friend Class QDbViewManager
 
             ' optimize refresh: disable drawing of all refreshControls
             Dim lRefreshForms As New ArrayList(lRefreshControls.Count)
+            Dim lSkipEndInit As New ArrayList()
             For Each lDisplayControl In lRefreshControls
                 If iKeepSelectedViews AndAlso TypeOf lDisplayControl Is QDuHeaderTree AndAlso lDisplayControl.Focused Then
                     lDisplayControlWithSelViews = lDisplayControl
@@ -192,6 +193,8 @@ Friend Class QDbViewManager
                     ' BeginInit is called only if the grid is not already initializing.
                     If Not lGrid.Initializing Then
                         lGrid.BeginInit()
+                    Else
+                        lSkipEndInit.Add(lDisplayControl)
                     End If
                 Else
                     lDisplayControl.BeginInit()
@@ -239,7 +242,9 @@ Friend Class QDbViewManager
             End If
 
             For Each lDisplayControl In lRefreshControls
-                lDisplayControl.EndInit()
+                If Not lSkipEndInit.Contains(lDisplayControl) Then
+                    lDisplayControl.EndInit()
+                End If
                 ' optimize refresh: resume drawing of all edit controls
                 If TypeOf lDisplayControl Is QDiEditControl Then
                     CType(lDisplayControl, QDiEditControl).RefreshControl()
