@@ -206,9 +206,10 @@ Friend Class QDbViewNode
                ' flagged for multiline rendering. Any other text uses the tree's single item
                ' height.
                If Not iDisplayText Is Nothing AndAlso iDisplayText.IndexOf(vbLf) > -1 Then
-                   Dim iO As System.Drawing.Graphics = System.Drawing.Graphics.FromHwnd(TreeView.Handle)
-                   Dim iSize As Size = iO.MeasureString(iDisplayText, TreeView.Font).ToSize()
-                   Height = iSize.Height
+                   Using iO As System.Drawing.Graphics = System.Drawing.Graphics.FromHwnd(TreeView.Handle)
+                       Dim iSize As Size = iO.MeasureString(iDisplayText, TreeView.Font).ToSize()
+                       Height = iSize.Height
+                   End Using
                    mRenderMultiline = True
                Else
                    Height = TreeView.ItemHeight
