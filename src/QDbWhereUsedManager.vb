@@ -6,6 +6,7 @@ Friend Class QDbWhereUsedManager
     Private Shared msProtocolRoot As QDbWhereUsedInfo
     Private Shared msInternalReferences As QDbWhereUsedInfo
     Private Shared msExternalReferences As QDbWhereUsedInfo
+    Private Shared msWithExternalReferences As Boolean
 
     ''' <summary>
     ''' Runs once before first use, so the tree always exists and includes the external node.
@@ -20,6 +21,7 @@ Friend Class QDbWhereUsedManager
     ''' displayed.
     ''' </summary>
     Public Shared Sub InitWhereUsed(ByVal iWithExternalReferences As Boolean)
+        msWithExternalReferences = iWithExternalReferences
         msProtocolRoot = New QDbWhereUsedInfo(QDeWhereUsedType.RootInternal)
         msInternalReferences = New QDbWhereUsedInfo(QDeWhereUsedType.RootInternal)
         msProtocolRoot.Add(msInternalReferences)
@@ -33,7 +35,7 @@ Friend Class QDbWhereUsedManager
 
     ''' <exclude/>
     Public Shared Sub Clear()
-        msProtocolRoot = New QDbWhereUsedInfo(QDeWhereUsedType.RootInternal)
+        InitWhereUsed(msWithExternalReferences)
     End Sub
 
     '----------------------------------------------------------------------------
@@ -119,7 +121,7 @@ Friend Class QDbWhereUsedManager
                 If lWhereUsed.FromTable(lline) Then
                     ' Rows without a resolved element are always kept. Rows whose element is
                     ' in the ignore list are skipped.
-                    If lWhereUsed.Element Is Nothing OrElse (iIgnoreList IsNot Nothing AndAlso Not iIgnoreList.Contains(lWhereUsed.Element)) Then
+                    If lWhereUsed.Element Is Nothing OrElse iIgnoreList Is Nothing OrElse Not iIgnoreList.Contains(lWhereUsed.Element) Then
                         cWhereUsedList.Add(lWhereUsed, True)
                         lFound = True
                     End If
