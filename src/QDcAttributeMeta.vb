@@ -55,5 +55,6 @@ Friend Class QDcAttributeMeta
             pLoaded = Me.Characteristic.GetAttributes(iReload)
         End If
         OnRedisplayNecessary(QDaChangeDetailEventArgs.TextAndUsing)
+        Return pLoaded
     End Function
 End Class
