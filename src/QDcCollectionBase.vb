@@ -437,14 +437,15 @@ Friend MustInherit Class QDcCollectionBase
         ' Bracketing the loop makes the whole range produce at most one RedisplayNecessary
         ' event instead of one per entry.
         BeginInit()
-
-        ' ToArray takes a snapshot, so adding the entries of a collection into itself does not
-        ' invalidate an enumerator.
-        For Each lEntry As IQDCollectionEntry In iEntries.ToArray()
-            Add(lEntry, iWithDuplicates)
-        Next
-
-        EndInit()
+        Try
+            ' ToArray takes a snapshot, so adding the entries of a collection into itself does not
+            ' invalidate an enumerator.
+            For Each lEntry As IQDCollectionEntry In iEntries.ToArray()
+                Add(lEntry, iWithDuplicates)
+            Next
+        Finally
+            EndInit()
+        End Try
     End Sub
 
     ''' <summary>Checks whether a given entry Key is already contained in the set</summary>
@@ -1085,7 +1086,7 @@ Friend MustInherit Class QDcCollectionBase
 
     Private Sub Remove(ByVal value As Object) Implements System.Collections.IList.Remove
 
-        pList.Remove(value)
+        Remove(DirectCast(value, IQDCollectionEntry))
 
     End Sub
 
@@ -1621,7 +1622,7 @@ Friend MustInherit Class QDcCollectionBase
     ''' Default collection clear
     ''' </summary>
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        If disposing Then
+        If disposing AndAlso Not IsReferencedCollection Then
             ' Clear unhooks every entry, so disposed collections no longer receive KeyChanged
             ' or IsDisposing from entries that outlive them.
             Clear()
