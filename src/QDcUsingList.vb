@@ -194,6 +194,7 @@ Partial Friend Class QDcUsingList
 		' Transfer list content item by item into the QDcUsingList-collection: 
 		For Each lElement In Me
 			' Entries are added by reference to a list with the same parent and direction.
+			lUsingListClone.IsReadOnly = False
 			lUsingListClone.Add(lElement, False)
 		Next
 
