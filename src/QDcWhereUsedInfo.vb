@@ -50,7 +50,7 @@ Friend Class QDcWhereUsedInfo
     Public Function Add(ByVal iElement As QDbElement, ByVal iWhereUsedType As QDeWhereUsedType) As Integer
         Dim vReturn As Integer
         ' Duplicates are allowed here, so repeated entries are kept rather than dropped.
-        Me.Add(New QDbWhereUsedInfo(iWhereUsedType, iElement), True)
+        vReturn = Me.Add(New QDbWhereUsedInfo(iWhereUsedType, iElement), True)
         Return vReturn
     End Function
 End Class
