@@ -520,7 +520,7 @@ Imports com.sap.catools
                             ' Example: item width 130 and MaximumWidth 100 move this control 30
                             ' pixels right, and the previous control is widened to take the gap.
                             vLeft += vItemWidth - vQDhLayoutExtension.MaximumWidth
-                            vPreviousLayoutControl.Width = vLeft - ItemSpace
+                            vPreviousLayoutControl.Width = vLeft - vPreviousLayoutControl.Left - ItemSpace
                         End If
                     Else
                         ' use evenly spaced width
@@ -718,7 +718,7 @@ Friend Class QDhLayoutBaseConverter
                     ' Tokens are matched case-insensitively and by prefix. Unknown tokens are
                     ' ignored, and settings that are not mentioned keep their constructor
                     ' defaults.
-                    vValueText = vValueText.Trim.ToLower(culture)
+                    vValueText = vValueText.Trim.ToLower(If(culture, System.Globalization.CultureInfo.CurrentCulture))
                     Select Case True
                         Case vValueText.StartsWith("horizontal")
                             vLayoutBaseDesignValueAndSerialized.LayoutDirection = QDeLayoutDirection.Horizontal
