@@ -135,9 +135,9 @@ Friend Class QDeCommand
   Public Const [CollapseAll] As String = "CollapseAll"
   Public Const [ChangeEditDisplay] As String = "ChangeEditDisplay"
 
-  Public Const [LevelDecrease] As String = "LevelIncrease"
+  Public Const [LevelDecrease] As String = "LevelDecrease"
 
-  Public Const [LevelIncrease] As String = "LevelDecrease"
+  Public Const [LevelIncrease] As String = "LevelIncrease"
 
   Public Const [RemoveVariableDefaultValues] As String = "RemoveVariableDefaultValues"
 
