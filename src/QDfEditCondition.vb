@@ -63,6 +63,7 @@ Friend Class QDfEditCondition
                 Return
             End If
             RegisterDetailEditor(Value)
+            mDetailEditor = Value
         End Set
     End Property
 
