@@ -50,6 +50,7 @@ Friend Class QDfEditElement
                 mDetailEditor = value
             Else
                 RegisterDetailEditor(value)
+                mDetailEditor = value
             End If
         End Set
     End Property
