@@ -69,6 +69,7 @@ Friend Class QDfEditException
                 Return
             End If
             RegisterDetailEditor(Value)
+            mDetailEditor = Value
         End Set
     End Property 'DetailEditor
 
@@ -113,6 +114,7 @@ Friend Class QDfEditException
                 Return
             End If
             RegisterDetailEditor2(Value)
+            mDetailEditor2 = Value
         End Set
     End Property 'DetailEditor2
 
