@@ -9,6 +9,8 @@ Imports Syncfusion.Windows.Forms.Tools.XPMenus
 Partial Friend Class QDfMain
     Inherits QDfForm
 
+    Private mIconConnected As Boolean
+
     ''' <summary>
     ''' The DockingManager must exist before any Init call, since all of them use it. InitTags must
     ''' run before InitCommands, because InitCommands reads each bar item's Tag as the view control.
@@ -340,8 +342,6 @@ Partial Friend Class QDfMain
         oTabularView.HeaderText = barViewFlat.Text
         oCell.Text = barViewCells.Text
 
-        lbarQueriesList.Text = oRecentQueries.Text
-
         barViewToolbarList.Text = QDgGlobal.TextPool("051", True, "Standard Toolbars")
         oParentBarQuery.Text = QDgGlobal.TextPool("049", True, "Query")
         oParentBarEdit.Text = QDgGlobal.TextPool("045", True, "Edit")
@@ -354,6 +354,7 @@ Partial Friend Class QDfMain
         oParentBarContextErrorHelp.Text = QDgGlobal.TextPool("ZXR", True, "Message help")
 
         oRecentQueries.Text = QDgGlobal.TextPool("050", "Recent queries")
+        lbarQueriesList.Text = oRecentQueries.Text
         oRecentQueries.Visible = False
 
         ' With the fallback texts this yields "View->Predefined layout", which replaces &1 in the
@@ -529,14 +530,18 @@ Partial Friend Class QDfMain
             StatusBarAdvPanel1.Text = iMessage
             If com.sap.bi.et.Communication.CommunicationFactory.Connected Then
                 StatusBarAdvPanel2.Text = com.sap.bi.et.Communication.CommunicationFactory.SAPConnection.BWSystem
-                ' The icon is created on the first call from the connection state at that moment
-                ' and is reused on every later call.
-                If mConnectionIcon Is Nothing Then _
-                mConnectionIcon = New System.Drawing.Icon(QDgGlobal.GetStreamFromResources("QDConnected.ico"))
+                ' The icon is created when the connection state changes and is reused while the
+                ' state stays the same.
+                If mConnectionIcon Is Nothing OrElse Not mIconConnected Then
+                    mConnectionIcon = New System.Drawing.Icon(QDgGlobal.GetStreamFromResources("QDConnected.ico"))
+                    mIconConnected = True
+                End If
             Else
                 StatusBarAdvPanel2.Text = "FIL"
-                If mConnectionIcon Is Nothing Then _
-                mConnectionIcon = New System.Drawing.Icon(QDgGlobal.GetStreamFromResources("QDDisconnected.ico"))
+                If mConnectionIcon Is Nothing OrElse mIconConnected Then
+                    mConnectionIcon = New System.Drawing.Icon(QDgGlobal.GetStreamFromResources("QDDisconnected.ico"))
+                    mIconConnected = False
+                End If
             End If
             StatusBarAdvPanel2.Icon = mConnectionIcon
             StatusBarAdv1.Refresh()
