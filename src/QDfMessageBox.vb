@@ -253,11 +253,13 @@ Partial Friend Class QDfMessageBox
         ' ##########################################################################
         ' Determine size of the message text and of the icon image
         ' ##########################################################################
-        Dim oTextSize As Size = _
-            Graphics.FromHwnd(cMessageBox.Handle).MeasureString( _
+        Dim oTextSize As Size
+        Using oGraphics As Graphics = Graphics.FromHwnd(cMessageBox.Handle)
+            oTextSize = oGraphics.MeasureString( _
                         iText, _
                         cMessageBox.Font, _
                         mcMaxWidth).ToSize
+        End Using
 
         ' ToSize truncates the fractional SizeF from MeasureString. The extra pixel in each
         ' direction keeps the label from clipping or rewrapping text that measured, for example,
@@ -309,6 +311,7 @@ Partial Friend Class QDfMessageBox
         ' The image is disposed only after ShowDialog returns, because oImage displays it until
         ' the dialog closes.
         oImage.Dispose()
+        cMessageBox.Dispose()
 
         Return oResult
 
@@ -502,6 +505,7 @@ Partial Friend Class QDfMessageBox
         If soundIndex >= 0 Then
             If reg IsNot Nothing Then
                 filename = CType(reg.GetValue(""), String)
+                reg.Close()
                 mysound.PlaySoundFile(filename)
             End If
             Return oImageList.Images(soundIndex)
