@@ -210,6 +210,8 @@ Friend Class QDgDebug
       End If
     End If
 
+    System.Diagnostics.Debug.Write(String.Format(l_Text, iText, l_Timer))
+
     ' Finish line
     s_AtLineStart = iStart
 
