@@ -168,6 +168,7 @@ Friend Class QDgGraphics
             ' Filling from the bitmap's origin starts every line at the same wave phase, whatever
             ' iX is.
             lGraphics.FillRectangle(lTexture, 0, 0, lImage.Width, lImage.Height)
+            lGraphics.Dispose()
             iGraphics.DrawImageUnscaled(lImage, iX, iY)
             lImage.Dispose()
         End If
