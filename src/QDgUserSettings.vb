@@ -136,11 +136,11 @@ Public Class QDgUserSettings
     Private Shared Function LoadUserSettingsFromTempFile(ByVal iFile As String) As QDsUserSettings
         Dim oXmlSerializer As New XmlSerializer(GetType(QDsUserSettings))
         Try
-            Dim oFileStream As System.IO.FileStream = System.IO.File.OpenRead(iFile)
-            Dim lUserSettings As QDsUserSettings = CType( _
-                    oXmlSerializer.Deserialize(oFileStream), QDsUserSettings)
-            oFileStream.Close()
-            Return lUserSettings
+            Using oFileStream As System.IO.FileStream = System.IO.File.OpenRead(iFile)
+                Dim lUserSettings As QDsUserSettings = CType( _
+                        oXmlSerializer.Deserialize(oFileStream), QDsUserSettings)
+                Return lUserSettings
+            End Using
         Catch ex As Exception
             QDgTrace.WriteLine("QueryDesigner.UserSettings.LoadUserSettingsFromTempFile: " & ex.Message)
         End Try
@@ -155,8 +155,8 @@ Public Class QDgUserSettings
         Try
             Dim lCommunicationTempPath As String = CommunicationFactory.BExUserSettings.BExCommunicationTempPath
             Dim lCommunicationTempFile As String = CommunicationFactory.BExUserSettings.BExCommunicationTempFile
-            Dim lBExRegistrKey As Microsoft.Win32.RegistryKey
-            lBExRegistrKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\SAP\BEx")
+            Using lBExRegistrKey As Microsoft.Win32.RegistryKey = _
+                Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\SAP\BEx")
             If CommunicationFactory.BExUserSettings.CheckFIPSEnabled() Then
                 CommunicationFactory.BExUserSettings.FIPSCheck("", "Save & Read User Settings", "1714573")
                 If Not System.IO.Directory.Exists(lCommunicationTempPath) Then
@@ -174,18 +174,19 @@ Public Class QDgUserSettings
                 If Not lBExRegistrKey Is Nothing AndAlso Not lBExRegistrKey.GetValue("FIPSEvaluated") Is Nothing Then
                     CommunicationFactory.BExUserSettings.WriteFIPSEvaluatedInReg(False)
                 End If
-                Dim oFileStream As IO.IsolatedStorage.IsolatedStorageFileStream
-                oFileStream = New IO.IsolatedStorage.IsolatedStorageFileStream( _
-                    "BExQueryDesigner.xml", IO.FileMode.Create, _
-                    IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly)
                 ' Load reads the temp file first whenever it exists, so a leftover one would
                 ' shadow the settings written here.
                 If System.IO.File.Exists(lCommunicationTempFile) Then
                     System.IO.File.Delete(lCommunicationTempFile)
                 End If
+                Dim oFileStream As IO.IsolatedStorage.IsolatedStorageFileStream
+                oFileStream = New IO.IsolatedStorage.IsolatedStorageFileStream( _
+                    "BExQueryDesigner.xml", IO.FileMode.Create, _
+                    IO.IsolatedStorage.IsolatedStorageFile.GetUserStoreForAssembly)
                 oXmlSerializer.Serialize(oFileStream, sSettings)
                 oFileStream.Close()
             End If
+            End Using
         Catch eCast As InvalidOperationException
             QDgTrace.WriteLine("QueryDesigner.UserSettings.Save: " & eCast.Message)
             QDgTrace.WriteLine("User Settings Cannot be Saved!")
