@@ -304,6 +304,10 @@ Friend Class QDhLayoutExtensionConverter
 				myConverted &= "Width; "
 			End If
 
+			If properties.Find("FillVertical", True).ShouldSerializeValue(layoutExtension) Then
+				myConverted &= "Fill; "
+			End If
+
 			Return myConverted
 		End If
 
