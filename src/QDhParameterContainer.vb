@@ -16,7 +16,7 @@ Friend Class QDhParameterContainer
         Try
             mDelegate.DynamicInvoke(mParameter)
         Catch ex As Exception
-            Stop
+            Throw
         End Try
 
     End Sub
