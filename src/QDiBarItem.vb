@@ -115,6 +115,12 @@ Friend Class QDiBarItem
             MyBase.Shortcut = mShortcut
         End If
     End Sub
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            RemoveHandler DisableShortcuts, AddressOf DisableShortcutsHandler
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
     ''' <summary>
     ''' The setter writes the base shortcut even while shortcuts are suppressed, and it stays
     ''' active until the next DisableShortcuts event.
@@ -139,9 +145,9 @@ Friend Class QDiBarItem
             Return Me.mCommand
         End Get
         Set(ByVal Value As QDbCommandBase)
-            ' The assertion holds for a non-null command that differs from the current one, or
-            ' for Nothing on an unbound item.
-            Log.Trace.Assert(Me.mCommand Is Value = (Value Is Nothing), _
+            ' The assertion holds for any command on an unbound item, or for the same command
+            ' assigned again.
+            Log.Trace.Assert(Me.mCommand Is Nothing OrElse Me.mCommand Is Value, _
                 QDgGlobal.DisplayClassAndMethod() & "- Changing of commands is not suppported")
             Me.mCommand = Value
             If Not Me.mCommand Is Nothing Then
