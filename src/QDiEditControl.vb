@@ -423,6 +423,7 @@ Partial Friend Class QDiEditControl
             e.Handled = True
         End If
         Enabled = True
+        ResumeLayout()
         MyBase.OnKeyDown(e)
     End Sub
 
@@ -546,9 +547,9 @@ Partial Friend Class QDiEditControl
             End If
             lNewSelectedViews.AddRange(GetViewTokens(lViewTokenStart, lViewTokenEnd, False), False)
             ' The selection is replaced only when the drag covers more than one token and the
-            ' number of covered non-empty views changes, so moving within a range of the same size
+            ' set of covered non-empty views changes, so moving within the same range
             ' does not redraw.
-            If lNewSelectedViews.Count <> mSelectedViews.Count AndAlso (lViewTokenStart IsNot lViewTokenEnd) Then
+            If Not IsSameViewSelection(lNewSelectedViews) AndAlso (lViewTokenStart IsNot lViewTokenEnd) Then
 
                 mSelectedViews.Clear()
                 mSelectedViews.AddRange(lNewSelectedViews, False)
@@ -616,6 +617,14 @@ Partial Friend Class QDiEditControl
             lStart += 1
         End While
         Return lNewSelectedToken
+    End Function
+
+    Private Function IsSameViewSelection(ByVal iViews As QDcView) As Boolean
+        If iViews.Count <> mSelectedViews.Count Then Return False
+        For i As Integer = 0 To iViews.Count - 1
+            If Not mSelectedViews.Contains(iViews.Item(i)) Then Return False
+        Next
+        Return True
     End Function
 #End Region
 
