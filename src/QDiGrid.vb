@@ -702,6 +702,13 @@ Friend Class QDiGrid
     Private Sub UpdateHideSelectionHandler()
     End Sub
 
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            RemoveHandler QDbViewManager.UpdateHideSelection, AddressOf UpdateHideSelectionHandler
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
     ' draws the message
     Protected Overrides Sub OnDrawCellDisplayText(ByVal e As Syncfusion.Windows.Forms.Grid.GridDrawCellDisplayTextEventArgs)
         MyBase.OnDrawCellDisplayText(e)
@@ -715,7 +722,7 @@ Friend Class QDiGrid
         viewCell = FromTag(e.Style)
         ' No message counts as Success. Only types whose numeric value is above 0 get a message
         ' line.
-        If viewCell.Message Is Nothing Then
+        If viewCell Is Nothing OrElse viewCell.Message Is Nothing Then
             messageType = QDeMessageType.Success
         Else
             messageType = viewCell.Message.MessageType
