@@ -127,6 +127,7 @@ Friend Class QDiGroupBox
         End Get
         Set(ByVal Value As Boolean)
             mGroupLabelDisplay = Value
+            Me.PerformLayout()
             Me.Refresh()
         End Set
     End Property
