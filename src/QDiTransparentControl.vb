@@ -56,9 +56,11 @@ Friend Class QDiTransparentControl
     ''' next paint, drawn in the disabled style across the whole client area.
     ''' </summary>
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
-        System.Windows.Forms.ControlPaint.DrawStringDisabled(e.Graphics, mDisplayText, _
-        New System.Drawing.Font("Arial", 12, System.Drawing.FontStyle.Bold), _
-        mDisplayColor, New System.Drawing.RectangleF(0, 0, Width, Height), StringFormat.GenericDefault)
+        Using lFont As New System.Drawing.Font("Arial", 12, System.Drawing.FontStyle.Bold)
+            System.Windows.Forms.ControlPaint.DrawStringDisabled(e.Graphics, mDisplayText, _
+            lFont, _
+            mDisplayColor, New System.Drawing.RectangleF(0, 0, Width, Height), StringFormat.GenericDefault)
+        End Using
     End Sub
 
 End Class
