@@ -245,7 +245,13 @@ Partial Friend Class QDiTree
 
   Protected Overrides Sub OnItemDrag(ByVal e As System.Windows.Forms.ItemDragEventArgs)
     mIsDragging = True
-    MyBase.OnItemDrag(e)
+    Try
+      MyBase.OnItemDrag(e)
+    Finally
+      ' DoDragDrop runs synchronously within the ItemDrag handlers, so the drag is over here,
+      ' whether it was dropped, dropped elsewhere or cancelled.
+      mIsDragging = False
+    End Try
   End Sub
 
   Protected Overrides Sub OnDragDrop(ByVal drgevent As System.Windows.Forms.DragEventArgs)
