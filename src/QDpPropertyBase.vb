@@ -34,9 +34,9 @@ Friend MustInherit Class QDpPropertyBase
     Overrides Function Equals(ByVal iProperty As Object) As Boolean
         If TypeOf iProperty Is QDpPropertyBase Then
             Dim lPropery As QDpPropertyBase = CType(iProperty, QDpPropertyBase)
-            ' Value and owner are compared by reference, so two properties holding equal but
-            ' distinct value objects are not equal.
-            Return pValue Is lPropery.pValue AndAlso
+            ' Values are compared by value and the owner by reference, so two properties holding
+            ' equal but distinct value objects are equal.
+            Return Object.Equals(pValue, lPropery.pValue) AndAlso
                    pPropertyName = lPropery.pPropertyName AndAlso
                    pOwner Is lPropery.pOwner
         Else
