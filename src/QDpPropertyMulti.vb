@@ -215,7 +215,11 @@ Friend Class QDpPropertyMulti
         ' then the union over the properties.
         Me.mValuesAllowedRestricted = Me.mValuesAllowedRestricted OrElse iProperty.ValuesAllowedRestricted
         If Me.mValuesAllowedRestricted Then
-            Me.mValuesAllowed.Union(iProperty.ValuesAllowed())
+            If Me.mValuesAllowed Is Nothing Then
+                Me.mValuesAllowed = CType(iProperty.ValuesAllowed().Clone(), QDcValue)
+            Else
+                Me.mValuesAllowed.Union(iProperty.ValuesAllowed())
+            End If
         End If
         If Me.mIsValueAllowed Then
             Me.mIsValueAllowed = iProperty.IsValueAllowed
