@@ -178,7 +178,7 @@ Friend Class QDpReplaceAttribute
 
             ' Keeps the currently stored source attribute selectable by adding it with its
             ' name as both key and text.
-            If variable.ReplaceSourceAttribute.Value <> "" AndAlso variable.ReplaceSourceAttribute.Value <> CharacteristicReference AndAlso variable.ReplaceSourceAttribute.Value <> CharacteristicReference AndAlso iReturn.Contains(variable.ReplaceSourceAttribute.Value) = False Then
+            If variable.ReplaceSourceAttribute.Value <> "" AndAlso variable.ReplaceSourceAttribute.Value <> CharacteristicReference AndAlso variable.ReplaceSourceAttribute.Value <> SignInversion AndAlso iReturn.Contains(variable.ReplaceSourceAttribute.Value) = False Then
                 'The replace source attribute is not available in the list for the replaced characteristics attributes. So a value must be created for it manually.
                 Dim newValue As New QDbValue(variable.ReplaceSourceAttribute.Value, variable.ReplaceSourceAttribute.Value)
                 iReturn.Add(newValue, False)
