@@ -232,9 +232,9 @@ Friend Class QDpTranslationTypeCurrency
             Return QDgGlobal.GetValue(pValue)
         End Get
         Set(Value As String)
-            ' Writes MyBase.pValue directly, so the setter above does not run. The target
-            ' currency and cached flags are not updated from this value.
-            MyBase.pValue = QDgGlobal.CreateValue(QDeLowHighFlag.Value, Value, QDmMetaBase.MetaTranslationTypeCurrency)
+            ' Goes through the setter above, so the target currency and cached flags are
+            ' updated from this value.
+            pValue = QDgGlobal.CreateValue(QDeLowHighFlag.Value, Value, QDmMetaBase.MetaTranslationTypeCurrency)
         End Set
     End Property
 
