@@ -76,7 +76,7 @@ Friend Class QDpUniversalPresentationHierarchyExpandLevel
                     ' - no universal display hierarchy is used(no level is selected)  and
                     ' - values for expand to are available(characteristic name should be diaplayed if no hry exist)
 
-                    If aLevel Is Nothing OrElse (aLevel.ToString() = "00" OrElse aLevel.ToString() = "") AndAlso Me.ValuesAllowed.Count > 0 Then
+                    If (aLevel Is Nothing OrElse aLevel.ToString() = "00" OrElse aLevel.ToString() = "") AndAlso Me.ValuesAllowed.Count > 0 Then
                         Return cFirstLevel
                     End If
                 End If
