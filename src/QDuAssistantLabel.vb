@@ -26,6 +26,7 @@ Partial Friend Class QDuAssistantLabel
     Private mChildren As QDcAssistantLabel = New QDcAssistantLabel("QDuAssistantLabel::Children")
     Private mShowable As Boolean = True
     Private mIgnoreCommandText As Boolean
+    Private mStyleFont As Font
 #End Region
 #Region "Control Design"
     Public Sub New()
@@ -413,6 +414,16 @@ Partial Friend Class QDuAssistantLabel
 
         Refresh()
     End Sub
+    Private Sub SetStyleFont(ByVal iFont As Font)
+        oLinkLabel.Font = iFont
+        ' The label keeps its old font when the new one is equal, so the unused one is disposed.
+        If oLinkLabel.Font IsNot iFont Then
+            iFont.Dispose()
+        Else
+            If mStyleFont IsNot Nothing Then mStyleFont.Dispose()
+            mStyleFont = iFont
+        End If
+    End Sub
     Private bDoRenderTextIsRunning As Boolean
     ''' <summary>
     ''' The flag is needed because setting Height raises OnResize, which calls back into this
@@ -428,8 +439,6 @@ Partial Friend Class QDuAssistantLabel
         If bDoRenderTextIsRunning Then Exit Sub
         bDoRenderTextIsRunning = True
 
-        DoTextIndent()
-
         If tStyle <> mStyle Then
             tStyle = mStyle
 
@@ -437,7 +446,7 @@ Partial Friend Class QDuAssistantLabel
                 Case QDeAssistantLabelStyle.Custom
                     'Nothing, all local values are set individually
                 Case QDeAssistantLabelStyle.Header
-                    oLinkLabel.Font = New Font(oLinkLabel.Font.FontFamily, 11, FontStyle.Bold)
+                    SetStyleFont(New Font(oLinkLabel.Font.FontFamily, 11, FontStyle.Bold))
                     mUnderline = True
                     ' An empty link area makes headers and paragraphs not clickable.
                     mLinkArea = tLinkArea
@@ -445,14 +454,14 @@ Partial Friend Class QDuAssistantLabel
                     mImageAlignment = ContentAlignment.MiddleCenter
                     mSkip = 10
                 Case QDeAssistantLabelStyle.Paragraph
-                    oLinkLabel.Font = New Font(oLinkLabel.Font.FontFamily, 9)
+                    SetStyleFont(New Font(oLinkLabel.Font.FontFamily, 9))
                     mUnderline = False
                     mLinkArea = tLinkArea
                     mIndent = 5
                     mImageAlignment = ContentAlignment.TopCenter
                     mSkip = 0
                 Case QDeAssistantLabelStyle.Link
-                    oLinkLabel.Font = New Font(oLinkLabel.Font.FontFamily, 9)
+                    SetStyleFont(New Font(oLinkLabel.Font.FontFamily, 9))
                     mUnderline = False
                     ' The link covers the whole current text. Because the Text setter re-renders,
                     ' the area keeps up with text changes.
@@ -464,6 +473,8 @@ Partial Friend Class QDuAssistantLabel
                     com.sap.bi.et.common.appl.Log.Trace.Fail(QDgGlobal.DisplayClassAndMethod & "- Unknown style", "")
             End Select
         End If
+
+        DoTextIndent()
 
         ' The text is measured wrapped to the link label's width. For example, a 15 px text height
         ' in Header style gives 15 + 2 (underline) + 10 (skip) + 3 = 30.
@@ -477,6 +488,7 @@ Partial Friend Class QDuAssistantLabel
         ' HeightChanged is raised only when the height really changes.
         If Height <> tNewHeight Then
             Height = tNewHeight
+            DoTextIndent()
 
             'Move the handler further up, raise our own
             OnHeightChanged(tNewHeight)
@@ -505,7 +517,7 @@ Partial Friend Class QDuAssistantLabel
                 Case ContentAlignment.MiddleLeft, ContentAlignment.MiddleCenter, ContentAlignment.MiddleRight
                     tY = ((tControlHeight - mSkip - tImage.Height) \ 2) + mSkip
                 Case ContentAlignment.BottomLeft, ContentAlignment.BottomCenter, ContentAlignment.BottomRight
-                    tY = tControlHeight - tImage.Height + mSkip
+                    tY = tControlHeight - tImage.Height
             End Select
             Select Case ImageAlignment
                 Case ContentAlignment.TopLeft, ContentAlignment.MiddleLeft, ContentAlignment.BottomLeft
@@ -513,7 +525,7 @@ Partial Friend Class QDuAssistantLabel
                 Case ContentAlignment.TopCenter, ContentAlignment.MiddleCenter, ContentAlignment.BottomCenter
                     tX = ((tLinkLabelLeft - mIndent - tImage.Width) \ 2) + mIndent
                 Case ContentAlignment.TopRight, ContentAlignment.MiddleRight, ContentAlignment.BottomRight
-                    tX = tLinkLabelLeft - tImage.Width + mIndent
+                    tX = tLinkLabelLeft - tImage.Width
             End Select
             e.Graphics.DrawImage(tImage, tX, tY)
         End If
