@@ -461,7 +461,7 @@ Partial Class QDuButtonVariable
 
 				mCheckState = Value
 				If Value = CheckState.Indeterminate Then
-					Me.ButtonStates = QDeButtonStatesAllowed.Three
+					mButtonStatesAllowed = QDeButtonStatesAllowed.Three
 				End If
             SetCheckState()
 
@@ -647,9 +647,11 @@ Partial Class QDuButtonVariable
                 Exit Sub
             Case Keys.Enter
                 ChangeCheckState()
+                e.SuppressKeyPress = True
                 Exit Sub
             Case Keys.Space
                 ChangeCheckState()
+                e.SuppressKeyPress = True
 				MyBase.OnKeyDown(e)
 				Exit Sub
 		End Select
@@ -678,11 +680,16 @@ Partial Class QDuButtonVariable
     End Sub
 
     ''' <summary>
-    ''' All three state items share this handler and do the same toggle; which item was clicked is
-    ''' not inspected.
+    ''' All three state items share this handler; the clicked item selects the target state.
     ''' </summary>
     Private Sub barChangeButtonStateChecked_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles barChangeButtonStateChecked.Click, barChangeButtonStateUncecked.Click, barChangeButtonStateIndeterminate.Click
-        ChangeCheckState()
+        If sender Is barChangeButtonStateIndeterminate Then
+            Me.CheckState = CheckState.Indeterminate
+        ElseIf sender Is barChangeButtonStateUncecked AndAlso Me.ButtonStates <> QDeButtonStatesAllowed.One Then
+            Me.CheckState = CheckState.Unchecked
+        Else
+            ChangeCheckState()
+        End If
         ' In one-state mode the click goes on to the variable selection instead of reporting a
         ' state change.
         If ButtonStates = QDeButtonStatesAllowed.One Then
@@ -741,9 +748,9 @@ Partial Class QDuButtonVariable
                 OnVariableChanged(QDaEventArgs.Empty)
             End If
         Else
-            ' With no variable returned, the field is cleared without going through the property
-            ' setter, so SetCheckState does not run. VariableChanged is always raised here.
-            mVariable = Nothing
+            ' With no variable returned, the variable is cleared through the property setter, so
+            ' SetCheckState runs. VariableChanged is always raised here.
+            Me.Variable = Nothing
             OnVariableChanged(QDaEventArgs.Empty)
         End If
 
