@@ -62,6 +62,7 @@ Partial Friend Class QDuComboBox : Inherits ComboBox
                     DrawMode = DrawMode.OwnerDrawFixed
                     mBackColor = BackColor
                     BackColor = mcBackGroundColor
+                    mFixSelectionIndex = SelectedIndex
                 Else
                     DrawMode = mDrawModeOld
                     BackColor = mBackColor
@@ -79,10 +80,9 @@ Partial Friend Class QDuComboBox : Inherits ComboBox
     ''' <param name="e">An <see cref="E:ComboBox.SelectedItemChanged" />EventArgs" /> containing the event data.</param>
     Protected Overrides Sub OnSelectedItemChanged(ByVal e As EventArgs)
         If mReadOnly Then
-            mFixSelectionIndex = SelectedIndex
             SelectedIndex = mFixSelectionIndex
         Else
-            MyBase.OnSelectedIndexChanged(e)
+            MyBase.OnSelectedItemChanged(e)
         End If
     End Sub
 
