@@ -324,6 +324,8 @@ Friend Class QDuCondition
         End If
         If lElement2 IsNot Nothing Then
             lNewListViewItem.SubItems.Add(lElement2.Text)
+        ElseIf mStructure2 IsNot Nothing Then
+            lNewListViewItem.SubItems.Add("")
         End If
         ' The stored operator value is a key into MetaOperator.Values; the list shows the value
         ' found there.
