@@ -107,6 +107,8 @@ Friend Class QDuExceptionCellRestriction
 
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
 
+        MyBase.OnLoad(e)
+
         If Not mException Is Nothing Then
             Me.Init()
         End If
