@@ -91,6 +91,7 @@ Friend Class QDuExceptionValue
         Me.oOperator.Items.Clear()
     End Sub
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
+        MyBase.OnLoad(e)
 
         If mException IsNot Nothing Then
             Init()
@@ -357,6 +358,7 @@ Friend Class QDuExceptionValue
                 oValueFrom.TextLabel = mTextValue
                 oValueTo.Visible = False
         End Select
+        oAdd.Enabled = AddEnabled()
     End Sub
 
     Private Sub oAlertLevelsSelectedIndexChangedHandler(ByVal iSender As Object, ByVal iE As System.EventArgs) Handles oAlertLevels.SelectedIndexChanged
