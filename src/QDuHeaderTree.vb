@@ -276,9 +276,10 @@ Friend Class QDuHeaderTree
     Private Sub InitNodes(ByVal iNode As QDbViewNode, ByVal eSelectedNodes As ArrayList, ByVal eExpandedNodes As ArrayList, ByRef eEditNode As QDbViewNode, ByRef eRecalculateDimensions As Boolean)
         Dim lNode As QDbViewNode
 
-        ' A new bold font is created for every bold node on each refresh.
+        ' Bold nodes share one bold font, created on first use.
         If iNode.Bold Then
-            iNode.NodeStyle.Font = New Font(Font, FontStyle.Bold)
+            If sBoldFont Is Nothing Then sBoldFont = New Font(Font, FontStyle.Bold)
+            iNode.NodeStyle.Font = sBoldFont
         End If
 		iNode.UpdateNode()
 
@@ -869,7 +870,7 @@ Friend Class QDuHeaderTree
     Private Sub DragOverHandler(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles trvTree.DragOver
         Dim lTreeView As QDiTree = trvTree
         Dim lDdEventArgs As QDaDragDropEventArgs = Nothing
-        Dim lNode As QDbViewNode = CType(CType(e.Data.GetData(GetType(TreeNodeAdv())), TreeNodeAdv())(0), QDbViewNode)
+        Dim lNode As QDbViewNode = Nothing
         Dim lHighlight As QDbViewNode = Nothing
         Dim lDropPosition As Point = lTreeView.PointToClient(New System.Drawing.Point(e.X, e.Y))
         Dim lMouseEffect As DragDropEffects = DragDropEffects.None
@@ -878,6 +879,7 @@ Friend Class QDuHeaderTree
         ' A negative Y is above the tree's client area, so nothing is highlighted there.
         If (lDropPosition.Y >= 0) Then
 			If (e.Data.GetDataPresent(GetType(TreeNodeAdv()))) Then
+				lNode = CType(CType(e.Data.GetData(GetType(TreeNodeAdv())), TreeNodeAdv())(0), QDbViewNode)
 				lHighlight = CType(lTreeView.GetNodeAtPoint(lDropPosition), QDbViewNode)
                 ' Empty space below the last row is treated as a drop on the root.
                 If lHighlight Is Nothing Then lHighlight = Root
@@ -1083,7 +1085,7 @@ Friend Class QDuHeaderTree
 					DrawingUtils.AdjustForeColorBrightnessForBackColor(lColor, lNode.TreeView.InactiveSelectedNodeBackground.backcolor, 0.75F)
                 End If
             Else
-				lOverLapBrush = New SolidBrush(lNode.TextColor)
+				lColor = lNode.TextColor
             End If
 
 			lOverLapBrush = New Drawing.SolidBrush(lColor)
@@ -1101,11 +1103,11 @@ Friend Class QDuHeaderTree
 
 		If lNode.IsInClipboard OrElse lNode.RenderMultiline Then
             If Not lTreeView.StateImageList Is Nothing Then
-                If lTreeView.StateImageList.Images.Count > 0 Then
+                If lNode.IconId >= 0 AndAlso lNode.IconId < lTreeView.StateImageList.Images.Count Then
 
                     Dim lImage As System.Drawing.Image
-                    ' IconId must be a valid index into the state image list. Only an empty list
-                    ' is checked.
+                    ' IconId is checked against the state image list, so nodes without an icon
+                    ' are skipped.
                     lImage = lTreeView.StateImageList.Images(lNode.IconId)
 
                     If Not lImage Is Nothing Then
@@ -1261,6 +1263,7 @@ Friend Class QDuHeaderTree
                 lFirstView.BringIntoView()
                 trvTree.Select()
                 trvTree.SelectedNodes = lSelectedNodes
+                Return True
             Catch lEx As NullReferenceException
                 'this shall be catched as trvTree may loose its selection due to refresh
             End Try
@@ -1292,12 +1295,14 @@ Friend Class QDuHeaderTree
             If mSortAllowed Then
                 LabelSort.Visible = True
                 LabelSort.ImageIndex = QDgConstants.IconId.SortUndefined
+            Else
+                LabelSort.Visible = False
             End If
         End Set
     End Property
 
 	Private Sub LabelImage_ClickHandler(ByVal sender As Object, ByVal e As System.EventArgs) Handles LabelSort.Click
-		If mSortAllowed Then
+		If mSortAllowed AndAlso mRootNode IsNot Nothing Then
 			ChangeSortOrderState()
 			Sort(mRootNode)
 		End If
