@@ -563,6 +563,7 @@ Partial Friend Class QDuPropItemBase
 
 #Region "OnVisibleChanged"
     Protected Overrides Sub OnVisibleChanged(ByVal e As System.EventArgs)
+        MyBase.OnVisibleChanged(e)
         If Visible And Not Disposing Then
             UpdateDefaultControl()
 
@@ -689,7 +690,7 @@ Partial Friend Class QDuPropItemBase
 
         ' The UI is touched only when there is text to show or an existing error to clear.
         ' Empty text with no current error is dropped.
-        If lText <> "" OrElse mErrorProvider.GetError(ClientControl()) <> "" Then
+        If Not mErrorProvider Is Nothing AndAlso (lText <> "" OrElse mErrorProvider.GetError(ClientControl()) <> "") Then
             lMessageChangedMethod = New MessageChangedDelegate(AddressOf MessageChangedMethod)
             If InvokeRequired Then
                 lForm = FindForm()
