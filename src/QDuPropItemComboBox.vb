@@ -115,7 +115,7 @@ Friend Class QDuPropItemComboBox
 
 
     Public Function AddItem(ByVal iKey As Object, ByVal iText As String) As Integer
-        oDropDown.AddItem(iKey, iText)
+        Return oDropDown.AddItem(iKey, iText)
 
     End Function
 
