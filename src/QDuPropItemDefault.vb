@@ -120,6 +120,7 @@ Friend Class QDuPropItemDefault
         lPath.AddLines(lPoints)
         e.Graphics.FillPath(lBrush, lPath)
         lPath.Dispose()
+        lBrush.Dispose()
     End Sub
 
 
@@ -136,7 +137,7 @@ Friend Class QDuPropItemDefault
         End Get
         Set(ByVal Value As Boolean)
             mReadOnly = Value
-            UpdateReadOnly(Value)
+            UpdateReadOnly()
         End Set
     End Property
 
