@@ -64,7 +64,7 @@ Friend Class QDuPropItemRadioButton
                 SelectedIndex = lInternValue + 1
                 ' The Multiple entry is shown checked but disabled, so the user cannot pick it
                 ' again.
-                Buttons()(SelectedIndex).Enabled = False
+                Buttons()(0).Enabled = False
             Else
                 SelectedIndex = lInternValue
             End If
@@ -113,6 +113,7 @@ Friend Class QDuPropItemRadioButton
             End If
             If lChanged Then
                 Items.Clear()
+                pMultipleValueEnabled = False
                 If lIsValid Then
                     mItems.AddRange(pDataProvider.Values)
                 End If
@@ -185,7 +186,7 @@ Friend Class QDuPropItemRadioButton
         Set(ByVal Value As Integer)
             ' A negative or out-of-range index leaves the current check state unchanged.
             If Value >= 0 AndAlso Items.Count > Value Then
-                For lInd As Integer = 0 To Items.Count - 1
+                For lInd As Integer = 0 To Math.Min(Items.Count, Buttons.Length) - 1
                     ' Sets every used button, so exactly one stays checked.
                     Buttons(lInd).Checked = lInd = Value
                 Next
