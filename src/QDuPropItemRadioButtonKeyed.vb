@@ -132,7 +132,10 @@ Partial Friend Class QDuPropItemRadioButtonKeyed
                     Else
                         ' A matched value no longer needs the DefaultNotDeterminable entry.
                         ' The Contains check avoids removing an entry that is not there.
-                        If Me.Items.Contains(QDgConstants.Values.DefaultNotDeterminable) Then Me.Items.Remove(QDgConstants.Values.DefaultNotDeterminable)
+                        If Me.Items.Contains(QDgConstants.Values.DefaultNotDeterminable) Then
+                            Me.Items.Remove(QDgConstants.Values.DefaultNotDeterminable)
+                            Me.SelectedIndex = Items.IndexOf(oValue)
+                        End If
                         'When removing the default with setvalue, it throws the exception 'list index out of range' in case Items is not contains QDdefaultnotdeterminable
                         Me.Buttons(0).Enabled = True
                         DefaultEnabled = True
