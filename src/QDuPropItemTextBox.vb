@@ -37,6 +37,7 @@ Friend Class QDuPropItemTextBox : Inherits QDuPropItemBase
     Protected Overridable Sub _OnLeave(ByVal e As System.EventArgs)
         If sIsOnLeave = False Then
             sIsOnLeave = True
+            Try
 
             ' reenable command shortcuts when leaving editbox
             Dim lCancel As New System.ComponentModel.CancelEventArgs()
@@ -58,8 +59,10 @@ Friend Class QDuPropItemTextBox : Inherits QDuPropItemBase
                 TextValidatedHandler(Nothing, EventArgs.Empty)
             End If
 
+            Finally
             ' Must be reset here, or every later Leave on any instance would skip validation.
             sIsOnLeave = False
+            End Try
         End If
     End Sub
 
