@@ -318,7 +318,11 @@ Friend Class QDuPropItemTextBoxEdit
 
         ' Starts from the copy taken at focus loss and removes every occurrence of the current
         ' variable's token.
-        Me.oEdit.Text = mText.Replace(cVariableName, "")
+        If cVariableName <> "" Then
+            Me.oEdit.Text = mText.Replace(cVariableName, "")
+        Else
+            Me.oEdit.Text = mText
+        End If
 
     End Sub
 
