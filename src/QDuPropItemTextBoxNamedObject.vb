@@ -320,7 +320,10 @@ Friend Class QDuPropItemTextBoxNamedObject
             'Only allow numbers
             If mNonNumberEntered Then
                 e.Handled = True
-            ElseIf Me.oEdit.Text.Replace(",", "").Replace(".", "").Replace("+", "").Replace("-", "").Length >= 31 Then
+            ElseIf Not Char.IsDigit(e.KeyChar) AndAlso Not Char.IsControl(e.KeyChar) AndAlso ",.+-".IndexOf(e.KeyChar) < 0 Then
+                ' A modifier turns an allowed key into a symbol, e.g. Shift+1 into "!".
+                e.Handled = True
+            ElseIf e.KeyChar <> ControlChars.Back AndAlso Me.oEdit.Text.Replace(",", "").Replace(".", "").Replace("+", "").Replace("-", "").Length >= 31 Then
                 e.Handled = True
             End If
         End If
