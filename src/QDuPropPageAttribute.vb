@@ -169,6 +169,7 @@ Partial Friend Class QDuPropPageAttribute
 
 
     Protected Overrides Sub OnVisibleChanged(ByVal e As System.EventArgs)
+        MyBase.OnVisibleChanged(e)
         If (Me.Visible) Then
             Me.Invalidate()
         End If
