@@ -21,9 +21,14 @@ Partial Friend Class QDuPropPageBase
 	Public Sub New()
 		MyBase.New()
 		' The handler is attached to a Shared event, so one PropPageInitializedClear call
-		' resets pPropPageInitialized on every page instance constructed so far.
+		' resets pPropPageInitialized on every page instance not yet disposed.
 		AddHandler PropPageInitialized, AddressOf PropPageInitializedHandler
 	End Sub 'New
+
+	Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+		If disposing Then RemoveHandler PropPageInitialized, AddressOf PropPageInitializedHandler
+		MyBase.Dispose(disposing)
+	End Sub 'Dispose
 #End Region
 
 #Region "Overrides"
