@@ -66,6 +66,7 @@ Partial Friend Class QDuPropPageEmpty
     End Property
 
     Protected Overrides Sub OnVisibleChanged(ByVal e As System.EventArgs)
+        MyBase.OnVisibleChanged(e)
         ' Repaints only when the page becomes visible; hiding it does nothing.
         If Visible Then
             Invalidate()
