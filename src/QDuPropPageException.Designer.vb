@@ -575,7 +575,7 @@ Partial Class QDuPropPageException
         Me.oGroupPresentationCellsStructure2.BackColor = System.Drawing.SystemColors.Window
         Me.oGroupPresentationCellsStructure2.Controls.Add(Me.oPresentationCellsStructure2)
         Me.oGroupPresentationCellsStructure2.Controls.Add(Me.oPresentationCellsStructureMember2)
-        Me.oGroupPresentationCellsStructure2.GroupLayout.LayoutDirection = com.sap.bi.et.QueryDesigner.QDeLayoutDirection.Horizontal
+        Me.oGroupPresentationCellsStructure2.GroupLayout.LayoutDirection = com.sap.bi.et.QueryDesigner.QDeLayoutDirection.Vertical
         Me.oGroupPresentationCellsStructure2.GroupTextColor = System.Drawing.Color.Transparent
         Me.oGroupPresentationCellsStructure2.Location = New System.Drawing.Point(3, 15)
         Me.oGroupPresentationCellsStructure2.Name = "oGroupPresentationCellsStructure2"
