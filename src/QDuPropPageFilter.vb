@@ -99,6 +99,7 @@ Friend Class QDuPropPageFilter
     ' OnVisibleChanged (protected)
     '-----------------------------------------------------------------
     Protected Overrides Sub OnVisibleChanged(ByVal e As System.EventArgs)
+        MyBase.OnVisibleChanged(e)
         If Me.Visible Then
             Me.Invalidate()
         End If
