@@ -48,11 +48,13 @@ Partial Class QDuPropPageFilterSpace
         'the information text is hidden if more of one thing selected
         'the sorted display is one of the more unimportant settings which the typicall user should not tuch too much
         If CommandContext.ViewsCount <= 1 Then
-            ' Visibility is set only for a single selection; with several, the group and note
-            ' keep their earlier visibility.
+            ' Visibility follows the single selection; with several, the group and note
+            ' are hidden.
             oGroupSort.Visible = True
             oSortInfo2.Visible = CBool(oPropActive.ValueResolved)
-
+        Else
+            oGroupSort.Visible = False
+            oSortInfo2.Visible = False
         End If
         oActive.FromPropertyMulti(oPropActive)
 
