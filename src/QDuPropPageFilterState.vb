@@ -49,6 +49,9 @@ Partial Class QDuPropPageFilterState
             ' selected object.
             oSortInfo2.Visible = CBool(oPropActive.ValueResolved)
 
+        Else
+            oGroupSort.Visible = False
+            oSortInfo2.Visible = False
         End If
         ' Fills the check box from the combined value of all selected objects.
         oActive.FromPropertyMulti(oPropActive)
