@@ -526,8 +526,11 @@ Partial Friend Class QDuPropPageQuery
         End If
 
         If lStream IsNot Nothing Then
-            lBitmap = CType(System.Drawing.Image.FromStream(lStream), Bitmap)
-            lStream.Close()
+            Using lStream
+                Using lImage As System.Drawing.Image = System.Drawing.Image.FromStream(lStream)
+                    lBitmap = New Bitmap(lImage)
+                End Using
+            End Using
         End If
 
         ' The picture box only changes when an image was loaded. Otherwise it keeps the previous
