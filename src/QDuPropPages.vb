@@ -83,6 +83,7 @@ Partial Friend Class QDuPropPages
                 RemoveHandler CType(lControl, QDuPropPageBase).MessageChanged, AddressOf MessageChangedHandler
             End If
         Next lControl
+        RemoveHandler QDiBarItem.ToolbarClicked, AddressOf ToolbarClickedHandler
     End Sub
 #End Region 'OnNew/OnDispose
 
