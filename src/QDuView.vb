@@ -143,8 +143,8 @@ Friend Class QDuView
         Dim lSplitter As System.Windows.Forms.Splitter = CType(sender, System.Windows.Forms.Splitter)
         Dim iOriginalPoint As Point
 
-        Dim lGraphics As Graphics = Me.CreateGraphics()
-        Dim lLabel As New Label()
+        Using lGraphics As Graphics = Me.CreateGraphics()
+        Using lLabel As New Label()
 
         ' The guide bar is placed over the other vertical splitter, not the one being dragged.
         If lSplitter Is Splitter1 Then
@@ -169,6 +169,8 @@ Friend Class QDuView
         End If
 
         Me.imgSplitbar.Left = e.SplitX
+        End Using
+        End Using
 
     End Sub
 
@@ -372,6 +374,7 @@ Friend Class QDuView
         Dim lNode As QDbViewNode
         Dim lStructure As QDbStructure
         Dim lSE As QDbElement
+        Dim lcSeen As Integer = 0
 
         ' With no root the result is 1, so one data row or column is still drawn.
         PreviewCombCount = 1
@@ -380,6 +383,8 @@ Friend Class QDuView
         If Not iRootNode Is Nothing Then
 
             For Each lNode In iRootNode.Nodes
+                lcSeen += 1
+                If lcSeen > 10 Then Exit For
                 If TypeOf lNode.ModelObject Is QDbStructure Then
                     llcData = 0
                     lStructure = lNode.ModelObject
