@@ -61,11 +61,13 @@ Friend Class QDcRange
     End Function
 
     ''' <summary>
-    ''' Runs for standard and non-standard collections alike. It clears Ranges and refreshes
-    ''' before the base removal, even if the range is not in this collection.
+    ''' Runs for standard and non-standard collections alike. It clears Ranges only when this
+    ''' collection owns the range, and refreshes before the base removal.
     ''' </summary>
     Public Overloads Overridable Sub Remove(ByVal iValue As QDbRange)
-        iValue.Ranges = Nothing
+        If iValue.Ranges Is Me Then
+            iValue.Ranges = Nothing
+        End If
         RefreshSelection()
 
         MyBase.Remove(iValue)
