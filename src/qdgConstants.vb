@@ -965,9 +965,11 @@ Friend NotInheritable Class QDgConstants
         Private Shared Function ModifyImage(ByVal iSourceImage As Image, ByVal iModifier As QDeImageModifier) As Integer
             Dim lTargetImage As Image
             lTargetImage = New Bitmap(16, 16) 'to obey ImageList size 16 x 16
-            QDgGraphics.DrawImageModified( _
-                Graphics.FromImage(lTargetImage), _
-                iModifier, iSourceImage, 0, 0)
+            Using lGraphics As Graphics = Graphics.FromImage(lTargetImage)
+                QDgGraphics.DrawImageModified( _
+                    lGraphics, _
+                    iModifier, iSourceImage, 0, 0)
+            End Using
 
             'Register image at global image list
             QDgGlobal.ImageList.Images.Add(lTargetImage)
@@ -982,7 +984,9 @@ Friend NotInheritable Class QDgConstants
 
             ' Unscaled and at the top-left corner, so an overlay larger than the target is clipped
             ' rather than shrunk.
-            Graphics.FromImage(iTargetBitmap).DrawImageUnscaled(iSourceImage, 0, 0)
+            Using lGraphics As Graphics = Graphics.FromImage(iTargetBitmap)
+                lGraphics.DrawImageUnscaled(iSourceImage, 0, 0)
+            End Using
 
             'Register image at global image list
             QDgGlobal.ImageList.Images.Add(iTargetBitmap)
