@@ -21,6 +21,19 @@ Public Class EditAndViewExpandTests
     Assert.NotNull(EditAndViewTests.FindNode(lFolder.Nodes, Function(n) n.Text.Contains("Europe")))
   End Sub
 
+  ' Expand on several selected nodes at once loads the values of each load-on-demand node among them
+  <Fact>
+  Public Sub ExpandingTheRootAndTheRestrictedKeyFigureFolderTogetherLoadsTheFolder()
+    Dim lData As QDbApplicationData = Designer.Start()
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oInfoProvider
+    Dim lViews As New QDcView("EditAndViewExpandTests")
+    lViews.Add(lTree.Root, False)
+    lViews.Add(EditAndViewTests.FindNode(lTree.Nodes, Function(n) n.ModelObject Is lData.Query.InfoProvider.RestrictedKeyfigures), False)
+    Assert.False(lData.Query.InfoProvider.RestrictedKeyfigures.Loaded)
+    lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("Expand", New QDbCommandContext(lTree.DisplayContext.AreaType, lViews)))
+    Assert.True(lData.Query.InfoProvider.RestrictedKeyfigures.Loaded)
+  End Sub
+
   ' Issue 20: the reusable key figure of the columns, switched to edit mode and described anew but not saved,
   ' keeps its new description through the folder's load
   <Fact>
