@@ -75,7 +75,10 @@ Friend Class QDbCommandExpand
         ' Both the view node and its model object are marked expanded. The model flag is kept per
         ' area type, taken from the current command context.
         If Me.ViewsCount > 0 Then
-            For Each lViewNode In Me.Views
+            For Each lView As IQDView In Me.Views
+                ' Only node views can be expanded; other selected views are skipped.
+                If Not TypeOf lView Is QDbViewNode Then Continue For
+                lViewNode = DirectCast(lView, QDbViewNode)
                 lViewNode.Expanded = True
 
                 If lViewNode.ModelObject IsNot Nothing Then
@@ -101,7 +104,7 @@ Friend Class QDbCommandExpand
                     Me.pIsChanging = lModel.GetValues(False) AndAlso lLoadedBefore = False
                     Me.OutputData()
                 End If
-            Next lViewNode
+            Next lView
         End If
 
         If Me.CurrentCommandManager IsNot Nothing Then
