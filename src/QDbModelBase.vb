@@ -592,7 +592,7 @@ Partial Friend MustInherit Class QDbModelBase
 
     Public Overridable ReadOnly Property _Debug() As String Implements IQDDebugSupport._Debug
         Get
-            Return (String.Format("{0:10}", QDgDebug.DebugClassName(Me.GetType)))
+            Return (String.Format("{0,-10}", QDgDebug.DebugClassName(Me.GetType)))
         End Get
     End Property
     Public Sub DebugOutput() Implements IQDDebugSupport.DebugOutput
