@@ -407,7 +407,7 @@ Friend Class QDbFormulaToken
             Else
                 sName = Name
             End If
-            _Debug = String.Format("{0:10}: [{1}]", QDgDebug.DebugClassName(Me.GetType), sName)
+            _Debug = String.Format("{0,-10}: [{1}]", QDgDebug.DebugClassName(Me.GetType), sName)
         End Get
     End Property
 
