@@ -66,6 +66,23 @@ Public Class CommunicationMessageTests
     Assert.True(HasStoreMessage(7, "NOSUCH"))
   End Sub
 
+  ' A provider name that Create refuses (blank) leaves the views redisplaying: a renamed member shows
+  ' its new text in Columns.
+  <Fact>
+  Public Sub ARefusedInfoProviderNameLeavesTheViewsRedisplaying()
+    LogonToCopy()
+    Assert.ThrowsAny(Of Exception)(Function() QDbInfoProvider.Create(" ", True))
+    Dim lNode As QDbViewNode = BuildingTests.Find(mData.MainWindow.oQueryView.oColumns.Root, "Average Price")
+    Dim lText As QDpText = CType(lNode.ModelObject, QDbElement).Text
+    lText.Value = "Price"
+    Try
+      QDbViewManager.Redisplay()
+      Assert.Equal("Price", lNode.Text)
+    Finally
+      lText.Value = "Average Price"
+    End Try
+  End Sub
+
   <Fact>
   Public Sub UnknownQueryIsNotLoadedAndTheStandInsMessageArrives()
     LogonToCopy()
