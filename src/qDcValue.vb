@@ -236,6 +236,7 @@ Friend Class QDcValue
         End If
 
         OnRedisplayNecessary(QDaChangeDetailEventArgs.TextAndUsing)
+        Return pLoaded
 
     End Function
 
