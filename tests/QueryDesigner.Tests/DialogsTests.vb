@@ -417,6 +417,20 @@ Public Class DialogsTests
     Assert.DoesNotContain("Found no references within this query!", lTexts)
   End Sub
 
+  ' Job 49: the variable's "used in" node of the other queries, once loaded, names the stored query that uses
+  ' it (a row whose element is loaded was dropped although nothing was to be ignored)
+  <Fact>
+  Public Sub WhereUsedOfTheVariableListsTheStoredQueryThatUsesIt()
+    Dim lData As QDbApplicationData = LoadSample()
+    ExpandPath(lData.MainWindow.oInfoProvider, "Time", "Calendar Year/Month", "Variables", "Calendar Month (Interval)")
+    RunOn(lData, lData.MainWindow.oInfoProvider, "Calendar Month (Interval)", "WhereUsed")
+    Dim lUsedIn As QDbWhereUsedInfo = QDbWhereUsedManager.ExternalReferences.Children()(0)
+
+    lUsedIn.GetValues()
+
+    Assert.Contains(lUsedIn.Children().Cast(Of QDbWhereUsedInfo)(), Function(iInfo) iInfo.Element Is lData.Query)
+  End Sub
+
   ' Job 49: after the query's Save As, its variable's where-used list names the variable order as often as
   ' before (once; an earlier test's query copy that the server refused stays a user of the variable)
   <Fact>
