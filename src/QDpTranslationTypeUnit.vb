@@ -230,9 +230,9 @@ Friend Class QDpTranslationTypeUnit
             Return QDgGlobal.GetValue(pValue)
         End Get
         Set(Value As String)
-            ' Writes MyBase.pValue directly, so the setter above does not run. The target unit
-            ' and cached flags are not updated from this value.
-            MyBase.pValue = QDgGlobal.CreateValue(QDeLowHighFlag.Value, Value, QDmMetaBase.MetaTranslationTypeUnit)
+            ' Goes through the setter above, so the target unit and cached flags are updated
+            ' from this value.
+            pValue = QDgGlobal.CreateValue(QDeLowHighFlag.Value, Value, QDmMetaBase.MetaTranslationTypeUnit)
         End Set
     End Property
 
