@@ -475,6 +475,7 @@ Friend Class QDiGrid
             viewCell = CType(iViews(0), QDbViewCell)
             ScrollCellInView(Syncfusion.Windows.Forms.Grid.GridRangeInfo.Cell(viewCell.RowGrid, viewCell.ColumnGrid))
             Me.CurrentCell.MoveTo(viewCell.RowGrid, viewCell.ColumnGrid, Syncfusion.Windows.Forms.Grid.GridSetCurrentCellOptions.BeginEndUpdate, False)
+            isVisible = True
         End If
         Return isVisible
     End Function
