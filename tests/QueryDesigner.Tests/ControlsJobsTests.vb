@@ -61,6 +61,18 @@ Public Class ControlsJobsTests
     Assert.Same(lRegion, lApplication.MainCommandManager.Dragboard.FirstView)
   End Sub
 
+  ' Job 14: text dragged from another program over the rows is refused there, without an error.
+  <Fact>
+  Public Sub TextFromAnotherProgramDraggedOverTheRowsIsRefused()
+    Dim lApplication As QDbApplicationData = Designer.Start()
+    Dim lRows As QDuHeaderTree = lApplication.MainWindow.oQueryView.oRows
+    Dim lBounds As Drawing.Rectangle = CType(BuildingTests.Find(lRows.Root, "Region"), TreeNodeAdv).TextBounds
+    Dim lPoint As Drawing.Point = lRows.trvTree.PointToScreen(New Drawing.Point(lBounds.X + 5, lBounds.Y + lBounds.Height \ 2))
+    Dim lOver As New DragEventArgs(New DataObject(DataFormats.Text, "Region"), 0, lPoint.X, lPoint.Y, DragDropEffects.Copy, DragDropEffects.None)
+    GetType(Control).GetMethod("OnDragOver", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lRows.trvTree, New Object() {lOver})
+    Assert.Equal(DragDropEffects.None, lOver.Effect)
+  End Sub
+
   <Fact>
   Public Sub CtrlDragInTheColumnsCopiesTheMember()
     Dim lApplication As QDbApplicationData = Designer.Start()
