@@ -244,6 +244,21 @@ Public Class EditingTests
     Assert.Equal("1FORMULA", lCharacteristic)
   End Sub
 
+  ' A field with variables that shows several elements' differing values keeps its variable button
+  ' undetermined, so neither values nor variables are offered.
+  <Fact>
+  Public Sub AFieldWithDifferingValuesKeepsItsVariableButtonUndetermined()
+    Dim lField As New QDuPropItemComboBoxVariable()
+    LoadSample().MainWindow.oProperties.Controls.Add(lField)
+    Try
+      lField.WithVariables = True
+      lField.WithMultipleValue = True
+      Assert.Equal(CheckState.Indeterminate, lField.oButtonVariable.CheckState)
+    Finally
+      lField.Dispose()
+    End Try
+  End Sub
+
   ' Jobs 35, 37: Query Properties, the Description's variable button ▸ Change to variable entry, Cancel in the
   ' selector, then ▸ New variable... and OK puts the new text variable into the Description; the query stays shown.
   <Fact>
