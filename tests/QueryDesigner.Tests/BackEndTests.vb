@@ -235,6 +235,23 @@ Public Class BackEndTests
     End Try
   End Sub
 
+  ' The characteristic page's access item for the query design, shown for a characteristic without
+  ' a value and then for one with a value, marks the option of that value.
+  <Fact>
+  Public Sub AccessModeMarksTheValueShownAfterOneWithoutValue()
+    Dim lItem As New QDuPropItemRadioButtonKeyed()
+    Designer.Start().MainWindow.oProperties.Controls.Add(lItem)
+    Try
+      lItem.DataProvider = QDmMetaBase.MetaMemberAccessMode
+      lItem.Value = ""
+      Dim lKey As String = CType(lItem.Items(2), IQDNamedObject).Key
+      lItem.Value = lKey
+      Assert.Equal(lKey, lItem.Value)
+    Finally
+      lItem.Dispose()
+    End Try
+  End Sub
+
   ' Job 18: the Planning page's Data change item, shown for a formula (two options) and then for a
   ' key figure (three), draws the third option ("by user entry") in its options panel.
   <Fact>
