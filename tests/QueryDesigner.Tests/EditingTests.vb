@@ -137,6 +137,35 @@ Public Class EditingTests
     Assert.Equal(1, lMessages(1))
   End Sub
 
+  ' Job 33: the number field takes no Shift+1 ("!") and at its 31 digits still takes Backspace
+  <Fact>
+  Public Sub ConditionValueKeysRefuseShiftedSymbolsAndTakeBackspaceWhenFull()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainCommandManager.DoViewCommand("ViewConditions", QDeViewOpenMode.Open)
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oConditions
+    RunOn(lData, lTree, lTree.Root.ModelObject, "NewCondition")
+    Dim lCondition As QDbCondition = CType(lData.Query.Conditions.Using(lData.Query.Conditions.Using.Count - 1), QDbCondition)
+    Dim lHandled As New List(Of Boolean)
+
+    WithDialog(Of QDfEditCondition)(
+      Sub(iDialog)
+        Dim lValue As QDuPropItemTextBoxNamedObject = CType(iDialog.DetailEditor, QDuCondition).oValueFrom
+        CType(iDialog.DetailEditor, QDuCondition).oNew.PerformClick()
+        Dim lEdit As TextBox = CType(lValue.GetType().GetProperty("oEdit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(lValue), TextBox)
+        For Each lKey As Tuple(Of String, Keys, Char) In {Tuple.Create("1", Keys.D1 Or Keys.Shift, "!"c), Tuple.Create(New String("1"c, 31), Keys.Back, ControlChars.Back)}
+          lValue.EditText = lKey.Item1
+          GetType(TextBox).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lEdit, {New KeyEventArgs(lKey.Item2)})
+          Dim lPress As New KeyPressEventArgs(lKey.Item3)
+          GetType(TextBox).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lEdit, {lPress})
+          lHandled.Add(lPress.Handled)
+        Next
+        iDialog.oCancel.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lTree, lCondition, "EditElement"))
+
+    Assert.Equal({True, False}, lHandled)
+  End Sub
+
   <Fact>
   Public Sub NewExceptionOpensInItsEditDialogWhereNewStartsAValue()
     Dim lData As QDbApplicationData = LoadSample()
