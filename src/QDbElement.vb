@@ -1478,60 +1478,63 @@ Partial Friend MustInherit Class QDbElement
     lList = New QDcElement(QDgGlobal.DisplayClassAndMethod() & "- ToTableElements")
 
     QDbViewManager.RedisplayBlock()
+    Try
 
-    'create instance of each element in RSZ_X_ELTDIR
-    'Instanciate all elements including cells and free formula elements
-    'and store it in a collection
+      'create instance of each element in RSZ_X_ELTDIR
+      'Instanciate all elements including cells and free formula elements
+      'and store it in a collection
 
-    QDgDebug.WriteTime("Instancing all elements")
+      QDgDebug.WriteTime("Instancing all elements")
 
-    'hashtables for RSZ_X_ELTDIR and RSZ_X_ELTXREF
-    HashIndexCreate(iTables)
+      'hashtables for RSZ_X_ELTDIR and RSZ_X_ELTXREF
+      HashIndexCreate(iTables)
 
-    lEltDir = CType(iTables.Item(CType(QueryTableName.RSZ_X_ELTDIR, QueryTableName)), RSZ_X_ELTDIRTable)
-    For Each lEltDirLine In lEltDir
-      lElement = Create(lEltDirLine, iTables, True)
-      ' The loaded-table flags start empty, and each FromTable overload adds its own.
-      ' IsInconsistent compares them with pRequiredTables.
-      lElement.pLoadedTables = CType(0, QueryTableName)
+      lEltDir = CType(iTables.Item(CType(QueryTableName.RSZ_X_ELTDIR, QueryTableName)), RSZ_X_ELTDIRTable)
+      For Each lEltDirLine In lEltDir
+        lElement = Create(lEltDirLine, iTables, True)
+        ' The loaded-table flags start empty, and each FromTable overload adds its own.
+        ' IsInconsistent compares them with pRequiredTables.
+        lElement.pLoadedTables = CType(0, QueryTableName)
 
-      lElement.RepairReset()  'assign empty repairbag, so that GUID is saved
+        lElement.RepairReset()  'assign empty repairbag, so that GUID is saved
 
-      lCreatedElements.Add(lElement)
+        lCreatedElements.Add(lElement)
 
-    Next
+      Next
 
 
-    'Instanciate all attributes and store it in a collection
-    lEltAttr = CType(iTables.Item(CType(QueryTableName.RSZ_X_ELTATTR, QueryTableName)), RSZ_X_ELTATTRTable)
+      'Instanciate all attributes and store it in a collection
+      lEltAttr = CType(iTables.Item(CType(QueryTableName.RSZ_X_ELTATTR, QueryTableName)), RSZ_X_ELTATTRTable)
 
-    For Each lEltAttrLine In lEltAttr
-      ' An attribute row without ATTRUID gets a virtual uid written back into the row, so the
-      ' later EltAttr pass finds the same element by it.
-      If lEltAttrLine.ATTRUID = String.Empty Then
-        lEltAttrLine.ATTRUID = QDgGlobal.NewVirtualUid()
+      For Each lEltAttrLine In lEltAttr
+        ' An attribute row without ATTRUID gets a virtual uid written back into the row, so the
+        ' later EltAttr pass finds the same element by it.
+        If lEltAttrLine.ATTRUID = String.Empty Then
+          lEltAttrLine.ATTRUID = QDgGlobal.NewVirtualUid()
+        End If
+
+        lElement = QDbAttribute.Create(lEltAttrLine.ATTRUID, True)
+
+        lCreatedElements.Add(lElement, True)
+
+      Next
+
+      ' lList holds the new elements plus iElements, so the passes in FromTables can resolve links
+      ' to elements that already existed.
+      lList.AddRange(lCreatedElements, True)
+
+      If iElements IsNot Nothing Then
+        lList.AddRange(iElements, True)
       End If
 
-      lElement = QDbAttribute.Create(lEltAttrLine.ATTRUID, True)
+      'go through all tables for given elements
+      FromTables(iTables, lList)
 
-      lCreatedElements.Add(lElement, True)
+      QDgDebug.WriteTime()
 
-    Next
-
-    ' lList holds the new elements plus iElements, so the passes in FromTables can resolve links
-    ' to elements that already existed.
-    lList.AddRange(lCreatedElements, True)
-
-    If iElements IsNot Nothing Then
-      lList.AddRange(iElements, True)
-    End If
-
-    'go through all tables for given elements
-    FromTables(iTables, lList)
-
-    QDgDebug.WriteTime()
-
-    QDbViewManager.RedisplayUnblock()
+    Finally
+      QDbViewManager.RedisplayUnblock()
+    End Try
 
     Return lCreatedElements
 
