@@ -246,6 +246,46 @@ Public Class EditingTests
     Assert.True(lDeleted)
   End Sub
 
+  ' A drag in the formula's edit line from the middle operand to the right, then back over the same
+  ' number of tokens to the left, selects the tokens on the left.
+  <Fact>
+  Public Sub DraggingBackToTheLeftInTheFormulaLineSelectsTheTokensThere()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lCKF As QDbCalculatedKeyfigure = NewCalculated(lData)
+    Dim lSelected As Boolean
+
+    WithDialog(Of QDfEditElement)(
+      Sub(iDialog)
+        Dim lEditor As QDuFormula = CType(iDialog.DetailEditor, QDuFormula)
+        Dim lQuantity As QDbViewNode = ExpandToText(lEditor.LeftTree.Nodes, "Quantity")
+        For i As Integer = 1 To 3
+          If i > 1 Then CType(lEditor.Controls.Find("oKeyAdd", True)(0), Button).PerformClick()
+          lEditor.LeftTree.SelectedNode = lQuantity
+          Click(iDialog.PopupMenu.ParentBarItem, "InsertToken")
+        Next
+        Dim lOperands As New List(Of QDbFormulaToken)
+        For Each lToken As QDbFormulaToken In lCKF.Tokens
+          If lToken.ModelObject Is lQuantity.ModelObject Then lOperands.Add(lToken)
+        Next
+        Dim lX(2) As Integer
+        For i As Integer = 0 To 2
+          Dim lMiddle As Integer = (lOperands(i).StartPos + lOperands(i).EndPos) \ 2
+          While lEditor.EditControl.PointToVirtualPosition(New Drawing.Point(lX(i), 5)).X < lMiddle
+            lX(i) += 1
+          End While
+        Next
+        Dim lMouse As Action(Of String, Integer) = Sub(iName, iX) GetType(Control).GetMethod(iName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lEditor.EditControl, {New MouseEventArgs(MouseButtons.Left, 1, iX, 5, 0)})
+        lMouse("OnMouseDown", lX(1))
+        lMouse("OnMouseMove", lX(2))
+        lMouse("OnMouseMove", lX(0))
+        lSelected = lCKF.SelectedTokens.Contains(lOperands(0)) AndAlso Not lCKF.SelectedTokens.Contains(lOperands(2))
+        iDialog.oCancel1.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oInfoProvider, lCKF, "EditElement"))
+
+    Assert.True(lSelected)
+  End Sub
+
   ' Job 29: in the formula editor, the formula variables' folder ▸ New variable..., then the new variable ▸ Edit...
   ' opens the variable's page with its characteristic 1FORMULA (the InfoProvider's meta characteristic).
   <Fact>
