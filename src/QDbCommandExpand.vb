@@ -75,7 +75,10 @@ Friend Class QDbCommandExpand
         ' Both the view node and its model object are marked expanded. The model flag is kept per
         ' area type, taken from the current command context.
         If Me.ViewsCount > 0 Then
-            For Each lViewNode In Me.Views
+            For Each lView As IQDView In Me.Views
+                ' Only node views can be expanded; other selected views are skipped.
+                If Not TypeOf lView Is QDbViewNode Then Continue For
+                lViewNode = DirectCast(lView, QDbViewNode)
                 lViewNode.Expanded = True
 
                 If lViewNode.ModelObject IsNot Nothing Then
@@ -93,12 +96,15 @@ Friend Class QDbCommandExpand
                 End If
 
                 If TypeOf lViewNode.ModelObject Is IQDLoadOnDemand Then
-                    ' GetValues runs on this thread, and through OutputData it updates command
-                    ' states once per load-on-demand node. The update after the loop covers every
+                    ' Values of this node's model are loaded on this thread, and OutputData updates
+                    ' command states once per load-on-demand node. The update after the loop covers every
                     ' other case.
-                    Me.GetValues()
+                    Dim lModel As IQDLoadOnDemand = DirectCast(lViewNode.ModelObject, IQDLoadOnDemand)
+                    Dim lLoadedBefore As Boolean = lModel.Loaded
+                    Me.pIsChanging = lModel.GetValues(False) AndAlso lLoadedBefore = False
+                    Me.OutputData()
                 End If
-            Next lViewNode
+            Next lView
         End If
 
         If Me.CurrentCommandManager IsNot Nothing Then

@@ -245,7 +245,13 @@ Partial Friend Class QDiTree
 
   Protected Overrides Sub OnItemDrag(ByVal e As System.Windows.Forms.ItemDragEventArgs)
     mIsDragging = True
-    MyBase.OnItemDrag(e)
+    Try
+      MyBase.OnItemDrag(e)
+    Finally
+      ' DoDragDrop runs synchronously within the ItemDrag handlers, so the drag is over here,
+      ' whether it was dropped, dropped elsewhere or cancelled.
+      mIsDragging = False
+    End Try
   End Sub
 
   Protected Overrides Sub OnDragDrop(ByVal drgevent As System.Windows.Forms.DragEventArgs)
@@ -307,6 +313,13 @@ Partial Friend Class QDiTree
       Me.HideSelection = True
       Me.KeepDottedSelection = False
     End If
+  End Sub
+
+  Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+    If disposing Then
+      RemoveHandler QDbViewManager.UpdateHideSelection, AddressOf UpdateHideSelectionHandler
+    End If
+    MyBase.Dispose(disposing)
   End Sub
 
 #End Region

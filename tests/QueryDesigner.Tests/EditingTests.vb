@@ -137,6 +137,35 @@ Public Class EditingTests
     Assert.Equal(1, lMessages(1))
   End Sub
 
+  ' Job 33: the number field takes no Shift+1 ("!") and at its 31 digits still takes Backspace
+  <Fact>
+  Public Sub ConditionValueKeysRefuseShiftedSymbolsAndTakeBackspaceWhenFull()
+    Dim lData As QDbApplicationData = LoadSample()
+    lData.MainCommandManager.DoViewCommand("ViewConditions", QDeViewOpenMode.Open)
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oConditions
+    RunOn(lData, lTree, lTree.Root.ModelObject, "NewCondition")
+    Dim lCondition As QDbCondition = CType(lData.Query.Conditions.Using(lData.Query.Conditions.Using.Count - 1), QDbCondition)
+    Dim lHandled As New List(Of Boolean)
+
+    WithDialog(Of QDfEditCondition)(
+      Sub(iDialog)
+        Dim lValue As QDuPropItemTextBoxNamedObject = CType(iDialog.DetailEditor, QDuCondition).oValueFrom
+        CType(iDialog.DetailEditor, QDuCondition).oNew.PerformClick()
+        Dim lEdit As TextBox = CType(lValue.GetType().GetProperty("oEdit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(lValue), TextBox)
+        For Each lKey As Tuple(Of String, Keys, Char) In {Tuple.Create("1", Keys.D1 Or Keys.Shift, "!"c), Tuple.Create(New String("1"c, 31), Keys.Back, ControlChars.Back)}
+          lValue.EditText = lKey.Item1
+          GetType(TextBox).GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lEdit, {New KeyEventArgs(lKey.Item2)})
+          Dim lPress As New KeyPressEventArgs(lKey.Item3)
+          GetType(TextBox).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lEdit, {lPress})
+          lHandled.Add(lPress.Handled)
+        Next
+        iDialog.oCancel.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lTree, lCondition, "EditElement"))
+
+    Assert.Equal({True, False}, lHandled)
+  End Sub
+
   <Fact>
   Public Sub NewExceptionOpensInItsEditDialogWhereNewStartsAValue()
     Dim lData As QDbApplicationData = LoadSample()
@@ -217,6 +246,46 @@ Public Class EditingTests
     Assert.True(lDeleted)
   End Sub
 
+  ' A drag in the formula's edit line from the middle operand to the right, then back over the same
+  ' number of tokens to the left, selects the tokens on the left.
+  <Fact>
+  Public Sub DraggingBackToTheLeftInTheFormulaLineSelectsTheTokensThere()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lCKF As QDbCalculatedKeyfigure = NewCalculated(lData)
+    Dim lSelected As Boolean
+
+    WithDialog(Of QDfEditElement)(
+      Sub(iDialog)
+        Dim lEditor As QDuFormula = CType(iDialog.DetailEditor, QDuFormula)
+        Dim lQuantity As QDbViewNode = ExpandToText(lEditor.LeftTree.Nodes, "Quantity")
+        For i As Integer = 1 To 3
+          If i > 1 Then CType(lEditor.Controls.Find("oKeyAdd", True)(0), Button).PerformClick()
+          lEditor.LeftTree.SelectedNode = lQuantity
+          Click(iDialog.PopupMenu.ParentBarItem, "InsertToken")
+        Next
+        Dim lOperands As New List(Of QDbFormulaToken)
+        For Each lToken As QDbFormulaToken In lCKF.Tokens
+          If lToken.ModelObject Is lQuantity.ModelObject Then lOperands.Add(lToken)
+        Next
+        Dim lX(2) As Integer
+        For i As Integer = 0 To 2
+          Dim lMiddle As Integer = (lOperands(i).StartPos + lOperands(i).EndPos) \ 2
+          While lEditor.EditControl.PointToVirtualPosition(New Drawing.Point(lX(i), 5)).X < lMiddle
+            lX(i) += 1
+          End While
+        Next
+        Dim lMouse As Action(Of String, Integer) = Sub(iName, iX) GetType(Control).GetMethod(iName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(lEditor.EditControl, {New MouseEventArgs(MouseButtons.Left, 1, iX, 5, 0)})
+        lMouse("OnMouseDown", lX(1))
+        lMouse("OnMouseMove", lX(2))
+        lMouse("OnMouseMove", lX(0))
+        lSelected = lCKF.SelectedTokens.Contains(lOperands(0)) AndAlso Not lCKF.SelectedTokens.Contains(lOperands(2))
+        iDialog.oCancel1.PerformClick()
+      End Sub,
+      Sub() RunOn(lData, lData.MainWindow.oInfoProvider, lCKF, "EditElement"))
+
+    Assert.True(lSelected)
+  End Sub
+
   ' Job 29: in the formula editor, the formula variables' folder ▸ New variable..., then the new variable ▸ Edit...
   ' opens the variable's page with its characteristic 1FORMULA (the InfoProvider's meta characteristic).
   <Fact>
@@ -242,6 +311,21 @@ Public Class EditingTests
       Sub() RunOn(lData, lData.MainWindow.oInfoProvider, lCKF, "EditElement"))
 
     Assert.Equal("1FORMULA", lCharacteristic)
+  End Sub
+
+  ' A field with variables that shows several elements' differing values keeps its variable button
+  ' undetermined, so neither values nor variables are offered.
+  <Fact>
+  Public Sub AFieldWithDifferingValuesKeepsItsVariableButtonUndetermined()
+    Dim lField As New QDuPropItemComboBoxVariable()
+    LoadSample().MainWindow.oProperties.Controls.Add(lField)
+    Try
+      lField.WithVariables = True
+      lField.WithMultipleValue = True
+      Assert.Equal(CheckState.Indeterminate, lField.oButtonVariable.CheckState)
+    Finally
+      lField.Dispose()
+    End Try
   End Sub
 
   ' Jobs 35, 37: Query Properties, the Description's variable button ▸ Change to variable entry, Cancel in the
