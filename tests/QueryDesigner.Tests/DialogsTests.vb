@@ -4,7 +4,7 @@ Imports com.sap.bi.et.BExOpenSaveServices
 Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
-' The program's dialogs and property pages as the user meets them in the main window (issue 12):
+' The program's dialogs and property pages as the user meets them in the main window:
 ' a node is selected in a pane, the command is clicked in its context menu, a modal dialog is played
 ' by a timer.
 Public Class DialogsTests
@@ -303,7 +303,7 @@ Public Class DialogsTests
     Assert.Same(lFirst, lFormula.Group(0))
   End Sub
 
-  ' Issue 19 item 2: the pooled Properties page first shows the Planning page of a key figure, then of
+  ' The pooled Properties page first shows the Planning page of a key figure, then of
   ' the formula; the Formula group and its header sit in their parents' windows, with both inverse formulas.
   <Fact>
   Public Sub TheFormulaGroupIsShownOnTheFormulasPlanningPageAfterAKeyFigures()
@@ -329,7 +329,7 @@ Public Class DialogsTests
     End Try
   End Sub
 
-  ' Issue 26 item 5: two key figures show no common technical name; the next single one shows its
+  ' Two key figures show no common technical name; the next single one shows its
   ' technical name under the caption "Technical name" again.
   <Fact>
   Public Sub TheTechnicalNameKeepsItsCaptionAfterTwoKeyFiguresWereSelected()

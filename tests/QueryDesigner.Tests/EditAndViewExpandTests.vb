@@ -34,7 +34,7 @@ Public Class EditAndViewExpandTests
     Assert.True(lData.Query.InfoProvider.RestrictedKeyfigures.Loaded)
   End Sub
 
-  ' Issue 20: the reusable key figure of the columns, switched to edit mode and described anew but not saved,
+  ' The reusable key figure of the columns, switched to edit mode and described anew but not saved,
   ' keeps its new description through the folder's load
   <Fact>
   Public Sub ExpandingTheRestrictedKeyFigureFolderKeepsAnUnsavedChangeOfItsKeyFigure()
@@ -49,7 +49,7 @@ Public Class EditAndViewExpandTests
     End Try
   End Sub
 
-  ' Issue 23: the same for the columns' structure saved as a reusable one and the InfoProvider's
+  ' The same for the columns' structure saved as a reusable one and the InfoProvider's
   ' structure folder
   <Fact>
   Public Sub ExpandingTheStructureFolderKeepsAnUnsavedChangeOfItsStructure()

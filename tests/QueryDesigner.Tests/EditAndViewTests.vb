@@ -127,7 +127,7 @@ Public Class EditAndViewTests
     lWindow.barTechnicalNameText.PerformClick()
   End Sub
 
-  ' Issue 19 item 3: Refresh (F5) in each technical-name mode leaves the members' texts in Columns as they were.
+  ' Refresh (F5) in each technical-name mode leaves the members' texts in Columns as they were.
   <Fact>
   Public Sub RefreshKeepsTheTextsOfEachTechnicalNameMode()
     Dim lWindow As QDfMain = Load().MainWindow

@@ -1,7 +1,7 @@
 Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
-' Job 3, the check and its messages (issue 19 item 1: after a refused name); a part of
+' Job 3, the check and its messages (also after a refused name); a part of
 ' LifeCycleTests, whose helpers (Open, Execute, Checked) it uses.
 Partial Public Class LifeCycleTests
 
@@ -18,7 +18,7 @@ Partial Public Class LifeCycleTests
     Assert.DoesNotContain(lMessages, Function(iMessage) iMessage.MessageType = QDeMessageType.Error)
   End Sub
 
-  ' Issue 19 item 1: the check after a change lists a refused technical name's message anew; its
+  ' The check after a change lists a refused technical name's message anew; its
   ' pooled node moves into the new list's tree (it stayed under the disposed one, and Mono's paint failed).
   <Fact>
   Public Sub TheCheckAfterARefusedNameShowsItsMessageInTheMessagesPane()

@@ -1,7 +1,7 @@
 Imports com.sap.bi.et.QueryDesigner
 Imports Xunit
 
-' Issue 8, the start: the designer set up as its host starts it (QDbApplicationData.Init against the
+' The start: the designer set up as its host starts it (QDbApplicationData.Init against the
 ' back-end stand-in), then the sample query loaded as the first load does it (LoadFromServer, then
 ' OutputInvoke into the panes); a later load first removes the query that is open.
 Public Class StartTests
