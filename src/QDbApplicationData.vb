@@ -662,7 +662,7 @@ Friend Class QDbApplicationData
                 Me.CurrentCommandManager().DoViewCommand(QDeAreaType.WhereUsedInfo, QDeViewOpenMode.Close)
                 ' A non-zero last focus area is reopened once and then cleared to Nil, so it
                 ' applies to the next display only.
-                If Me.mLastFocusArea <> 0 Then
+                If Me.mLastFocusArea <> QDeAreaType.Nil Then
                     Me.CurrentCommandManager().DoViewCommand(Me.mLastFocusArea, QDeViewOpenMode.Open)
                     Me.mLastFocusArea = QDeAreaType.Nil
                 End If

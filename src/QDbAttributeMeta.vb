@@ -82,7 +82,7 @@ Friend Class QDbAttributeMeta
 	Public ReadOnly Property InfoObjectType As QDeInfoObjectType
 		Get
 			' Zero means no type was loaded, and the value is reported as Attribute.
-			If pInfoObjectType = 0 Then
+			If pInfoObjectType = QDeInfoObjectType.Nil Then
 				Return QDeInfoObjectType.Attribute
 			Else
 				Return pInfoObjectType

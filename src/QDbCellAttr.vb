@@ -539,7 +539,7 @@ Partial Friend Class QDbCell
 			If (cPasteInfo.SourceIsValueType() OrElse (cPasteInfo.SourceIsDrilldown() = False AndAlso cPasteInfo.SourceIsStructure() = False)) Then
 				lAllowedPositions = QDeRelativePositions.AboveAndBelow
 				' Following is stupid, but necessary, to avoid compiler error and warning
-				If lAllowedPositions <> 0 Then
+				If lAllowedPositions <> QDeRelativePositions.Nil Then
 					lAllowedPositions = QDeRelativePositions.AboveAndBelow
 				End If
 			End If

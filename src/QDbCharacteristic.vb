@@ -94,7 +94,7 @@ Friend Class QDbCharacteristic
     Public Overrides ReadOnly Property InfoObjectType() As QDeInfoObjectType
         Get
             ' Zero means no type was set, so the type defaults to Characteristic.
-            If pInfoObjectType = 0 Then
+            If pInfoObjectType = QDeInfoObjectType.Nil Then
                 InfoObjectType = QDeInfoObjectType.Characteristic
             Else
                 InfoObjectType = pInfoObjectType

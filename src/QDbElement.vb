@@ -4169,7 +4169,7 @@ Partial Friend MustInherit Class QDbElement
 
     lIgnoreList = New QDcElement(QDgGlobal.DisplayClassAndMethod() & "- IgnoreList")
 
-    If iDeleteInfo.AreaType <> 0 Then
+    If iDeleteInfo.AreaType <> QDeAreaType.Nil Then
       Dim lParentarea As QDbArea
 
       lParentarea = ParentArea(iDeleteInfo.AreaType)

@@ -1357,7 +1357,7 @@ exit_:
                 lFormula.GroupAdd(lFormulaInverse)
                 lFormulaInverse.GroupParent = lFormula
                 ' The optional area type defaults to 0, which sets no focus.
-                If iAreaType <> 0 Then
+                If iAreaType <> QDeAreaType.Nil Then
                     CType(lFormulaInverse, QDbElement).FocusOnNextRefresh = iAreaType
                 End If
             Next

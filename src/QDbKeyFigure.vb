@@ -64,7 +64,7 @@ Friend Class QDbKeyFigure
     Public Overrides ReadOnly Property InfoObjectType() As QDeInfoObjectType
         Get
             ' Zero means no type was set, so a key figure is reported by default.
-            If pInfoObjectType = 0 Then
+            If pInfoObjectType = QDeInfoObjectType.Nil Then
                 Return QDeInfoObjectType.KeyFigure
             End If
 

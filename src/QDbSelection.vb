@@ -789,7 +789,7 @@ Friend MustInherit Class QDbSelection
 
     Public Overrides Sub ContextMenu(ByVal iCommandContext As QDbCommandContext, ByRef cPopupMenu As QDePopupMenu)
         If iCommandContext.AreaType = QDeAreaType.SelectionDetail Then
-            cPopupMenu = cPopupMenu And Not CType(32, QDePopupMenu)
+            cPopupMenu = cPopupMenu And Not QDePopupMenu.StructureMember
         End If
         MyBase.ContextMenu(iCommandContext, cPopupMenu)
     End Sub

@@ -213,7 +213,7 @@ Partial Friend Class QDfMain
         End If
 
         ' test the Layout option
-        If mIsInLoad AndAlso QDgGlobal.Options.Layout <> 0 Then
+        If mIsInLoad AndAlso QDgGlobal.Options.Layout <> QDeLayout.Default Then
             QDgGlobal.Options.DoLayoutCommand(pCommandManager)
         End If
     End Sub

@@ -94,7 +94,7 @@ Friend Class QDfOptions
 		End Select
 		
 		' Any non-zero layout selects the second radio button.
-		If QDgUserSettings.Layout = 0 Then
+		If QDgUserSettings.Layout = QDeLayout.Default Then
 			oRdbQDLayout1.Checked = True
 			oRdbQDLayout2.Checked = False
 		Else
@@ -118,13 +118,13 @@ Friend Class QDfOptions
             ' Matching uses the displayed button texts. If none match, the old setting is kept but
             ' still copied to ApplicationData.
             If lText = QDbApplicationData.Commands().Item("TechnicalNameText").Description(QDeDescriptionType.buttontext) Then
-                QDgUserSettings.TechnicalNamePresentation = 0
+                QDgUserSettings.TechnicalNamePresentation = QDeTechnicalNamePresentation.Text
             ElseIf lText = QDbApplicationData.Commands().Item("TechnicalNameTextKey").Description(QDeDescriptionType.buttontext) Then
-                QDgUserSettings.TechnicalNamePresentation = 2
+                QDgUserSettings.TechnicalNamePresentation = QDeTechnicalNamePresentation.TextKey
             ElseIf lText = QDbApplicationData.Commands().Item("TechnicalNameKeyText").Description(QDeDescriptionType.buttontext) Then
-                QDgUserSettings.TechnicalNamePresentation = 1
+                QDgUserSettings.TechnicalNamePresentation = QDeTechnicalNamePresentation.KeyText
             ElseIf lText = QDbApplicationData.Commands().Item("TechnicalNameKey").Description(QDeDescriptionType.buttontext) Then
-                QDgUserSettings.TechnicalNamePresentation = 3
+                QDgUserSettings.TechnicalNamePresentation = QDeTechnicalNamePresentation.Key
             End If
 
             Me.CommandManager().ApplicationData.TechnicalNamePresentation = QDgUserSettings.TechnicalNamePresentation
@@ -137,10 +137,10 @@ Friend Class QDfOptions
 			' Layout 0 runs PredefinedDefault; any other state stores 1 and runs
 			' PredefinedOldQueryDesigner.
 			If oRdbQDLayout1.Checked = True Then
-				QDgUserSettings.Layout = 0
+				QDgUserSettings.Layout = QDeLayout.Default
 				lLayoutCommand = Me.CommandManager().CommandGet("PredefinedDefault")
 			Else
-				QDgUserSettings.Layout = 1
+				QDgUserSettings.Layout = QDeLayout.QD3xStyle
 				lLayoutCommand = Me.CommandManager().CommandGet("PredefinedOldQueryDesigner")
 			End If
 			
