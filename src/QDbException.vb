@@ -570,7 +570,7 @@ Friend Class QDbException
 
                 If mExceptionValues.Contains(mValueUid) Then
                     ' The existing value for this TERM is reused so its rows merge.
-                    lExceptionValue = CType(mExceptionValues.Item(CType(mValueUid, String)), QDbExceptionValue)
+                    lExceptionValue = CType(mExceptionValues.Item(mValueUid), QDbExceptionValue)
                 Else
                     lExceptionValue = New QDbExceptionValue(mValueUid, Me)
                     mExceptionValues.Add(lExceptionValue)

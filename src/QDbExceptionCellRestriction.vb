@@ -90,7 +90,7 @@ Friend Class QDbExceptionCellRestriction
             OrElse OperatorCellRestriction.Value = "NA" OrElse OperatorCellRestriction.Value = "AG" Then
                 mLow.Value = Nothing
             End If
-            LowCellRestriction = CType(mLow, QDpNamedObject)
+            LowCellRestriction = mLow
         End Get
     End Property
 

@@ -47,7 +47,7 @@ Friend Class QDbFormulaLine
       If mOperator Is Nothing Then
         mOperator = QDbFormula.Operators("=")
       End If
-      Return CType(mOperator, QDbFormulaOperator)
+      Return mOperator
     End Get
     Set(ByVal Value As QDbFormulaOperator)
       mOperator = Value

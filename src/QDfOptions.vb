@@ -105,7 +105,7 @@ Friend Class QDfOptions
 		oCbxDisplayTextsForTesters.Checked = QDgUserSettings.DisplayTextsForTesters
 		' The value is loaded even when the check box is hidden.
 		oCbxDisplayTextsForTesters.Visible = QDgDebug.IsTestUser()
-		oChkHelpExtern.Checked = CBool(QDgUserSettings.LaunchHelp = QDeLauchHelp.External)
+		oChkHelpExtern.Checked = (QDgUserSettings.LaunchHelp = QDeLauchHelp.External)
 		
 		mIsInit = False
 	End Sub

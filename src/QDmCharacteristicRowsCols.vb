@@ -64,7 +64,7 @@ Partial Friend Class QDmCharacteristicRowsCols
 
     Public Property AreaRowsCols() As QDbAreaRowsCols
         Get
-            Return CType(mAreaRowsCols, QDbAreaRowsCols)
+            Return mAreaRowsCols
         End Get
         Set(ByVal iAreaRowsCols As QDbAreaRowsCols)
             mAreaRowsCols = iAreaRowsCols

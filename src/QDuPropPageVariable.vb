@@ -1053,18 +1053,18 @@ Friend Class QDuPropPageVariable
                         ' variable's Uid. Not found: both are cleared and message 17 is raised.
                         lReplacementVar = QDbVariable.GetVariableFromName(lName, "0")
                         If Not lReplacementVar Is Nothing Then
-                            DirectCast(lVariableinConetxt, QDbVariable).ReferenceAction = "01"
-                            DirectCast(lVariableinConetxt, QDbVariable).ReferenceUID = lReplacementVar.Uid
+                            lVariableinConetxt.ReferenceAction = "01"
+                            lVariableinConetxt.ReferenceUID = lReplacementVar.Uid
                         Else
-                            DirectCast(lVariableinConetxt, QDbVariable).ReferenceAction = ""
-                            DirectCast(lVariableinConetxt, QDbVariable).ReferenceUID = ""
+                            lVariableinConetxt.ReferenceAction = ""
+                            lVariableinConetxt.ReferenceUID = ""
                             QDbMessageManager.Message(QDeAreaType.Nil, QDeMessageType.Error, 17, "R9E", lName, "", "", "", False)
                         End If
                     Else
                         ' An empty source clears the reference in the same way as an unknown name,
                         ' but raises no message.
-                        DirectCast(lVariableinConetxt, QDbVariable).ReferenceAction = ""
-                        DirectCast(lVariableinConetxt, QDbVariable).ReferenceUID = ""
+                        lVariableinConetxt.ReferenceAction = ""
+                        lVariableinConetxt.ReferenceUID = ""
                     End If
                 End If
             End If
