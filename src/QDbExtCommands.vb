@@ -342,11 +342,7 @@ Friend Class QDbCommandSelectValue
 #Region " overwritten methods "
 
     Protected Overrides Function ExecuteCommand() As Boolean
-        Dim ReturnValue As Boolean
-
-        ReturnValue = MyBase.ExecuteCommand()
-
-        Return ReturnValue
+        Return MyBase.ExecuteCommand()
     End Function
 
     Protected Overrides Sub SetContext(ByVal iContext As com.sap.bi.et.selector.api.ISelContext)

@@ -943,9 +943,7 @@ Friend NotInheritable Class QDgConstants
         End Function
 
         Private Shared Function ImageIndex(ByVal iKey As BExSharedImageList.BExImage, ByVal iModifier As QDeImageModifier) As Integer
-            Dim lIndex As Integer
-            lIndex = ModifyImage(BExSharedImageList.Image(iKey), iModifier)
-            Return lIndex
+            Return ModifyImage(BExSharedImageList.Image(iKey), iModifier)
         End Function
 
         ''' <summary>
@@ -953,9 +951,7 @@ Friend NotInheritable Class QDgConstants
         ''' and VeryHidden variants read an icon built earlier in the constructor.
         ''' </summary>
         Private Shared Function ImageIndex(ByVal iGlobalIndex As Integer, ByVal iModifier As QDeImageModifier) As Integer
-            Dim lIndex As Integer
-            lIndex = ModifyImage(QDgGlobal.ImageList.Images(iGlobalIndex), iModifier)
-            Return lIndex
+            Return ModifyImage(QDgGlobal.ImageList.Images(iGlobalIndex), iModifier)
         End Function
 
         ''' <summary>
