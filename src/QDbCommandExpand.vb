@@ -99,10 +99,7 @@ Friend Class QDbCommandExpand
                     ' Values of this node's model are loaded on this thread, and OutputData updates
                     ' command states once per load-on-demand node. The update after the loop covers every
                     ' other case.
-                    Dim lModel As IQDLoadOnDemand = DirectCast(lViewNode.ModelObject, IQDLoadOnDemand)
-                    Dim lLoadedBefore As Boolean = lModel.Loaded
-                    Me.pIsChanging = lModel.GetValues(False) AndAlso lLoadedBefore = False
-                    Me.OutputData()
+                    Me.GetValues(lViewNode.ModelObject)
                 End If
             Next lView
         End If
@@ -154,11 +151,15 @@ Friend Class QDbCommandExpand
     ' ----------------------------------------------------------------------------
 
     Protected Sub GetValues()
+        GetValues(Me.View.ModelObject)
+    End Sub
+
+    Protected Sub GetValues(ByVal iModelObject As Object)
         ' pIsChanging is reset on every run. It becomes True only when this call loads values that
         ' were not loaded before, so a repeat load does not count as a change.
         Me.pIsChanging = False
-        If TypeOf Me.View.ModelObject Is IQDLoadOnDemand Then
-            Dim lModel As IQDLoadOnDemand = DirectCast(Me.View.ModelObject, IQDLoadOnDemand)
+        If TypeOf iModelObject Is IQDLoadOnDemand Then
+            Dim lModel As IQDLoadOnDemand = DirectCast(iModelObject, IQDLoadOnDemand)
             ' Loaded is read before GetValues so that a first-time load can be told apart from a
             ' repeat.
             Dim lLoadedBefore As Boolean = lModel.Loaded
