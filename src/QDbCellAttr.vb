@@ -104,7 +104,7 @@ Partial Friend Class QDbCell
 			If TypeOf (iProperty) Is IQDPropertyPrio Then
 				lProvider = PropertyProvider(iProperty)
 				If Not (lProvider Is Nothing) Then
-					lDefaultValue = lProvider.InputMode.ValueResolved
+					lDefaultValue = iProperty.PropertyGet(lProvider).ValueResolved
 				End If
 			End If
 

@@ -4,7 +4,7 @@ Imports Xunit
 ' Formulas and cells: the sample query's formula member is read from the back-end stand-in into its
 ' structure and formula lines (jobs "Open query", "New formula"), its tokens parse back into the same
 ' line (job "Formula tokens"), it gets inverse formulas (job "Inverse formulas"), and a cell's type
-' follows its coordinates (job "Cells").
+' and defaults follow its coordinates (job "Cells").
 Public Class FormulasTests
 
   ''' <summary>The sample query, loaded as the program loads it (the query open before is removed).</summary>
@@ -73,6 +73,22 @@ Public Class FormulasTests
 
     lCell.Hidden.Value = "X"
     Assert.Equal(QDeCellType.Deleted, lCell.CellType)
+  End Sub
+
+  <Fact>
+  Public Sub ACellTakesAPropertyDefaultFromThatPropertyOfItsLaterChangedCoordinate()
+    Dim lQuery As QDbQuery = LoadSampleQuery()
+    Dim lAmount As QDbElement = CType(CType(lQuery.Sheet.Columns.Using(0), QDbStructure).Using(0), QDbElement)
+    Dim lRow As New QDbStructureMemberSelection()
+    Dim lCell As New QDbCellReference()
+    lCell.Coordinate1 = lRow
+    lCell.Coordinate2 = CType(lAmount, IQDStructureMember)
+    lQuery.Sheet.Cells.UsingAdd(lCell)
+
+    lAmount.Disaggregation.Value = QDpDisaggregation.Absolute
+    lQuery.PrioChanged(lRow.Disaggregation)
+    lQuery.PrioChanged(lAmount.Disaggregation)
+    Assert.Equal(QDpDisaggregation.Absolute, lCell.DisaggregationDefault)
   End Sub
 
 End Class
