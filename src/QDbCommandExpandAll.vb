@@ -150,6 +150,7 @@ Friend Class QDbCommandExpandAll
 
     Protected Sub GetValues()
         Dim lModel As QDcValue = DirectCast(Me.View.ModelObject, QDcValue)
+        lModel.GetValues(False)
     End Sub
 
     ' ----------------------------------------------------------------------------
@@ -157,6 +158,7 @@ Friend Class QDbCommandExpandAll
 
     Protected Sub GetStructures()
         Dim lModel As QDbInfoProvider = DirectCast(Me.View.ModelObject, QDbInfoProvider)
+        lModel.GetStructures(False)
     End Sub
 
     ' ----------------------------------------------------------------------------
@@ -200,7 +202,10 @@ Friend Class QDbCommandExpandAll
             End Try
         Loop
 
-        ' The children are taken from mViewNode and added to the node being rebuilt.
+        ' The children are built from the model into mViewNode, a node outside the tree, and
+        ' added from there to the node being rebuilt.
+        Me.mViewNode = QDbViewNode.CreateLoadInfo()
+        lViewNode.ModelObject.ToDisplayDetail(Me.mViewNode, lViewNode.DisplayContext)
         For Each lChildViewNode In Me.mViewNode.Nodes
             lViewNode.Nodes.Add(lChildViewNode)
         Next lChildViewNode

@@ -34,6 +34,25 @@ Public Class EditAndViewExpandTests
     Assert.True(lData.Query.InfoProvider.RestrictedKeyfigures.Loaded)
   End Sub
 
+  ' Expand all on the InfoProvider's node keeps its children, and on a characteristic's values node loads and shows the values
+  <Fact>
+  Public Sub ExpandingAllOfTheInfoProviderAndOfTheValuesRebuildsTheirChildren()
+    Dim lData As QDbApplicationData = Designer.Start()
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oInfoProvider
+    Dim lValues As QDbViewNode = EditAndViewTests.FindNode(lTree.Nodes, Function(n) TypeOf n.ModelObject Is QDcValue)
+    For Each lNode As QDbViewNode In {lTree.Root, lValues}
+      Dim lViews As New QDcView("EditAndViewExpandTests")
+      lViews.Add(lNode, False)
+      lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("ExpandAll", New QDbCommandContext(lTree.DisplayContext.AreaType, lViews)))
+    Next
+    Dim lEnd As Date = Now.AddSeconds(10)
+    While EditAndViewTests.FindNode(lValues.Nodes, Function(n) n.Text = "Europe") Is Nothing AndAlso Now < lEnd
+      System.Windows.Forms.Application.DoEvents()
+    End While
+    Assert.Equal(2, lTree.Root.Nodes.Count)
+    Assert.NotNull(EditAndViewTests.FindNode(lValues.Nodes, Function(n) n.Text = "Europe"))
+  End Sub
+
   ' The reusable key figure of the columns, switched to edit mode and described anew but not saved,
   ' keeps its new description through the folder's load
   <Fact>
