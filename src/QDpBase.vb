@@ -52,10 +52,10 @@ Friend Class QDpZeroSuppression
           lValue = "0"
         Case "1", "3", "4"
           'Active
-          lValue = "2"
+          lValue = "1"
         Case "2", "5", "6", "7", "8", "X"
           'Active all values
-          lValue = "1"
+          lValue = "2"
         Case Else
           lValue = "0"
       End Select
@@ -66,7 +66,7 @@ Friend Class QDpZeroSuppression
 
   ''' <summary>
   ''' Builds the combined code from this mode and the given usage. Feeding the result back into
-  ''' both AbapValue setters restores both values. For example, Active on columns gives "2", which
+  ''' both AbapValue setters restores both values. For example, Active on columns gives "1", which
   ''' the setters read as Active and Cols.
   ''' </summary>
   Public Overridable Function ToAbap(ByVal iZeroSuppressionUsage As QDpZeroSuppressionUsage) As String
@@ -79,29 +79,29 @@ Friend Class QDpZeroSuppression
     ' None.
     If lZeroSuppressionUsage = QDpZeroSuppressionUsage.Rows OrElse lZeroSuppressionUsage = QDpZeroSuppressionUsage.Nil Then
       If lZeroSuppression = QDpZeroSuppression.Active Then
-        lAbap = "6"
+        lAbap = "3"
       ElseIf lZeroSuppression = QDpZeroSuppression.None Then
         lAbap = ""
       ElseIf lZeroSuppression = QDpZeroSuppression.ActiveAllValues Then
-        lAbap = "3"
+        lAbap = "6"
       End If
 
     ElseIf lZeroSuppressionUsage = QDpZeroSuppressionUsage.Cols Then
       If lZeroSuppression = QDpZeroSuppression.Active Then
-        lAbap = "2"
+        lAbap = "1"
       ElseIf lZeroSuppression = QDpZeroSuppression.None Then
         lAbap = ""
       ElseIf lZeroSuppression = QDpZeroSuppression.ActiveAllValues Then
-        lAbap = "1"
+        lAbap = "2"
       End If
 
     ElseIf lZeroSuppressionUsage = QDpZeroSuppressionUsage.RowsAndCols Then
       If lZeroSuppression = QDpZeroSuppression.Active Then
-        lAbap = "X"
+        lAbap = "4"
       ElseIf lZeroSuppression = QDpZeroSuppression.None Then
         lAbap = ""
       ElseIf lZeroSuppression = QDpZeroSuppression.ActiveAllValues Then
-        lAbap = "4"
+        lAbap = "X"
       End If
 
     End If

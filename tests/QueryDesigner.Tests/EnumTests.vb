@@ -40,4 +40,23 @@ Public Class EnumTests
     Assert.Equal(QDeOpt.Equal, QDgEnum.ToOpt(""))
   End Sub
 
+  ' NOZERO holds the zero suppression mode and the axes it affects: what either ToAbap writes reads back as the same pair.
+  <Fact>
+  Public Sub ZeroSuppressionCodesReadBackAsTheModeAndAxesTheyWereWrittenFor()
+    Dim lQuery As QDbQuery = Designer.Start().Query
+    Dim lMode As New QDpZeroSuppression(lQuery)
+    Dim lUsage As New QDpZeroSuppressionUsage(lQuery)
+    For Each lModeValue As String In {QDpZeroSuppression.Active, QDpZeroSuppression.ActiveAllValues}
+      For Each lUsageValue As String In {QDpZeroSuppressionUsage.Rows, QDpZeroSuppressionUsage.Cols, QDpZeroSuppressionUsage.RowsAndCols}
+        lMode.Value = lModeValue
+        lUsage.Value = lUsageValue
+        For Each lCode As String In {lMode.ToAbap(lUsage), lUsage.ToAbap(lMode)}
+          lMode.AbapValue = lCode
+          lUsage.AbapValue = lCode
+          Assert.Equal(lModeValue & "/" & lUsageValue, CStr(lMode.Value) & "/" & CStr(lUsage.Value))
+        Next
+      Next
+    Next
+  End Sub
+
 End Class
