@@ -534,14 +534,14 @@ Partial Friend Class QDuPropPageQuery
         End If
 
         ' The picture box only changes when an image was loaded. Otherwise it keeps the previous
-        ' image.
+        ' image, hidden below.
         If lBitmap IsNot Nothing Then
             oZeroSuppressionVisualization.Image = lBitmap
             lWithOrange = True
         End If
-        ' oZeroPresentation is shown, and True returned, only when an image was found for the
-        ' current combination.
-        oZeroPresentation.Visible = lWithOrange
+        ' The preview is shown, and True returned, only when an image was found for the current
+        ' combination.
+        oZeroSuppressionVisualization.Visible = lWithOrange
         Return lWithOrange
 
     End Function

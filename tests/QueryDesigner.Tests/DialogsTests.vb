@@ -273,6 +273,22 @@ Public Class DialogsTests
     End Try
   End Sub
 
+  ' The Query page's zero suppression preview has no image for its values: the Present zeros box stays on the Value presentation page.
+  <Fact>
+  Public Sub PresentZerosShowsOnTheValuePresentationPage()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lPage As QDuPropPageQuery = lData.MainWindow.oProperties.oPropQuery
+    lData.MainWindow.Show()
+    Try
+      lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("PropertiesQuery"))
+      lPage.TabControl.SelectedTab = lPage.oPageValuePresentation
+      Pump()
+      Assert.True(lPage.oZeroPresentation.Visible)
+    Finally
+      lData.MainWindow.Hide()
+    End Try
+  End Sub
+
   ''' <summary>Average Price and its operands set to user entry, then its inverse formulas created from its context menu; returns the formula.</summary>
   Private Shared Function WithInverseFormulas(ByVal iData As QDbApplicationData) As QDbStructureMemberFormula
     Dim lColumns As QDuHeaderTree = iData.MainWindow.oQueryView.oColumns
