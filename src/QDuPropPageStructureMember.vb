@@ -459,7 +459,7 @@ Partial Class QDuPropPageStructureMember
                 If isFormula Then
 
                     isFormula = TypeOf lObject Is QDbFormula
-                    isCalculatedKeyfigure = TypeOf lObject Is QDbCalculatedKeyfigure
+                    isCalculatedKeyfigure = isCalculatedKeyfigure OrElse TypeOf lObject Is QDbCalculatedKeyfigure
 
                     If isFormula Then
                         isKeyfigure = isKeyfigure AndAlso CType(lObject, QDbFormula).IsKeyfigure

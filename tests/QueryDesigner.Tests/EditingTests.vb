@@ -61,6 +61,23 @@ Public Class EditingTests
     Assert.NotNull(FindNode(lData.MainWindow.oInfoProvider.Nodes, lNew))
   End Sub
 
+  ' A calculated key figure followed by a restricted key figure on the Properties page keeps the
+  ' input mode on the Planning page read-only.
+  <Fact>
+  Public Sub InputModeStaysReadOnlyWhenACalculatedKeyfigureComesFirst()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lTree As QDuHeaderTree = lData.MainWindow.oInfoProvider
+    Dim lCKF As QDbViewNode = FindNode(lTree.Nodes, NewCalculated(lData))
+    RunOn(lData, lTree, lData.InfoProvider.RestrictedKeyfigures, "NewRestricted")
+    Dim lViews As New QDcView("EditingTests")
+    lViews.Add(lCKF, False)
+    lViews.Add(FindNode(lTree.Nodes, NewElement(Of QDbRestrictedKeyfigure)(lData.InfoProvider.RestrictedKeyfigures)), False)
+    lTree.SelectedNode = lCKF
+    Dim lPage As QDuPropPageStructureMember = lData.MainWindow.oProperties.oPropStructureMember
+    lPage.CommandContext = New QDbCommandContext(QDeAreaType.InfoProvider, lViews)
+    Assert.True(lPage.oInputMode.ReadOnly)
+  End Sub
+
   <Fact>
   Public Sub EditElementShowsTheKeyfigureInTheDetailTreeAndCancelUndoesTheEdit()
     Dim lData As QDbApplicationData = LoadSample()
