@@ -50,13 +50,13 @@ Friend Class QDuPropPageTemplate
         tElement = CType(CommandContext.FirstView.ModelObject, QDbElement)
         tNameMulti.Add(tElement.Name)
 
-        oTextBoxTechnicalName.ReadOnly = True
+        oTextBoxTechnicalName.ReadOnly = False
         ' Last-changed details come only from a single selection; with several, the label and
         ' group keep their previous state.
         oLastChanged.Text = tElement.Description(QDeDescriptionType.LastChanged)
         oGroupLastChanged.Visible = tElement.Reusable
       Else 'More than one element selected
-        oTextBoxTechnicalName.ReadOnly = False
+        oTextBoxTechnicalName.ReadOnly = True
       End If
 
       oTextBoxDescription.FromPropertyMulti(tDescriptionMulti)

@@ -347,6 +347,26 @@ Public Class DialogsTests
     Assert.Equal("SALES01_AMOUNT_EU", lName.EditText)
   End Sub
 
+  ' The template page, like the member page, lets one element's technical name be edited and
+  ' locks the empty name of several.
+  <Fact>
+  Public Sub TheTemplatePageLocksTheTechnicalNameOfSeveralElementsOnly()
+    Dim lData As QDbApplicationData = LoadSample()
+    Dim lColumns As QDuHeaderTree = lData.MainWindow.oQueryView.oColumns
+    Dim lPage As New QDuPropPageTemplate()
+    lData.MainWindow.oProperties.Controls.Add(lPage)
+    Try
+      Dim lViews As New QDcView("DialogsTests")
+      For Each lName As String In {"Sales Amount", "Quantity"}
+        lViews.Add(FindNode(lColumns.Nodes, lName), False)
+        lPage.CommandContext = New QDbCommandContext(QDeAreaType.Column, lViews)
+        Assert.Equal(lViews.Count > 1, lPage.oTextBoxTechnicalName.ReadOnly)
+      Next
+    Finally
+      lPage.Dispose()
+    End Try
+  End Sub
+
   <Fact>
   Public Sub DoubleClickOnAnEditableOperandInsertsItIntoTheFormula()
     Dim lData As QDbApplicationData = LoadSample()
