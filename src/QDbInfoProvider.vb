@@ -461,8 +461,12 @@ Friend Class QDbInfoProvider
         If iReload OrElse Not mFilterAll.Loaded Then
             lFiltersForNode = QDbFilter.Load(Me)
             If Not lFiltersForNode Is Nothing Then
-                lReturnValue = mStructuresKeyfigure.GetStructures(lFiltersForNode, True, iReload)
-                lReturnValue = lReturnValue And mStructuresNormal.GetStructures(lFiltersForNode, False, iReload)
+                If iReload Then
+                    mFilterAll.Clear()
+                End If
+                mFilterAll.AddRange(lFiltersForNode, True)
+                mFilterAll.Loaded = True
+                lReturnValue = True
             End If
         End If
 

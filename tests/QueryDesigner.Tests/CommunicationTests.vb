@@ -27,4 +27,19 @@ Public Class CommunicationTests
     Assert.Null(lProvider.KeyFigures("REGION"))
   End Sub
 
+  ' A filter stored on the InfoProvider comes into its list of all filters, which then counts as loaded.
+  <Fact>
+  Public Sub SelectionObjectsLoadTheInfoProvidersFilters()
+    mFolder = Designer.LogonToCopy()
+    File.WriteAllText(Path.Combine(mFolder, "Components", "SALES01_F001.xml"),
+      "<Tables><RSZ_X_ELTDIR><Row ELTUID=""LDEMO1"" DEFTP=""FLT"" TXTLG=""Europe"" REUSABLE=""X"" /></RSZ_X_ELTDIR>" &
+      "<RSZ_X_COMPDIR><Row COMPUID=""LDEMO1"" COMPID=""SALES01_F001"" VERSION=""11"" /></RSZ_X_COMPDIR>" &
+      "<RSZ_X_COMPIC><Row COMPUID=""LDEMO1"" INFOCUBE=""SALES01"" /></RSZ_X_COMPIC></Tables>")
+    Dim lProvider As QDbInfoProvider = QDbInfoProvider.Create("SALES01", True)
+    Assert.True(lProvider.GetSelectionObjects(False))
+    Dim lAll As QDcElementMeta = CType(GetType(QDbInfoProvider).GetField("mFilterAll", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(lProvider), QDcElementMeta)
+    Assert.True(lAll.Loaded)
+    Assert.Contains(lAll.Cast(Of QDbElement), Function(e) e.Name.Value = "SALES01_F001")
+  End Sub
+
 End Class
