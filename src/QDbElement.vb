@@ -1355,6 +1355,7 @@ Partial Friend MustInherit Class QDbElement
     End Select
 
     Log.Trace.Assert(lElement IsNot Nothing, QDgGlobal.DisplayClassAndMethod & "- Element not found")
+    If lElement Is Nothing Then Return Nothing
 
     ' Disposal flags are cleared on whatever instance the factory returned, and its uid is set
     ' from ELTUID.
@@ -1458,9 +1459,10 @@ Partial Friend MustInherit Class QDbElement
 #Region "CreateElements"
 
   ''' <summary>
-  ''' Creates one element per ELTDIR row and per ELTATTR row, then fills them, together with
-  ''' iElements, from all tables. Redisplay stays blocked for the whole load. Returns only the
-  ''' newly created elements, not those passed in iElements.
+  ''' Creates one element per ELTDIR row (none for a type that Create builds nothing for) and per
+  ''' ELTATTR row, then fills them, together with iElements, from all tables. Redisplay stays
+  ''' blocked for the whole load. Returns only the newly created elements, not those passed in
+  ''' iElements.
   ''' </summary>
   Protected Shared Function CreateElements(ByVal iTables As Hashtable, Optional ByVal iElements As QDcElement = Nothing) As QDcElement
 
@@ -1492,6 +1494,7 @@ Partial Friend MustInherit Class QDbElement
       lEltDir = CType(iTables.Item(CType(QueryTableName.RSZ_X_ELTDIR, QueryTableName)), RSZ_X_ELTDIRTable)
       For Each lEltDirLine In lEltDir
         lElement = Create(lEltDirLine, iTables, True)
+        If lElement Is Nothing Then Continue For
         ' The loaded-table flags start empty, and each FromTable overload adds its own.
         ' IsInconsistent compares them with pRequiredTables.
         lElement.pLoadedTables = CType(0, QueryTableName)
@@ -1834,6 +1837,7 @@ Partial Friend MustInherit Class QDbElement
       ' ElementLookup keeps lElement when the row has the same uid as the previous row, so rows
       ' grouped by uid cost only one collection lookup.
       ElementLookup(lEltDirLine.ELTUID, lElement, iElements)
+      If lElement Is Nothing Then Continue For
 
       lElement.BeginInit()
       lElement.FromTable(lEltDirLine, iElements)
@@ -2056,6 +2060,7 @@ Partial Friend MustInherit Class QDbElement
 
     For Each lEltDirLine In lEltDir
       ElementLookup(lEltDirLine.ELTUID, lElement, iElements)
+      If lElement Is Nothing Then Continue For
 
       lElement.FromTableChildMembersSort()
 

@@ -100,4 +100,18 @@ Public Class CommunicationMessageTests
     Assert.True(HasStoreMessage(7, "NOSUCH"))
   End Sub
 
+  ' An element row of a type the program builds no element for (here a condition) is passed over:
+  ' the query loads with the elements it had.
+  <Fact>
+  Public Sub QueryWithAnElementRowOfAnUnbuiltTypeLoadsWithItsOtherElements()
+    Dim lFile As String = Path.Combine(Path.Combine(LogonToCopy(), "Components"), "SALES01_Q001.xml")
+    Dim lOriginal As List(Of String) = Describe(LoadSampleQuery())
+    File.WriteAllText(lFile, File.ReadAllText(lFile).
+      Replace("</RSZ_X_ELTDIR>", "<Row ELTUID=""XDEMO00000000000000000001"" DEFTP=""CON"" TXTLG=""Top 5"" /></RSZ_X_ELTDIR>").
+      Replace("</RSZ_X_ELTXREF>", "<Row SELTUID=""QDEMO00000000000000000001"" TELTUID=""XDEMO00000000000000000001"" LAYTP="""" POSN=""0000000006"" /></RSZ_X_ELTXREF>"))
+    Dim lBack As QDbQuery = QDbQuery.Load("SALES01_Q001")
+    Assert.NotNull(lBack)
+    Assert.Equal(lOriginal, Describe(lBack))
+  End Sub
+
 End Class
