@@ -211,6 +211,7 @@ Public Function Add(ByVal iMessage As String, Optional ByVal iType As QDeMessage
 
 ' This overload always uses message number 0.
 Dim cNew As QDbMessage = New QDbMessage(iModelObject, iAreaType, iType, 0, iMsgV1, iMsgV2, iMsgV3, iMsgV4)
+cNew.Text = iMessage
 
 AddSorted(cNew, True)
 

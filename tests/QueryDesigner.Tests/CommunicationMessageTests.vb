@@ -114,4 +114,11 @@ Public Class CommunicationMessageTests
     Assert.Equal(lOriginal, Describe(lBack))
   End Sub
 
+  ' A message added by its text shows that text.
+  <Fact>
+  Public Sub MessageAddedByItsTextShowsTheText()
+    LogonToCopy()
+    Assert.Contains("Check the filter", QDbMessageManager.MessageList.Add("Check the filter", QDeMessageType.Warning).Text)
+  End Sub
+
 End Class
