@@ -21,16 +21,22 @@ Friend Module Designer
 
   ''' <summary>
   ''' A dialog that no test answers would wait for ever: after 30 s it is cancelled, so that the test
-  ''' fails instead of hanging the run.
+  ''' fails instead of hanging the run. The program pools its edit dialogs, so a dialog that is no
+  ''' longer shown is forgotten, and its next showing counts from then.
   ''' </summary>
   Private Sub CancelForgottenDialogs(ByVal iState As Object)
+    Dim lShown As New List(Of Form)
     For Each lForm As Form In New ArrayList(System.Windows.Forms.Application.OpenForms)
-      If lForm.Modal AndAlso lForm.IsHandleCreated Then
+      If lForm.Modal AndAlso lForm.IsHandleCreated AndAlso lForm.Visible Then
+        lShown.Add(lForm)
         If Not msOpenSince.ContainsKey(lForm) Then msOpenSince(lForm) = Environment.TickCount
         If Environment.TickCount - msOpenSince(lForm) > 30000 Then
           lForm.BeginInvoke(New MethodInvoker(Sub() lForm.DialogResult = DialogResult.Cancel))
         End If
       End If
+    Next
+    For Each lForm As Form In msOpenSince.Keys.Except(lShown).ToArray()
+      msOpenSince.Remove(lForm)
     Next
   End Sub
 
