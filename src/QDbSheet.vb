@@ -659,7 +659,8 @@ Friend Class QDbSheet
         Get
             ' The same collection is cleared and refilled on every read, first structure
             ' before second. A collection returned earlier changes when this property is read
-            ' again.
+            ' again. The check thread reads it too, so one read refills it at a time.
+            SyncLock mStructures
             mStructures.Clear()
             If mFirstStructure IsNot Nothing Then
                 mStructures.Add(mFirstStructure, False)
@@ -669,6 +670,7 @@ Friend Class QDbSheet
             End If
             mStructureCount = mStructures.Count()
             Return mStructures
+            End SyncLock
         End Get
     End Property
 

@@ -45,4 +45,26 @@ Partial Public Class LifeCycleTests
     Assert.Same(lData.MainWindow.oMessageList.trvTree, lNode.TreeView)
   End Sub
 
+  ' The check thread reads the sheet's structures while the window reads them too.
+  <Fact>
+  Public Sub TheSheetsStructuresReadOnTheCheckThreadAndInTheWindowAtOnceRaiseNoError()
+    Dim lSheet As QDbSheet = Open().Query.Sheet
+    Dim lStructures As QDcElement
+    Dim lError As Exception = Nothing
+    Dim lCheck As New Threading.Thread(Sub()
+                                         Try
+                                           For i As Integer = 1 To 20000
+                                             lStructures = lSheet.Structures
+                                           Next
+                                         Catch lException As Exception
+                                           lError = lException
+                                         End Try
+                                       End Sub)
+    lCheck.Start()
+    While lCheck.IsAlive
+      lStructures = lSheet.Structures
+    End While
+    Assert.Null(lError)
+  End Sub
+
 End Class
