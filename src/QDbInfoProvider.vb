@@ -465,6 +465,7 @@ Friend Class QDbInfoProvider
                     mFilterAll.Clear()
                 End If
                 mFilterAll.AddRange(lFiltersForNode, True)
+                lFiltersForNode.Dispose()
                 mFilterAll.Loaded = True
                 lReturnValue = True
             End If
