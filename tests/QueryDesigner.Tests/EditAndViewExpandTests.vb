@@ -40,15 +40,19 @@ Public Class EditAndViewExpandTests
     Dim lData As QDbApplicationData = Designer.Start()
     Dim lTree As QDuHeaderTree = lData.MainWindow.oInfoProvider
     Dim lValues As QDbViewNode = EditAndViewTests.FindNode(lTree.Nodes, Function(n) TypeOf n.ModelObject Is QDcValue)
-    For Each lNode As QDbViewNode In {lTree.Root, lValues}
+    Dim lAsyncCounter As Reflection.FieldInfo = GetType(QDbCommandManager).GetField("mAsyncCounter", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+    ' The values first: the InfoProvider's rebuild takes their node out of the tree.
+    For Each lNode As QDbViewNode In {lValues, lTree.Root}
       Dim lViews As New QDcView("EditAndViewExpandTests")
       lViews.Add(lNode, False)
+      Dim lBusy As Integer = CInt(lAsyncCounter.GetValue(lData.MainCommandManager))
       lData.MainCommandManager.DoExecuteCommand(lData.MainCommandManager.CommandGet("ExpandAll", New QDbCommandContext(lTree.DisplayContext.AreaType, lViews)))
+      ' The rebuild runs on the UI thread once the fetch has ended; then the command is no longer busy.
+      Dim lEnd As Date = Now.AddSeconds(10)
+      While CInt(lAsyncCounter.GetValue(lData.MainCommandManager)) > lBusy AndAlso Now < lEnd
+        System.Windows.Forms.Application.DoEvents()
+      End While
     Next
-    Dim lEnd As Date = Now.AddSeconds(10)
-    While EditAndViewTests.FindNode(lValues.Nodes, Function(n) n.Text = "Europe") Is Nothing AndAlso Now < lEnd
-      System.Windows.Forms.Application.DoEvents()
-    End While
     Assert.Equal(2, lTree.Root.Nodes.Count)
     Assert.NotNull(EditAndViewTests.FindNode(lValues.Nodes, Function(n) n.Text = "Europe"))
   End Sub
